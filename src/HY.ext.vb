@@ -1,0 +1,72 @@
+Imports System.IO
+Imports System.Text
+Imports System.Security.Cryptography
+
+''' <summary>
+''' md5 散列工具
+''' </summary>
+Friend NotInheritable Class FileHasher
+
+    ''' <summary>
+    ''' Returns the file's MD5 as hex text, or an empty string when the file can neither be opened
+    ''' nor copied.
+    ''' </summary>
+    Public Shared Function ComputeFileHash(prgFileName As String) As String
+        Dim md5CspFileStream As FileStream
+        Try
+            ' FileShare.ReadWrite allows reading while another process still has the file open for
+            ' writing.
+            Dim fileStream = New FileStream(prgFileName, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
+            md5CspFileStream = fileStream
+        Catch
+            ' 如果文件不能访问，假定它是空的并继续
+            md5CspFileStream = Nothing
+        End Try
+
+
+        ' 重新创建文件的备份到临时目录
+        Dim localTmpPath As String = Path.GetTempPath()
+        ' 创建一个临时文件名而不使用顶级目录里Path.GetTempFileName()方法 
+        ' 避免了任何潜在的访问被拒（Path.GetTempFileName()做的工作是实际上创建文件也）
+
+        Dim tmpGuid = Guid.NewGuid()
+        Dim tmpFileName As String = Path.Combine(localTmpPath, tmpGuid.ToString(StringTable.ati(1600724881)))
+        Dim copiedTmpFile As Boolean = False
+
+        ' Direct open failed, so hash a temporary copy instead. If the copy also fails, the result
+        ' is an empty string.
+        If md5CspFileStream Is Nothing Then
+            Try
+                File.Copy(prgFileName, tmpFileName, True)
+            Catch ex As Exception
+                Return String.Empty
+            End Try
+
+            copiedTmpFile = True
+            Dim fileStream = New FileStream(tmpFileName, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
+            md5CspFileStream = fileStream
+        End If
+
+        ' 计算文件的散列值及返回
+        Dim md5Provider = New MD5CryptoServiceProvider()
+        Dim result = md5Provider.ComputeHash(md5CspFileStream)
+        md5CspFileStream.Close()
+
+        ' 删除文件的本地副本，如果我们不再需要它了
+        If copiedTmpFile Then
+            ' Only the temporary copy is deleted, never the original file.
+            File.Delete(tmpFileName)
+        End If
+
+        Return HexConverter.fhq(result).Replace(StringTable.ati(1600719649), String.Empty)
+    End Function
+
+    ''' <summary>
+    ''' Hashes the UTF-8 bytes of the text. A Nothing argument throws from GetBytes.
+    ''' </summary>
+    Public Shared Function ComputeTextHash(prgStr As String) As String
+        Dim md As MD5 = MD5.Create()
+        Dim sStr As String = HexConverter.fhq(md.ComputeHash(Encoding.UTF8.GetBytes(prgStr))).Replace(StringTable.ati(1600719649), String.Empty)
+        Return sStr
+    End Function
+End Class

@@ -1,0 +1,99 @@
+''' <summary>
+''' Templates are found once, at construction. Names are upper-cased file names without extension,
+''' and each name appears once.
+''' </summary>
+Friend NotInheritable Class TemplateCollection
+  Implements ICollection(Of ItemDescriptor)
+
+  Public Sub New()
+    LoadTemplates()
+  End Sub
+
+  ''' <summary>
+  ''' Support folders are read first and the drawing's folder last. Because the first name seen is
+  ''' kept, a support-folder template hides a same-named one beside the drawing.
+  ''' </summary>
+  Private Sub LoadTemplates()
+    lt.Clear()
+    Dim folders As Object = CallByName(CallByName(CallByName(CallByName(Autodesk.AutoCAD.ApplicationServices.Application.AcadApplication, StringTable.ati(1600720768), CallType.Get), StringTable.ati(1600720786), CallType.Get), StringTable.ati(1600720798), CallType.Get), StringTable.ati(1600720816), CallType.Get, StringTable.ati(1600720828))
+    For Each i As Object In CType(folders, IEnumerable)
+      AddTemplatesFrom(CStr(i))
+    Next
+    ' If the active document's folder cannot be reached, the failure is swallowed and only
+    ' support-folder templates remain.
+    Try
+      Using sqlHelper As DocumentAccess = DocumentAccess.FromActiveDocument()
+        AddTemplatesFrom(sqlHelper.GetDirectoryPath())
+      End Using
+    Catch
+    End Try
+  End Sub
+
+  Private Sub AddTemplatesFrom(ByVal a As String)
+    Dim mdtFiles As String() = IO.Directory.GetFiles(a, StringTable.ati(1600719940), IO.SearchOption.TopDirectoryOnly)
+    For Each str As String In mdtFiles
+      Dim fileNameNoExt As String = IO.Path.GetFileNameWithoutExtension(str).ToUpper()
+      ' A name already listed is skipped, so the earliest folder wins.
+      If lt.FirstOrDefault(Function(t) t.Name = fileNameNoExt) Is Nothing Then
+        Dim isProject As Boolean = IsProjectTemplate(str)
+        lt.Add(New ItemDescriptor(fileNameNoExt, a, isProject))
+      End If
+    Next
+  End Sub
+
+  Private Function IsProjectTemplate(ByVal a As String) As Boolean
+    ' Only the first line decides, compared in lower case. An empty file gives no line and counts
+    ' as not a project template.
+    Using fileStream = New IO.FileStream(a, IO.FileMode.Open, IO.FileAccess.Read)
+      Using reader As New IO.StreamReader(fileStream)
+        Dim header = reader.ReadLine()
+        If header IsNot Nothing AndAlso header.ToLower().Contains(StringTable.ati(1600719952)) Then
+          Return True
+        End If
+      End Using
+    End Using
+    Return False
+  End Function
+
+  Friend Sub Add(item As ItemDescriptor) Implements ICollection(Of ItemDescriptor).Add
+    lt.Add(item)
+  End Sub
+
+  Friend Sub Clear() Implements ICollection(Of ItemDescriptor).Clear
+    lt.Clear()
+  End Sub
+
+  Public Function Contains(item As ItemDescriptor) As Boolean Implements ICollection(Of ItemDescriptor).Contains
+    Return lt.Contains(item)
+  End Function
+
+  Public Sub CopyTo(array() As ItemDescriptor, arrayIndex As Integer) Implements ICollection(Of ItemDescriptor).CopyTo
+    lt.CopyTo(array, arrayIndex)
+  End Sub
+
+  Public ReadOnly Property Count As Integer Implements ICollection(Of ItemDescriptor).Count
+    Get
+      Return lt.Count
+    End Get
+  End Property
+
+  Private ReadOnly Property IsReadOnly As Boolean Implements ICollection(Of ItemDescriptor).IsReadOnly
+    Get
+      Return False
+    End Get
+  End Property
+
+  Friend Function Remove(item As ItemDescriptor) As Boolean Implements ICollection(Of ItemDescriptor).Remove
+    Return lt.Remove(item)
+  End Function
+
+  Public Function GetEnumerator() As IEnumerator(Of ItemDescriptor) Implements IEnumerable(Of ItemDescriptor).GetEnumerator
+    Return lt.GetEnumerator()
+  End Function
+
+  Private Function GetNonGenericEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
+    Return lt.GetEnumerator()
+  End Function
+
+  Private lt As New List(Of ItemDescriptor)
+End Class
