@@ -148,11 +148,11 @@ Partial Public NotInheritable Class BlockConverter
     End Sub
 
     Private Function GetRemoteTransform(ByVal entities As EntityEnumerator) As Transform2D
-        Return CType(LogFactory.CreateHandle().aao(LogFactory.ejd(), "", New Object() {Me, entities}), Transform2D)
+        Return CType(LogFactory.CreateHandle().CallFunction(LogFactory.GetStream(), "", New Object() {Me, entities}), Transform2D)
     End Function
 
     Private Sub InvokeRemoteUpdate(ByVal entities As EntityEnumerator)
-        LogFactory.CreateHandle().abq(LogFactory.ejd(), StringTable.ati(1600719808), New Object() {Me, entities})
+        LogFactory.CreateHandle().CallMethod(LogFactory.GetStream(), StringTable.ati(1600719808), New Object() {Me, entities})
     End Sub
 
     Private Sub LoadEntities(ByVal blockRef As AcDb.BlockReference, ByVal source As EntityEnumerator, ByVal layer As LayerState)

@@ -59,7 +59,7 @@ Module ControlDialogs
     ''' </summary>
     <System.Runtime.CompilerServices.Extension>
     Public Sub ShowException(this As Control, ByVal ex As System.Exception, ByVal title As String)
-        MessageBoxX.Show(ExceptionFormatter.efs(ex), title, this,
+        MessageBoxX.Show(Logger.FormatException(ex), title, this,
                          MessageBoxButton.OK,
                          New Core.MessageBoxXConfigurations With {.MessageBoxIcon = MessageBoxIcon.Error,
                          .MinHeight = 400,

@@ -68,7 +68,7 @@ Friend Module ControlExtensions
                                                                       ShowErrorMessage(owner, workError.Message, caption)
                                                                       Return
                                                                   End If
-                                                                  Dim notice As New NoticeForm(ExceptionFormatter.Format(workError))
+                                                                  Dim notice As New NoticeForm(Logger.FormatException(workError))
                                                                   notice.Text = StringTable.GetString(1600728830) & caption
                                                                   notice.ShowDialog()
                                                               End If

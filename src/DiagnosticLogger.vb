@@ -7,18 +7,18 @@ Friend NotInheritable Class DiagnosticLogger
         If exceptionobj IsNot Nothing Then msg.AppendLine("异常发生在: " + exceptionobj.GetType().ToString())
         msg.AppendLine("引发的消息是：" & ex)
         If exceptionchild IsNot Nothing Then
-            msg.AppendLine(ExceptionFormatter.efs(exceptionchild))
+            msg.AppendLine(Logger.FormatException(exceptionchild))
         End If
         ' Levels 1 and 2 share one route. Any other level, including 0 or 6, builds the message
         ' but sends it nowhere.
         If level = 1 OrElse level = 2 Then
-            PlotPresentation.AppState.GetPlotConfig().cxd(msg.ToString(), 0)
+            PlotPresentation.AppState.GetPlotConfig().Info(msg.ToString(), 0)
         ElseIf level = 3 Then
-            PlotPresentation.AppState.GetPlotConfig().cxe(msg.ToString(), 0)
+            PlotPresentation.AppState.GetPlotConfig().Debug(msg.ToString(), 0)
         ElseIf level = 4 Then
-            PlotPresentation.AppState.GetPlotConfig().cxf(msg.ToString(), 0)
+            PlotPresentation.AppState.GetPlotConfig().Warn(msg.ToString(), 0)
         ElseIf level = 5 Then
-            PlotPresentation.AppState.GetPlotConfig().cxg(msg.ToString(), 0)
+            PlotPresentation.AppState.GetPlotConfig().Error(msg.ToString(), 0)
         End If
     End Sub
 End Class

@@ -263,7 +263,7 @@ Friend NotInheritable Class Logger
         Return text.ToString()
     End Function
 
-    Private Function FormatException(ByVal ex As Exception) As String
+    Friend Shared Function FormatException(ByVal ex As Exception) As String
         Dim text As New StringBuilder()
         text.AppendLine("   Type: " & ex.[GetType]().Name)
         text.AppendLine("    Msg: " & ex.Message)
@@ -289,7 +289,7 @@ Friend NotInheritable Class Logger
     ''' Example output: "Ns.Outer.Inner.Run[Int32](String:name, Int32:count)". The "+" of a nested
     ''' type becomes ".", and Nothing gives an empty string.
     ''' </summary>
-    Private Function FormatMethod(ByVal method As MethodBase) As String
+    Private Shared Function FormatMethod(ByVal method As MethodBase) As String
         If method Is Nothing Then
             Return String.Empty
         End If

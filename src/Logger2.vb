@@ -68,7 +68,7 @@ Friend NotInheritable Class Logger2
         ' Wrapper names differ from Logger levels: Error writes Fatal, Warn writes Info, Info
         ' writes Debug, Debug writes Warn and Trace writes Error. Keep this mapping when adding
         ' overloads.
-        _loggers(_defaultKey).Fatal(ExceptionFormatter.efs(ex), hex)
+        _loggers(_defaultKey).Fatal(Logger.FormatException(ex), hex)
     End Sub
 
     ''' <summary>
@@ -196,8 +196,8 @@ Friend NotInheritable Class Logger2
     ''' <param name="hex">调试信息代码</param>
     Public Shared Sub Trace(ex As Exception, hex As Integer)
         ' Written at Error level. The exception is first turned into text by
-        ' ExceptionFormatter.efs.
-        _loggers(_defaultKey).Error(ExceptionFormatter.efs(ex), hex)
+        ' Logger.FormatException.
+        _loggers(_defaultKey).Error(Logger.FormatException(ex), hex)
     End Sub
 
     ''' <summary>

@@ -70,7 +70,7 @@ Friend NotInheritable Class PlotStyleInstaller
                 Else
                     ' No entry matched, so the whole style list is logged to show what was
                     ' searched.
-                    PlotPresentation.AppState.GetPlotConfig().cxd(StringTable.ati(1600721468) & plotStyles.Count & StringTable.ati(1600721647) & ArrayHelper.bvt(plotStyles), 0)
+                    PlotPresentation.AppState.GetPlotConfig().Info(StringTable.ati(1600721468) & plotStyles.Count & StringTable.ati(1600721647) & ArrayHelper.bvt(plotStyles), 0)
                     styleRoot = String.Empty
                 End If
 
@@ -86,10 +86,10 @@ Friend NotInheritable Class PlotStyleInstaller
                     Return True
                 End If
             Else
-                PlotPresentation.AppState.GetPlotConfig().cxd(StringTable.ati(1600721599) & ver, 0)
+                PlotPresentation.AppState.GetPlotConfig().Info(StringTable.ati(1600721599) & ver, 0)
             End If
         Catch ex As Exception
-            PlotPresentation.AppState.GetPlotConfig().cxg(StringTable.ati(1600721764), ex, 0)
+            PlotPresentation.AppState.GetPlotConfig().Error(StringTable.ati(1600721764), ex, 0)
         End Try
         Return False
     End Function
@@ -108,7 +108,7 @@ Friend NotInheritable Class PlotStyleInstaller
                 Dim ind = firstPath.IndexOf(StringTable.ati(1600722258))
                 styleRoot = firstPath.Substring(0, ind + 4)
             Else
-                PlotPresentation.AppState.GetPlotConfig().cxd(StringTable.ati(1600721468) & plotStyles.Count & StringTable.ati(1600721647) & ArrayHelper.bvt(plotStyles), 0)
+                PlotPresentation.AppState.GetPlotConfig().Info(StringTable.ati(1600721468) & plotStyles.Count & StringTable.ati(1600721647) & ArrayHelper.bvt(plotStyles), 0)
                 styleRoot = String.Empty
             End If
             ' With no root found, this still caches the folder names joined as a relative path,
@@ -129,7 +129,7 @@ Friend NotInheritable Class PlotStyleInstaller
                 Dim ind = firstPath.IndexOf(StringTable.ati(1600722258))
                 styleRoot = firstPath.Substring(0, ind + 4)
             Else
-                PlotPresentation.AppState.GetPlotConfig().cxd(StringTable.ati(1600721468) & plotStyles.Count & StringTable.ati(1600721647) & ArrayHelper.bvt(plotStyles), 0)
+                PlotPresentation.AppState.GetPlotConfig().Info(StringTable.ati(1600721468) & plotStyles.Count & StringTable.ati(1600721647) & ArrayHelper.bvt(plotStyles), 0)
                 styleRoot = String.Empty
             End If
             _styleDirectory = System.IO.Path.Combine(styleRoot, StringTable.ati(1600721546))

@@ -27,7 +27,7 @@ Friend NotInheritable Class StatusReporter
         args(1) = extents
         args(2) = scale
         args(3) = flag
-        LogFactory.CreateHandle().abq(LogFactory.ejd(), "Em[3nG'A%N", args)
+        LogFactory.CreateHandle().CallMethod(LogFactory.GetStream(), "Em[3nG'A%N", args)
     End Sub
 
     Public Function GetLastMessage() As String
@@ -46,6 +46,6 @@ Friend NotInheritable Class StatusReporter
         args(0) = Me
         args(1) = store
         args(2) = paths
-        LogFactory.CreateHandle().abq(LogFactory.ejd(), "ElL(YG'A%N", args)
+        LogFactory.CreateHandle().CallMethod(LogFactory.GetStream(), "ElL(YG'A%N", args)
     End Sub
 End Class

@@ -2,7 +2,7 @@ Friend Module XorJsonSerializer
     Private Function Mask(buffer As Byte()) As Byte()
         Dim args As Object() = New Object(0) {}
         args(0) = buffer
-        Return CType(LogFactory.CreateHandle().aao(LogFactory.ejd(), "Ea_.OG'A%N", args), Byte())
+        Return CType(LogFactory.CreateHandle().CallFunction(LogFactory.GetStream(), "Ea_.OG'A%N", args), Byte())
     End Function
 
     <System.Runtime.CompilerServices.Extension> _

@@ -1,0 +1,40 @@
+Imports System.ComponentModel
+
+''' <summary>
+''' Log level, ascending: Logger drops entries below its minimum level.
+''' </summary>
+Friend Enum CacheOwner
+    <Description("DEBUG")> DEBUG
+    <Description("INFO")> INFO
+    <Description("WARM")> WARM
+    <Description("ERROR")> [ERROR]
+    <Description("FATAL")> FATAL
+End Enum
+
+''' <summary>
+''' Layout of a log entry (see Logger.FormatEntry).
+''' </summary>
+Friend Enum LayoutUnit
+    CLEAN
+    FULLLOG
+End Enum
+
+''' <summary>
+''' A named log category; fgz sets its id and fha reads it.
+''' </summary>
+Friend NotInheritable Class LogCategory
+    Private _id As Integer
+    Public Property Name As String
+
+    Public Sub fgz(ByVal id As Integer)
+        _id = id
+    End Sub
+
+    Public Function fha() As Integer
+        Return _id
+    End Function
+End Class
+
+Friend Interface ILogger
+    Sub Log(ByVal message As String, ByVal ex As Exception, ByVal context As Object, ByVal level As Integer)
+End Interface

@@ -1,0 +1,4 @@
+Module Host
+    Sub Main()
+    End Sub
+End Module
