@@ -1,6 +1,33 @@
+Imports System.Threading
+
 Public Class LoggerTests
+    Private Shared Function WaitForText(file As String) As String
+        For i As Integer = 1 To 100
+            If IO.File.Exists(file) Then Return IO.File.ReadAllText(file)
+            Thread.Sleep(50)
+        Next
+        Return String.Empty
+    End Function
+
     <Fact>
-    Public Sub PlaceholderFromId()
-        Assert.Equal("1600718491", StringTable.ati(1600718491))
+    Public Sub WritesEntriesAtOrAboveTheMinimumLevel()
+        Dim dir As String = Path.Combine(Path.GetTempPath(), "logtest" & Guid.NewGuid().ToString("N"))
+        Dim log As New Logger("app")
+        log.SetLogFilePath(dir)
+        log.SetMinLevel(CacheOwner.WARM)
+        log.Info("dropped entry", 0)
+        log.Error("kept entry", New InvalidOperationException("inner"), 0)
+        Dim text As String = WaitForText(log.GetLogFile())
+        Assert.Contains("kept entry", text)
+        Assert.Contains("InvalidOperationException", text)
+        Assert.DoesNotContain("dropped entry", text)
+        Assert.Throws(Of Exception)(Sub() log.Warn("no such category", 7))
+    End Sub
+
+    <Fact>
+    Public Sub EmptinessRulesTreatDBNullAlike()
+        Assert.True(ValueChecks.IsEmpty(CObj(DBNull.Value)))
+        Assert.False(ValueChecks.IsNotEmpty(CObj(DBNull.Value)))
+        Assert.True(ValueChecks.IsNotEmpty(CObj(" ")))
     End Sub
 End Class
