@@ -128,36 +128,35 @@ Friend NotInheritable Class GeometryMath
             ' d, hence Math.Abs. For example, d = -π/2 gives 0, so the result is True.
             Return Math.Abs(d Mod Math.PI / 2) < Tolerance
         Else
-            Return GetBackend().IsQuadrantAligned(d, Tolerance)
+            Return GetBackend().IsBelowLimit(d, Tolerance)
         End If
     End Function
 
     ''' <summary>
-    ''' 判断角度加π/4后是否为π/2的整数倍
+    ''' 判断角度是否为π/2的奇数倍(两线垂直)
     ''' </summary>
     ''' <param name="d">角度弧度值</param>
     ''' <returns>返回布尔值</returns>
     Public Shared Function IsDiagonalAligned(ByVal d As Double) As Boolean
         If GetBackend() Is Nothing Then
-            ' For example, d = π/4 gives (π/4 + π/4) Mod π/2 = 0, so the result is True.
-            Return Math.Abs((d + Math.PI / 4) Mod Math.PI / 2) < Tolerance
+            ' IEEERemainder folds into [-π/2, π/2] whatever the sign of d; d = -π/2 gives 0.
+            Return Math.Abs(Math.IEEERemainder(d + Math.PI / 2, Math.PI)) < Tolerance
         Else
-            Return GetBackend().IsDiagonalAligned(d, Tolerance)
+            Return GetBackend().IsAboveLimit(d, Tolerance)
         End If
     End Function
 
     ''' <summary>
-    ''' 判断角度加π/4后按π/2取余再加π/4的结果是否接近零
+    ''' 判断角度是否为π/2的整数倍(正交)
     ''' </summary>
     ''' <param name="d">角度弧度值</param>
     ''' <returns>返回布尔值</returns>
     Public Shared Function IsOffsetAligned(ByVal d As Double) As Boolean
         If GetBackend() Is Nothing Then
-            ' The remainder plus π/4 is near zero only when the remainder is near -π/4, which
-            ' needs a negative d + π/4. For example, d = -π/2 gives -π/4 + π/4 = 0.
-            Return Math.Abs(CDbl((d + Math.PI / 4) Mod Math.PI / 2 + Math.PI / 4)) < Tolerance
+            ' IEEERemainder folds into [-π/4, π/4] whatever the sign of d; 0, π/2 and -π give 0.
+            Return Math.Abs(Math.IEEERemainder(d, Math.PI / 2)) < Tolerance
         Else
-            Return GetBackend().IsOffsetAligned(d, Tolerance)
+            Return GetBackend().IsNearZero(d, Tolerance)
         End If
     End Function
 
@@ -171,7 +170,7 @@ Friend NotInheritable Class GeometryMath
         If GetBackend() Is Nothing Then
             Return Math.Asin(d Mod Math.PI)
         Else
-            Return GetBackend().ArcSine(d)
+            Return GetBackend().Measure(d)
         End If
 
     End Function
@@ -184,9 +183,10 @@ Friend NotInheritable Class GeometryMath
     ''' <returns>返回弧度值</returns>
     Public Shared Function ArcSine(ByVal point1 As CyvoVel.Geometry.PointW2d, ByVal point2 As CyvoVel.Geometry.PointW2d) As Double
         If GetBackend() Is Nothing Then
-            Return Math.Asin((point1.GetX() - point2.GetX()) / (point1.GetY() - point2.GetY()))
+            ' The direction from point1 to point2 against +X, in (-π, π].
+            Return Math.Atan2(point2.GetY() - point1.GetY(), point2.GetX() - point1.GetX())
         Else
-            Return GetBackend().ArcSine(point1, point2)
+            Return GetBackend().Distance(point1, point2)
         End If
     End Function
 
@@ -206,7 +206,7 @@ Friend NotInheritable Class GeometryMath
                 Return Math.Asin(1.0 / (line.GetValueAt(0) - line.GetValueAt(1)))
             End If
         Else
-            Return GetBackend().ArcSine(line)
+            Return GetBackend().Angle(line)
         End If
     End Function
 
@@ -247,7 +247,7 @@ Friend NotInheritable Class GeometryMath
             ' gives -π/4.
             Return Math.Atan(Math.Sin(Math.Asin(1.0 / (line1.GetCurve().GetValueAt(0) - line1.GetCurve().GetValueAt(1))) - Math.Asin(1.0 / (line2.GetCurve().GetValueAt(0) - line2.GetCurve().GetValueAt(1)))) / Math.Cos(Math.Asin(1.0 / (line1.GetCurve().GetValueAt(0) - line1.GetCurve().GetValueAt(1))) - Math.Asin(1.0 / (line2.GetCurve().GetValueAt(0) - line2.GetCurve().GetValueAt(1)))))
         Else
-            Return GetBackend().ArcTangent(line1, line2)
+            Return GetBackend().AngleBetweenLines(line1, line2)
         End If
     End Function
 
@@ -273,7 +273,7 @@ Friend NotInheritable Class GeometryMath
 
             Return Math.Atan(Math.Sin(Math.Asin(1.0 / (line1.GetValueAt(0) - line1.GetValueAt(1))) - Math.Asin(1.0 / (line2.GetValueAt(0) - line2.GetValueAt(1)))) / Math.Cos(Math.Asin(1.0 / (line1.GetValueAt(0) - line1.GetValueAt(1))) - Math.Asin(1.0 / (line2.GetValueAt(0) - line2.GetValueAt(1)))))
         Else
-            Return GetBackend().ArcTangent(line1, line2)
+            Return GetBackend().AngleBetweenLines(line1, line2)
         End If
     End Function
 
@@ -288,16 +288,17 @@ Friend NotInheritable Class GeometryMath
             ' in (0, π). For example, d = π/3 gives 5π/6 and d = -π/3 gives π/6.
             Return d Mod Math.PI / 2 + Math.PI / 2
         Else
-            Return GetBackend().NormalizeAngle(d)
+            Return GetBackend().Apply(d)
         End If
     End Function
 
     Public Shared Function NormalizeAngle(ByVal d As Double, ByVal d1 As Double) As Double
         If GetBackend() Is Nothing Then
-            ' The same folding is applied to the difference d - d1.
-            Return (d - d1) Mod Math.PI / 2 + Math.PI / 2
+            ' d turned by a multiple of π to lie within π/2 of d1 (the same line direction);
+            ' d = π with d1 = 0.6 gives 0.
+            Return d1 + Math.IEEERemainder(d - d1, Math.PI)
         Else
-            Return GetBackend().NormalizeAngle(d, d1)
+            Return GetBackend().Apply(d, d1)
         End If
     End Function
 
@@ -306,7 +307,7 @@ Friend NotInheritable Class GeometryMath
         If GetBackend() Is Nothing Then
             Return New PolarPoint((line1.GetStartPoint().GetX() - line2.GetStartPoint().GetX()) / 2.0, (line1.GetStartPoint().GetY() - line2.GetStartPoint().GetY()) / 2.0, line2.GetAngle())
         Else
-            Return GetBackend().ComputeCircle(line1, line2, FineTolerance)
+            Return GetBackend().IntersectLines(line1, line2, FineTolerance)
         End If
     End Function
 
@@ -333,7 +334,7 @@ Friend NotInheritable Class GeometryMath
                 Return CLng(d) << Math.Abs(v)
             End If
         Else
-            Return GetBackend().ShiftBits(d, v)
+            Return GetBackend().Scale(d, v)
         End If
     End Function
 
@@ -344,14 +345,17 @@ Friend NotInheritable Class GeometryMath
     ''' <returns>逆矩阵</returns>
     Public Shared Function InvertMatrix(matrix() As Double) As Double()
         If GetBackend() Is Nothing Then
-            ' At least nine values are required; fewer raise IndexOutOfRangeException. A zero
-            ' determinant produces Infinity or NaN entries instead of an exception.
+            ' The adjugate over the determinant. At least nine values are required; fewer raise
+            ' IndexOutOfRangeException. A zero determinant produces Infinity or NaN entries
+            ' instead of an exception.
             Dim value() As Double = matrix
-            Dim m_Det As Double = value(0) * value(4) * value(8) - value(1) * value(5) * value(6) + value(2) * value(3) * value(7) - value(6) * value(4) * value(2) + value(7) * value(3) * value(0) - value(8) * value(5) * value(1)
+            Dim m_Det As Double = value(0) * (value(4) * value(8) - value(5) * value(7)) - value(1) * (value(3) * value(8) - value(5) * value(6)) + value(2) * (value(3) * value(7) - value(4) * value(6))
 
-            Return {value(0) / m_Det, value(1) / m_Det, value(2) / m_Det, value(3) / m_Det, value(4) / m_Det, value(5) / m_Det, value(6) / m_Det, value(7) / m_Det, value(8) / m_Det}
+            Return {(value(4) * value(8) - value(5) * value(7)) / m_Det, (value(2) * value(7) - value(1) * value(8)) / m_Det, (value(1) * value(5) - value(2) * value(4)) / m_Det,
+                    (value(5) * value(6) - value(3) * value(8)) / m_Det, (value(0) * value(8) - value(2) * value(6)) / m_Det, (value(2) * value(3) - value(0) * value(5)) / m_Det,
+                    (value(3) * value(7) - value(4) * value(6)) / m_Det, (value(1) * value(6) - value(0) * value(7)) / m_Det, (value(0) * value(4) - value(1) * value(3)) / m_Det}
         Else
-            Return GetBackend().InvertMatrix(matrix)
+            Return GetBackend().TransformBounds(matrix)
         End If
     End Function
 

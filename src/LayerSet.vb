@@ -47,7 +47,7 @@ Friend NotInheritable Class LayerSet
     ''' boundsRect is WithEvents, so assigning a new rectangle moves this handler onto it. In-place
     ''' edits made through the returned Bounds therefore still raise Changed.
     ''' </summary>
-    Private Sub OnBoundsValueChanged(ByVal sender As Object) Handles boundsRect.ValueChanged
+    Private Sub OnBoundsValueChanged(ByVal sender As Object) Handles boundsRect.BaseValueChanged
         Me.OnChanged()
     End Sub
 
@@ -68,12 +68,12 @@ Friend NotInheritable Class LayerSet
 
 #End Region
 
-    Public Sub ApplyTransform(ByVal transform As Transform2D) Implements ITransformable.ApplyTransform
+    Public Sub ApplyTransform(ByVal transform As Transform2D)
         Me.Bounds.Translate(transform)
         Me.OnChanged()
     End Sub
 
-    Public Sub RevertTransform(ByVal transform As Transform2D) Implements ITransformable.RevertTransform
+    Public Sub RevertTransform(ByVal transform As Transform2D)
         Me.Bounds.Transform(transform)
         Me.OnChanged()
     End Sub

@@ -16,7 +16,7 @@ Friend NotInheritable Class NativeGeometry
         Me.callback = callback
     End Sub
 
-    Public Function Distance(ByVal startPoint As CyvoVel.Geometry.PointW2d, ByVal endPoint As CyvoVel.Geometry.PointW2d) As Double
+    Public Overrides Function Distance(ByVal startPoint As CyvoVel.Geometry.PointW2d, ByVal endPoint As CyvoVel.Geometry.PointW2d) As Double
         Dim dx As Double() = {endPoint.GetX() - startPoint.GetX()}
         Dim dy As Double() = {endPoint.GetY() - startPoint.GetY()}
         Dim RetVal As Double() = {0.0}
@@ -25,7 +25,7 @@ Friend NotInheritable Class NativeGeometry
         Return RetVal(0)
     End Function
 
-    Public Function Angle(ByVal line As NumericLine) As Double
+    Public Overrides Function Angle(ByVal line As NumericLine) As Double
         ' A line without a slope is taken as vertical and returns π/2 without calling native code.
         If line.GetSlope().HasValue Then
             Dim slope As Double() = {line.GetSlope().Value}
@@ -36,7 +36,7 @@ Friend NotInheritable Class NativeGeometry
         Return Math.PI / 2
     End Function
 
-    Public Function AngleBetweenLines(ByVal firstLine As CyvoVel.Geometry.LineW2d,
+    Public Overrides Function AngleBetweenLines(ByVal firstLine As CyvoVel.Geometry.LineW2d,
                                       ByVal secondLine As CyvoVel.Geometry.LineW2d) As Double
         Dim firstAngle As Double() = {firstLine.GetAngle()}
         Dim secondAngle As Double() = {secondLine.GetAngle()}
@@ -45,7 +45,7 @@ Friend NotInheritable Class NativeGeometry
         Return RetVal(0)
     End Function
 
-    Public Function AngleBetweenLines(ByVal firstLine As NumericLine,
+    Public Overrides Function AngleBetweenLines(ByVal firstLine As NumericLine,
                                       ByVal secondLine As NumericLine) As Double
         Dim firstAngle As Double() = {Angle(firstLine)}
         Dim secondAngle As Double() = {Angle(secondLine)}
@@ -54,14 +54,14 @@ Friend NotInheritable Class NativeGeometry
         Return RetVal(0)
     End Function
 
-    Public Function Apply(ByVal radX As Double) As Double
+    Public Overrides Function Apply(ByVal radX As Double) As Double
         Dim RetVal As Double() = {0.0}
         Dim valueX As Double() = {radX}
         InvokeNative(4, RetVal, valueX)
         Return RetVal(0)
     End Function
 
-    Public Function Apply(ByVal radX As Double, ByVal radY As Double) As Double
+    Public Overrides Function Apply(ByVal radX As Double, ByVal radY As Double) As Double
         Dim RetVal As Double() = {0.0}
         Dim valueX As Double() = {radX}
         Dim valueY As Double() = {radY}
@@ -69,7 +69,7 @@ Friend NotInheritable Class NativeGeometry
         Return RetVal(0)
     End Function
 
-    Public Function IntersectLines(ByVal line1 As CyvoVel.Geometry.LineW2d,
+    Public Overrides Function IntersectLines(ByVal line1 As CyvoVel.Geometry.LineW2d,
                                    ByVal line2 As CyvoVel.Geometry.LineW2d, ByVal tolerance As Double) As PolarPoint
         Dim first As New LineData() With {
             .StartPoint = New PointData() With {.X = line1.GetStartPoint().GetX(), .Y = line1.GetStartPoint().GetY()},
@@ -105,7 +105,7 @@ Friend NotInheritable Class NativeGeometry
         Return New PolarPoint(output.StartPoint.X, output.StartPoint.Y, output.Angle)
     End Function
 
-    Public Function Scale(ByVal value As Double, ByVal count As Integer) As Double
+    Public Overrides Function Scale(ByVal value As Double, ByVal count As Integer) As Double
         Dim RetVal As Double() = {0.0}
         Dim valueBuffer As Double() = {value}
         Dim countBuffer As Integer() = {count}
@@ -113,15 +113,15 @@ Friend NotInheritable Class NativeGeometry
         Return RetVal(0)
     End Function
 
-    Public Function IsBelowLimit(ByVal radX As Double, ByVal radY As Double) As Boolean
+    Public Overrides Function IsBelowLimit(ByVal radX As Double, ByVal radY As Double) As Boolean
         Return InvokeComparison(8, radX, radY)
     End Function
 
-    Public Function IsAboveLimit(ByVal radX As Double, ByVal radY As Double) As Boolean
+    Public Overrides Function IsAboveLimit(ByVal radX As Double, ByVal radY As Double) As Boolean
         Return InvokeComparison(9, radX, radY)
     End Function
 
-    Public Function IsNearZero(ByVal radX As Double, ByVal radY As Double) As Boolean
+    Public Overrides Function IsNearZero(ByVal radX As Double, ByVal radY As Double) As Boolean
         Return InvokeComparison(10, radX, radY)
     End Function
 
@@ -129,7 +129,7 @@ Friend NotInheritable Class NativeGeometry
     ''' adbValues needs at least nine entries. All nine go in and out, filling every pointer slot,
     ''' and come back in the same order.
     ''' </summary>
-    Public Function TransformBounds(ByVal adbValues As Double()) As Double()
+    Public Overrides Function TransformBounds(ByVal adbValues As Double()) As Double()
         Dim lowerLeft_x As Double() = {adbValues(0)}
         Dim lowerLeft_y As Double() = {adbValues(1)}
         Dim UpperRight_x As Double() = {adbValues(2)}
@@ -155,7 +155,7 @@ Friend NotInheritable Class NativeGeometry
         Return RetVal(0) <> 0
     End Function
 
-    Public Function Measure(ByVal param1 As Double) As Double
+    Public Overrides Function Measure(ByVal param1 As Double) As Double
         Dim RetVal As Double() = {0.0}
         Dim valueBuffer As Double() = {param1}
         InvokeNative(12, RetVal, valueBuffer)

@@ -7,7 +7,7 @@ Imports CyvoVel.Geometry
 ''' copy they are called on.
 ''' </summary>
 Public Structure PolarPoint
-    Implements Entity2
+    Implements IByteSerializable
 
     Private _mX As Double
     Private _mY As Double
@@ -164,7 +164,7 @@ Public Structure PolarPoint
     End Function
 
 
-    Public Function Serialize() As Byte() Implements Entity2.Serialize
+    Public Function Serialize() As Byte() Implements IByteSerializable.Serialize
         ' Either branch writes three Doubles, 24 bytes, which matches SerializedSize.
         Using mstream As New MemoryStream()
             Using writer As New BinaryWriter(mstream, Encoding.[Default])

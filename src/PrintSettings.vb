@@ -99,6 +99,18 @@ Friend NotInheritable Class PrintSettings
     Public Property LayerPrintSet As LayerPrintSet
 
     ''' <summary>
+    ''' Turns the layer print options off and saves that; called first when the plug-in unloads,
+    ''' so nothing here may stop the unloading.
+    ''' </summary>
+    Public Sub CloseLayerPrintSetting()
+        Try
+            LayerPrintSet.Enable = False
+            Save()
+        Catch ex As Exception
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' Listeners match on this name, so the strings passed in must equal the property names.
     ''' </summary>
     Protected Sub OnPropertyChanged(propertyName As String)

@@ -4,7 +4,7 @@ Imports System.IO
 ''' 转换矩阵
 ''' </summary>
 Public Structure Transform2D
-    Implements Entity2
+    Implements IByteSerializable
 
     ''' <summary>
     ''' The matrix is row-major 3x3, {M11, M12, M13, M21, M22, M23, M31, M32, M33}, with M13/M23 as
@@ -167,7 +167,7 @@ Public Structure Transform2D
     ''' 为写入文件生成二进制数组
     ''' </summary>
     ''' <returns>二进制数组</returns>
-    Public Function ToBytes() As Byte() Implements Entity2.__nf7f7d825cd477fd1f4821c69
+    Public Function ToBytes() As Byte() Implements IByteSerializable.Serialize
         Using ms As New MemoryStream
             Using writer As New BinaryWriter(ms, Text.Encoding.Default)
 
@@ -223,7 +223,7 @@ Public Structure Transform2D
         Dim multi(8) As Double
         For i = 0 To 8
             For j = 0 To 2
-                multi(i) += m2._matrix(i \ 3 * 3 + j) * _matrix(i Mod 3 + j * 3)
+                multi(i) += m2._matrix((i \ 3) * 3 + j) * _matrix(i Mod 3 + j * 3)
             Next
         Next
         Return New Transform2D(multi)
@@ -236,7 +236,7 @@ Public Structure Transform2D
         Dim multi(8) As Double
         For i = 0 To 8
             For j = 0 To 2
-                multi(i) += _matrix(i \ 3 * 3 + j) * m._matrix(i Mod 3 + j * 3)
+                multi(i) += _matrix((i \ 3) * 3 + j) * m._matrix(i Mod 3 + j * 3)
             Next
         Next
         Return New Transform2D(multi)

@@ -39,6 +39,12 @@ End Class
 ''' </summary>
 NotInheritable Class Margins
 
+    ''' <summary>
+    ''' No margins, not enabled; Json.NET builds saved margins through this.
+    ''' </summary>
+    Public Sub New()
+    End Sub
+
     Public Sub New(ByVal isEnabled As Boolean, ByVal leftMargin As Double, ByVal rightMargin As Double, ByVal topMargin As Double, ByVal bottomMargin As Double)
         Enable = isEnabled
         Left = leftMargin
@@ -68,7 +74,7 @@ End Class
 ''' A rectangle plus a mode that can be written to bytes and read back.
 ''' </summary>
 Public NotInheritable Class BoundedRegion
-    Implements Entity2
+    Implements IByteSerializable
 
     Private _mRect As CyvoVel.Geometry.RectangleW2d
     Private _mMode As EntityHandle
@@ -90,7 +96,7 @@ Public NotInheritable Class BoundedRegion
     ''' 二進制數據  
     ''' </summary>  
     ''' <returns>二進制數據</returns>  
-    Public Function Serialize() As Byte() Implements Entity2.Serialize
+    Public Function Serialize() As Byte() Implements IByteSerializable.Serialize
         Using mstream As New MemoryStream()
             Using writer As New BinaryWriter(mstream, Encoding.[Default])
 

@@ -57,7 +57,7 @@ Partial Public NotInheritable Class AttributeW2d
         OnChanged()
     End Sub
 
-    Private Sub Rectangle_ValueChanged(sender As Object) Handles _rectangle.ValueChanged
+    Private Sub Rectangle_ValueChanged(sender As Object) Handles _rectangle.BaseValueChanged
         OnChanged()
     End Sub
 

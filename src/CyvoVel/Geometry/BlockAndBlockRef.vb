@@ -25,7 +25,7 @@ Public NotInheritable Class BTextW2d
             Call Me.OnChanged()
         End Set
     End Property
-    Private Sub RectChanged(sender As Object) Handles Body.ValueChanged
+    Private Sub RectChanged(sender As Object) Handles Body.BaseValueChanged
         Me.OnChanged()
     End Sub
     Public Function GetText() As String
@@ -69,7 +69,7 @@ Public NotInheritable Class BTextW2d
         Return Me.CloneTransformed(matrix.Clone())
     End Function
 #Region "序列化/化反序列化"
-    Public Function Serialize() As Byte()
+    Public Function Serialize() As Byte() Implements ICopyable.Serialize
         Using MemoryStream As New IO.MemoryStream()
             ' Encoding.Default is the machine's ANSI code page, so text only round-trips between
             ' machines that share that code page.
@@ -152,7 +152,7 @@ Public NotInheritable Class BlockReferenceW2d
             Call Me.OnChanged()
         End Set
     End Property
-    Private Sub RectChanged(sender As Object) Handles Body.ValueChanged
+    Private Sub RectChanged(sender As Object) Handles Body.BaseValueChanged
         Call Me.OnChanged()
     End Sub
     Public Function ResolveBlock(store As BlockStore) As BlockW2d
@@ -233,7 +233,7 @@ Public NotInheritable Class BlockReferenceW2d
     End Function
 #End Region
 #Region "序列化/反序列化"
-    Public Function Serialize() As Byte()
+    Public Function Serialize() As Byte() Implements ICopyable.Serialize
         Using MemoryStream As New IO.MemoryStream()
             Using binaryWriter As New IO.BinaryWriter(MemoryStream, Text.Encoding.Default)
                 With binaryWriter

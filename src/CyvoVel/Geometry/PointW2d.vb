@@ -4,7 +4,7 @@ Namespace CyvoVel.Geometry
 ''' unchanged.
 ''' </summary>
 Public Structure PointW2d
-    Implements BlockBase
+    Implements IByteSerializable
 
     Private x_ As Double
     Private y_ As Double
@@ -107,7 +107,7 @@ Public Structure PointW2d
         End If
     End Function
 
-    Public Function Serialize() As Byte() Implements BlockBase.Serialize
+    Public Function Serialize() As Byte() Implements IByteSerializable.Serialize
         Using stream As New IO.MemoryStream
             Using writer As New IO.BinaryWriter(stream, Text.Encoding.Default)
                 If Tolerance._storedIndex < 904882 Then

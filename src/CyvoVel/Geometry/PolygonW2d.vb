@@ -157,7 +157,7 @@ Public NotInheritable Class PolygonW2d
         Next
         Return System.Math.Abs(tool)
     End Function
-    Public Sub ApplyTransform(p As Matrix2d)
+    Public Sub ApplyTransform(p As Matrix2d) Implements ILinearEntity.ApplyTransform
         Dim n As New List(Of PointW2d)
         For Each i In _Vertexes
             n.Add(i.TransformBy(p))
@@ -169,7 +169,7 @@ Public NotInheritable Class PolygonW2d
     ''' Applies the inverse of p to every vertex, mapping the points into the coordinate system that
     ''' p describes.
     ''' </summary>
-    Public Sub ApplyCoordinateTransform(p As Matrix2d)
+    Public Sub ApplyCoordinateTransform(p As Matrix2d) Implements ILinearEntity.ApplyInverseTransform
         Dim n As New List(Of PointW2d)
         For Each i In _Vertexes
             n.Add(i.TransformByInverse(p))

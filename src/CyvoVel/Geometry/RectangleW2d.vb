@@ -6,7 +6,7 @@ Namespace CyvoVel.Geometry
 ''' </summary>
 <Serializable()>
 Public NotInheritable Class RectangleW2d
-    Implements Entity2
+    Implements ILayerVisible
     Implements ITransformable
     Implements ICopyable(Of RectangleW2d)
 
@@ -97,10 +97,10 @@ Public NotInheritable Class RectangleW2d
     ''' </summary>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public Function GetLayerVisible() As EntityLayerVisible Implements Entity2.GetLayerVisible
+    Public Function GetLayerVisible() As EntityLayerVisible Implements ILayerVisible.GetLayerVisible
         Return _LayerVisible
     End Function
-    Public Sub SetLayerVisible(value As EntityLayerVisible) Implements Entity2.SetLayerVisible
+    Public Sub SetLayerVisible(value As EntityLayerVisible) Implements ILayerVisible.SetLayerVisible
         _LayerVisible = value
     End Sub
 #End Region
@@ -892,7 +892,7 @@ Public NotInheritable Class RectangleW2d
     ''' <summary>
     ''' 变化后改变的基础值
     ''' </summary>
-    Protected Sub NotifyChanged() Implements Entity2.NotifyChanged
+    Protected Sub NotifyChanged()
         _NeedRefreshWidthHeight = True
         '重新计算顶点和线
         _NeedRefreshVertexes = True '顶点也要重新计算，起点可能是原来的钝角
@@ -942,7 +942,7 @@ Public NotInheritable Class RectangleW2d
 #End Region
 
 #Region "序列化" 
-    Public Function Serialize() As Byte() Implements ITransformable.Serialize
+    Public Function Serialize() As Byte()
         Using re As New MemoryStream
             Using writer As New BinaryWriter(re, System.Text.Encoding.Default)
                 ' BinaryWriter.Write on a byte array writes the raw bytes with no length prefix.

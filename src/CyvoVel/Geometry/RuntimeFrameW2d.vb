@@ -2,7 +2,7 @@ Imports System.IO
 Imports System.Text
 Namespace CyvoVel.Geometry
     Public NotInheritable Class RuntimeFrameW2d
-        Implements Entity2, ITransformable, ICopyable
+        Implements ILayerVisible, ITransformable, ICopyable
 
         Private WithEvents _rect As RectangleW2d
         Private _is_ext_rect As Boolean
@@ -56,13 +56,13 @@ Namespace CyvoVel.Geometry
             Me._is_ext_rect = True
         End Sub
 
-        Public Function GetBaseRectangle() As RectangleW2d Implements ITransformable.GetBaseRectangle
+        Public Function GetBaseRectangle() As RectangleW2d
             Return Me._rect
         End Function
         ''' <summary>
         ''' Stores the rectangle as given, without the duplicate the constructors make.
         ''' </summary>
-        Public Sub SetBaseRectangle(value As RectangleW2d) Implements ITransformable.SetBaseRectangle
+        Public Sub SetBaseRectangle(value As RectangleW2d)
             Me._rect = value
         End Sub
 
@@ -404,10 +404,10 @@ Namespace CyvoVel.Geometry
             Me._attributes = value
         End Sub
 
-        Public Function GetLayerVisibility() As EntityLayerVisible Implements Entity2.GetLayerVisibility
+        Public Function GetLayerVisibility() As EntityLayerVisible Implements ILayerVisible.GetLayerVisible
             Return Me._layerVisibility
         End Function
-        Public Sub SetLayerVisibility(value As EntityLayerVisible) Implements Entity2.SetLayerVisibility
+        Public Sub SetLayerVisibility(value As EntityLayerVisible) Implements ILayerVisible.SetLayerVisible
             Me._layerVisibility = value
         End Sub
 
@@ -614,22 +614,22 @@ Namespace CyvoVel.Geometry
                     ' This is read back with ReadInt32, so it must be written as a 4-byte value.
                     writer.Write(Me.GetLayerVisibility())
                     writer.Write(Me.GetUpperLabels().Count)
-                    For Each str In Me.GetUpperLabels()
+                    For Each str As String In Me.GetUpperLabels()
                         writer.Write(str)
                     Next
                     writer.Write(Me.GetLowerLabels().Count)
-                    For Each str In Me.GetLowerLabels()
+                    For Each str As String In Me.GetLowerLabels()
                         writer.Write(str)
                     Next
                     ' BinaryWriter.Write(String) throws on Nothing, so the title, footer and every
                     ' label must be set. The constructors start them as String.Empty.
                     writer.Write(Me.GetTitleText())
                     writer.Write(Me.GetLeftLabels().Count)
-                    For Each str In Me.GetLeftLabels()
+                    For Each str As String In Me.GetLeftLabels()
                         writer.Write(str)
                     Next
                     writer.Write(Me.GetRightLabels().Count)
-                    For Each str In Me.GetRightLabels()
+                    For Each str As String In Me.GetRightLabels()
                         writer.Write(str)
                     Next
                     writer.Write(Me.GetFooterText())

@@ -5,7 +5,7 @@ Namespace CyvoVel.Geometry
 ''' stale.
 ''' </summary>
 Public NotInheritable Class LineW2d
-    Implements BlockBase, ILinearEntity
+    Implements IByteSerializable, ILinearEntity
     ''' <summary>
     ''' Code writing these fields directly must call OnChanged afterwards, or the cached values go
     ''' stale.
@@ -349,14 +349,14 @@ Public NotInheritable Class LineW2d
     ''' <summary>
     ''' Changes this line in place and raises Changed. GetTransformed returns a new line instead.
     ''' </summary>
-    Public Sub TransformBy(ByVal tf As Matrix2d)
+    Public Sub TransformBy(ByVal tf As Matrix2d) Implements ILinearEntity.ApplyTransform
         StartPoint = StartPoint.TransformBy(tf)
         EndPoint = EndPoint.TransformBy(tf)
 
         OnChanged()
     End Sub
 
-    Public Sub TransformByInverse(ByVal t As Matrix2d)
+    Public Sub TransformByInverse(ByVal t As Matrix2d) Implements ILinearEntity.ApplyInverseTransform
         StartPoint = StartPoint.TransformByInverse(t)
         EndPoint = EndPoint.TransformByInverse(t)
 
@@ -420,7 +420,7 @@ Public NotInheritable Class LineW2d
 
     End Function
 
-    Public Function Serialize() As Byte() Implements BlockBase.Serialize
+    Public Function Serialize() As Byte() Implements IByteSerializable.Serialize
         Using stream As New IO.MemoryStream
             Using writer As New IO.BinaryWriter(stream, Text.Encoding.Default)
                 ' Byte arrays are written without a length prefix, which is why Deserialize reads

@@ -200,7 +200,7 @@ Public Class FrameInfo
     Public ReadOnly Property Reliability As Integer
         Get
             ' Zero when there is no runtime frame or no largest tag.
-            Return If(RuntimeFrame?.GetLargestTag()?.ftl(), 0)
+            Return If(RuntimeFrame?.GetLargestTag()?.GetTagPriority(), 0)
         End Get
     End Property
     <JsonIgnore>

@@ -1,0 +1,75 @@
+Imports CyvoVel.Geometry
+
+''' <summary>
+''' GeometryMath's shared values are those the server's payload sets; each test sets the ones it
+''' needs and puts them back, and the collection keeps such tests from running at once.
+''' </summary>
+<Collection("GeometryMath state")>
+Public Class GeometryTests
+    Private Shared Sub WithStoredIndex(value As Integer, test As Action)
+        Dim saved = GeometryMath._storedIndex
+        GeometryMath._storedIndex = value
+        Try
+            test()
+        Finally
+            GeometryMath._storedIndex = saved
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub TransformIsUndoneByItsInverseAndComposesInOrder()
+        Dim t As New Transform2D(Math.PI / 6, New ScaleValue(2, 2), 10, -5)
+        Dim moved = New PointW2d(3, 4).TransformBy(t)
+        Assert.Equal(2 * (3 * Math.Cos(Math.PI / 6) - 4 * Math.Sin(Math.PI / 6)) + 10, moved.GetX(), 9)
+        Dim back = moved.TransformByInverse(t)
+        Assert.Equal(3, back.GetX(), 9)
+        Assert.Equal(4, back.GetY(), 9)
+
+        ' PreMultiply(m) applies this first, then m.
+        Dim shift As New Transform2D(0, New ScaleValue(1, 1), 1, 0)
+        Dim turn As New Transform2D(Math.PI / 2)
+        Dim p = New PointW2d(1, 0).TransformBy(shift.PreMultiply(turn))
+        Assert.Equal(0, p.GetX(), 9)
+        Assert.Equal(2, p.GetY(), 9)
+
+        Dim copy = Transform2D.FromBytes(t.ToBytes())
+        Assert.Equal(t.ToArray(), copy.ToArray())
+        Assert.Equal(t.GetRotation(), copy.GetRotation())
+    End Sub
+
+    <Fact>
+    Public Sub PolarPointMovesAlongItsAngleAndComparesOnlyOnceThePayloadIsSet()
+        Dim a As New PolarPoint(1, 1, Math.PI / 2)
+        Dim b = a.Advance(2)
+        Assert.Equal(1, b.GetX(), 9)
+        Assert.Equal(3, b.GetY(), 9)
+        Dim c = a.Advance(2, -Math.PI / 2)
+        Assert.Equal(3, c.GetX(), 9)
+        Assert.Equal(0, c.GetAngle(), 9)
+        Dim turned = a.Transform(New Transform2D(Math.PI / 2))
+        Assert.Equal(-1, turned.GetX(), 9)
+        Assert.Equal(Math.PI, turned.GetAngle(), 9)
+
+        WithStoredIndex(0, Sub() Assert.False(a = New PolarPoint(1, 1, Math.PI / 2)))
+        WithStoredIndex(904882, Sub() Assert.True(a = New PolarPoint(1, 1, Math.PI / 2)))
+    End Sub
+
+    <Fact>
+    Public Sub LinesCrossOverlapAndStayApart()
+        WithStoredIndex(904882,
+            Sub()
+                Dim cross = New LineW2d(0, 0, 4, 2).GetIntersectionPoint(New LineW2d(0, 2, 4, 0))
+                Assert.Equal(2, cross.Value.GetX(), 9)
+                Assert.Equal(1, cross.Value.GetY(), 9)
+                Dim upright = New LineW2d(0, 1, 4, 1).GetIntersectionPoint(New LineW2d(3, 0, 3, 5))
+                Assert.Equal(3, upright.Value.GetX(), 9)
+                Assert.False(New LineW2d(0, 0, 4, 0).GetIntersectionPoint(New LineW2d(0, 1, 4, 1)).HasValue)
+                Assert.False(New LineW2d(0, 0, 1, 1).GetIntersectionPoint(New LineW2d(3, 0, 5, -2)).HasValue)
+
+                Dim shared_ = New LineW2d(0, 0, 4, 0).GetOverlap(New LineW2d(2, 0, 6, 0))
+                Assert.True(shared_ = New LineW2d(2, 0, 4, 0))
+                Assert.Equal(IntersectionResult.点在线段上, New LineW2d(0, 0, 4, 0).ClassifyPoint(New PointW2d(1, 0)))
+                Assert.Equal(IntersectionResult.点在延长线上, New LineW2d(0, 0, 4, 0).ClassifyPoint(New PointW2d(5, 0)))
+            End Sub)
+    End Sub
+End Class
