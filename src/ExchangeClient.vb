@@ -19,7 +19,7 @@ Friend NotInheritable Class ExchangeClient
 	End Function
 
 	Public Function Exchange(data As Byte()) As Byte()
-		Dim request As ExchangeData(Of Byte()) = New ExchangeData(Of Byte())() With {.Data = data, .Cmd = CInt(GetCommand()), .Version = CType(LogFactory.CreateHandle().CallFunction(LogFactory.GetStream(), "", Nothing), System.Version)}
+		Dim request As ExchangeData(Of Byte()) = New ExchangeData(Of Byte())() With {.Data = data, .Cmd = CInt(GetCommand()), .Version = GetType(ExchangeClient).Assembly.GetName().Version}
 		Dim reply As ExchangeData(Of Byte()) = XorJsonSerializer.FromXorJsonBytes(Of ExchangeData(Of Byte()))(_loader.ProcessBytes(XorJsonSerializer.ToXorJsonBytes(request), 15000))
 		If reply.Success Then
 			Return reply.Data

@@ -1,8 +1,6 @@
 Friend Module XorJsonSerializer
     Private Function Mask(buffer As Byte()) As Byte()
-        Dim args As Object() = New Object(0) {}
-        args(0) = buffer
-        Return CType(LogFactory.CreateHandle().CallFunction(LogFactory.GetStream(), "Ea_.OG'A%N", args), Byte())
+        Return XorBytes(buffer)
     End Function
 
     <System.Runtime.CompilerServices.Extension> _

@@ -732,7 +732,7 @@ Namespace CALVOVEL.CAD.Windows
                               ' Only the shape data of the matched frame's layout is sent, though
                               ' results are written back to any frame by RuntimeFrameIndex.
                               aaa.ShapeCollectorBuff = DwgInfo.FrameAnalyzeRuntimeInfos.First(Function(info) info.LayoutName = f0.LayoutName).ShapeCollector.Serialize()
-                              Dim converter = BlockConverter.Deserialize(AppState.Settings.dud(Of DrawNoTitleReAnalyzeInfo)(aaa, MessageKind.ReanalyzeDrawText, 30000).ShapeCollectorBuff)
+                              Dim converter = BlockConverter.Deserialize(AppState.Settings.Send(Of DrawNoTitleReAnalyzeInfo)(aaa, MessageKind.ReanalyzeDrawText, 30000).ShapeCollectorBuff)
 
                               For Each cgList As IndexedPayload In converter.GetLayerFilter().cji()
                                   For Each idx In cgList.GetIndices()

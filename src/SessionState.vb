@@ -1,0 +1,17 @@
+''' <summary>
+''' The companion server's answer to a session request: the account's settings (Text3 release name,
+''' Text6 portal query value, Text7 help link) and the update notice.
+''' </summary>
+Friend NotInheritable Class SessionState
+    Public Property Scope As SettingsRecord
+    Public Property UserInfo As SessionUserInfo
+End Class
+
+''' <summary>
+''' The newest release: its version as "x.y.z", its notes and the link of the full package.
+''' </summary>
+Friend NotInheritable Class SessionUserInfo
+    Public Property LatestVersion As String
+    Public Property ReleaseNotes As String
+    Public Property DownloadUrl As String
+End Class
