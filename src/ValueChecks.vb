@@ -92,6 +92,14 @@ Friend Module ValueChecks
         Return True
     End Function
 
+    ''' <summary>
+    ''' IsNotEmpty for a sequence of any element type: not Nothing and has items.
+    ''' </summary>
+    <Extension>
+    Public Function Check(Of T)(values As IEnumerable(Of T)) As Boolean
+        Return values IsNot Nothing AndAlso IsNotEmpty(values.Cast(Of Object)())
+    End Function
+
     <Extension>
     Public Function IsNullOrEqualsText(value As Object) As Boolean
         If value Is Nothing Then

@@ -23,7 +23,7 @@ Public Class WindowDrawTextSortPrefix
         ' The check box is labelled "Exact match", so MatchFuzzy is its inverse.
         SortPrefixSet.MatchFuzzy = Not _matchFuzzyCheckBox.IsChecked.GetValueOrDefault()
         ' One prefix per line. Semicolons are removed and empty lines dropped.
-        SortPrefixSet.Prefixes = _prefixTextBox.Text.Replace(";", String.Empty).Split({ControlChars.Lf}, StringSplitOptions.RemoveEmptyEntries).ToList()
+        SortPrefixSet.Prefixes = _prefixTextBox.Text.Replace(";", String.Empty).Split({ControlChars.Cr, ControlChars.Lf}, StringSplitOptions.RemoveEmptyEntries).ToList()
 
         Me.DialogResult = True
         Me.Close()
