@@ -144,6 +144,44 @@ Module ControlDialogs
 
 #End Region
 
+    ''' <summary>
+    ''' The WPF twin of ControlExtensions.RunWithProgress: RunAction runs Work on a background task and
+    ''' keeps its exception; DispatchCompletion then runs on Owner's dispatcher: BusyChanged(True),
+    ''' Completed (True when Work threw nothing), and the error shown as a message
+    ''' (FileMissingException) or as a crash report.
+    ''' </summary>
+    Friend NotInheritable Class AsyncActionRunner
+        Public Work As Action
+        Public Owner As Control
+        Public BusyChanged As Action(Of Boolean)
+        Public Completed As Action(Of Boolean)
+        Public Caption As String
+        Public [Error] As Exception
+
+        Public Sub RunAction()
+            Try
+                Work()
+            Catch ex As Exception
+                [Error] = ex
+            End Try
+        End Sub
+
+        Public Sub DispatchCompletion(finished As Task)
+            Owner.Dispatcher.Invoke(New Action(Sub()
+                                                   BusyChanged?.Invoke(True)
+                                                   Completed?.Invoke([Error] Is Nothing)
+                                                   If [Error] Is Nothing Then
+                                                       Return
+                                                   End If
+                                                   If [Error].GetType() Is GetType(FileMissingException) Then
+                                                       ShowMessage(Owner, [Error].Message, Caption)
+                                                   Else
+                                                       ShowException(Owner, [Error], Caption)
+                                                   End If
+                                               End Sub))
+        End Sub
+    End Class
+
     <Runtime.CompilerServices.Extension()>
     Friend Function DescribeSize(this As PrintMedia) As String
         ' Nothing yields an empty string instead of throwing.

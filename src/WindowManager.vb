@@ -60,14 +60,25 @@ Friend Module WindowManager
         Dim i As Integer = 0
         While i < VisualTreeHelper.GetChildrenCount(parent)
             Dim child As FrameworkElement = TryCast(VisualTreeHelper.GetChild(parent, i), FrameworkElement)
-            If child.GetType() = elementType AndAlso child.Name = elementName Then
+            If child IsNot Nothing AndAlso child.GetType() = elementType AndAlso child.Name = elementName Then
                 result = child
                 Return
             End If
-            FindNamedElement(child, elementType, elementName, result)
+            If child IsNot Nothing Then
+                FindNamedElement(child, elementType, elementName, result)
+            End If
             i += 1
         End While
     End Sub
+
+    ''' <summary>
+    ''' The element of exactly type T and this name below parent (visual tree), or Nothing.
+    ''' </summary>
+    Friend Function Descendants(Of T As FrameworkElement)(parent As DependencyObject, name As String) As T
+        Dim result As FrameworkElement = Nothing
+        FindNamedElement(parent, GetType(T), name, result)
+        Return TryCast(result, T)
+    End Function
 
     ''' <summary>
     ''' Hides rather than closes, so the same instance can be shown again; a closed WPF window

@@ -32,9 +32,9 @@ Class WindowMain
         Inittabcontrol()
         Initdata()
         BindComboBoxData()
-        AddHandler operater.Finished, AddressOf NotifyFilingResult
+        operater.Finished = AddressOf NotifyFilingResult
 
-        AddHandler operater.ProgressChanged, Sub(sender, x)
+        operater.ProgressChanged = Sub(sender, x)
                                                  Dispatcher.Invoke(New Action(Sub()
                                                                                   ' Index is zero-based into the grid rows. An
                                                                                   ' out-of-range index only skips scrolling; the
@@ -56,7 +56,7 @@ Class WindowMain
                                                                               End Sub))
                                              End Sub
 
-        AddHandler operater.DataReceived, AddressOf OperaterProcess
+        operater.DataReceived = AddressOf OperaterProcess
 
         ' Frames and plot ranges are picked in the active drawing, so switching drawings discards
         ' both lists.
@@ -425,7 +425,7 @@ Class WindowMain
     Private Sub ChoisePF(sender As Object, e As RoutedEventArgs)
         Dim path As New System.Windows.Forms.FolderBrowserDialog() With {
                                 .Description = "选择选择CAD图形文件夹",
-                                .SelectedPath = Environment.GetFolderPath(Environment.SpecialFolder.Desktop)
+                                .SelectedPath = System.Environment.GetFolderPath(System.Environment.SpecialFolder.Desktop)
         }
         ' Cancelling the dialog reverts to saving beside the source drawing and clears the stored
         ' folder.
@@ -467,14 +467,14 @@ Class WindowMain
             End If
             ' When no listed drawing is left unplotted, the active drawing alone is plotted as a
             ' template. Only the local list is replaced, and the grid keeps its rows.
-            If DwgInfos.Count(Function(x) Not x.IsPlotted) <= 0 Then
+            If DwgInfos.Where(Function(x) Not x.IsPlotted).Count() <= 0 Then
                 Dim template As New DwgInfo()
                 template.FilePath = AcadApp.DocumentManager.MdiActiveDocument.Name
                 template.FileName = Path.GetFileName(AcadApp.DocumentManager.MdiActiveDocument.Name)
                 template.IsTemplate = True
                 DwgInfos = New ObservableCollection(Of DwgInfo) From {template}
             End If
-            If Not DwgInfos.Count(Function(add) add.IsPlotted = False) > 0 Then
+            If Not DwgInfos.Where(Function(add) add.IsPlotted = False).Count() > 0 Then
                 Throw New FileMissingException("要打印的图纸已全部生成成功。如需重新提交，清使用「操作」菜单中的清空操作。")
             End If
             ' Continuous mode with frames requires a single file. This checks the grid list, not
