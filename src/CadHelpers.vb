@@ -30,7 +30,7 @@ Friend NotInheritable Class CadHelpers
 
     ''' <summary>
     ''' Context must be set before the call. Font names come from the shared AppState font set, and
-    ''' the return value is whatever Execute reports.
+    ''' the return value is whatever IsEmpty reports.
     ''' </summary>
     Friend NotInheritable Class StyleSetup
         Public Context As DocumentAccess
@@ -43,7 +43,7 @@ Friend NotInheritable Class CadHelpers
                 .FileName = PlotPresentation.AppState.Analyzer.FontSet.SHXFont
             End With
 
-            Dim rt As Boolean = TextStyleFontUpdater.UpdateTextStyleFont(setValueRt, ze).Execute()
+            Dim rt As Boolean = TextStyleFontUpdater.UpdateTextStyleFont(setValueRt, ze).IsEmpty()
 
             Return rt
         End Function

@@ -10,7 +10,6 @@ Imports AcApp = Autodesk.AutoCAD.ApplicationServices.Core.Application
 ''' </summary>
 Public NotInheritable Class DocumentAccess
     Inherits DisposableCollection
-    Implements DbSession
 
     Private m_Document As Document
     Private m_Transaction As Transaction

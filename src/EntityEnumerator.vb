@@ -19,7 +19,7 @@ Public NotInheritable Class EntityEnumerator
     Public Sub New(ByVal obj As DbSession, ByVal space As BlockTableRecord)
         Me._session = obj
         Me._space = space
-        _enumerator = New EntityEnumerator2(Me, _session.__n95bc7764a518a8f17bd75048())
+        _enumerator = New EntityEnumerator2(Me, _session.GetOpenMode())
 
     End Sub
 
@@ -30,14 +30,14 @@ Public NotInheritable Class EntityEnumerator
     ''' 数据库事务
     ''' </summary>
     Public Function GetTransaction() As Transaction
-        Return _session.__n5c2ea2bd295ea0da59a16b93()
+        Return _session.GetOrStartTransaction()
     End Function
 
     ''' <summary>
     ''' 绑定的数据库
     ''' </summary>
     Public Function GetDatabase() As Database
-        Return _session.__na8c1ff2703f7396a17fcc067()
+        Return _session.GetDatabase()
     End Function
 
     ''' <summary>
@@ -58,7 +58,7 @@ Public NotInheritable Class EntityEnumerator
         ' A block that is not a layout returns an empty string. The opened Layout is registered
         ' for disposal with this object.
         If GetBlockRecord.IsLayout Then
-            Dim lay = DirectCast(GetTransaction.GetObject(GetBlockRecord.LayoutId, GetDocument.__n95bc7764a518a8f17bd75048(), GetDocument.__n0da803518c3809e33c81f47c(), GetDocument.__nc7ea94d5b6e128c387a1f2d3()), Layout)
+            Dim lay = DirectCast(GetTransaction.GetObject(GetBlockRecord.LayoutId, GetDocument.GetOpenMode(), GetDocument.GetOpenErased(), GetDocument.GetOpenLockedLayers()), Layout)
             Me.AddDisposable(lay)
             Return lay.LayoutName
         Else

@@ -33,7 +33,7 @@ Friend NotInheritable Class EntityEnumerator2
 		Get
 			Dim id As ObjectId = _enumer.Current
 			If Not id.IsNull AndAlso Not id.IsErased Then
-				_currentEntity = DirectCast(_cache.GetTransaction().GetObject(id, GetOpenMode(), _cache.GetDocument().GetOpenErased(), _cache.GetDocument().GetForceOpenOnLockedLayer()), Entity)
+				_currentEntity = DirectCast(_cache.GetTransaction().GetObject(id, GetOpenMode(), _cache.GetDocument().GetOpenErased(), _cache.GetDocument().GetOpenLockedLayers()), Entity)
 				Return _currentEntity
 			End If
 			Return Nothing

@@ -46,7 +46,7 @@ Friend NotInheritable Class EntityEnumerator3
         Get
             Dim oid As ObjectId = DirectCast(_enumerator.Current, SelectedObject).ObjectId
             If (Not oid.IsNull) AndAlso (Not oid.IsErased) Then
-                _entity = CType(_selectContext.GetTransaction().GetObject(oid, GetOpenMode(), _selectContext.GetDocument().IsOpenForWrite(), _selectContext.GetDocument().IsOpenForErase()), Entity)
+                _entity = CType(_selectContext.GetTransaction().GetObject(oid, GetOpenMode(), _selectContext.GetDocument().GetOpenErased(), _selectContext.GetDocument().GetOpenLockedLayers()), Entity)
                 Return _entity
             End If
 

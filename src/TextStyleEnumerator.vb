@@ -46,7 +46,7 @@ Friend NotInheritable Class TextStyleEnumerator
                 ' Each read of Current calls GetObject again with the open mode in effect at that
                 ' moment, so SetOpenMode affects later reads. The erased and locked-layer flags
                 ' come from the session.
-                currentRecord = DirectCast(db.GetTransaction().GetObject(id, Me.openModeValue, db.GetSession().GetOpenErased(), db.GetSession().GetForceOpenOnLockedLayer()), TextStyleTableRecord)
+                currentRecord = DirectCast(db.GetTransaction().GetObject(id, Me.openModeValue, db.GetSession().GetOpenErased(), db.GetSession().GetOpenLockedLayers()), TextStyleTableRecord)
                 Return currentRecord
             Else
                 Return Nothing

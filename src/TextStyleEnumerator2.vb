@@ -23,11 +23,11 @@ Public NotInheritable Class TextStyleEnumerator2
     End Function
 
     Public Function GetTransaction() As Transaction
-        Return _session.__n5c2ea2bd295ea0da59a16b93()
+        Return _session.GetOrStartTransaction()
     End Function
 
     Public Function GetDatabase() As Database
-        Return _session.__na8c1ff2703f7396a17fcc067()
+        Return _session.GetDatabase()
     End Function
 
     Public Function GetTextStyleTable() As TextStyleTable
