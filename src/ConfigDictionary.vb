@@ -17,7 +17,7 @@ Friend NotInheritable Class ConfigDictionary
 		Return node.GetAttributes()
 	End Function
 
-	Public Overrides Sub __ncccbad10b05c27b17e0e7430(entry As ReportEntry)
+	Public Overrides Sub AddItem(entry As ReportEntry)
 		' Adding entries to this group always throws.
 		Throw New NotSupportedException()
 	End Sub

@@ -52,6 +52,41 @@ Friend Module ConfigExtensions
 
     End Sub
 
+    ''' <summary>
+    ''' Writes a document the way LoadDocument reads it: the 48-byte header, twelve bytes that
+    ''' LoadDocument skips (Adler-32 of the text, its length, the compressed length), then from
+    ''' byte 60 the node text deflated. The flag's meaning is not known; it changes nothing.
+    ''' </summary>
+    <System.Runtime.CompilerServices.Extension> _
+    Public Sub evw(configFile As DocumentFile, stream As Stream, flag As Boolean)
+        If stream Is Nothing Then
+            Throw New ArgumentNullException("stream")
+        End If
+
+        If configFile Is Nothing Then
+            Throw New ArgumentNullException("config")
+        End If
+
+        Dim text As Byte() = System.Text.Encoding.[Default].GetBytes(SerializeNode(configFile, 0))
+        Dim packed As Byte()
+        Using buffer As New MemoryStream()
+            Using deflater As New DeflaterOutputStream(buffer)
+                deflater.IsStreamOwner = False
+                deflater.Write(text, 0, text.Length)
+            End Using
+            packed = buffer.ToArray()
+        End Using
+
+        Dim head As Byte() = If(configFile.Header Is Nothing, New Byte(PrinterDescriptor.HeaderLength - 1) {}, configFile.Header.ToBytes())
+        Dim checksum As New ICSharpCode.SharpZipLib.Checksum.Adler32()
+        checksum.Update(text)
+        stream.Write(head, 0, head.Length)
+        stream.Write(BitConverter.GetBytes(CUInt(checksum.Value)), 0, 4)
+        stream.Write(BitConverter.GetBytes(text.Length), 0, 4)
+        stream.Write(BitConverter.GetBytes(packed.Length), 0, 4)
+        stream.Write(packed, 0, packed.Length)
+    End Sub
+
     <System.Runtime.CompilerServices.Extension> _
     Public Sub ParseInto(configItem As PropertyNode, text As String)
         If configItem Is Nothing AndAlso Not TypeOf configItem Is DocumentFile Then

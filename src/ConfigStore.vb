@@ -5,6 +5,10 @@
 Friend NotInheritable Class ConfigStore
   Inherits DocumentFile
 
+  Public Sub New(ByVal fileName As String)
+    MyBase.New(fileName)
+  End Sub
+
   ''' <summary>
   ''' Returns Nothing when the document has no children, the node is absent, or the key is absent.
   ''' </summary>

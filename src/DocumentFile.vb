@@ -3,6 +3,10 @@ Imports System.IO
 Friend MustInherit Class DocumentFile
 	Inherits PropertyNode
 
+	''' <summary>A document built in code, read from no file.</summary>
+	Protected Sub New()
+	End Sub
+
 	Protected Sub New(filePath As String)
 		SetFilePath(filePath)
 		' The file loads inside the base constructor, before field initializers of any derived

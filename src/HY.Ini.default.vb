@@ -6,7 +6,7 @@ Friend Class ReportGroup
     Public Sub New()
         ' Scale, visibility and weight are written as attributes so their getters can parse them.
         ' Description and Enabled are not set here.
-        MyBase.New(String.Empty)
+        MyBase.New()
         Me.SetScale(1.0)
         Me.SetVisible(False)
         Me.SetWeight(1.0)
