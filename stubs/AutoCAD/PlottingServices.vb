@@ -134,7 +134,8 @@ Namespace Autodesk.AutoCAD.PlottingServices
 
     ''' <summary>
     ''' Runs Begin/End Plot, Document, Page and GenerateGraphics in AutoCAD's order (out of order
-    ''' throws). Plotting to a file writes that file at BeginDocument and a page per BeginPage.
+    ''' throws). Plotting to a file writes that file at BeginDocument and a page per BeginPage; a
+    ''' name without folder is put in the host's plot-output folder.
     ''' </summary>
     Public NotInheritable Class PlotEngine
         Implements IDisposable
@@ -156,8 +157,10 @@ Namespace Autodesk.AutoCAD.PlottingServices
 
         Public Sub BeginDocument(ByVal plotInfo As PlotInfo, ByVal documentName As String, ByVal parameters As Object, ByVal copies As Integer, ByVal plotToFile As Boolean, ByVal fileName As String)
             Advance(1, 2)
-            _fileName = If(plotToFile, HostEnvironment.NormalizePath(fileName), Nothing)
-            If _fileName Is Nothing Then Return
+            If Not plotToFile Then Return
+            ' A file name without folder (or none) lands in the host's plot-output folder.
+            If String.IsNullOrEmpty(fileName) Then fileName = IO.Path.GetFileNameWithoutExtension(documentName) & ".plt"
+            _fileName = IO.Path.Combine(HostEnvironment.PlotOutputFolder, HostEnvironment.NormalizePath(fileName))
             File.WriteAllText(_fileName, "PLOT" & vbLf & "document" & vbTab & documentName & vbLf & "copies" & vbTab & copies & vbLf)
         End Sub
 
