@@ -214,9 +214,7 @@ Namespace Autodesk.AutoCAD.ApplicationServices
             Private Shared _documentManager As DocumentCollection
             Private Shared ReadOnly _mainWindow As New Windows.Window()
             Private Shared ReadOnly _variables As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase) From {
-                {"FILEDIA", CShort(1)},
-                {"CMDECHO", CShort(1)},
-                {"BACKGROUNDPLOT", CShort(2)}
+                {"FILEDIA", CShort(1)}
             }
 
             Private Sub New()
@@ -246,7 +244,6 @@ Namespace Autodesk.AutoCAD.ApplicationServices
             Public Shared Function GetSystemVariable(ByVal name As String) As Object
                 If String.Equals(name, "Acadcuiloadlocation", StringComparison.OrdinalIgnoreCase) Then Return IO.Path.GetDirectoryName(HostEnvironment.AcadCuiPath)
                 If String.Equals(name, "TILEMODE", StringComparison.OrdinalIgnoreCase) Then Return CShort(If(ActiveDatabase().TileMode, 1, 0))
-                If String.Equals(name, "DWGNAME", StringComparison.OrdinalIgnoreCase) Then Return IO.Path.GetFileName(DocumentManager.MdiActiveDocument.Name)
                 Dim value As Object = Nothing
                 If Not _variables.TryGetValue(If(name, String.Empty), value) Then Throw New AcRx.Exception(AcRx.ErrorStatus.InvalidInput, "unknown system variable " & name)
                 Return value

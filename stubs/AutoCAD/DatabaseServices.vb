@@ -605,13 +605,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Return id
         End Function
 
-        Public Function SetAt(ByVal searchKey As String, ByVal newValue As DBObject) As ObjectId
-            If Database Is Nothing Then Throw New AcRx.Exception(AcRx.ErrorStatus.NotApplicable, "dictionary is not in a database")
-            Dim id As ObjectId = If(newValue.Database Is Nothing, Database.AddObject(newValue, Me.Id), newValue.Id)
-            _entries(searchKey) = id
-            Return id
-        End Function
-
         Public Function Contains(ByVal entryName As String) As Boolean
             Return _entries.ContainsKey(entryName)
         End Function
