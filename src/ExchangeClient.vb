@@ -18,7 +18,7 @@ Friend NotInheritable Class ExchangeClient
 		Return _command
 	End Function
 
-	Public Function Exchange(data As Byte()) As Byte()
+	Public Overrides Function Exchange(data As Byte()) As Byte()
 		Dim request As ExchangeData(Of Byte()) = New ExchangeData(Of Byte())() With {.Data = data, .Cmd = CInt(GetCommand()), .Version = GetType(ExchangeClient).Assembly.GetName().Version}
 		Dim reply As ExchangeData(Of Byte()) = XorJsonSerializer.FromXorJsonBytes(Of ExchangeData(Of Byte()))(_loader.ProcessBytes(XorJsonSerializer.ToXorJsonBytes(request), 15000))
 		If reply.Success Then
