@@ -144,15 +144,23 @@ Partial Public NotInheritable Class BlockConverter
         Catch ex As Exception
             Throw New Exception(StringTable.ati(1600719797))
         End Try
-        LoadEntities(entities)
+        Collect(entities)
     End Sub
 
+    ''' <summary>
+    ''' The display transform of the root pass. Its body was hidden (an interpreter call); what
+    ''' stands here is the least the pass needs: world coordinates into the current user
+    ''' coordinate system, which the pass reads just before.
+    ''' </summary>
     Private Function GetRemoteTransform(ByVal entities As EntityEnumerator) As Transform2D
-        Return CType(LogFactory.CreateHandle().CallFunction(LogFactory.GetStream(), "", New Object() {Me, entities}), Transform2D)
+        Return Transform2D.FromMatrix4(entities.GetDocument().GetEditor().CurrentUserCoordinateSystem.Inverse().ToArray())
     End Function
 
+    ''' <summary>
+    ''' Its body was hidden (an interpreter call) and nothing visible reads what it did, so it
+    ''' does nothing.
+    ''' </summary>
     Private Sub InvokeRemoteUpdate(ByVal entities As EntityEnumerator)
-        LogFactory.CreateHandle().CallMethod(LogFactory.GetStream(), StringTable.ati(1600719808), New Object() {Me, entities})
     End Sub
 
     Private Sub LoadEntities(ByVal blockRef As AcDb.BlockReference, ByVal source As EntityEnumerator, ByVal layer As LayerState)
@@ -190,7 +198,7 @@ Partial Public NotInheritable Class BlockConverter
             Catch ex As Exception
                 Do
                     blockName = GeometryMath.RandomString(16)
-                Loop While GetSourceData().duk().dvb(blockName)
+                Loop While GetSourceData().duk().ContainsBlock(blockName)
             End Try
 
             Dim hasExtents As Boolean = False
@@ -209,7 +217,7 @@ Partial Public NotInheritable Class BlockConverter
                     Else
                         isInside = CStr(_revisionNumber).Length < 6
                         For Each item As IndexedPayload In GetLayerFilter().GetShapeItems()
-                            If (CInt(item.GetPayload().dpo().GetLocation(bounds)) And 1) > 0 Then
+                            If (CInt(item.GetPayload().GetBounds().GetLocation(bounds)) And 1) > 0 Then
                                 isInside = CStr(_revisionNumber).Length > 7
                                 Exit For
                             End If
@@ -229,7 +237,7 @@ Partial Public NotInheritable Class BlockConverter
                 result.SetBlockId(baseTransform.PreMultiply(correction))
             End If
 
-            If Not GetSourceData().duk().dvb(blockName) Then
+            If Not GetSourceData().duk().ContainsBlock(blockName) Then
                 Dim converter As New BlockConverter(GetSourceData())
                 converter.SetIncludePattern(GetIncludePattern())
                 converter.SetExcludePattern(GetExcludePattern())
@@ -237,7 +245,7 @@ Partial Public NotInheritable Class BlockConverter
                 Dim session As DbSession = source.GetDocument()
                 Dim entities As EntityEnumerator = Nothing
                 Try
-                    entities = session.__n28e97a7b7a7f3934c689adb8(session.GetOpenMode(), blockRef.BlockTableRecord)
+                    entities = session.GetBlock(session.GetOpenMode(), blockRef.BlockTableRecord)
                 Catch ex As Exception
                     Throw New Exception(StringTable.ati(1600718861))
                 End Try
@@ -409,7 +417,7 @@ Partial Public NotInheritable Class BlockConverter
                                                 Else
                                                     isInside = CStr(converter._revisionNumber).Length < 6
                                                     For Each item As IndexedPayload In converter.GetLayerFilter().GetShapeItems()
-                                                        If (CInt(item.GetPayload().dpo().GetLocation(lineGeometry)) And 1) > 0 Then
+                                                        If (CInt(item.GetPayload().GetBounds().GetLocation(lineGeometry)) And 1) > 0 Then
                                                             isInside = CStr(converter._revisionNumber).Length > 7
                                                             Exit For
                                                         End If
@@ -451,7 +459,7 @@ Partial Public NotInheritable Class BlockConverter
                                                                         Else
                                                                             isInside = CStr(converter._revisionNumber).Length < 6
                                                                             For Each item As IndexedPayload In converter.GetLayerFilter().GetShapeItems()
-                                                                                If (CInt(item.GetPayload().dpo().GetLocation(segmentLine)) And 1) > 0 Then
+                                                                                If (CInt(item.GetPayload().GetBounds().GetLocation(segmentLine)) And 1) > 0 Then
                                                                                     isInside = CStr(converter._revisionNumber).Length > 7
                                                                                     Exit For
                                                                                 End If
@@ -495,7 +503,7 @@ Partial Public NotInheritable Class BlockConverter
                                                             Else
                                                                 isInside = CStr(converter._revisionNumber).Length < 6
                                                                 For Each item As IndexedPayload In converter.GetLayerFilter().GetShapeItems()
-                                                                    If (CInt(item.GetPayload().dpo().GetLocation(rect)) And 1) > 0 Then
+                                                                    If (CInt(item.GetPayload().GetBounds().GetLocation(rect)) And 1) > 0 Then
                                                                         isInside = CStr(converter._revisionNumber).Length > 7
                                                                         Exit For
                                                                     End If
@@ -534,7 +542,7 @@ Partial Public NotInheritable Class BlockConverter
                                                             Else
                                                                 isInside = CStr(converter._revisionNumber).Length < 6
                                                                 For Each item As IndexedPayload In converter.GetLayerFilter().GetShapeItems()
-                                                                    If (CInt(item.GetPayload().dpo().GetLocation(segmentLine)) And 1) > 0 Then
+                                                                    If (CInt(item.GetPayload().GetBounds().GetLocation(segmentLine)) And 1) > 0 Then
                                                                         isInside = CStr(converter._revisionNumber).Length > 7
                                                                         Exit For
                                                                     End If
@@ -569,7 +577,7 @@ Partial Public NotInheritable Class BlockConverter
                                                             Else
                                                                 isInside = CStr(converter._revisionNumber).Length < 6
                                                                 For Each item As IndexedPayload In converter.GetLayerFilter().GetShapeItems()
-                                                                    If (CInt(item.GetPayload().dpo().GetLocation(rect)) And 1) > 0 Then
+                                                                    If (CInt(item.GetPayload().GetBounds().GetLocation(rect)) And 1) > 0 Then
                                                                         isInside = CStr(converter._revisionNumber).Length > 7
                                                                         Exit For
                                                                     End If
@@ -600,7 +608,7 @@ Partial Public NotInheritable Class BlockConverter
                                                 Else
                                                     isInside = CStr(converter._revisionNumber).Length < 6
                                                     For Each item As IndexedPayload In converter.GetLayerFilter().GetShapeItems()
-                                                        If (CInt(item.GetPayload().dpo().GetLocation(rect)) And 1) > 0 Then
+                                                        If (CInt(item.GetPayload().GetBounds().GetLocation(rect)) And 1) > 0 Then
                                                             isInside = CStr(converter._revisionNumber).Length > 7
                                                             Exit For
                                                         End If
@@ -625,7 +633,7 @@ Partial Public NotInheritable Class BlockConverter
                                                 Else
                                                     isInside = CStr(converter._revisionNumber).Length < 6
                                                     For Each item As IndexedPayload In converter.GetLayerFilter().GetShapeItems()
-                                                        If (CInt(item.GetPayload().dpo().GetLocation(rect)) And 1) > 0 Then
+                                                        If (CInt(item.GetPayload().GetBounds().GetLocation(rect)) And 1) > 0 Then
                                                             isInside = CStr(converter._revisionNumber).Length > 7
                                                             Exit For
                                                         End If
@@ -656,7 +664,7 @@ Partial Public NotInheritable Class BlockConverter
                                                     Else
                                                         isInside = CStr(converter._revisionNumber).Length < 6
                                                         For Each item As IndexedPayload In converter.GetLayerFilter().GetShapeItems()
-                                                            If (CInt(item.GetPayload().dpo().GetLocation(rect)) And 1) > 0 Then
+                                                            If (CInt(item.GetPayload().GetBounds().GetLocation(rect)) And 1) > 0 Then
                                                                 isInside = CStr(converter._revisionNumber).Length > 7
                                                                 Exit For
                                                             End If
@@ -702,7 +710,7 @@ Partial Public NotInheritable Class BlockConverter
                                                     Else
                                                         isInside = CStr(converter._revisionNumber).Length < 6
                                                         For Each item As IndexedPayload In converter.GetLayerFilter().GetShapeItems()
-                                                            If (CInt(item.GetPayload().dpo().GetLocation(rect)) And 1) > 0 Then
+                                                            If (CInt(item.GetPayload().GetBounds().GetLocation(rect)) And 1) > 0 Then
                                                                 isInside = CStr(converter._revisionNumber).Length > 7
                                                                 Exit For
                                                             End If
@@ -739,7 +747,7 @@ Partial Public NotInheritable Class BlockConverter
                                                     Else
                                                         isInside = CStr(converter._revisionNumber).Length < 6
                                                         For Each item As IndexedPayload In converter.GetLayerFilter().GetShapeItems()
-                                                            If (CInt(item.GetPayload().dpo().GetLocation(rect)) And 1) > 0 Then
+                                                            If (CInt(item.GetPayload().GetBounds().GetLocation(rect)) And 1) > 0 Then
                                                                 isInside = CStr(converter._revisionNumber).Length > 7
                                                                 Exit For
                                                             End If
@@ -771,7 +779,7 @@ Partial Public NotInheritable Class BlockConverter
                                                     Else
                                                         isInside = CStr(converter._revisionNumber).Length < 6
                                                         For Each item As IndexedPayload In converter.GetLayerFilter().GetShapeItems()
-                                                            If (CInt(item.GetPayload().dpo().GetLocation(textRect)) And 1) > 0 Then
+                                                            If (CInt(item.GetPayload().GetBounds().GetLocation(textRect)) And 1) > 0 Then
                                                                 isInside = CStr(converter._revisionNumber).Length > 7
                                                                 Exit For
                                                             End If
@@ -976,7 +984,7 @@ NextModelEntity:
                                             Else
                                                 isInside = CStr(converter._revisionNumber).Length < 6
                                                 For Each item As IndexedPayload In converter.GetLayerFilter().GetShapeItems()
-                                                    If (CInt(item.GetPayload().dpo().GetLocation(lineGeometry)) And 1) > 0 Then
+                                                    If (CInt(item.GetPayload().GetBounds().GetLocation(lineGeometry)) And 1) > 0 Then
                                                         isInside = CStr(converter._revisionNumber).Length > 7
                                                         Exit For
                                                     End If
@@ -1018,7 +1026,7 @@ NextModelEntity:
                                                                     Else
                                                                         isInside = CStr(converter._revisionNumber).Length < 6
                                                                         For Each item As IndexedPayload In converter.GetLayerFilter().GetShapeItems()
-                                                                            If (CInt(item.GetPayload().dpo().GetLocation(segmentLine)) And 1) > 0 Then
+                                                                            If (CInt(item.GetPayload().GetBounds().GetLocation(segmentLine)) And 1) > 0 Then
                                                                                 isInside = CStr(converter._revisionNumber).Length > 7
                                                                                 Exit For
                                                                             End If
@@ -1062,7 +1070,7 @@ NextModelEntity:
                                                         Else
                                                             isInside = CStr(converter._revisionNumber).Length < 6
                                                             For Each item As IndexedPayload In converter.GetLayerFilter().GetShapeItems()
-                                                                If (CInt(item.GetPayload().dpo().GetLocation(rect)) And 1) > 0 Then
+                                                                If (CInt(item.GetPayload().GetBounds().GetLocation(rect)) And 1) > 0 Then
                                                                     isInside = CStr(converter._revisionNumber).Length > 7
                                                                     Exit For
                                                                 End If
@@ -1101,7 +1109,7 @@ NextModelEntity:
                                                         Else
                                                             isInside = CStr(converter._revisionNumber).Length < 6
                                                             For Each item As IndexedPayload In converter.GetLayerFilter().GetShapeItems()
-                                                                If (CInt(item.GetPayload().dpo().GetLocation(segmentLine)) And 1) > 0 Then
+                                                                If (CInt(item.GetPayload().GetBounds().GetLocation(segmentLine)) And 1) > 0 Then
                                                                     isInside = CStr(converter._revisionNumber).Length > 7
                                                                     Exit For
                                                                 End If
@@ -1136,7 +1144,7 @@ NextModelEntity:
                                                         Else
                                                             isInside = CStr(converter._revisionNumber).Length < 6
                                                             For Each item As IndexedPayload In converter.GetLayerFilter().GetShapeItems()
-                                                                If (CInt(item.GetPayload().dpo().GetLocation(rect)) And 1) > 0 Then
+                                                                If (CInt(item.GetPayload().GetBounds().GetLocation(rect)) And 1) > 0 Then
                                                                     isInside = CStr(converter._revisionNumber).Length > 7
                                                                     Exit For
                                                                 End If
@@ -1167,7 +1175,7 @@ NextModelEntity:
                                             Else
                                                 isInside = CStr(converter._revisionNumber).Length < 6
                                                 For Each item As IndexedPayload In converter.GetLayerFilter().GetShapeItems()
-                                                    If (CInt(item.GetPayload().dpo().GetLocation(rect)) And 1) > 0 Then
+                                                    If (CInt(item.GetPayload().GetBounds().GetLocation(rect)) And 1) > 0 Then
                                                         isInside = CStr(converter._revisionNumber).Length > 7
                                                         Exit For
                                                     End If
@@ -1192,7 +1200,7 @@ NextModelEntity:
                                             Else
                                                 isInside = CStr(converter._revisionNumber).Length < 6
                                                 For Each item As IndexedPayload In converter.GetLayerFilter().GetShapeItems()
-                                                    If (CInt(item.GetPayload().dpo().GetLocation(rect)) And 1) > 0 Then
+                                                    If (CInt(item.GetPayload().GetBounds().GetLocation(rect)) And 1) > 0 Then
                                                         isInside = CStr(converter._revisionNumber).Length > 7
                                                         Exit For
                                                     End If
@@ -1223,7 +1231,7 @@ NextModelEntity:
                                                 Else
                                                     isInside = CStr(converter._revisionNumber).Length < 6
                                                     For Each item As IndexedPayload In converter.GetLayerFilter().GetShapeItems()
-                                                        If (CInt(item.GetPayload().dpo().GetLocation(rect)) And 1) > 0 Then
+                                                        If (CInt(item.GetPayload().GetBounds().GetLocation(rect)) And 1) > 0 Then
                                                             isInside = CStr(converter._revisionNumber).Length > 7
                                                             Exit For
                                                         End If
@@ -1269,7 +1277,7 @@ NextModelEntity:
                                                 Else
                                                     isInside = CStr(converter._revisionNumber).Length < 6
                                                     For Each item As IndexedPayload In converter.GetLayerFilter().GetShapeItems()
-                                                        If (CInt(item.GetPayload().dpo().GetLocation(rect)) And 1) > 0 Then
+                                                        If (CInt(item.GetPayload().GetBounds().GetLocation(rect)) And 1) > 0 Then
                                                             isInside = CStr(converter._revisionNumber).Length > 7
                                                             Exit For
                                                         End If
@@ -1306,7 +1314,7 @@ NextModelEntity:
                                                 Else
                                                     isInside = CStr(converter._revisionNumber).Length < 6
                                                     For Each item As IndexedPayload In converter.GetLayerFilter().GetShapeItems()
-                                                        If (CInt(item.GetPayload().dpo().GetLocation(rect)) And 1) > 0 Then
+                                                        If (CInt(item.GetPayload().GetBounds().GetLocation(rect)) And 1) > 0 Then
                                                             isInside = CStr(converter._revisionNumber).Length > 7
                                                             Exit For
                                                         End If
@@ -1338,7 +1346,7 @@ NextModelEntity:
                                                 Else
                                                     isInside = CStr(converter._revisionNumber).Length < 6
                                                     For Each item As IndexedPayload In converter.GetLayerFilter().GetShapeItems()
-                                                        If (CInt(item.GetPayload().dpo().GetLocation(textRect)) And 1) > 0 Then
+                                                        If (CInt(item.GetPayload().GetBounds().GetLocation(textRect)) And 1) > 0 Then
                                                             isInside = CStr(converter._revisionNumber).Length > 7
                                                             Exit For
                                                         End If
@@ -1432,7 +1440,7 @@ NextEntity:
                 End If
                 Dim geometry As BlockW2d = converter._geometryBlock
                 geometry.Name = blockName
-                GetSourceData().duk().duz(blockName, geometry)
+                GetSourceData().duk().AddBlock(blockName, geometry)
             End If
 
             For Each attributeId As AcDb.ObjectId In blockRef.AttributeCollection
@@ -1507,7 +1515,7 @@ NextEntity:
                 writer.Write(_isRoot)
                 writer.Write(blockBytes.Length)
                 writer.Write(blockBytes)
-                Dim dataBytes As Byte() = _sourceData.__nf7f7d825cd477fd1f4821c69()
+                Dim dataBytes As Byte() = _sourceData.Serialize()
                 writer.Write(dataBytes.Length)
                 writer.Write(dataBytes)
                 Dim filterBytes As Byte() = GetLayerFilter().Serialize()
