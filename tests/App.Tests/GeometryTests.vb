@@ -72,4 +72,40 @@ Public Class GeometryTests
                 Assert.Equal(IntersectionResult.点在延长线上, New LineW2d(0, 0, 4, 0).ClassifyPoint(New PointW2d(5, 0)))
             End Sub)
     End Sub
+    <Fact>
+    Public Sub RectangleKnowsItsSidesCornersAndWhatLiesInIt()
+        WithStoredIndex(904882,
+            Sub()
+                Dim flat As New RectangleW2d(0, 0, 0, 4, 3)
+                Assert.Equal(4, flat.Width, 9)
+                Assert.Equal(3, flat.Height, 9)
+                Assert.True(flat.CheckOrthogonal())
+                Dim corners = flat.GetVertexes()
+                Assert.Equal(4, corners(1).GetX(), 9)
+                Assert.Equal(3, corners(3).GetY(), 9)
+
+                Dim angle = Math.PI / 6
+                Dim u As New PointW2d(Math.Cos(angle), Math.Sin(angle))
+                Dim far As New PointW2d(4 * u.GetX() - 3 * u.GetY(), 4 * u.GetY() + 3 * u.GetX())
+                Dim turned As New RectangleW2d(New PointW2d(0, 0), angle, far)
+                Assert.False(turned.CheckOrthogonal())
+                Assert.Equal(4, turned.Width, 9)
+                Assert.Equal(3, turned.Height, 9)
+                Assert.True(turned.GetVertexes()(1) = New PointW2d(4 * u.GetX(), 4 * u.GetY()))
+                Assert.Equal(SpatialRelation.IsInclusion, turned.GetLocation(New PointW2d(0.5, 1.5)))
+                Assert.Equal(SpatialRelation.IsOutOf, turned.GetLocation(New PointW2d(3.9, 0.1)))
+
+                Assert.Equal(SpatialRelation.IsInclusion, flat.GetLocation(New RectangleW2d(1, 1, 0, 2, 2)))
+                Assert.Equal(SpatialRelation.Intersection, flat.GetLocation(New RectangleW2d(3, 2, 0, 6, 6)))
+                Assert.Equal(SpatialRelation.IsOutOf, flat.GetLocation(New RectangleW2d(5, 5, 0, 6, 6)))
+                Assert.Equal(SpatialRelation.Intersection, flat.GetLocation(New LineW2d(-1, 1, 2, 1)))
+                Assert.Equal(SpatialRelation.IsInclusion, flat.GetLocation(New LineW2d(1, 1, 2, 2)))
+
+                flat.Translate(New Transform2D(0, New ScaleValue(1, 1), 10, 20))
+                Assert.Equal(10, flat.GetMinPoint().GetX(), 9)
+                Assert.Equal(23, flat.GetMaxPoint().GetY(), 9)
+                Dim copy = RectangleW2d.Deserialize(turned.Serialize())
+                Assert.True(copy = turned)
+            End Sub)
+    End Sub
 End Class
