@@ -4,7 +4,7 @@ Friend NotInheritable Class ProfileConfigurator
         Dim revision As Int32
         ' The setters below use this load's results, and the view matrix is built from the
         ' returned payload.
-        Dim payload = GeometryMath.LoadPayload(GeometryMath.GetGeometryBackend().__nb83ea0477dd5c5be362cd3f7(flags), revision)
+        Dim payload = GeometryMath.LoadPayload(GeometryMath.GetGeometryBackend().Exchange(flags), revision)
         converter.SetOriginY(GeometryMath.Tolerance)
         converter.SetOriginZ(GeometryMath.FineTolerance)
         converter.SetRevisionNumber(revision)
