@@ -71,7 +71,7 @@ Public Class BlockConverterTests
         converter.SetProgressTracker(New WeightedSeries(New List(Of Double) From {1, 1, 1}))
         converter.SetLayerFilter(New EntityGroup(regions))
         converter.SetIncludePattern(pattern)
-        Using access = DocumentAccess.FromActiveDocument()
+        Using access As New DocumentAccess(doc)
             converter.Collect(access.GetModelSpace())
         End Using
         Return converter
