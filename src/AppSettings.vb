@@ -13,6 +13,13 @@ Friend NotInheritable Class AppSettings
         _loader = New NativeLibraryLoader(If(values("ServerHost")?.Value, "localhost"), CInt(If(values("ServerPort")?.Value, "47811")))
     End Sub
 
+    ''' <summary>
+    ''' The same connection, for the geometry exchanges (ExchangeClient).
+    ''' </summary>
+    Public Function GetLoader() As NativeLibraryLoader
+        Return _loader
+    End Function
+
     Public Function IsConnected() As Boolean
         Return _loader.IsReachable(1000)
     End Function

@@ -51,13 +51,11 @@ Friend NotInheritable Class PlotManager
     End Function
 
     Public Sub SendDwgInfos(dwgInfos As List(Of DwgInfo))
-        Dim args As Object() = New Object(1) {}
-        args(0) = Me
-        args(1) = dwgInfos
-        Dim caller As IRemoteCaller = LogFactory.CreateHandle()
-        Dim payload As IO.Stream = LogFactory.GetStream()
-        Dim methodKey As String = "EfD\kG'A%N"
-        caller.CallMethod(payload, methodKey, args)
+        _dwgInfos = dwgInfos
+        SetCancelRequested(False)
+        SetInstance(Me)
+        _plotThread = New Threading.Thread(AddressOf RunPlot) With {.IsBackground = True}
+        _plotThread.Start()
     End Sub
 
     Public Sub StartPlot()
@@ -99,9 +97,8 @@ Friend NotInheritable Class PlotManager
                 Throw New FileMissingException(StringTable.GetString(1600723496))
             End If
 
-            Dim connectArgs As Object() = New Object(0) {}
-            connectArgs(0) = Me
-            LogFactory.CreateHandle().CallMethod(LogFactory.GetStream(), "", connectArgs)
+            GeometryMath.SetLogger(New DiagnosticLogger())
+            GeometryMath.SetGeometryBackend(New ExchangeClient(PlotPresentation.AppState.Settings.GetLoader()))
 
             Dim request As New SessionState()
             Dim session As SessionState = PlotPresentation.AppState.Settings.Send(Of SessionState)(request, MessageKind.SessionRequest, 15000)
@@ -153,19 +150,27 @@ Friend NotInheritable Class PlotManager
                         WindowManager.InvokeOnUiThread(New Action(AddressOf applier.ApplyLayerFlags))
                     End If
 
-                    Dim scanArgs As Object() = New Object(1) {}
-                    scanArgs(0) = Me
-                    scanArgs(1) = opener.Dwg
-                    LogFactory.CreateHandle().CallMethod(LogFactory.GetStream(), "", scanArgs)
+                    Dim scanner As New LayoutScanner() With {.Owner = Me, .Dwg = opener.Dwg}
+                    WindowManager.InvokeOnUiThread(New Action(AddressOf scanner.ScanLayouts))
+                    If scanner.Error IsNot Nothing Then Throw scanner.Error
+                    ' Recognising the frames of the collected shapes (FrameInfos) is the companion
+                    ' server's work; nothing here adds to FrameInfos.
+                    Dim fitter As New ViewFitter() With {.Dwg = opener.Dwg, .Owner = Me}
+                    WindowManager.InvokeOnUiThread(New Action(AddressOf fitter.FitViewToFrames))
+                    If PlotPresentation.AppState.Analyzer.ConfirmFrameResult Then
+                        ' WindowFrameDetail sets the signal when it closes; closing it without
+                        ' confirming ends the batch.
+                        WindowManager.GetFrameSignal().WaitOne()
+                        If Not WindowFrameDetail.ConfirmPlot Then SetCancelRequested(True)
+                    End If
 
                     If Not IsCancelRequested() Then
                         If opener.Dwg.FrameInfos.Count <= 0 AndAlso PlotPresentation.AppState.Analyzer.ConfirmFrameResult Then
                             Throw New FileMissingException(StringTable.GetString(1600723783))
                         End If
-                        Dim plotArgs As Object() = New Object(1) {}
-                        plotArgs(0) = Me
-                        plotArgs(1) = opener.Dwg
-                        LogFactory.CreateHandle().CallMethod(LogFactory.GetStream(), "", plotArgs)
+                        Dim plotter As New FramePlotter() With {.Source = opener.Dwg, .Owner = Me}
+                        WindowManager.InvokeOnUiThread(New Action(AddressOf plotter.PlotFrames))
+                        If plotter.Error IsNot Nothing Then Throw plotter.Error
                         If PlotPresentation.AppState.Analyzer.CloseOpenedFile And opener.FileOpened Then
                             WindowManager.InvokeOnUiThread(New Action(AddressOf CadHelpers.CloseActiveDocument))
                         End If
@@ -861,10 +866,10 @@ Friend NotInheritable Class PlotManager
                     While layoutIndex < spaces.Count
                         Dim space As EntityEnumerator = spaces(layoutIndex)
                         converter = New BlockConverter()
-                        Dim args As Object() = New Object(1) {}
-                        args(0) = Owner
-                        args(1) = converter
-                        [Error] = DirectCast(LogFactory.CreateHandle().CallFunction(LogFactory.GetStream(), "EdHGZG'A%N", args), Exception)
+                        Dim runner As New JobRunner() With {.Job = converter, .Done = New Threading.AutoResetEvent(False)}
+                        Call New Threading.Thread(AddressOf runner.RunJob).Start()
+                        runner.Done.WaitOne()
+                        [Error] = runner.Failure
                         If [Error] IsNot Nothing Then
                             Return
                         End If
