@@ -248,7 +248,7 @@ Friend NotInheritable Class PlotManager
                         End If
                         Dim rects As IList(Of RectangleW2d) = framesList.Where(predicate).ToList().Select(
                             Function(frameItem As FrameInfo) As RectangleW2d
-                                Dim sourceRect As RectangleW2d = frameItem.RuntimeFrameCorrected.GetRectangle()
+                                Dim sourceRect As RectangleW2d = frameItem.RuntimeFrameCorrected.GetBaseRectangle()
                                 Dim sourceMatrix As Transform2D = frameItem.MatUCS
                                 Dim lowPoint As PointW2d = sourceRect.GetMinPoint()
                                 Dim highPoint As PointW2d = sourceRect.GetMaxPoint()
@@ -508,7 +508,7 @@ Friend NotInheritable Class PlotManager
 
                 Dim markFrame As FrameInfo = frame
                 Dim markColor As Integer = 6
-                Dim corners As List(Of PointW2d) = markFrame.RuntimeFrameCorrected.GetRectangle().GetVertexes()
+                Dim corners As List(Of PointW2d) = markFrame.RuntimeFrameCorrected.GetBaseRectangle().GetVertexes()
                 Dim markPoints As New List(Of PointW2d)()
                 For Each corner As PointW2d In corners
                     markPoints.Add(corner.TransformBy(markFrame.MatUCS))
@@ -710,7 +710,7 @@ Friend NotInheritable Class PlotManager
         End Function
 
         Friend Function GetRotatedRect(frameItem As FrameInfo) As RectangleW2d
-            Dim sourceRect As RectangleW2d = frameItem.RuntimeFrameCorrected.GetRectangle()
+            Dim sourceRect As RectangleW2d = frameItem.RuntimeFrameCorrected.GetBaseRectangle()
             Dim sourceMatrix As Transform2D = frameItem.MatUCS
             Dim lowPoint As PointW2d = sourceRect.GetMinPoint()
             Dim highPoint As PointW2d = sourceRect.GetMaxPoint()
@@ -720,7 +720,7 @@ Friend NotInheritable Class PlotManager
         End Function
 
         Friend Function GetRotatedRectCopy(frameItem As FrameInfo) As RectangleW2d
-            Dim sourceRect As RectangleW2d = frameItem.RuntimeFrameCorrected.GetRectangle()
+            Dim sourceRect As RectangleW2d = frameItem.RuntimeFrameCorrected.GetBaseRectangle()
             Dim sourceMatrix As Transform2D = frameItem.MatUCS
             Dim lowPoint As PointW2d = sourceRect.GetMinPoint()
             Dim highPoint As PointW2d = sourceRect.GetMaxPoint()
@@ -971,7 +971,7 @@ Friend NotInheritable Class PlotManager
             If selector Is Nothing Then
                 selector = New Func(Of FrameInfo, RectangleW2d)(
                     Function(frameItem As FrameInfo) As RectangleW2d
-                        Dim itemRect As RectangleW2d = frameItem.RuntimeFrameCorrected.GetRectangle()
+                        Dim itemRect As RectangleW2d = frameItem.RuntimeFrameCorrected.GetBaseRectangle()
                         Dim itemMatrix As Transform2D = frameItem.MatUCS
                         Dim itemMin As PointW2d = itemRect.GetMinPoint()
                         Dim itemMax As PointW2d = itemRect.GetMaxPoint()
@@ -1057,7 +1057,7 @@ Friend NotInheritable Class PlotManager
             currentLayout = LayoutManager.Current.CurrentLayout
             For Each frame As FrameInfo In Dwg.FrameInfos
                 If frame.LayoutName = currentLayout Then
-                    Dim frameRect As RectangleW2d = frame.RuntimeFrameCorrected.GetRectangle()
+                    Dim frameRect As RectangleW2d = frame.RuntimeFrameCorrected.GetBaseRectangle()
                     Dim vectorColor As Integer = 1
                     Try
                         Dim lowerLeft As New Point3d(frameRect.GetMinPoint().GetX(), frameRect.GetMinPoint().GetY(), 0)

@@ -734,9 +734,9 @@ Namespace CALVOVEL.CAD.Windows
                               aaa.ShapeCollectorBuff = DwgInfo.FrameAnalyzeRuntimeInfos.First(Function(info) info.LayoutName = f0.LayoutName).ShapeCollector.Serialize()
                               Dim converter = BlockConverter.Deserialize(AppState.Settings.Send(Of DrawNoTitleReAnalyzeInfo)(aaa, MessageKind.ReanalyzeDrawText, 30000).ShapeCollectorBuff)
 
-                              For Each cgList As IndexedPayload In converter.GetLayerFilter().cji()
+                              For Each cgList As IndexedPayload In converter.GetLayerFilter().GetShapeItems()
                                   For Each idx In cgList.GetIndices()
-                                      Dim fg1 = converter.GetGeometryBlock().fly()(idx)
+                                      Dim fg1 = converter.GetGeometryBlock().GetRuntimeFrames()(idx)
                                       ' Results whose index matches no frame in the current list
                                       ' are skipped.
                                       Dim f = DwgInfo.FrameInfos.FirstOrDefault(Function(fin) fin.RuntimeFrameIndex = idx)

@@ -158,7 +158,7 @@ Class WindowMain
                 ' The index is 1-based, taken from the count at the moment of adding.
                 entry.SetIndex(AppState.Documents.Count + 1)
                 entry.SetExtents(region)
-                entry.SetEntity(AppState.Analyzer.OutputDirectionSet.GetSelected())
+                entry.SetEntity(AppState.Analyzer.OutputDirectionSet.Clone())
                 entries.Add(entry)
             End If
         End If
@@ -216,7 +216,7 @@ Class WindowMain
             If e.AddedItems?.Count > 0 Then
                 Dim value = (TryCast(e.AddedItems(0), ComboBoxItem))?.Content.ToString()
                 AppState.Analyzer.PlotStyle = value
-                AppState.Analyzer.CommitSet()
+                AppState.Analyzer.Save()
             End If
         Catch
 
@@ -277,7 +277,7 @@ Class WindowMain
                         End If
                     End If
                 End If
-                AppState.Analyzer.CommitSet()
+                AppState.Analyzer.Save()
             End If
         End If
     End Sub
@@ -320,7 +320,7 @@ Class WindowMain
         fileopen.Multiselect = True
         If fileopen.ShowDialog() = System.Windows.Forms.DialogResult.OK Then
             DragFile(fileopen.FileNames)
-            AppState.Analyzer.CommitSet()
+            AppState.Analyzer.Save()
         End If
     End Sub
 
@@ -371,7 +371,7 @@ Class WindowMain
         If folderPath.ShowDialog() = System.Windows.Forms.DialogResult.OK Then
             DragFile({folderPath.SelectedPath})
             AppState.Analyzer.LastSelectedDir = folderPath.SelectedPath
-            AppState.Analyzer.CommitSet()
+            AppState.Analyzer.Save()
         End If
     End Sub
 
@@ -384,12 +384,12 @@ Class WindowMain
         For i As Integer = 0 To AppState.Analyzer.DwgInfos.Count - 1
             AppState.Analyzer.DwgInfos(i).Index = i + 1
         Next
-        AppState.Analyzer.CommitSet()
+        AppState.Analyzer.Save()
     End Sub
 
     Private Sub Clearalltolist(sender As Object, e As RoutedEventArgs)
         AppState.Analyzer.DwgInfos.Clear()
-        AppState.Analyzer.CommitSet()
+        AppState.Analyzer.Save()
     End Sub
 
     Private Sub Clipplotregin(sender As Object, e As RoutedEventArgs)
