@@ -212,7 +212,7 @@ Class WindowMain
 
     Private Sub plotstyleCMB_SelectionChanged(sender As Object, e As SelectionChangedEventArgs)
         Try
-            ' The chosen file name is persisted at once through CommitSet. Failures are ignored.
+            ' The chosen file name is persisted at once through Save. Failures are ignored.
             If e.AddedItems?.Count > 0 Then
                 Dim value = (TryCast(e.AddedItems(0), ComboBoxItem))?.Content.ToString()
                 AppState.Analyzer.PlotStyle = value
