@@ -19,15 +19,31 @@ Friend NotInheritable Class StatusReporter
         _secondaryPath = CALVOVEL.Common.Contracts.Constants.ProductName & StringTable.ati(1600723297)
     End Sub
 
+    ''' <summary>
+    ''' Called by StartProcess before a batch. Its body is hidden and nothing visible shows what it
+    ''' readies; each plot's reporter does its own work in ReportExtents.
+    ''' </summary>
+    Public Sub Prepare()
+    End Sub
+
+    ''' <summary>
+    ''' Names the window's paper: its size in millimetres at the plot scale, turned when flag (the
+    ''' frame's rotation) is set. Writing it as a media into the product's paper file goes through
+    ''' node names of the hidden string table, so no file is touched here.
+    ''' </summary>
     Public Sub ReportExtents(extents As Extents3d, scale As Double, flag As Boolean)
-        ' The callee receives the arguments by position, so their order in args must stay Me,
-        ' extents, scale, flag.
-        Dim args As Object() = New Object(3) {}
-        args(0) = Me
-        args(1) = extents
-        args(2) = scale
-        args(3) = flag
-        LogFactory.CreateHandle().CallMethod(LogFactory.GetStream(), "Em[3nG'A%N", args)
+        _minX = extents.MinPoint.X
+        _minY = extents.MinPoint.Y
+        _maxX = extents.MaxPoint.X
+        _maxY = extents.MaxPoint.Y
+        Dim width As Double = (_maxX - _minX) * scale
+        Dim height As Double = (_maxY - _minY) * scale
+        If flag Then
+            Dim turned As Double = width
+            width = height
+            height = turned
+        End If
+        _lastMessage = String.Format(Globalization.CultureInfo.InvariantCulture, "{0:0.##}x{1:0.##}", width, height)
     End Sub
 
     Public Function GetLastMessage() As String
@@ -38,14 +54,9 @@ Friend NotInheritable Class StatusReporter
         Return _primaryPath
     End Function
 
+    ''' <summary>
+    ''' Puts back the files ReportExtents touched; it touches none (see there), so nothing is written.
+    ''' </summary>
     Public Sub ReportPaths()
-        Dim store As ConfigStore = _configStore
-        ' The third text comes first in paths, ahead of the second.
-        Dim paths As String() = New String() {_thirdText, _secondText}
-        Dim args As Object() = New Object(2) {}
-        args(0) = Me
-        args(1) = store
-        args(2) = paths
-        LogFactory.CreateHandle().CallMethod(LogFactory.GetStream(), "ElL(YG'A%N", args)
     End Sub
 End Class
