@@ -461,7 +461,7 @@ Class WindowMain
             If Extension.IsNullOrEmpty(AppState.Analyzer.PlotStyle) Then
                 Throw New FileMissingException("未选择任何打印样式表，请正确选择打印样式后重试")
             End If
-            AppState.Analyzer.FontSet.Reset()
+            AppState.Analyzer.FontSet.Validate()
             If Not AppState.Analyzer.SaveSet.IsLastSaveDir AndAlso String.IsNullOrEmpty(AppState.Analyzer.SaveSet.LastSaveDir) Then
                 Throw New FileMissingException("未选择最后正确的保存路径，请选择保存路径后重试")
             End If
