@@ -158,7 +158,7 @@ Class WindowMain
                 ' The index is 1-based, taken from the count at the moment of adding.
                 entry.SetIndex(AppState.Documents.Count + 1)
                 entry.SetExtents(region)
-                entry.SetEntity(AppState.Analyzer.OutputDirectionSet.GetSelected())
+                entry.SetEntity(AppState.Analyzer.OutputDirectionSet.Clone())
                 entries.Add(entry)
             End If
         End If
@@ -212,11 +212,11 @@ Class WindowMain
 
     Private Sub plotstyleCMB_SelectionChanged(sender As Object, e As SelectionChangedEventArgs)
         Try
-            ' The chosen file name is persisted at once through CommitSet. Failures are ignored.
+            ' The chosen file name is persisted at once through Save. Failures are ignored.
             If e.AddedItems?.Count > 0 Then
                 Dim value = (TryCast(e.AddedItems(0), ComboBoxItem))?.Content.ToString()
                 AppState.Analyzer.PlotStyle = value
-                AppState.Analyzer.CommitSet()
+                AppState.Analyzer.Save()
             End If
         Catch
 
@@ -277,7 +277,7 @@ Class WindowMain
                         End If
                     End If
                 End If
-                AppState.Analyzer.CommitSet()
+                AppState.Analyzer.Save()
             End If
         End If
     End Sub
@@ -320,7 +320,7 @@ Class WindowMain
         fileopen.Multiselect = True
         If fileopen.ShowDialog() = System.Windows.Forms.DialogResult.OK Then
             DragFile(fileopen.FileNames)
-            AppState.Analyzer.CommitSet()
+            AppState.Analyzer.Save()
         End If
     End Sub
 
@@ -371,7 +371,7 @@ Class WindowMain
         If folderPath.ShowDialog() = System.Windows.Forms.DialogResult.OK Then
             DragFile({folderPath.SelectedPath})
             AppState.Analyzer.LastSelectedDir = folderPath.SelectedPath
-            AppState.Analyzer.CommitSet()
+            AppState.Analyzer.Save()
         End If
     End Sub
 
@@ -384,12 +384,12 @@ Class WindowMain
         For i As Integer = 0 To AppState.Analyzer.DwgInfos.Count - 1
             AppState.Analyzer.DwgInfos(i).Index = i + 1
         Next
-        AppState.Analyzer.CommitSet()
+        AppState.Analyzer.Save()
     End Sub
 
     Private Sub Clearalltolist(sender As Object, e As RoutedEventArgs)
         AppState.Analyzer.DwgInfos.Clear()
-        AppState.Analyzer.CommitSet()
+        AppState.Analyzer.Save()
     End Sub
 
     Private Sub Clipplotregin(sender As Object, e As RoutedEventArgs)
@@ -461,7 +461,7 @@ Class WindowMain
             If Extension.IsNullOrEmpty(AppState.Analyzer.PlotStyle) Then
                 Throw New FileMissingException("未选择任何打印样式表，请正确选择打印样式后重试")
             End If
-            AppState.Analyzer.FontSet.Reset()
+            AppState.Analyzer.FontSet.Validate()
             If Not AppState.Analyzer.SaveSet.IsLastSaveDir AndAlso String.IsNullOrEmpty(AppState.Analyzer.SaveSet.LastSaveDir) Then
                 Throw New FileMissingException("未选择最后正确的保存路径，请选择保存路径后重试")
             End If
