@@ -28,9 +28,9 @@ Namespace CALVOVEL.CAD.Environment
                         Else
                             ' The handler runs outside a command, so writing to the drawing needs
                             ' the document lock.
-                            Using Core.Application.DocumentManager.MdiActiveDocument.LockDocument()
+                            Using eventargs.Document.LockDocument()
                                 Dim styleSetup As New CadHelpers.StyleSetup()
-                                styleSetup.Context = DocumentAccess.FromActiveDocument()
+                                styleSetup.Context = New DocumentAccess(eventargs.Document)
                                 Try
                                     Dim result As Boolean = ControlDialogs.RunAndWait(Of Boolean)(New Func(Of Boolean)(AddressOf styleSetup.ApplyFontStyle), Nothing)
                                     ' Regen only when the style was applied, so a failed apply
