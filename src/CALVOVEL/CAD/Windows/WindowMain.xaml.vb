@@ -265,10 +265,10 @@ Class WindowMain
         If e.AddedItems?.Count > 0 Then
             Dim value = (TryCast(e.AddedItems(0), ComboBoxItem))?.Content.ToString()
             If ValueChecks.IsNotEmpty(CObj(value)) Then
-                ' Any font pick resets WindowsFont to this fixed folder. A pick in
-                ' _windowsFontCombo stores no name and only commits.
-                AppState.Analyzer.FontSet.WindowsFont = "C:\Windows\Fonts"
-                If COMcmd IsNot _windowsFontCombo Then
+                ' Each combo stores its own pick.
+                If COMcmd Is _windowsFontCombo Then
+                    AppState.Analyzer.FontSet.WindowsFont = value
+                Else
                     If COMcmd Is _shxFontCombo Then
                         AppState.Analyzer.FontSet.SHXFont = value
                     Else
