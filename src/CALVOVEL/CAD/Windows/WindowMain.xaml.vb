@@ -32,9 +32,9 @@ Class WindowMain
         Inittabcontrol()
         Initdata()
         BindComboBoxData()
-        AddHandler operater.Finished, AddressOf NotifyFilingResult
+        operater.Finished = AddressOf NotifyFilingResult
 
-        AddHandler operater.ProgressChanged, Sub(sender, x)
+        operater.ProgressChanged = Sub(sender, x)
                                                  Dispatcher.Invoke(New Action(Sub()
                                                                                   ' Index is zero-based into the grid rows. An
                                                                                   ' out-of-range index only skips scrolling; the
@@ -56,7 +56,7 @@ Class WindowMain
                                                                               End Sub))
                                              End Sub
 
-        AddHandler operater.DataReceived, AddressOf OperaterProcess
+        operater.DataReceived = AddressOf OperaterProcess
 
         ' Frames and plot ranges are picked in the active drawing, so switching drawings discards
         ' both lists.
@@ -158,7 +158,7 @@ Class WindowMain
                 ' The index is 1-based, taken from the count at the moment of adding.
                 entry.SetIndex(AppState.Documents.Count + 1)
                 entry.SetExtents(region)
-                entry.SetEntity(AppState.Analyzer.OutputDirectionSet.GetSelected())
+                entry.SetEntity(AppState.Analyzer.OutputDirectionSet.Clone())
                 entries.Add(entry)
             End If
         End If
@@ -212,11 +212,11 @@ Class WindowMain
 
     Private Sub plotstyleCMB_SelectionChanged(sender As Object, e As SelectionChangedEventArgs)
         Try
-            ' The chosen file name is persisted at once through CommitSet. Failures are ignored.
+            ' The chosen file name is persisted at once through Save. Failures are ignored.
             If e.AddedItems?.Count > 0 Then
                 Dim value = (TryCast(e.AddedItems(0), ComboBoxItem))?.Content.ToString()
                 AppState.Analyzer.PlotStyle = value
-                AppState.Analyzer.CommitSet()
+                AppState.Analyzer.Save()
             End If
         Catch
 
@@ -265,10 +265,10 @@ Class WindowMain
         If e.AddedItems?.Count > 0 Then
             Dim value = (TryCast(e.AddedItems(0), ComboBoxItem))?.Content.ToString()
             If ValueChecks.IsNotEmpty(CObj(value)) Then
-                ' Any font pick resets WindowsFont to this fixed folder. A pick in
-                ' _windowsFontCombo stores no name and only commits.
-                AppState.Analyzer.FontSet.WindowsFont = "C:\Windows\Fonts"
-                If COMcmd IsNot _windowsFontCombo Then
+                ' Each combo stores its own pick.
+                If COMcmd Is _windowsFontCombo Then
+                    AppState.Analyzer.FontSet.WindowsFont = value
+                Else
                     If COMcmd Is _shxFontCombo Then
                         AppState.Analyzer.FontSet.SHXFont = value
                     Else
@@ -277,7 +277,7 @@ Class WindowMain
                         End If
                     End If
                 End If
-                AppState.Analyzer.CommitSet()
+                AppState.Analyzer.Save()
             End If
         End If
     End Sub
@@ -320,7 +320,7 @@ Class WindowMain
         fileopen.Multiselect = True
         If fileopen.ShowDialog() = System.Windows.Forms.DialogResult.OK Then
             DragFile(fileopen.FileNames)
-            AppState.Analyzer.CommitSet()
+            AppState.Analyzer.Save()
         End If
     End Sub
 
@@ -371,7 +371,7 @@ Class WindowMain
         If folderPath.ShowDialog() = System.Windows.Forms.DialogResult.OK Then
             DragFile({folderPath.SelectedPath})
             AppState.Analyzer.LastSelectedDir = folderPath.SelectedPath
-            AppState.Analyzer.CommitSet()
+            AppState.Analyzer.Save()
         End If
     End Sub
 
@@ -384,12 +384,12 @@ Class WindowMain
         For i As Integer = 0 To AppState.Analyzer.DwgInfos.Count - 1
             AppState.Analyzer.DwgInfos(i).Index = i + 1
         Next
-        AppState.Analyzer.CommitSet()
+        AppState.Analyzer.Save()
     End Sub
 
     Private Sub Clearalltolist(sender As Object, e As RoutedEventArgs)
         AppState.Analyzer.DwgInfos.Clear()
-        AppState.Analyzer.CommitSet()
+        AppState.Analyzer.Save()
     End Sub
 
     Private Sub Clipplotregin(sender As Object, e As RoutedEventArgs)
@@ -425,7 +425,7 @@ Class WindowMain
     Private Sub ChoisePF(sender As Object, e As RoutedEventArgs)
         Dim path As New System.Windows.Forms.FolderBrowserDialog() With {
                                 .Description = "选择选择CAD图形文件夹",
-                                .SelectedPath = Environment.GetFolderPath(Environment.SpecialFolder.Desktop)
+                                .SelectedPath = System.Environment.GetFolderPath(System.Environment.SpecialFolder.Desktop)
         }
         ' Cancelling the dialog reverts to saving beside the source drawing and clears the stored
         ' folder.
@@ -461,20 +461,20 @@ Class WindowMain
             If Extension.IsNullOrEmpty(AppState.Analyzer.PlotStyle) Then
                 Throw New FileMissingException("未选择任何打印样式表，请正确选择打印样式后重试")
             End If
-            AppState.Analyzer.FontSet.Reset()
+            AppState.Analyzer.FontSet.Validate()
             If Not AppState.Analyzer.SaveSet.IsLastSaveDir AndAlso String.IsNullOrEmpty(AppState.Analyzer.SaveSet.LastSaveDir) Then
                 Throw New FileMissingException("未选择最后正确的保存路径，请选择保存路径后重试")
             End If
             ' When no listed drawing is left unplotted, the active drawing alone is plotted as a
             ' template. Only the local list is replaced, and the grid keeps its rows.
-            If DwgInfos.Count(Function(x) Not x.IsPlotted) <= 0 Then
+            If DwgInfos.Where(Function(x) Not x.IsPlotted).Count() <= 0 Then
                 Dim template As New DwgInfo()
                 template.FilePath = AcadApp.DocumentManager.MdiActiveDocument.Name
                 template.FileName = Path.GetFileName(AcadApp.DocumentManager.MdiActiveDocument.Name)
                 template.IsTemplate = True
                 DwgInfos = New ObservableCollection(Of DwgInfo) From {template}
             End If
-            If Not DwgInfos.Count(Function(add) add.IsPlotted = False) > 0 Then
+            If Not DwgInfos.Where(Function(add) add.IsPlotted = False).Count() > 0 Then
                 Throw New FileMissingException("要打印的图纸已全部生成成功。如需重新提交，清使用「操作」菜单中的清空操作。")
             End If
             ' Continuous mode with frames requires a single file. This checks the grid list, not
