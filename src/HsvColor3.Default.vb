@@ -1,0 +1,8 @@
+Partial Friend NotInheritable Class HsvColor3
+    ''' <summary>
+    ''' Black: hue, saturation and brightness all 0 (the value of Default).
+    ''' </summary>
+    Public Sub New()
+        Me.New(0.0, 0.0, 0.0)
+    End Sub
+End Class
