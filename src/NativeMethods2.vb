@@ -50,6 +50,9 @@ Friend NotInheritable Class NativeMethods2
 	<DllImport("GDI32.dll", EntryPoint:="CreatePatternBrush")>
 	Public Shared Function CreatePatternBrush(hBitmap As IntPtr) As IntPtr
 	End Function
+	<DllImport("user32.dll", EntryPoint:="ShowWindow")>
+	Public Shared Function ShowWindow(hWnd As IntPtr, cmdShow As Integer) As Boolean
+	End Function
 	Public Shared KeyOne As UInteger = &H1F0001UI
 	Public Shared KeyTwo As UInteger = &HB7UI
 End Class

@@ -97,7 +97,7 @@ Friend NotInheritable Class TrayIconController
         If _form.WindowState = FormWindowState.Minimized Then
             _form.WindowState = _FormWindowState
         End If
-        NativeWindow.dcs(_form.Handle, 5)
+        NativeMethods2.ShowWindow(_form.Handle, 5)
         _form.TopMost = True
         _form.TopMost = False
     End Sub
