@@ -26,12 +26,25 @@ Module Host
         End Try
 
         For Each t As Type In types
-            For Each method As MethodInfo In t.GetMethods(BindingFlags.Instance Or BindingFlags.Static Or BindingFlags.Public)
-                For Each attribute As CommandMethodAttribute In method.GetCustomAttributes(GetType(CommandMethodAttribute), False)
+            ' A type or method that needs WPF, which cannot load under Mono, holds no command.
+            Dim methods As MethodInfo() = {}
+            Dim isApplication As Boolean
+            Try
+                methods = t.GetMethods(BindingFlags.Instance Or BindingFlags.Static Or BindingFlags.Public)
+                isApplication = t.IsClass AndAlso Not t.IsAbstract AndAlso GetType(IExtensionApplication).IsAssignableFrom(t)
+            Catch ex As TypeLoadException
+            End Try
+            For Each method As MethodInfo In methods
+                Dim attributes As Object() = {}
+                Try
+                    attributes = method.GetCustomAttributes(GetType(CommandMethodAttribute), False)
+                Catch ex As IO.FileNotFoundException
+                End Try
+                For Each attribute As CommandMethodAttribute In attributes
                     _commands(attribute.GlobalName) = method
                 Next
             Next
-            If t.IsClass AndAlso Not t.IsAbstract AndAlso GetType(IExtensionApplication).IsAssignableFrom(t) Then
+            If isApplication Then
                 Try
                     Dim app As IExtensionApplication = DirectCast(Activator.CreateInstance(t), IExtensionApplication)
                     _applications.Add(app)
