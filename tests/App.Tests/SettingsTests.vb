@@ -1,6 +1,7 @@
 Imports System.Text
 Imports CALVOVEL.CAD.Persistence
 
+<Collection("Settings file")>
 Public Class SettingsTests
     <Fact>
     Public Sub PrintSettingsAreKeptEncryptedAndCompressedAcrossRuns()
