@@ -1,7 +1,14 @@
 Imports Autodesk.AutoCAD.ApplicationServices
 Imports Autodesk.AutoCAD.DatabaseServices
+Imports Autodesk.AutoCAD.Geometry
 Imports ICSharpCode.SharpZipLib.Zip.Compression.Streams
 
+''' <summary>Picks read typed input in the active drawing, so nothing else may run meanwhile.</summary>
+<CollectionDefinition("Active drawing", DisableParallelization:=True)>
+Public Class ActiveDrawingCollection
+End Class
+
+<Collection("Active drawing")>
 Public Class DrawingSideTests
 
     Private Shared Function LayerState(doc As Document, name As String) As Boolean()
@@ -60,5 +67,46 @@ Public Class DrawingSideTests
         Dim copy As String = source & ".copy.pc3"
         store.SaveToFile(copy, False)
         Assert.Equal(header, New ConfigStore(copy).Header.GetText())
+    End Sub
+    Private Shared Sub Typed(answers As String)
+        HostEnvironment.Input = New StringReader(answers)
+        HostEnvironment.Output = TextWriter.Null
+    End Sub
+
+    <Fact>
+    Public Sub PickRectangleSortsTheTypedCornersAndGivesZerosOnCancel()
+        Core.Application.DocumentManager.Open("pick-rectangle.dwg", False)
+        Typed("5,1" & vbLf & "2,4" & vbLf)
+        Dim box As Extents3d = CadHelpers.PickRectangle()
+        Assert.Equal(New Point3d(2, 1, 0), box.MinPoint)
+        Assert.Equal(New Point3d(5, 4, 0), box.MaxPoint)
+        Typed("7,7" & vbLf)
+        Assert.True(CadHelpers.PickRectangle() = New Extents3d())
+    End Sub
+
+    <Fact>
+    Public Sub PickEntityNameGivesTheBlockNameOrTheLineLayer()
+        Dim doc As Document = Core.Application.DocumentManager.Open("pick-entity.dwg", False)
+        Using tr As Transaction = doc.Database.TransactionManager.StartTransaction()
+            Dim layers = CType(tr.GetObject(doc.Database.LayerTableId, OpenMode.ForWrite), LayerTable)
+            layers.Add(New LayerTableRecord() With {.Name = "walls"})
+            Dim blocks = CType(tr.GetObject(doc.Database.BlockTableId, OpenMode.ForWrite), BlockTable)
+            Dim door As New BlockTableRecord() With {.Name = "DOOR"}
+            Dim doorId As ObjectId = blocks.Add(door)
+            door.AppendEntity(New Line(New Point3d(0, 0, 0), New Point3d(10, 10, 0)))
+            Dim model = CType(tr.GetObject(doc.Database.CurrentSpaceId, OpenMode.ForWrite), BlockTableRecord)
+            model.AppendEntity(New BlockReference(New Point3d(100, 100, 0), doorId))
+            model.AppendEntity(New Line(New Point3d(0, 0, 0), New Point3d(50, 0, 0)) With {.Layer = "walls"})
+            tr.Commit()
+        End Using
+
+        Typed("105,105" & vbLf & "20,0" & vbLf)
+        Dim onLayer As Boolean
+        Dim picked As Point3d
+        Assert.Equal("DOOR", CadHelpers.PickEntityName(onLayer, picked))
+        Assert.False(onLayer)
+        Assert.Equal("walls", CadHelpers.PickEntityName(onLayer, picked))
+        Assert.True(onLayer)
+        Assert.Equal(New Point3d(20, 0, 0), picked)
     End Sub
 End Class
