@@ -68,6 +68,7 @@ Public Class DrawingSideTests
         store.SaveToFile(copy, False)
         Assert.Equal(header, New ConfigStore(copy).Header.GetText())
     End Sub
+
     Private Shared Sub Typed(answers As String)
         HostEnvironment.Input = New StringReader(answers)
         HostEnvironment.Output = TextWriter.Null
