@@ -42,17 +42,16 @@ Friend NotInheritable Class RgbColor
 End Class
 
 ''' <summary>
-''' Hue (degrees), saturation and lightness (0-1) of ColorConverter.ToHsl.
+''' Hue (degrees) and saturation (0-1) of ColorConverter.ToHsl; its lightness is not kept, as
+''' nothing reads it.
 ''' </summary>
 Friend NotInheritable Class HsvColor
     Private ReadOnly _hue As Double
     Private ReadOnly _saturation As Double
-    Private ReadOnly _lightness As Double
 
     Public Sub New(ByVal hue As Double, ByVal saturation As Double, ByVal lightness As Double)
         _hue = hue
         _saturation = saturation
-        _lightness = lightness
     End Sub
 
     Public Function GetHue() As Double
@@ -62,19 +61,13 @@ Friend NotInheritable Class HsvColor
     Public Function GetSaturation() As Double
         Return _saturation
     End Function
-
-    Public Function GetLightness() As Double
-        Return _lightness
-    End Function
 End Class
 
 ''' <summary>
-''' Luma and the two chroma components of ColorConverter.ToYuv.
+''' Luma of ColorConverter.ToYuv; the two chroma components are not kept, as nothing reads them.
 ''' </summary>
 Friend NotInheritable Class YuvColor
     Private _y As Double
-    Private _u As Double
-    Private _v As Double
 
     Public Function GetY() As Double
         Return _y
@@ -84,20 +77,10 @@ Friend NotInheritable Class YuvColor
         _y = value
     End Sub
 
-    Public Function GetU() As Double
-        Return _u
-    End Function
-
     Public Sub SetU(ByVal value As Double)
-        _u = value
     End Sub
 
-    Public Function GetV() As Double
-        Return _v
-    End Function
-
     Public Sub SetV(ByVal value As Double)
-        _v = value
     End Sub
 End Class
 

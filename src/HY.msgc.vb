@@ -22,10 +22,6 @@ Friend Module LogFactory
         Return New IRemoteCaller(_buffer)
     End Function
 
-    Public Function GetStream() As System.IO.Stream
-        Return _stream
-    End Function
-
     ''' <summary>
     ''' 读取ini空间名
     ''' </summary>

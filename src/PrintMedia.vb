@@ -55,10 +55,6 @@ Public NotInheritable Class PrintMedia
         Return _isDefault
     End Function
 
-    Public Function GetIsExtended() As Boolean
-        Return _isExtended
-    End Function
-
     Public Function GetResolution() As Double
         Return _resolution
     End Function

@@ -107,12 +107,6 @@ Namespace Autodesk.AutoCAD.ApplicationServices
             AddNew()
         End Sub
 
-        Public ReadOnly Property Count As Integer
-            Get
-                Return _documents.Count
-            End Get
-        End Property
-
         Public Property MdiActiveDocument As Document
             Get
                 Return _active
@@ -183,7 +177,7 @@ Namespace Autodesk.AutoCAD.ApplicationServices
         Public Shared Sub LoadPartialMenu(ByVal fileName As String)
             Dim path As String = HostEnvironment.NormalizePath(fileName)
             If Not IO.File.Exists(path) Then
-                HostEnvironment.Output.WriteLine("Unable to load customization file " & fileName & ".")
+                HostEnvironment.Output.WriteLine("Menu file not found: " & fileName)
                 Return
             End If
             Dim menuFile As New Customization.CustomizationSection(path)
@@ -191,7 +185,7 @@ Namespace Autodesk.AutoCAD.ApplicationServices
             main.AddPartialMenu(path)
             If main.IsModified Then main.Save()
             _loadedMenus(path) = menuFile.MenuGroupName
-            HostEnvironment.Output.WriteLine("Customization file loaded successfully. Customization Group: " & menuFile.MenuGroupName)
+            HostEnvironment.Output.WriteLine("Menu " & menuFile.MenuGroupName & " loaded from " & path)
         End Sub
 
         ''' <summary>Takes the menu file out of acad.cuix; False when it was not listed.</summary>
@@ -203,7 +197,7 @@ Namespace Autodesk.AutoCAD.ApplicationServices
             Dim removed As Boolean = main.RemovePartialMenu(path, groupName)
             If main.IsModified Then main.Save()
             _loadedMenus.Remove(path)
-            If removed Then HostEnvironment.Output.WriteLine("Customization Group: " & If(groupName, IO.Path.GetFileNameWithoutExtension(path)) & " unloaded.")
+            If removed Then HostEnvironment.Output.WriteLine("Menu " & If(groupName, IO.Path.GetFileNameWithoutExtension(path)) & " unloaded")
             Return removed
         End Function
     End Class

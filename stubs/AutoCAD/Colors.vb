@@ -1,38 +1,18 @@
-' Stand-in for AutoCAD's Autodesk.AutoCAD.Colors namespace (colour by ACI index).
+' Stand-in for AutoCAD's Autodesk.AutoCAD.Colors namespace (colour by ACI index; the plug-in
+' sets colours and reads none back, so the stand-in keeps none).
 Namespace Autodesk.AutoCAD.Colors
 
     Public Enum ColorMethod
-        ByLayer = 192
-        ByBlock = 193
-        ByColor = 194
-        ByAci = 195
-        None = 200
+        ByAci = 0
     End Enum
 
     Public NotInheritable Class Color
-        Private ReadOnly _method As ColorMethod
-        Private ReadOnly _index As Short
-
-        Private Sub New(ByVal method As ColorMethod, ByVal index As Short)
-            _method = method
-            _index = index
+        Private Sub New()
         End Sub
 
         Public Shared Function FromColorIndex(ByVal method As ColorMethod, ByVal index As Short) As Color
-            Return New Color(method, index)
+            Return New Color()
         End Function
-
-        Public ReadOnly Property ColorMethod As ColorMethod
-            Get
-                Return _method
-            End Get
-        End Property
-
-        Public ReadOnly Property ColorIndex As Short
-            Get
-                Return _index
-            End Get
-        End Property
     End Class
 
 End Namespace

@@ -19,12 +19,6 @@ Namespace Autodesk.AutoCAD.Customization
             Return Items.Any(Function(f) String.Equals(f, wanted, StringComparison.OrdinalIgnoreCase))
         End Function
 
-        Public ReadOnly Property Count As Integer
-            Get
-                Return Items.Count
-            End Get
-        End Property
-
         Public Function GetEnumerator() As IEnumerator(Of String) Implements IEnumerable(Of String).GetEnumerator
             Return Items.GetEnumerator()
         End Function
@@ -161,12 +155,6 @@ Namespace Autodesk.AutoCAD.Customization
         Public ReadOnly Property PartialCuiFiles As PartialCuiFileCollection
             Get
                 Return _partials
-            End Get
-        End Property
-
-        Public ReadOnly Property CUIFileName As String
-            Get
-                Return _fileName
             End Get
         End Property
 

@@ -73,7 +73,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         ''' <summary>A copy outside any database (what Explode hands out).</summary>
         Friend Function CopyOutside() As Entity
             Dim copy As Entity = DirectCast(Snapshot(), Entity)
-            copy.Attach(Nothing, ObjectId.Null, ObjectId.Null)
+            copy.Attach(Nothing, ObjectId.Null)
             Return copy
         End Function
 
@@ -93,30 +93,21 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Private _start As Point3d
         Private _end As Point3d
 
-        Public Sub New()
-        End Sub
-
         Public Sub New(ByVal pointer1 As Point3d, ByVal pointer2 As Point3d)
             _start = pointer1
             _end = pointer2
         End Sub
 
-        Public Property StartPoint As Point3d
+        Public ReadOnly Property StartPoint As Point3d
             Get
                 Return _start
             End Get
-            Set(ByVal value As Point3d)
-                _start = value
-            End Set
         End Property
 
-        Public Property EndPoint As Point3d
+        Public ReadOnly Property EndPoint As Point3d
             Get
                 Return _end
             End Get
-            Set(ByVal value As Point3d)
-                _end = value
-            End Set
         End Property
 
         Public Overrides ReadOnly Property GeometricExtents As Extents3d
@@ -206,10 +197,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
         Private _position As Point3d
 
-        Public Sub New(ByVal point As Point3d, ByVal bulge As Double, ByVal startWidth As Double, ByVal endWidth As Double, ByVal tangent As Double)
-            _position = point
-        End Sub
-
         Public Property Position As Point3d
             Get
                 Return _position
@@ -227,16 +214,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
         Private ReadOnly _vertexIds As New List(Of ObjectId)
 
-        Public Sub New()
-        End Sub
-
-        Public Function AppendVertex(ByVal vertexToAppend As Vertex2d) As ObjectId
-            If Database Is Nothing Then Throw New AcRx.Exception(AcRx.ErrorStatus.NotApplicable, "polyline is not in a database")
-            Dim id As ObjectId = Database.AddObject(vertexToAppend, Me.Id)
-            _vertexIds.Add(id)
-            Return id
-        End Function
-
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
             Return _vertexIds.Where(Function(id) Not id.IsErased).ToList().GetEnumerator()
         End Function
@@ -248,46 +225,9 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Property
     End Class
 
+    ''' <summary>A viewport; the stand-in keeps no view of it, so it has no extents.</summary>
     Public NotInheritable Class Viewport
         Inherits Entity
-
-        Private _centerPoint As Point3d
-        Private _width As Double
-        Private _height As Double
-
-        Public Property CenterPoint As Point3d
-            Get
-                Return _centerPoint
-            End Get
-            Set(ByVal value As Point3d)
-                _centerPoint = value
-            End Set
-        End Property
-
-        Public Property Width As Double
-            Get
-                Return _width
-            End Get
-            Set(ByVal value As Double)
-                _width = value
-            End Set
-        End Property
-
-        Public Property Height As Double
-            Get
-                Return _height
-            End Get
-            Set(ByVal value As Double)
-                _height = value
-            End Set
-        End Property
-
-        Public Overrides ReadOnly Property GeometricExtents As Extents3d
-            Get
-                Return New Extents3d(New Point3d(_centerPoint.X - _width / 2, _centerPoint.Y - _height / 2, _centerPoint.Z),
-                                     New Point3d(_centerPoint.X + _width / 2, _centerPoint.Y + _height / 2, _centerPoint.Z))
-            End Get
-        End Property
     End Class
 
     ''' <summary>A region; the stand-in keeps no boundary, so it has no extents.</summary>
@@ -298,17 +238,11 @@ Namespace Autodesk.AutoCAD.DatabaseServices
     Public Enum TextHorizontalMode
         TextLeft = 0
         TextCenter = 1
-        TextRight = 2
-        TextAlign = 3
-        TextMid = 4
-        TextFit = 5
     End Enum
 
     Public Enum TextVerticalMode
         TextBase = 0
-        TextBottom = 1
-        TextVerticalMid = 2
-        TextTop = 3
+        TextVerticalMid = 1
     End Enum
 
     ''' <summary>
@@ -373,15 +307,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             End Set
         End Property
 
-        Public Property Rotation As Double
-            Get
-                Return _rotation
-            End Get
-            Set(ByVal value As Double)
-                _rotation = value
-            End Set
-        End Property
-
         Public Property HorizontalMode As TextHorizontalMode
             Get
                 Return _horizontalMode
@@ -414,8 +339,8 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Dim width As Double = _textString.Length * _height * 0.7
                 If width = 0 Then Throw New AcRx.Exception(AcRx.ErrorStatus.InvalidExtents)
                 Dim anchor As Point3d = If(_horizontalMode = TextHorizontalMode.TextLeft AndAlso _verticalMode = TextVerticalMode.TextBase, _position, _alignmentPoint)
-                Dim dx As Double = If(_horizontalMode = TextHorizontalMode.TextRight, -width, If(_horizontalMode = TextHorizontalMode.TextLeft, 0, -width / 2))
-                Dim dy As Double = If(_verticalMode = TextVerticalMode.TextTop, -_height, If(_verticalMode = TextVerticalMode.TextVerticalMid, -_height / 2, 0))
+                Dim dx As Double = If(_horizontalMode = TextHorizontalMode.TextLeft, 0, -width / 2)
+                Dim dy As Double = If(_verticalMode = TextVerticalMode.TextVerticalMid, -_height / 2, 0)
                 Dim place As Matrix3d = Matrix3d.Rotation(_rotation, Vector3d.ZAxis, anchor)
                 Dim corners As New List(Of Point3d)
                 For Each x As Double In {dx, dx + width}
@@ -466,60 +391,15 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Property
     End Class
 
-    ''' <summary>Multi-line text placed by its top-left corner; lines split at "\P".</summary>
+    ''' <summary>Multi-line text; nothing the plug-in calls gives it contents, so it has none.</summary>
     Public NotInheritable Class MText
         Inherits Entity
 
-        Private _contents As String = String.Empty
-        Private _location As Point3d
-        Private _textHeight As Double = 2.5
-
-        Public Property Contents As String
-            Get
-                Return _contents
-            End Get
-            Set(ByVal value As String)
-                _contents = value
-            End Set
-        End Property
-
         Public ReadOnly Property Text As String
             Get
-                Return _contents.Replace("\P", vbLf)
+                Return String.Empty
             End Get
         End Property
-
-        Public Property Location As Point3d
-            Get
-                Return _location
-            End Get
-            Set(ByVal value As Point3d)
-                _location = value
-            End Set
-        End Property
-
-        Public Property TextHeight As Double
-            Get
-                Return _textHeight
-            End Get
-            Set(ByVal value As Double)
-                _textHeight = value
-            End Set
-        End Property
-
-        Public Overrides ReadOnly Property GeometricExtents As Extents3d
-            Get
-                Dim lines As String() = Text.Split(ControlChars.Lf)
-                Dim width As Double = lines.Max(Function(l) l.Length) * _textHeight * 0.7
-                If width = 0 Then Throw New AcRx.Exception(AcRx.ErrorStatus.InvalidExtents)
-                Dim height As Double = _textHeight * (1 + (lines.Length - 1) * 1.67)
-                Return New Extents3d(New Point3d(_location.X, _location.Y - height, _location.Z), New Point3d(_location.X + width, _location.Y, _location.Z))
-            End Get
-        End Property
-
-        Public Overrides Sub TransformBy(ByVal transform As Matrix3d)
-            _location = _location.TransformBy(transform)
-        End Sub
     End Class
 
     ''' <summary>The attribute ids of a block reference.</summary>
@@ -535,12 +415,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Public Function AppendAttribute(ByVal attributeToAppend As AttributeReference) As ObjectId
             Return _owner.AppendAttributeCore(attributeToAppend)
         End Function
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return _owner.AttributeIds().Count
-            End Get
-        End Property
 
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
             Return _owner.AttributeIds().GetEnumerator()
@@ -584,12 +458,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             End Set
         End Property
 
-        Public ReadOnly Property Position As Point3d
-            Get
-                Return Point3d.Origin.TransformBy(_transform)
-            End Get
-        End Property
-
         Public ReadOnly Property AttributeCollection As AttributeCollection
             Get
                 Return New AttributeCollection(Me)
@@ -598,7 +466,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
         Friend Function AppendAttributeCore(ByVal attributeToAppend As AttributeReference) As ObjectId
             If Database Is Nothing Then Throw New AcRx.Exception(AcRx.ErrorStatus.NotApplicable, "block reference is not in a database")
-            Dim id As ObjectId = Database.AddObject(attributeToAppend, Me.Id)
+            Dim id As ObjectId = Database.AddObject(attributeToAppend)
             _attributeIds.Add(id)
             Return id
         End Function

@@ -7,24 +7,16 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
     Public Enum PlotType
         Display = 0
-        Extents = 1
-        Limits = 2
-        View = 3
-        Window = 4
-        Layout = 5
+        Window = 1
     End Enum
 
     Public Enum PlotRotation
         Degrees000 = 0
-        Degrees090 = 1
-        Degrees180 = 2
-        Degrees270 = 3
+        Degrees270 = 1
     End Enum
 
     Public Enum PlotPaperUnit
-        Inches = 0
-        Millimeters = 1
-        Pixels = 2
+        Millimeters = 0
     End Enum
 
     Public Structure CustomScale
@@ -60,10 +52,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Private _plotWindowArea As Extents2d
         Private _plotType As PlotType = PlotType.Display
         Private _currentStyleSheet As String = String.Empty
-        Private _useStandardScale As Boolean = True
         Private _customPrintScale As New CustomScale(1, 1)
-        Private _plotCentered As Boolean
-        Private _plotOrigin As Point2d
         Private _plotRotation As PlotRotation
         Private _plotConfigurationName As String = "None"
         Private _canonicalMediaName As String = String.Empty
@@ -132,27 +121,9 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             End Get
         End Property
 
-        Public ReadOnly Property UseStandardScale As Boolean
-            Get
-                Return _useStandardScale
-            End Get
-        End Property
-
         Public ReadOnly Property CustomPrintScale As CustomScale
             Get
                 Return _customPrintScale
-            End Get
-        End Property
-
-        Public ReadOnly Property PlotCentered As Boolean
-            Get
-                Return _plotCentered
-            End Get
-        End Property
-
-        Public ReadOnly Property PlotOrigin As Point2d
-            Get
-                Return _plotOrigin
             End Get
         End Property
 
@@ -192,20 +163,8 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             _currentStyleSheet = value
         End Sub
 
-        Friend Sub SetStandardScale(ByVal value As Boolean)
-            _useStandardScale = value
-        End Sub
-
         Friend Sub SetScale(ByVal value As CustomScale)
             _customPrintScale = value
-        End Sub
-
-        Friend Sub SetCentered(ByVal value As Boolean)
-            _plotCentered = value
-        End Sub
-
-        Friend Sub SetOrigin(ByVal value As Point2d)
-            _plotOrigin = value
         End Sub
 
         Friend Sub SetRotation(ByVal value As PlotRotation)
@@ -345,8 +304,8 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             plotSet.SetStyleSheet(styleSheetName)
         End Sub
 
+        ''' <summary>The plot file records only the custom scale, so this one is not kept.</summary>
         Public Sub SetUseStandardScale(ByVal plotSet As PlotSettings, ByVal useStandard As Boolean)
-            plotSet.SetStandardScale(useStandard)
         End Sub
 
         Public Sub SetCustomPrintScale(ByVal plotSet As PlotSettings, ByVal scale As CustomScale)
@@ -354,12 +313,12 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             plotSet.SetScale(scale)
         End Sub
 
+        ''' <summary>The plot file records no placement on the paper, so this one is not kept.</summary>
         Public Sub SetPlotCentered(ByVal plotSet As PlotSettings, ByVal isCentered As Boolean)
-            plotSet.SetCentered(isCentered)
         End Sub
 
+        ''' <summary>The plot file records no placement on the paper, so this one is not kept.</summary>
         Public Sub SetPlotOrigin(ByVal plotSet As PlotSettings, ByVal origin As Point2d)
-            plotSet.SetOrigin(origin)
         End Sub
 
         Public Sub SetPlotRotation(ByVal plotSet As PlotSettings, ByVal rotation As PlotRotation)

@@ -96,7 +96,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
         Private _database As Database
         Private _id As ObjectId
-        Private _owner As ObjectId
         Private _erased As Boolean
         Private _extensionDictionary As ObjectId
 
@@ -109,12 +108,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Public ReadOnly Property ObjectId As ObjectId
             Get
                 Return _id
-            End Get
-        End Property
-
-        Public ReadOnly Property OwnerId As ObjectId
-            Get
-                Return _owner
             End Get
         End Property
 
@@ -136,10 +129,9 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             End Get
         End Property
 
-        Friend Sub Attach(ByVal database As Database, ByVal id As ObjectId, ByVal owner As ObjectId)
+        Friend Sub Attach(ByVal database As Database, ByVal id As ObjectId)
             _database = database
             _id = id
-            _owner = owner
         End Sub
 
         Public Sub [Erase]()
@@ -152,9 +144,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Sub
 
         Public Sub UpgradeOpen()
-        End Sub
-
-        Public Sub DowngradeOpen()
         End Sub
 
         ''' <summary>Objects stay in their database; closing them releases nothing here.</summary>
@@ -205,13 +194,13 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Private _tileMode As Boolean = True
 
         Public Sub New(ByVal buildDefaultDrawing As Boolean, ByVal noDocument As Boolean)
-            _transactionManager = New TransactionManager(Me)
+            _transactionManager = New TransactionManager()
             Dim blocks As New BlockTable()
-            _blockTableId = AddObject(blocks, ObjectId.Null)
+            _blockTableId = AddObject(blocks)
             Dim layers As New LayerTable()
-            _layerTableId = AddObject(layers, ObjectId.Null)
+            _layerTableId = AddObject(layers)
             Dim styles As New TextStyleTable()
-            _textStyleTableId = AddObject(styles, ObjectId.Null)
+            _textStyleTableId = AddObject(styles)
             If buildDefaultDrawing Then
                 layers.AddRecord(New LayerTableRecord() With {.Name = "0"})
                 styles.AddRecord(New TextStyleTableRecord() With {.Name = "Standard", .FileName = "txt"})
@@ -225,16 +214,16 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Dim recordId As ObjectId = blocks.AddRecord(record)
             Dim lay As New Layout(tabOrder = 0) With {.LayoutName = layoutName, .TabOrder = tabOrder}
             lay.SetBlockTableRecordId(recordId)
-            record.SetLayoutId(AddObject(lay, recordId))
+            record.SetLayoutId(AddObject(lay))
             Return recordId
         End Function
 
-        Friend Function AddObject(ByVal obj As DBObject, ByVal owner As ObjectId) As ObjectId
+        Friend Function AddObject(ByVal obj As DBObject) As ObjectId
             If obj.Database IsNot Nothing Then Throw New AcRx.Exception(AcRx.ErrorStatus.NotApplicable, "object is already in a database")
             Dim id As New ObjectId(Me, _nextHandle)
             _nextHandle += 1
             _objects.Add(id.Handle, obj)
-            obj.Attach(Me, id, owner)
+            obj.Attach(Me, id)
             Dim top As Transaction = _transactionManager.TopTransaction
             If top IsNot Nothing Then top.TrackCreated(obj)
             Return id
@@ -341,18 +330,10 @@ Namespace Autodesk.AutoCAD.DatabaseServices
     End Class
 
     Public NotInheritable Class TransactionManager
-        Private ReadOnly _database As Database
         Private ReadOnly _active As New List(Of Transaction)
 
-        Friend Sub New(ByVal database As Database)
-            _database = database
+        Friend Sub New()
         End Sub
-
-        Friend ReadOnly Property Database As Database
-            Get
-                Return _database
-            End Get
-        End Property
 
         ''' <summary>Starts a transaction; one started while another runs is nested inside it.</summary>
         Public Function StartTransaction() As Transaction
@@ -364,12 +345,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Public ReadOnly Property TopTransaction As Transaction
             Get
                 Return If(_active.Count = 0, Nothing, _active(_active.Count - 1))
-            End Get
-        End Property
-
-        Public ReadOnly Property NumberOfActiveTransactions As Integer
-            Get
-                Return _active.Count
             End Get
         End Property
 
@@ -546,10 +521,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             _max = max
         End Sub
 
-        Public Sub New(ByVal minX As Double, ByVal minY As Double, ByVal maxX As Double, ByVal maxY As Double)
-            Me.New(New Point2d(minX, minY), New Point2d(maxX, maxY))
-        End Sub
-
         Public ReadOnly Property MinPoint As Point2d
             Get
                 Return _min
@@ -573,18 +544,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Return _items.Count - 1
         End Function
 
-        Public ReadOnly Property Count As Integer
-            Get
-                Return _items.Count
-            End Get
-        End Property
-
-        Default Public ReadOnly Property Item(ByVal index As Integer) As DBObject
-            Get
-                Return _items(index)
-            End Get
-        End Property
-
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
             Return _items.GetEnumerator()
         End Function
@@ -604,10 +563,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             If Not _entries.TryGetValue(entryName, id) Then Throw New AcRx.Exception(AcRx.ErrorStatus.KeyNotFound, entryName)
             Return id
         End Function
-
-        Public Function Contains(ByVal entryName As String) As Boolean
-            Return _entries.ContainsKey(entryName)
-        End Function
     End Class
 
     Public MustInherit Class SymbolTableRecord
@@ -625,8 +580,8 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Property
     End Class
 
-    ''' <summary>Walks a symbol table's record ids (erased ones skipped).</summary>
-    Public NotInheritable Class SymbolTableEnumerator
+    ''' <summary>Walks a list of ids, a symbol table's records or a block's entities (erased ones skipped).</summary>
+    Public Class SymbolTableEnumerator
         Implements IEnumerator(Of ObjectId)
 
         Private ReadOnly _ids As List(Of ObjectId)
@@ -680,10 +635,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Return Not Find(key).IsNull
         End Function
 
-        Public Function Has(ByVal key As ObjectId) As Boolean
-            Return _ids.Contains(key) AndAlso Not key.IsErased
-        End Function
-
         Default Public ReadOnly Property Item(ByVal key As String) As ObjectId
             Get
                 Dim id As ObjectId = Find(key)
@@ -699,7 +650,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Function
 
         Friend Function AddRecord(ByVal value As SymbolTableRecord) As ObjectId
-            Dim id As ObjectId = Database.AddObject(value, Me.Id)
+            Dim id As ObjectId = Database.AddObject(value)
             _ids.Add(id)
             Return id
         End Function
@@ -805,39 +756,12 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Property
     End Class
 
-    ''' <summary>Walks the entity ids of a block (erased ones skipped).</summary>
+    ''' <summary>The walk over a block's entity ids.</summary>
     Public NotInheritable Class BlockTableRecordEnumerator
-        Implements IEnumerator(Of ObjectId)
-
-        Private ReadOnly _ids As List(Of ObjectId)
-        Private _index As Integer = -1
+        Inherits SymbolTableEnumerator
 
         Friend Sub New(ByVal ids As IEnumerable(Of ObjectId))
-            _ids = ids.Where(Function(id) Not id.IsErased).ToList()
-        End Sub
-
-        Public ReadOnly Property Current As ObjectId Implements IEnumerator(Of ObjectId).Current
-            Get
-                Return _ids(_index)
-            End Get
-        End Property
-
-        Private ReadOnly Property CurrentObject As Object Implements IEnumerator.Current
-            Get
-                Return Current
-            End Get
-        End Property
-
-        Public Function MoveNext() As Boolean Implements IEnumerator.MoveNext
-            _index += 1
-            Return _index < _ids.Count
-        End Function
-
-        Public Sub Reset() Implements IEnumerator.Reset
-            _index = -1
-        End Sub
-
-        Public Sub Dispose() Implements IDisposable.Dispose
+            MyBase.New(ids)
         End Sub
     End Class
 
@@ -877,7 +801,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
         Public Function AppendEntity(ByVal entity As Entity) As ObjectId
             If Database Is Nothing Then Throw New AcRx.Exception(AcRx.ErrorStatus.NotApplicable, "block is not in a database")
-            Dim id As ObjectId = Database.AddObject(entity, Me.Id)
+            Dim id As ObjectId = Database.AddObject(entity)
             _entities.Add(id)
             Return id
         End Function

@@ -10,11 +10,10 @@ Imports Autodesk.AutoCAD.Geometry
 Namespace Autodesk.AutoCAD.EditorInput
 
     Public Enum PromptStatus
-        None = 5000
-        OK = 5100
-        [Error] = -5001
-        Cancel = -5002
-        Keyword = -5005
+        None = 0
+        OK = 1
+        [Error] = 2
+        Cancel = 3
     End Enum
 
     Public MustInherit Class PromptOptions
@@ -57,18 +56,9 @@ Namespace Autodesk.AutoCAD.EditorInput
     Public NotInheritable Class PromptCornerOptions
         Inherits PromptOptions
 
-        Private ReadOnly _basePoint As Point3d
-
         Public Sub New(ByVal message As String, ByVal basePoint As Point3d)
             MyBase.New(message)
-            _basePoint = basePoint
         End Sub
-
-        Public ReadOnly Property BasePoint As Point3d
-            Get
-                Return _basePoint
-            End Get
-        End Property
     End Class
 
     Public Class PromptResult
@@ -177,12 +167,6 @@ Namespace Autodesk.AutoCAD.EditorInput
             _document = document
         End Sub
 
-        Public ReadOnly Property Document As Document
-            Get
-                Return _document
-            End Get
-        End Property
-
         Public Sub WriteMessage(ByVal message As String, ByVal ParamArray parameter As Object())
             If parameter IsNot Nothing AndAlso parameter.Length > 0 Then message = String.Format(message, parameter)
             HostEnvironment.Output.Write(message)
@@ -207,12 +191,8 @@ Namespace Autodesk.AutoCAD.EditorInput
                     point = New Point3d(values(0), values(1), If(values.Count = 3, values(2), 0))
                     Return PromptStatus.OK
                 End If
-                HostEnvironment.Output.WriteLine("Point or option keyword required.")
+                HostEnvironment.Output.WriteLine("Type a point as x,y or x,y,z.")
             Loop
-        End Function
-
-        Public Function GetPoint(ByVal message As String) As PromptPointResult
-            Return GetPoint(New PromptPointOptions(message))
         End Function
 
         Public Function GetPoint(ByVal options As PromptPointOptions) As PromptPointResult
@@ -241,7 +221,7 @@ Namespace Autodesk.AutoCAD.EditorInput
                 If status <> PromptStatus.OK Then Return New PromptEntityResult(status, ObjectId.Null, p)
                 Dim hit As ObjectId = FindEntityAt(p)
                 If Not hit.IsNull Then Return New PromptEntityResult(PromptStatus.OK, hit, p)
-                HostEnvironment.Output.WriteLine("Nothing selected.")
+                HostEnvironment.Output.WriteLine("No object at that point.")
             Loop
         End Function
 

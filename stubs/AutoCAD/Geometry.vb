@@ -78,10 +78,6 @@ Namespace Autodesk.AutoCAD.Geometry
         Public Function CrossProduct(ByVal v As Vector3d) As Vector3d
             Return New Vector3d(_y * v.Z - _z * v.Y, _z * v.X - _x * v.Z, _x * v.Y - _y * v.X)
         End Function
-
-        Public Shared Operator -(ByVal v As Vector3d) As Vector3d
-            Return New Vector3d(-v.X, -v.Y, -v.Z)
-        End Operator
     End Structure
 
     Public Structure Point3d
@@ -150,10 +146,6 @@ Namespace Autodesk.AutoCAD.Geometry
 
         Public Shared Operator -(ByVal a As Point3d, ByVal b As Point3d) As Vector3d
             Return New Vector3d(a.X - b.X, a.Y - b.Y, a.Z - b.Z)
-        End Operator
-
-        Public Shared Operator +(ByVal a As Point3d, ByVal v As Vector3d) As Point3d
-            Return New Point3d(a.X + v.X, a.Y + v.Y, a.Z + v.Z)
         End Operator
 
         Public Overrides Function ToString() As String

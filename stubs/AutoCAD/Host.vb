@@ -66,11 +66,18 @@ Module Host
             Select Case name.ToUpperInvariant()
                 Case "QUIT", "EXIT"
                     Exit Do
-                Case "NEW"
-                    Core.Application.DocumentManager.AddNew()
-                Case "OPEN"
-                    If rest.Length = 0 Then rest = HostEnvironment.Prompt("Enter name of drawing to open: ")
-                    If Not String.IsNullOrEmpty(rest) Then Core.Application.DocumentManager.Open(rest.Trim(""""c), False)
+                Case "NEW", "OPEN"
+                    ' An error from the plug-in's document handlers is printed and the prompt goes on.
+                    Try
+                        If name.ToUpperInvariant() = "NEW" Then
+                            Core.Application.DocumentManager.AddNew()
+                        Else
+                            If rest.Length = 0 Then rest = HostEnvironment.Prompt("Drawing file: ")
+                            If Not String.IsNullOrEmpty(rest) Then Core.Application.DocumentManager.Open(rest.Trim(""""c), False)
+                        End If
+                    Catch ex As System.Exception
+                        PrintError(name.ToUpperInvariant(), ex)
+                    End Try
                 Case Else
                     RunCommand(name)
             End Select
@@ -91,7 +98,7 @@ Module Host
     Private Sub RunCommand(ByVal name As String)
         Dim method As MethodInfo = Nothing
         If Not _commands.TryGetValue(name, method) Then
-            HostEnvironment.Output.WriteLine("Unknown command """ & name.ToUpperInvariant() & """.")
+            HostEnvironment.Output.WriteLine("No command " & name.ToUpperInvariant() & " here.")
             Return
         End If
         Try

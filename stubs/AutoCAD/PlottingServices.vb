@@ -23,10 +23,7 @@ Namespace Autodesk.AutoCAD.PlottingServices
     End Class
 
     Public Enum MatchingPolicy
-        MatchDisabled = 0
-        MatchEnabled = 1
-        MatchEnabledCustom = 2
-        MatchEnabledTmpCustom = 3
+        MatchEnabled = 0
     End Enum
 
     ''' <summary>Paper bounds of a medium (only carried as a value by the plug-in).</summary>

@@ -3,9 +3,7 @@ Namespace Autodesk.AutoCAD.Windows
 
     Public Class Window
         Public Enum State
-            Normal = 0
-            Minimized = 1
-            Maximized = 2
+            Maximized = 0
         End Enum
 
         Private _state As State = State.Maximized

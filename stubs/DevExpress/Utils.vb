@@ -9,7 +9,6 @@ Namespace DevExpress.Utils
 
     Public Enum WordWrap
         [Default]
-        Wrap
         NoWrap
     End Enum
 

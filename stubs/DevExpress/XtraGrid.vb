@@ -40,18 +40,39 @@ Namespace DevExpress.XtraGrid.Views.Grid
         Public ReadOnly Property Info As IndicatorObjectInfoArgs
     End Class
 
+    ''' <summary>
+    ''' DataGridView has no filter row, column menus or detail views: these settings are taken and
+    ''' change nothing.
+    ''' </summary>
     Public Class OptionsCustomization
-        Public Property AllowFilter As Boolean = True
-        Public Property AllowSort As Boolean = True
+        Public WriteOnly Property AllowFilter As Boolean
+            Set(value As Boolean)
+            End Set
+        End Property
+
+        Public WriteOnly Property AllowSort As Boolean
+            Set(value As Boolean)
+            End Set
+        End Property
     End Class
 
     Public Class OptionsMenu
-        Public Property EnableColumnMenu As Boolean = True
-        Public Property EnableFooterMenu As Boolean = True
+        Public WriteOnly Property EnableColumnMenu As Boolean
+            Set(value As Boolean)
+            End Set
+        End Property
+
+        Public WriteOnly Property EnableFooterMenu As Boolean
+            Set(value As Boolean)
+            End Set
+        End Property
     End Class
 
     Public Class OptionsDetail
-        Public Property EnableMasterViewMode As Boolean = True
+        Public WriteOnly Property EnableMasterViewMode As Boolean
+            Set(value As Boolean)
+            End Set
+        End Property
     End Class
 
     Public Class OptionsSelection
@@ -61,10 +82,7 @@ Namespace DevExpress.XtraGrid.Views.Grid
             _grid = grid
         End Sub
 
-        Public Property MultiSelect As Boolean
-            Get
-                Return _grid.MultiSelect
-            End Get
+        Public WriteOnly Property MultiSelect As Boolean
             Set(value As Boolean)
                 _grid.MultiSelect = value
             End Set
@@ -173,10 +191,7 @@ Namespace DevExpress.XtraGrid.Views.Grid
             End Set
         End Property
 
-        Public Property FocusedRowHandle As Integer
-            Get
-                Return If(_grid.CurrentCell Is Nothing, GridControl.InvalidRowHandle, _grid.CurrentCell.RowIndex)
-            End Get
+        Public WriteOnly Property FocusedRowHandle As Integer
             Set(value As Integer)
                 If value >= 0 AndAlso value < _grid.RowCount AndAlso _grid.ColumnCount > 0 Then
                     _grid.CurrentCell = _grid.Rows(value).Cells(Math.Max(_grid.FirstDisplayedScrollingColumnIndex, 0))

@@ -7,7 +7,6 @@ Imports DevExpress.XtraWaitForm
 Namespace DevExpress.XtraSplashScreen
 
     Public Enum ParentFormState
-        Unlocked
         Locked
     End Enum
 

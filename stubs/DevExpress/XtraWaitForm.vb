@@ -12,9 +12,6 @@ Namespace DevExpress.XtraWaitForm
     Public Class WaitForm
         Inherits Form
 
-        Private _caption As String
-        Private _description As String
-
         Public Sub New()
             FormBorderStyle = FormBorderStyle.FixedToolWindow
             ShowInTaskbar = False
@@ -22,11 +19,9 @@ Namespace DevExpress.XtraWaitForm
         End Sub
 
         Public Overridable Sub SetCaption(caption As String)
-            _caption = caption
         End Sub
 
         Public Overridable Sub SetDescription(description As String)
-            _description = description
         End Sub
 
         Public Overridable Sub ProcessCommand(cmd As System.Enum, arg As Object)
@@ -55,29 +50,20 @@ Namespace DevExpress.XtraWaitForm
             Controls.Add(stack)
         End Sub
 
-        Public Property BarAnimationElementThickness As Integer
-            Get
-                Return _bar.Height
-            End Get
+        Public WriteOnly Property BarAnimationElementThickness As Integer
             Set(value As Integer)
                 _bar.Height = value
             End Set
         End Property
 
-        Public Property Caption As String
-            Get
-                Return _captionLabel.Text
-            End Get
+        Public WriteOnly Property Caption As String
             Set(value As String)
                 _captionLabel.Text = value
                 ApplyAppearance()
             End Set
         End Property
 
-        Public Property Description As String
-            Get
-                Return _descriptionLabel.Text
-            End Get
+        Public WriteOnly Property Description As String
             Set(value As String)
                 _descriptionLabel.Text = value
                 ApplyAppearance()

@@ -13,25 +13,13 @@ Namespace Panuon.UI.Silver
         ''' </summary>
         Public Shared ReadOnly IsWaitingProperty As DependencyProperty = DependencyProperty.RegisterAttached("IsWaiting", GetType(Boolean), GetType(ButtonHelper), New PropertyMetadata(False, AddressOf OnIsWaitingChanged))
 
-        Public Shared Function GetIcon(element As DependencyObject) As Object
-            Return element.GetValue(IconProperty)
-        End Function
-
         Public Shared Sub SetIcon(element As DependencyObject, value As Object)
             element.SetValue(IconProperty, value)
         End Sub
 
-        Public Shared Function GetCornerRadius(element As DependencyObject) As CornerRadius
-            Return CType(element.GetValue(CornerRadiusProperty), CornerRadius)
-        End Function
-
         Public Shared Sub SetCornerRadius(element As DependencyObject, value As CornerRadius)
             element.SetValue(CornerRadiusProperty, value)
         End Sub
-
-        Public Shared Function GetIsWaiting(element As DependencyObject) As Boolean
-            Return CBool(element.GetValue(IsWaitingProperty))
-        End Function
 
         Public Shared Sub SetIsWaiting(element As DependencyObject, value As Boolean)
             element.SetValue(IsWaitingProperty, value)
@@ -54,17 +42,9 @@ Namespace Panuon.UI.Silver
         Public Shared ReadOnly WatermarkProperty As DependencyProperty = DependencyProperty.RegisterAttached("Watermark", GetType(String), GetType(ComboBoxHelper), New PropertyMetadata(Nothing))
         Public Shared ReadOnly SearchTextChangedEvent As RoutedEvent = EventManager.RegisterRoutedEvent("SearchTextChanged", RoutingStrategy.Bubble, GetType(SearchTextChangedEventHandler), GetType(ComboBoxHelper))
 
-        Public Shared Function GetIsSearchTextBoxVisible(element As DependencyObject) As Boolean
-            Return CBool(element.GetValue(IsSearchTextBoxVisibleProperty))
-        End Function
-
         Public Shared Sub SetIsSearchTextBoxVisible(element As DependencyObject, value As Boolean)
             element.SetValue(IsSearchTextBoxVisibleProperty, value)
         End Sub
-
-        Public Shared Function GetWatermark(element As DependencyObject) As String
-            Return CStr(element.GetValue(WatermarkProperty))
-        End Function
 
         Public Shared Sub SetWatermark(element As DependencyObject, value As String)
             element.SetValue(WatermarkProperty, value)
@@ -72,10 +52,6 @@ Namespace Panuon.UI.Silver
 
         Public Shared Sub AddSearchTextChangedHandler(element As DependencyObject, handler As SearchTextChangedEventHandler)
             TryCast(element, UIElement)?.AddHandler(SearchTextChangedEvent, handler)
-        End Sub
-
-        Public Shared Sub RemoveSearchTextChangedHandler(element As DependencyObject, handler As SearchTextChangedEventHandler)
-            TryCast(element, UIElement)?.RemoveHandler(SearchTextChangedEvent, handler)
         End Sub
 
         Private Shared Sub OnIsSearchTextBoxVisibleChanged(d As DependencyObject, e As DependencyPropertyChangedEventArgs)
@@ -100,10 +76,6 @@ Namespace Panuon.UI.Silver
 
     Public NotInheritable Class IconHelper
         Public Shared ReadOnly ForegroundProperty As DependencyProperty = DependencyProperty.RegisterAttached("Foreground", GetType(Brush), GetType(IconHelper), New PropertyMetadata(Nothing))
-
-        Public Shared Function GetForeground(element As DependencyObject) As Brush
-            Return CType(element.GetValue(ForegroundProperty), Brush)
-        End Function
 
         Public Shared Sub SetForeground(element As DependencyObject, value As Brush)
             element.SetValue(ForegroundProperty, value)

@@ -32,10 +32,6 @@ Namespace Panuon.UI.Silver
         Public Shared ReadOnly HeightProperty As DependencyProperty = DependencyProperty.RegisterAttached("Height", GetType(Double), GetType(WindowXCaption), New PropertyMetadata(30.0))
         Public Shared ReadOnly HeaderProperty As DependencyProperty = DependencyProperty.RegisterAttached("Header", GetType(Object), GetType(WindowXCaption), New PropertyMetadata(Nothing))
 
-        Public Shared Function GetHeight(element As DependencyObject) As Double
-            Return CDbl(element.GetValue(HeightProperty))
-        End Function
-
         Public Shared Sub SetHeight(element As DependencyObject, value As Double)
             element.SetValue(HeightProperty, value)
         End Sub
@@ -43,9 +39,5 @@ Namespace Panuon.UI.Silver
         Public Shared Function GetHeader(element As DependencyObject) As Object
             Return element.GetValue(HeaderProperty)
         End Function
-
-        Public Shared Sub SetHeader(element As DependencyObject, value As Object)
-            element.SetValue(HeaderProperty, value)
-        End Sub
     End Class
 End Namespace
