@@ -145,9 +145,9 @@ Friend NotInheritable Class ColorConverter
         Dim b As Double = intBlue / 255.0
         ' Each channel is linearised piecewise: small values are divided by 12.92, the rest go
         ' through a power curve.
-        Dim EnhancedRed As Double = If(r > 0.04045, Math.Pow((r + 0.055) / 1.055, 2.2), r / 12.92)
-        Dim EnhancedGreen As Double = If(g > 0.04045, Math.Pow((g + 0.055) / 1.055, 2.2), g / 12.92)
-        Dim EnhancedBlue As Double = If(b > 0.04045, Math.Pow((b + 0.055) / 1.055, 2.2), b / 12.92)
+        Dim EnhancedRed As Double = If(r > 0.04045, Math.Pow((r + 0.055) / 1.055, 2.4), r / 12.92)
+        Dim EnhancedGreen As Double = If(g > 0.04045, Math.Pow((g + 0.055) / 1.055, 2.4), g / 12.92)
+        Dim EnhancedBlue As Double = If(b > 0.04045, Math.Pow((b + 0.055) / 1.055, 2.4), b / 12.92)
 
         ' The rows give X, Y, Z. White yields Y = 0.2126+0.7152+0.0722 = 1.0.
         Dim x As Double = (EnhancedRed * 0.4124) + (EnhancedGreen * 0.3576) + (EnhancedBlue * 0.1805)
@@ -362,7 +362,7 @@ Friend NotInheritable Class ColorConverter
         Dim tmpRgb(2) As Double
         ' This inverts ToXyz's matrix, giving linear RGB.
         tmpRgb(0) = x * 3.241 - y * 1.5374 - z * 0.4986
-        tmpRgb(1) = -x * 0.9692 + y * 1.876 - z * 0.0416
+        tmpRgb(1) = -x * 0.9692 + y * 1.876 + z * 0.0416
         tmpRgb(2) = x * 0.0556 - y * 0.204 + z * 1.057
 
         For i As Integer = 0 To 2

@@ -65,6 +65,8 @@ Public Class GeometryTests
                 Assert.Equal(3, upright.Value.GetX(), 9)
                 Assert.False(New LineW2d(0, 0, 4, 0).GetIntersectionPoint(New LineW2d(0, 1, 4, 1)).HasValue)
                 Assert.False(New LineW2d(0, 0, 1, 1).GetIntersectionPoint(New LineW2d(3, 0, 5, -2)).HasValue)
+                Dim square = New LineW2d(0, 0, 2, 2).GetOverlap(New LineW2d(0, 2, 2, 0))
+                Assert.True(square = New LineW2d(1, 1, 1, 1))
 
                 Dim shared_ = New LineW2d(0, 0, 4, 0).GetOverlap(New LineW2d(2, 0, 6, 0))
                 Assert.True(shared_ = New LineW2d(2, 0, 4, 0))
@@ -106,6 +108,32 @@ Public Class GeometryTests
                 Assert.Equal(23, flat.GetMaxPoint().GetY(), 9)
                 Dim copy = RectangleW2d.Deserialize(turned.Serialize())
                 Assert.True(copy = turned)
+
+                CType(flat, ICopyable(Of RectangleW2d)).Value = New RectangleW2d(0, 0, 0, 8, 5)
+                Assert.Equal(8, flat.Width, 9)
+                Assert.Equal(8, flat.GetMaxPoint().GetX(), 9)
             End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub FrameCopyTakesItsOwnPaperTagAndTheUcsMatrixKeepsDepth()
+        Dim frame As New RuntimeFrameW2d(New RectangleW2d(0, 0, 0, 420, 297))
+        Dim copy = frame.CloneTransformed(Transform2D.Identity)
+        copy.AddStyleVariants(1, Nothing)
+        Assert.Equal("A3", copy.GetFrameTags().Single().GetTagName())
+        Assert.Empty(frame.GetFrameTags())
+
+        Dim p = New Autodesk.AutoCAD.Geometry.Point3d(1, 2, 3).TransformBy(MatrixFactory.ToMatrix3d(Transform2D.Identity))
+        Assert.Equal({1.0, 2.0, 3.0}, {p.X, p.Y, p.Z})
+    End Sub
+
+    <Fact>
+    Public Sub ColoursComeBackFromXyz()
+        For Each level In {64, 255}
+            Dim back = ColorConverter.XyzToRgb(ColorConverter.ToXyz(level, level, level))
+            For Each channel In {back.GetRed(), back.GetGreen(), back.GetBlue()}
+                Assert.InRange(channel, level - 1, level)
+            Next
+        Next
     End Sub
 End Class

@@ -97,7 +97,7 @@ Public Structure PointW2d
 
 
     Public Function ToFormattedString(ByVal iPrecision As Integer) As String
-        If iPrecision = 0 Then Return String.Format("({0}, {1})", Format(GetX(), "#"), Format(GetY(), "#"))
+        If iPrecision = 0 Then Return String.Format("({0}, {1})", Format(GetX(), "0"), Format(GetY(), "0"))
         ' Only 0 to 15 decimals are accepted; anything else throws. Digits are optional, so 1.20
         ' at precision 3 prints as 1.2.
         If iPrecision >= 1 AndAlso iPrecision <= 15 Then

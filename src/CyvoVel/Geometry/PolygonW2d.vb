@@ -235,6 +235,7 @@ Public NotInheritable Class PolygonW2d
     End Function
     Public Function Clone() As PolygonW2d
         Dim m As New PolygonW2d(_Vertexes)
+        m.LayerVisible = LayerVisible
         Return m
     End Function
     ''' <summary>

@@ -82,6 +82,7 @@ Public NotInheritable Class RectangleW2d
         Set(value As RectangleW2d)
             Me._StartPoint = value.GetStartPoint
             Me._EndPoint = value.GetEndPoint
+            NotifyChanged()
             ApplyAngle()
         End Set
     End Property

@@ -508,9 +508,8 @@ Namespace CyvoVel.Geometry
         End Sub
 
         ''' <summary>
-        ''' The copy gets its own transformed rectangles, texts and attributes, and its own label
-        ''' lists. It shares the same frame tag list object with this frame, so AddStyleVariants on
-        ''' the copy also changes this frame's tags.
+        ''' The copy gets its own transformed rectangles, texts and attributes, and its own tag and
+        ''' label lists, so AddStyleVariants on the copy leaves this frame's tags alone.
         ''' </summary>
         Public Function CloneTransformed(tr As Transform2D) As RuntimeFrameW2d
             Dim rect5a = Me.GetBaseRectangle().TranslateCopy(tr)
@@ -535,7 +534,7 @@ Namespace CyvoVel.Geometry
                 Dim ext5a = Me.GetClipRectangle().TranslateCopy(tr)
                 Dim Rfw = New RuntimeFrameW2d(rect5a, ext5a)
                 Rfw.SetLayerVisibility(Me.GetLayerVisibility())
-                Rfw.SetFrameTags(Me.GetFrameTags())
+                Rfw.SetFrameTags(Me.GetFrameTags().ToList)
                 Rfw.SetFallbackPaper(Me.GetFallbackPaper())
                 Rfw.SetTexts(temptextnote)
                 Rfw.SetAttributes(tempattnote)
@@ -550,7 +549,7 @@ Namespace CyvoVel.Geometry
             Else
                 Dim Rfw = New RuntimeFrameW2d(rect5a)
                 Rfw.SetLayerVisibility(Me.GetLayerVisibility())
-                Rfw.SetFrameTags(Me.GetFrameTags())
+                Rfw.SetFrameTags(Me.GetFrameTags().ToList)
                 Rfw.SetFallbackPaper(Me.GetFallbackPaper())
                 Rfw.SetTexts(temptextnote)
                 Rfw.SetAttributes(tempattnote)

@@ -152,35 +152,36 @@ Public NotInheritable Class LineW2d
     Private m_bAngleDirty As Boolean = True
 
     ''' <summary>
-    ''' Only direction angles are compared, so the segments' positions play no part.
+    ''' Only direction angles are compared, so the segments' positions play no part. Directions
+    ''' differ by a multiple of π exactly when, turned a further π/2, they are perpendicular.
     ''' </summary>
     Public Function IsParallelTo(ByVal line As LineW2d) As Boolean
 
-        Return Tolerance.IsDiagonalAligned(line.GetAngle() - GetAngle())
+        Return Tolerance.IsDiagonalAligned(line.GetAngle() - GetAngle() + Math.PI / 2)
     End Function
 
     Public Function IsParallelToAngle(otherAngle As Double) As Boolean
 
-        Return Tolerance.IsDiagonalAligned(otherAngle - GetAngle())
+        Return Tolerance.IsDiagonalAligned(otherAngle - GetAngle() + Math.PI / 2)
     End Function
 
     Public Function IsParallelToVector(ByVal v As Point3d2) As Boolean
-        Return Tolerance.IsDiagonalAligned(v.GetAngle() - GetAngle())
+        Return Tolerance.IsDiagonalAligned(v.GetAngle() - GetAngle() + Math.PI / 2)
     End Function
 
     '是否是垂直的
     Public Function IsPerpendicularTo(ByVal line As LineW2d) As Boolean
 
-        Return Tolerance.IsQuadrantAligned(line.GetAngle() - GetAngle())
+        Return Tolerance.IsDiagonalAligned(line.GetAngle() - GetAngle())
     End Function
 
     '是否是垂直的
     Public Function IsPerpendicularToVector(ByVal v As Point3d2) As Boolean
-        Return Tolerance.IsQuadrantAligned(v.GetAngle() - GetAngle())
+        Return Tolerance.IsDiagonalAligned(v.GetAngle() - GetAngle())
     End Function
 
     Public Function IsPerpendicularToAngle(otherAngle As Double) As Boolean
-        Return Tolerance.IsQuadrantAligned(otherAngle - GetAngle())
+        Return Tolerance.IsDiagonalAligned(otherAngle - GetAngle())
     End Function
 
     Public Function GetIntersectionPoint(ByVal line As LineW2d) As PointW2d?
@@ -222,7 +223,7 @@ Public NotInheritable Class LineW2d
 
         End If
 
-        If Me.IsPerpendicularTo(line) Then
+        If Me.IsParallelTo(line) Then
             Return Nothing
         End If
 
@@ -250,7 +251,7 @@ Public NotInheritable Class LineW2d
     ''' shared piece.
     ''' </summary>
     Public Function GetOverlap(ByVal line As LineW2d) As LineW2d
-        If (Me.IsPerpendicularTo(line)) Then
+        If (Me.IsParallelTo(line)) Then
             '还有可能部分重合，判断是否有交集,或者点相交
             If Math.Abs(Me.GetCurve().GetConstant() - line.GetCurve().GetConstant()) <= Tolerance.FineTolerance Then
                 If (line = Me) Then
