@@ -149,6 +149,7 @@ Partial Public NotInheritable Class BlockConverter
                         ElseIf piece.GetType() Is GetType(AcDb.DBText) Then
                             words &= CType(piece, AcDb.DBText).TextString
                         End If
+                        CType(piece, IDisposable).Dispose()
                     Next
                     shows = revisionLength > 8
                 End If

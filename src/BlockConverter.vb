@@ -806,6 +806,7 @@ Partial Public NotInheritable Class BlockConverter
                                                 ElseIf piece.GetType() Is GetType(AcDb.DBText) Then
                                                     combined &= CType(piece, AcDb.DBText).TextString
                                                 End If
+                                                CType(piece, IDisposable).Dispose()
                                             Next
                                             Dim text As New BTextW2d(combined, textRect)
                                             If converter.GetRevisionLength() > 8 Then
@@ -1373,6 +1374,7 @@ NextModelEntity:
                                             ElseIf piece.GetType() Is GetType(AcDb.DBText) Then
                                                 combined &= CType(piece, AcDb.DBText).TextString
                                             End If
+                                            CType(piece, IDisposable).Dispose()
                                         Next
                                         Dim text As New BTextW2d(combined, textRect)
                                         If converter.GetRevisionLength() > 8 Then

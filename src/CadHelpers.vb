@@ -167,19 +167,21 @@ Friend NotInheritable Class CadHelpers
 
 
             ' When switchToIt is set, the main plug-in window is hidden and the dispatcher is
-            ' flushed before Open. The window is shown again afterwards.
+            ' flushed before Open. The window is shown again afterwards, also when Open fails.
             Core.Application.MainWindow.WindowState = Autodesk.AutoCAD.Windows.Window.State.Maximized
             If switchToIt Then
                 WindowManager.HideWindow(Of CALVOVEL.CAD.Windows.WindowMain)()
                 WindowManager.FlushDispatcher()
             End If
-            ' The second argument opens the drawing writable rather than read-only.
-            dm.Open(fileName, False)
-
-            If switchToIt Then
-                WindowManager.ShowWindow(Of CALVOVEL.CAD.Windows.WindowMain)()
-                WindowManager.FlushDispatcher()
-            End If
+            Try
+                ' The second argument opens the drawing writable rather than read-only.
+                dm.Open(fileName, False)
+            Finally
+                If switchToIt Then
+                    WindowManager.ShowWindow(Of CALVOVEL.CAD.Windows.WindowMain)()
+                    WindowManager.FlushDispatcher()
+                End If
+            End Try
             Return True
         Catch ex As Exception
             ' Any failure is logged and reported as False, which callers cannot tell apart from

@@ -1,7 +1,7 @@
 Friend NotInheritable Class DisplayLabel
     Private _flags As FontSettings2.DisplayParts
     Private _document As FontSettings2
-    Private _title As String
+    Private _title As String = String.Empty
 
     Public Sub New()
         SetDocument(New FontSettings2())

@@ -61,9 +61,10 @@ Friend NotInheritable Class DrawingNumberComparer(Of T As ITitleBlock)
     End Function
 
     Private Function GetNumbers(str As String) As List(Of BigInteger)
-        Dim chineseR As New Regex("[\u4E00-\u9FA5]")
+        Dim chineseR As New Regex("[零一二三四五六七八九十百千万亿]")
 
-        ' Each matched character is replaced by the value ParseChineseNumber gives for it alone.
+        ' Each Chinese numeral character is replaced by the value ParseChineseNumber gives for it
+        ' alone; other characters stay text.
         For Each c In chineseR.Matches(str)
             Dim key = CType(c, Match).Groups(0).Value
             Dim value = ParseChineseNumber(key)
@@ -88,8 +89,8 @@ Friend NotInheritable Class DrawingNumberComparer(Of T As ITitleBlock)
         Dim ints As New List(Of BigInteger)()
         For Each m As Match In ms
             ' BigInteger keeps long digit runs from overflowing; leading zeros drop, so "007"
-            ' parses as 7.
-            ints.Add(BigInteger.Parse(m.Groups(0).Value))
+            ' parses as 7. Each digit is read by its value, so full-width digits count too.
+            ints.Add(BigInteger.Parse(String.Concat(m.Groups(0).Value.Select(Function(ch) CInt(Char.GetNumericValue(ch))))))
         Next
         Return ints
     End Function

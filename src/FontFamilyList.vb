@@ -48,6 +48,7 @@ Friend NotInheritable Class FontFamilyList
             Next
 
         End With
+        installedFonts.Dispose()
     End Sub
 
     Friend Shared Function GetLocaleIdFromName(ByVal pCulture As String) As Integer

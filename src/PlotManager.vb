@@ -588,7 +588,7 @@ Friend NotInheritable Class PlotManager
                     End Using
                     markerIds = New List(Of ObjectId) From {outlineId, diagonalId1, diagonalId2}
                 Catch
-                    markerIds = Nothing
+                    markerIds = New List(Of ObjectId)()
                 End Try
                 Owner._markerIds.AddRange(markerIds)
                 CadHelpers.UpdateScreen()
@@ -935,6 +935,7 @@ Friend NotInheritable Class PlotManager
                         Catch ex As Exception
                             PlotPresentation.AppState.GetPlotConfig().Error(StringTable.GetString(1600724134), ex, 0)
                             [Error] = New FileMissingException(StringTable.GetString(1600724153))
+                            Return
                         End Try
                         Dim runtimeInfo As New FrameAnalyzeRuntimeInfo() With {.LayoutName = space.GetLayoutName(), .ShapeCollector = converter}
                         Dwg.FrameAnalyzeRuntimeInfos.Add(runtimeInfo)

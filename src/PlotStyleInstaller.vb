@@ -63,7 +63,7 @@ Friend NotInheritable Class PlotStyleInstaller
                 ' configured list wins.
                 Dim firstPath As String = plotStyles.FirstOrDefault(Function(pDirectory As String) Not String.IsNullOrEmpty(pDirectory) AndAlso pDirectory.ToLower().Contains(StringTable.ati(1600722258)))
                 If ValueChecks.IsNotEmpty(firstPath) Then
-                    Dim ind = firstPath.IndexOf(StringTable.ati(1600722258))
+                    Dim ind = firstPath.ToLower().IndexOf(StringTable.ati(1600722258))
                     ' The cut keeps the text up to 4 characters past where the marker starts; a
                     ' marker at index 20 keeps the first 24 characters.
                     styleRoot = firstPath.Substring(0, ind + 4)
@@ -105,7 +105,7 @@ Friend NotInheritable Class PlotStyleInstaller
             Dim firstPath As String = plotStyles.FirstOrDefault(Function(pDirectory As String) Not String.IsNullOrEmpty(pDirectory) AndAlso pDirectory.ToLower().Contains(StringTable.ati(1600722258)))
             Dim styleRoot As String
             If ValueChecks.IsNotEmpty(firstPath) Then
-                Dim ind = firstPath.IndexOf(StringTable.ati(1600722258))
+                Dim ind = firstPath.ToLower().IndexOf(StringTable.ati(1600722258))
                 styleRoot = firstPath.Substring(0, ind + 4)
             Else
                 PlotPresentation.AppState.GetPlotConfig().Info(StringTable.ati(1600721468) & plotStyles.Count & StringTable.ati(1600721647) & ArrayHelper.bvt(plotStyles), 0)
@@ -126,7 +126,7 @@ Friend NotInheritable Class PlotStyleInstaller
             Dim firstPath As String = plotStyles.FirstOrDefault(Function(pDirectory As String) Not String.IsNullOrEmpty(pDirectory) AndAlso pDirectory.ToLower().Contains(StringTable.ati(1600722258)))
             Dim styleRoot As String
             If ValueChecks.IsNotEmpty(firstPath) Then
-                Dim ind = firstPath.IndexOf(StringTable.ati(1600722258))
+                Dim ind = firstPath.ToLower().IndexOf(StringTable.ati(1600722258))
                 styleRoot = firstPath.Substring(0, ind + 4)
             Else
                 PlotPresentation.AppState.GetPlotConfig().Info(StringTable.ati(1600721468) & plotStyles.Count & StringTable.ati(1600721647) & ArrayHelper.bvt(plotStyles), 0)

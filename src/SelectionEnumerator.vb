@@ -38,7 +38,7 @@ Public NotInheritable Class SelectionEnumerator
     End Function
 
     Public Function IsSelectionEmpty() As Boolean
-        Return _selection Is Nothing
+        Return _selection Is Nothing OrElse _selection.Value Is Nothing
     End Function
 
     Public ReadOnly Property Current As Entity Implements IEnumerator(Of Entity).Current

@@ -30,6 +30,7 @@ Friend NotInheritable Class TemplateCollection
   End Sub
 
   Private Sub AddTemplatesFrom(ByVal a As String)
+    If Not IO.Directory.Exists(a) Then Return
     Dim mdtFiles As String() = IO.Directory.GetFiles(a, StringTable.ati(1600719940), IO.SearchOption.TopDirectoryOnly)
     For Each str As String In mdtFiles
       Dim fileNameNoExt As String = IO.Path.GetFileNameWithoutExtension(str).ToUpper()

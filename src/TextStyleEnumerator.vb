@@ -70,7 +70,8 @@ Friend NotInheritable Class TextStyleEnumerator
 
     Private disposed As Boolean
     Protected Sub Dispose3(ByVal disposing As Boolean)
-        ' Only sets a flag. Opened records stay with the transaction that opened them.
+        ' Releases the table's enumerator. Opened records stay with the transaction that opened them.
+        symbolEnumerator.Dispose()
         disposed = True
     End Sub
 

@@ -23,6 +23,7 @@ Friend NotInheritable Class TextStyleFontUpdater
         Dim changed As Boolean = False
 
         For Each record As TextStyleTableRecord In textStyles
+            If record Is Nothing Then Continue For
             ' An empty TypeFace means the style uses font files rather than a Windows font, so the
             ' file names are checked.
             If record.Font.TypeFace = String.Empty Then

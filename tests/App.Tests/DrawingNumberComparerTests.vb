@@ -16,4 +16,13 @@ Public Class DrawingNumberComparerTests
         sheets.Sort(New DrawingNumberComparer(Of Sheet)(DwgInfoType.DrawTitle))
         Assert.Equal({"T1", "T2", "T3", "T4", "T5"}, sheets.Select(Function(s) s.DrawTitle).ToArray())
     End Sub
+
+    <Theory>
+    <InlineData("Ａ-９", "Ａ-１０")>
+    <InlineData("图9", "图纸10")>
+    Public Sub ReadsFullWidthDigitsAndLeavesOtherChineseCharactersText(first As String, second As String)
+        Dim comparer As New DrawingNumberComparer(Of Sheet)(DwgInfoType.DrawNo)
+        Assert.True(comparer.Compare(New Sheet With {.DrawNo = first}, New Sheet With {.DrawNo = second}) < 0)
+        Assert.True(comparer.Compare(New Sheet With {.DrawNo = second}, New Sheet With {.DrawNo = first}) > 0)
+    End Sub
 End Class

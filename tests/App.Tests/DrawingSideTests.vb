@@ -69,6 +69,13 @@ Public Class DrawingSideTests
         Assert.Equal(header, New ConfigStore(copy).Header.GetText())
     End Sub
 
+    <Fact>
+    Public Sub SelectionIsEmptyWhenNothingIsPreselected()
+        Using access As New DocumentAccess(Core.Application.DocumentManager.Open("no-selection.dwg", False))
+            Assert.True(access.CreateLayerTable().IsSelectionEmpty())
+        End Using
+    End Sub
+
     Private Shared Sub Typed(answers As String)
         HostEnvironment.Input = New StringReader(answers)
         HostEnvironment.Output = TextWriter.Null

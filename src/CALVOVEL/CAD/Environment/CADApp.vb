@@ -17,7 +17,7 @@ Namespace CALVOVEL.CAD.Environment
             AddHandler Core.Application.DocumentManager.DocumentCreated,
                 Sub(sender, eventargs)
                     If PlotPresentation.AppState.Analyzer.FontSet.Enable Then
-                        CadHelpers.ShowMessage("主动关闭分层打印")
+                        eventargs.Document.Editor.WriteMessage("主动关闭分层打印" & StringTable.GetString(1600720051))
                         Dim styleApplied As Boolean
                         If Not PlotPresentation.AppState.Analyzer.FontSet.Enable Then
                             styleApplied = False
@@ -36,7 +36,7 @@ Namespace CALVOVEL.CAD.Environment
                                     ' Regen only when the style was applied, so a failed apply
                                     ' leaves the display as it was.
                                     If result Then
-                                        CadHelpers.RegenDrawing()
+                                        eventargs.Document.Editor.Regen()
                                     End If
                                     styleApplied = result
                                 Finally
@@ -49,7 +49,7 @@ Namespace CALVOVEL.CAD.Environment
                             End Using
                         End If
                         ' Reports "否" when any of the three font names is empty.
-                        CadHelpers.ShowMessage("分层打印是否开启：" & If(styleApplied, "是", "否"))
+                        eventargs.Document.Editor.WriteMessage("分层打印是否开启：" & If(styleApplied, "是", "否") & StringTable.GetString(1600720051))
                     End If
                 End Sub
 
