@@ -176,8 +176,9 @@ Friend Module GridViewExtensions
             Dim rowHandle As Integer = View.CalcHitInfo(New Point(p.X, p.Y)).RowHandle
             Dim selectedRows As Integer() = View.GetSelectedRows()
 
-            ' Drops outside any row or onto one of the dragged rows do nothing.
-            If rowHandle < 0 OrElse selectedRows.Contains(rowHandle) Then
+            ' Drops outside any row, onto one of the dragged rows or of other data such as file
+            ' lists do nothing.
+            If rowHandle < 0 OrElse selectedRows.Contains(rowHandle) OrElse Not e.Data.GetDataPresent(GetType(T)) Then
                 Return
             End If
 
@@ -325,6 +326,8 @@ Friend Module GridViewExtensions
                                 g.DrawLine(redPen, New Point(indicatorOffset, CurrentBounds.Location.Y + CurrentBounds.Height), New Point(Grid.Width - indicatorOffset, CurrentBounds.Location.Y + CurrentBounds.Height))
                                 DropBelow = False
                             End If
+                            redPen.Dispose()
+                            g.Dispose()
 
                             Grid.Refresh()
                             PreviousHit = View.CalcHitInfo(p)
@@ -355,6 +358,8 @@ Friend Module GridViewExtensions
                         Grid.Refresh()
                     End If
                 End If
+                redPeng.Dispose()
+                gDefault.Dispose()
             Else
                 Grid.Refresh()
             End If
@@ -415,6 +420,7 @@ Friend Module GridViewExtensions
         If rowCount > 1 Then
             ' Several rows get double height plus 4 pixels to hold the count label below the row
             ' image.
+            bmp.Dispose()
             bmp = New Bitmap(image.Width, image.Height * 2 + 4)
         End If
         Using g As Graphics = Graphics.FromImage(bmp)
@@ -442,6 +448,7 @@ Friend Module GridViewExtensions
                     Dim x As Single = bmp.Width - 2 - sz.Width - 4
                     g.FillRectangle(Brushes.LightBlue, x, y, sz.Width + 4, sz.Height)
                     g.DrawString(count, font, Brushes.Crimson, New PointF(x + 2, y))
+                    font.Dispose()
                 End If
             End Using
 
@@ -505,9 +512,14 @@ Friend Module GridViewExtensions
     End Function
 
     Private Function ReOrderDataSource(Of T As Class)(rowIndex As Integer, selectedRows As List(Of Integer), Items As List(Of T)) As Integer
+        ' A moving row cannot anchor the drop: the nearest row above it that stays does, or none
+        ' (-1) when every row above moves too.
+        Do While selectedRows.Contains(rowIndex)
+            rowIndex -= 1
+        Loop
         Dim _rowIndex As Integer = rowIndex
-        ' Minus one comes from stepping back from handle 0. The first row then becomes the anchor
-        ' and nothing is added, so the rows go to the top.
+        ' Minus one comes from stepping back from handle 0, or past moving rows up to it. The first
+        ' row then stands in as the anchor, and the rows go to the top.
         If rowIndex = -1 Then
             _rowIndex = 0
         End If
@@ -527,6 +539,8 @@ Friend Module GridViewExtensions
             ' user can select multiple rows in a group and move them in the same order below a working
             ' object
             index += 1
+        Else
+            index = 0
         End If
 
         '再插入

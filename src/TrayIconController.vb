@@ -43,7 +43,7 @@ Friend NotInheritable Class TrayIconController
     End Sub
 
     Public Sub ShowBalloon(title As String, text As String, timeout As Integer, tipIcon As ToolTipIcon)
-        _trayIconControl.ShowBalloonTip(3000, title, text, ToolTipIcon.Info)
+        _trayIconControl.ShowBalloonTip(timeout, title, text, tipIcon)
     End Sub
 
     Public Sub SetTrayText(text As String)
@@ -84,7 +84,7 @@ Friend NotInheritable Class TrayIconController
 
         SetMinimizeToTray(True)
 
-        _trayIcon = trayIcon
+        _trayIcon = If(trayIcon, _form.Icon)
         _trayIconControl.Icon = If(trayIcon, _form.Icon)
         _trayIconControl.Visible = True
         AddHandler _trayIconControl.MouseDoubleClick,

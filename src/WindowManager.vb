@@ -64,9 +64,9 @@ Friend Module WindowManager
                 result = child
                 Return
             End If
-            If child IsNot Nothing Then
-                FindNamedElement(child, elementType, elementName, result)
-            End If
+            ' Children that are no FrameworkElement are searched too, as named elements may lie
+            ' below them.
+            FindNamedElement(VisualTreeHelper.GetChild(parent, i), elementType, elementName, result)
             i += 1
         End While
     End Sub

@@ -17,10 +17,12 @@ Namespace PlotPresentation
         ''' takes them.
         ''' </summary>
         Public Function Convert(values As Object(), targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IMultiValueConverter.Convert
-            Dim hBitmap As IntPtr = FrameImageRenderer.fhu(New TableLayout(CBool(values(0)), CBool(values(1)), CBool(values(2)), CBool(values(3)))).GetHbitmap()
+            Dim image As System.Drawing.Bitmap = FrameImageRenderer.fhu(New TableLayout(CBool(values(0)), CBool(values(1)), CBool(values(2)), CBool(values(3))))
+            Dim hBitmap As IntPtr = image.GetHbitmap()
+            image.Dispose()
             ' GetHbitmap hands back a GDI handle that the caller owns. The pixels are copied into
-            ' the BitmapSource first, then the handle is deleted, so a conversion leaves no GDI
-            ' object behind.
+            ' the BitmapSource first, then the handle is deleted; with the drawn bitmap disposed
+            ' above, a conversion leaves no GDI object behind.
             Dim source As BitmapSource = System.Windows.Interop.Imaging.CreateBitmapSourceFromHBitmap(hBitmap, IntPtr.Zero, System.Windows.Int32Rect.Empty, BitmapSizeOptions.FromEmptyOptions())
             DeleteObject(hBitmap)
             Return source

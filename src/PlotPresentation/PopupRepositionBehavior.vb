@@ -10,6 +10,8 @@ Namespace PlotPresentation
     Friend NotInheritable Class PopupRepositionBehavior
         Inherits Behavior(Of Popup)
 
+        Private _ownerWindow As System.Windows.Window
+
         Protected Overrides Sub OnAttached()
             MyBase.OnAttached()
             Dim ownerWindow As System.Windows.Window = System.Windows.Window.GetWindow(AssociatedObject.PlacementTarget)
@@ -18,15 +20,15 @@ Namespace PlotPresentation
             If ownerWindow Is Nothing Then
                 Return
             End If
+            _ownerWindow = ownerWindow
             AddHandler ownerWindow.LocationChanged, AddressOf OwnerWindow_LocationChanged
             AddHandler ownerWindow.SizeChanged, AddressOf OwnerWindow_SizeChanged
         End Sub
 
         Protected Overrides Sub OnDetaching()
             MyBase.OnDetaching()
-            ' Detaching looks the window up again, so it removes the handlers only while the
-            ' target is still in the same window.
-            Dim ownerWindow As System.Windows.Window = System.Windows.Window.GetWindow(AssociatedObject.PlacementTarget)
+            ' The handlers come off the window they were added to, even if the target has left it.
+            Dim ownerWindow As System.Windows.Window = _ownerWindow
             If ownerWindow Is Nothing Then
                 Return
             End If

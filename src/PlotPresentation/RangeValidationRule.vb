@@ -14,11 +14,10 @@ Namespace PlotPresentation
             If value Is Nothing Then
                 Return New ValidationResult(False, StringTable.ati(1600728277))
             End If
-            ' Both bounds are inclusive. Unparsable text becomes -1, which passes whenever Minimum
-            ' <= -1. For example, with a range of 0 to 100, "abc" is rejected and "100" is
-            ' accepted.
-            Dim number As Double = StringParsing.ParseDouble(value.ToString(), -1.0)
-            If number < Minimum OrElse number > Maximum Then
+            ' Both bounds are inclusive. Unparsable text becomes NaN and is rejected. For example,
+            ' with a range of 0 to 100, "abc" is rejected and "100" is accepted.
+            Dim number As Double = StringParsing.ParseDouble(value.ToString(), Double.NaN)
+            If Double.IsNaN(number) OrElse number < Minimum OrElse number > Maximum Then
                 Return New ValidationResult(False, String.Format(StringTable.ati(1600728296), Minimum, Maximum))
             End If
             Return New ValidationResult(True, Nothing)

@@ -41,7 +41,8 @@ Namespace CALVOVEL.CAD.Windows
         End Property
 
         ''' <summary>
-        ''' True only after OK passes its checks; reset to False on each show and on cancel.
+        ''' True only after OK passes its checks; reset to False on each show, on cancel and when a
+        ''' running pick keeps the window open.
         ''' </summary>
         Public Shared Property ConfirmPlot As Boolean
 
@@ -135,6 +136,7 @@ Namespace CALVOVEL.CAD.Windows
         Private Sub WindowFrameDetail_OnClosing(sender As Object, e As CancelEventArgs) Handles Me.Closing
             e.Cancel = True
             If Not OperateIdle Then
+                ConfirmPlot = False
                 ControlDialogs.ShowNotice(Me, Consts.RunCommandAndClosed, Consts.Tips)
                 Return
             End If
@@ -246,7 +248,7 @@ Namespace CALVOVEL.CAD.Windows
         End Sub
 
         Private Sub DataGridFrame_SelectionChanged(a As Object, x As SelectionChangedEventArgs)
-            Dim addedItem = x.AddedItems?(0)
+            Dim addedItem = If(x.AddedItems?.Count > 0, x.AddedItems(0), Nothing)
             ' Added items that do not parse as a positive number are ignored; -1 is the fallback.
             Dim s As Double = If(addedItem Is Nothing, -1.0, StringParsing.ParseDouble(addedItem.ToString(), -1.0))
             If s <= 0 Then
@@ -310,8 +312,9 @@ Namespace CALVOVEL.CAD.Windows
                 End If
             Next
             Dim percentageCoefficient As Single = AppState.Analyzer.FrameFilterAreaPercentage / 100.0F
-            ' A percentage of 0, or of 100 and above, turns the area filter off.
-            If percentageCoefficient > 0 AndAlso percentageCoefficient < 1 Then
+            ' A percentage of 0, or of 100 and above, turns the area filter off, and so does an
+            ' empty list, which has no largest area.
+            If percentageCoefficient > 0 AndAlso percentageCoefficient < 1 AndAlso _lstAllinfo.Count > 0 Then
                 ' The largest area is taken over all frames, not only those that passed the
                 ' reliability filter. Example: at 30 percent with a largest frame of 840 × 594
                 ' (498960), frames below 149688 are dropped.
@@ -650,7 +653,7 @@ Namespace CALVOVEL.CAD.Windows
 
         Private Sub DeleteMenuItems_OnClick(a As Object, x As RoutedEventArgs)
             Dim result = ControlDialogs.AskYesNo(Me, Consts.ConfirmDeleteAllMyAnnos, Consts.Tips, Consts.OK, Consts.Cancel)
-            If result = MessageBoxResult.No Then
+            If result = MessageBoxResult.Yes Then
                 ConfirmPlot = False
                 PlotManager.GetInstance().SetCancelRequested(True)
                 Me.Close()
@@ -670,12 +673,14 @@ Namespace CALVOVEL.CAD.Windows
             If Not Me.OperateIdle Then
                 Return
             End If
-            ' Hidden so the user can pick in the drawing. Hide and Show both raise
-            ' IsVisibleChanged, so showing again re-runs the setup in
-            ' WindowFrameDetail_IsVisibleChanged.
+            ' Hidden so the user can pick in the drawing. The setup in
+            ' WindowFrameDetail_IsVisibleChanged is kept from re-running on this Show, as it would
+            ' rebuild the full list from the filtered one and subscribe a second time.
+            RemoveHandler Me.IsVisibleChanged, AddressOf WindowFrameDetail_IsVisibleChanged
             Me.Hide()
             Dim rt = CadHelpers.PickRectangle()
             Me.Show()
+            AddHandler Me.IsVisibleChanged, AddressOf WindowFrameDetail_IsVisibleChanged
             If rt = Nothing Then
                 Return
             End If
@@ -725,6 +730,8 @@ Namespace CALVOVEL.CAD.Windows
             Me.OperateIdle = False
             ButtonHelper.SetIsWaiting(x, True)
 
+            ' The work reads a copy, as the rows may be deleted, filtered or sorted meanwhile.
+            Dim frames = DwgInfo.FrameInfos.ToList()
             Dim runner As New ControlDialogs.AsyncActionRunner()
             runner.Work = Sub()
                               '1.迭代全部FrameInfo中的绘图
@@ -737,9 +744,9 @@ Namespace CALVOVEL.CAD.Windows
                               For Each cgList As IndexedPayload In converter.GetLayerFilter().GetShapeItems()
                                   For Each idx In cgList.GetIndices()
                                       Dim fg1 = converter.GetGeometryBlock().GetRuntimeFrames()(idx)
-                                      ' Results whose index matches no frame in the current list
+                                      ' Results whose index matches no frame in the copied list
                                       ' are skipped.
-                                      Dim f = DwgInfo.FrameInfos.FirstOrDefault(Function(fin) fin.RuntimeFrameIndex = idx)
+                                      Dim f = frames.FirstOrDefault(Function(fin) fin.RuntimeFrameIndex = idx)
                                       If f Is Nothing Then
                                           Continue For
                                       End If

@@ -465,9 +465,9 @@ Class WindowMain
             If Not AppState.Analyzer.SaveSet.IsLastSaveDir AndAlso String.IsNullOrEmpty(AppState.Analyzer.SaveSet.LastSaveDir) Then
                 Throw New FileMissingException("未选择最后正确的保存路径，请选择保存路径后重试")
             End If
-            ' When no listed drawing is left unplotted, the active drawing alone is plotted as a
-            ' template. Only the local list is replaced, and the grid keeps its rows.
-            If DwgInfos.Where(Function(x) Not x.IsPlotted).Count() <= 0 Then
+            ' When no drawing is listed, the active drawing alone is plotted as a template. Only
+            ' the local list is replaced, and the grid keeps its rows.
+            If DwgInfos.Count <= 0 Then
                 Dim template As New DwgInfo()
                 template.FilePath = AcadApp.DocumentManager.MdiActiveDocument.Name
                 template.FileName = Path.GetFileName(AcadApp.DocumentManager.MdiActiveDocument.Name)

@@ -71,8 +71,9 @@ Namespace CALVOVEL.CAD.Windows
 
             If Me.ConfirmClose Then
                 Dim msgboxResult As MessageBoxResult = MessageBoxX.Show($"{ProductInfo.Name}正在运算中，关闭会导致保存或打印命令结果丢失，是否要取消本次操作？", ProductInfo.Name, Nothing, MessageBoxButton.YesNo, New Panuon.UI.Silver.Core.MessageBoxXConfigurations() With {.MessageBoxIcon = MessageBoxIcon.Question, .YesButton = "取消操作", .NoButton = "不取消", .WindowStartupLocation = WindowStartupLocation.CenterScreen})
-                ' Yes only clears ConfirmClose and sets _stopDown. The window hides on the next
-                ' close request, not this one.
+                ' Yes cancels the running batch (StartPlot sets the cancel flag that the plot loops
+                ' test), clears ConfirmClose and sets _stopDown. The window hides on the next close
+                ' request, not this one.
                 If msgboxResult = MessageBoxResult.Yes Then
                     PlotManager.GetInstance().StartPlot()
                     Me.ConfirmClose = False
