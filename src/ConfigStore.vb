@@ -159,6 +159,7 @@ Friend NotInheritable Class ConfigStore
         Dim s As String = Nothing
         If c.GetAttributes().TryGetValue(StringTable.ati(1600726484), s) Then
           Dim obj As Object
+          Dim n As Integer
           Dim v As String = Nothing
           ' Children lacking either the name or the value attribute are skipped.
           If c.GetAttributes().TryGetValue(StringTable.ati(1600725277), v) AndAlso s.Equals(a, StringComparison.OrdinalIgnoreCase) Then
@@ -167,9 +168,9 @@ Friend NotInheritable Class ConfigStore
               obj = Boolean.Parse(v)
             ElseIf v.Equals(StringTable.ati(1600725300), StringComparison.OrdinalIgnoreCase) Then
               obj = Boolean.Parse(v)
-            ElseIf v.All(AddressOf Char.IsDigit) Then
+            ElseIf v.All(AddressOf Char.IsDigit) AndAlso Integer.TryParse(v, n) Then
 
-              obj = Integer.Parse(v)
+              obj = n
             Else
               Dim d As Double
               If Double.TryParse(v, d) Then
@@ -274,11 +275,12 @@ Friend NotInheritable Class ConfigStore
         Return Nothing
       End If
       Dim value As Object = Nothing
+      Dim n As Integer
       If s.Equals(StringTable.ati(1600725289), StringComparison.OrdinalIgnoreCase) OrElse s.Equals(StringTable.ati(1600725300), StringComparison.OrdinalIgnoreCase) Then
         value = Boolean.Parse(s)
-      ElseIf s.All(AddressOf Char.IsDigit) Then
+      ElseIf s.All(AddressOf Char.IsDigit) AndAlso Integer.TryParse(s, n) Then
 
-        value = Integer.Parse(s)
+        value = n
       Else
         Dim d2 As Double
         If Double.TryParse(s, d2) Then

@@ -1,7 +1,7 @@
 Friend Module CryptoHelper
 #Region "生成新的RSA密钥"
     Public Sub GenerateKeyPair(ByRef PrivateKeyString As String, ByRef PublicKeyString As String)
-        Dim rsaProvider As New System.Security.Cryptography.RSACryptoServiceProvider
+        Dim rsaProvider As New System.Security.Cryptography.RSACryptoServiceProvider(2048)
         PrivateKeyString = rsaProvider.ToXmlString(True)
         PublicKeyString = rsaProvider.ToXmlString(False)
     End Sub

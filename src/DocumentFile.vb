@@ -46,7 +46,7 @@ Friend MustInherit Class DocumentFile
 	Private m_filePath As String
 
 	Public Sub LoadFromFile(fileName As String)
-		SetFileName(fileName)
+		SetFilePath(fileName)
 		ReadFile()
 	End Sub
 

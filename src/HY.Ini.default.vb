@@ -16,9 +16,9 @@ Friend Class ReportGroup
     ''' 获取新扩展项的序号
     ''' </summary>
     Private Function GetNextIndex() As Integer
-        ' The next index equals the current count, so items are numbered 0, 1, 2... With extras
-        ' "0" and "2" after a removal, the next item is named "2" again.
-        Return Me.GetExtraCount()
+        ' Items are numbered 0, 1, 2... The next index is past both the count and the highest
+        ' numeric name, so with extras "0" and "2" after a removal the next item is named "3".
+        Return Me.GetChildren2().Aggregate(Me.GetExtraCount(), Function(i, x) Math.Max(i, x.Name.ParseInt(-1) + 1))
     End Function
 
     ''' <summary>
@@ -149,7 +149,7 @@ Friend Class ReportGroup
             Throw New NotImplementedException(StringTable.ati(1600725772))
         End If
 
-        ' Any name the caller set is overwritten. With two existing extras, the new item is named
+        ' Any name the caller set is overwritten. With extras "0" and "1", the new item is named
         ' "2".
         item.SetName(Me.GetNextIndex().ToString())
         [extras].GetChildren().Add(item)

@@ -49,14 +49,18 @@ Friend NotInheritable Class FileHasher
 
         ' 计算文件的散列值及返回
         Dim md5Provider = New MD5CryptoServiceProvider()
-        Dim result = md5Provider.ComputeHash(md5CspFileStream)
-        md5CspFileStream.Close()
+        Dim result As Byte()
+        Try
+            result = md5Provider.ComputeHash(md5CspFileStream)
+        Finally
+            md5CspFileStream.Close()
 
-        ' 删除文件的本地副本，如果我们不再需要它了
-        If copiedTmpFile Then
-            ' Only the temporary copy is deleted, never the original file.
-            File.Delete(tmpFileName)
-        End If
+            ' 删除文件的本地副本，如果我们不再需要它了
+            If copiedTmpFile Then
+                ' Only the temporary copy is deleted, never the original file.
+                File.Delete(tmpFileName)
+            End If
+        End Try
 
         Return HexConverter.fhq(result).Replace(StringTable.ati(1600719649), String.Empty)
     End Function

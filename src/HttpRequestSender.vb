@@ -130,10 +130,10 @@ Friend NotInheritable Class HttpRequestSender
 		End If
 
 		Dim HttpWebResponseCharacterSet As String = String.Empty
-		If Not String.IsNullOrWhiteSpace(_httpWebResponse.CharacterSet) Then HttpWebResponseCharacterSet = _httpWebResponse.CharacterSet.Trim().Replace("utf " , String.Empty).Replace("utf-" , String.Empty)
+		If Not String.IsNullOrWhiteSpace(_httpWebResponse.CharacterSet) Then HttpWebResponseCharacterSet = _httpWebResponse.CharacterSet.Trim().Replace("utf " , "utf-" )
 		If metaEncoding.Length > 2 Then
 			Try
-				_unicodeEncodingResponse = System.Text.Encoding.GetEncoding(metaEncoding.Replace("utf " , String.Empty).Replace("utf-" , String.Empty).Replace("utf_" , String.Empty).Replace("unicode" , "Unicodeinternal" ).Trim())
+				_unicodeEncodingResponse = System.Text.Encoding.GetEncoding(metaEncoding.Replace("utf " , "utf-" ).Replace("utf_" , "utf-" ).Replace("unicode" , "Unicodeinternal" ).Trim())
 			Catch
 				If String.IsNullOrEmpty(HttpWebResponseCharacterSet) Then
 					_unicodeEncodingResponse = Encoding.UTF8
@@ -277,7 +277,9 @@ Friend NotInheritable Class HttpRequestSender
 			End If
 			If dataSource IsNot Nothing Then
 				_httpWebRequest.ContentLength = dataSource.Length
-				_httpWebRequest.GetRequestStream().Write(dataSource,0,dataSource.Length)
+				Using requestStream As Stream = _httpWebRequest.GetRequestStream()
+					requestStream.Write(dataSource,0,dataSource.Length)
+				End Using
 			End If
 		End If
 	End Sub

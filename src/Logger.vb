@@ -11,6 +11,7 @@ Imports System.Threading
 Friend NotInheritable Class Logger
     Private ReadOnly _signal As New AutoResetEvent(False)
     Private ReadOnly _categories As New List(Of LogCategory)
+    Private ReadOnly _fileLock As New Object()
     Private ReadOnly _queue As New ConcurrentQueue(Of CacheItem)
     Private ReadOnly _appName As String
     Private _minLevel As CacheOwner
@@ -75,13 +76,15 @@ Friend NotInheritable Class Logger
     ''' Ids and names must both be unique. A clash on either one throws.
     ''' </summary>
     Public Sub AddCategory(ByVal name As String, ByVal hsqueue As Integer)
-        If _categories.Any(Function(i) i.fha() = hsqueue OrElse i.Name = name) Then
-            Throw New Exception("Queue Name or Id is existed")
-        Else
-            Dim category As New LogCategory() With {.Name = name}
-            category.fgz(hsqueue)
-            _categories.Add(category)
-        End If
+        SyncLock _categories
+            If _categories.Any(Function(i) i.fha() = hsqueue OrElse i.Name = name) Then
+                Throw New Exception("Queue Name or Id is existed")
+            Else
+                Dim category As New LogCategory() With {.Name = name}
+                category.fgz(hsqueue)
+                _categories.Add(category)
+            End If
+        End SyncLock
     End Sub
 
     Public Sub Info(ByVal msg As String, ByVal hsqueue As Integer)
@@ -181,9 +184,11 @@ Friend NotInheritable Class Logger
     Private Sub AddEntry(ByVal lqueue As CacheItem)
         ' The category check comes before the level filter, so an unregistered id throws even for
         ' an entry that would be dropped.
-        If _categories.All(Function(x) x.fha() <> lqueue.GetPriority()) Then
-            Throw New Exception("Empty logger [" & lqueue.GetPriority().ToString() & "] , initial it first")
-        End If
+        SyncLock _categories
+            If _categories.All(Function(x) x.fha() <> lqueue.GetPriority()) Then
+                Throw New Exception("Empty logger [" & lqueue.GetPriority().ToString() & "] , initial it first")
+            End If
+        End SyncLock
 
         If lqueue.GetOwner() < _minLevel Then
             Return
@@ -235,7 +240,10 @@ Friend NotInheritable Class Logger
     ''' </summary>
     Private Function FormatEntry(ByVal msg As CacheItem) As String
         Dim text As New StringBuilder()
-        Dim queue As LogCategory = _categories.First(Function(x) x.fha() = msg.GetPriority())
+        Dim queue As LogCategory
+        SyncLock _categories
+            queue = _categories.First(Function(x) x.fha() = msg.GetPriority())
+        End SyncLock
         text.Append((String.Format("{0}::{1}:{2} ", queue.Name, EnumExtensions.GetDescription(msg.GetOwner()), msg.GetTimestamp())))
         If GetMode() = LayoutUnit.CLEAN Then
             text.Append(vbCrLf)
@@ -275,14 +283,16 @@ Friend NotInheritable Class Logger
     Private Sub WriteToFile(ByVal msg As String)
         Dim filePath As String = GetLogFile()
         ' The directory is made only when the file is missing; AppendAllText creates the file
-        ' itself.
-        If Not File.Exists(filePath) Then
-            Dim dir As String = Path.GetDirectoryName(filePath)
-            If Not Directory.Exists(dir) Then
-                Directory.CreateDirectory(dir)
+        ' itself. The worker and FatalNow's caller append one at a time.
+        SyncLock _fileLock
+            If Not File.Exists(filePath) Then
+                Dim dir As String = Path.GetDirectoryName(filePath)
+                If Not Directory.Exists(dir) Then
+                    Directory.CreateDirectory(dir)
+                End If
             End If
-        End If
-        File.AppendAllText(filePath, msg, Encoding.UTF8)
+            File.AppendAllText(filePath, msg, Encoding.UTF8)
+        End SyncLock
     End Sub
 
     ''' <summary>

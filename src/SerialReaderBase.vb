@@ -211,8 +211,8 @@ Friend MustInherit Class SerialReaderBase : Implements IDisposable
         ' If the read fails, this event is dropped; bytes already buffered stay.
         Try
             Dim readyr = New Byte(_port.BytesToRead - 1) {}
-            _port.Read(readyr, 0, _port.BytesToRead)
-            _buffer.AddRange(readyr)
+            Dim count As Integer = _port.Read(readyr, 0, readyr.Length)
+            _buffer.AddRange(readyr.Take(count))
         Catch
             Return
         End Try

@@ -22,25 +22,27 @@ Public Module ZTUtils
     Friend Sub SetRegistryValue(ByVal valueName As String, ByVal value As String)
         ' Registry64 pins the 64-bit view of HKCU, so 32- and 64-bit hosts use the same key.
         ' CreateSubKey opens the key, or creates it if absent.
-        Dim mKey As RegistryKey = RegistryKey.OpenBaseKey(RegistryHive.CurrentUser, RegistryView.Registry64).CreateSubKey($"Software\{ProductInfo.CompanyName}\{ProductInfo.ProductName}", RegistryKeyPermissionCheck.ReadWriteSubTree)
-        If mKey IsNot Nothing Then
-            mKey.SetValue(valueName, value, RegistryValueKind.String)
-        Else
-            Throw New FileMissingException("不能创建注册表！")
-        End If
+        Using baseKey As RegistryKey = RegistryKey.OpenBaseKey(RegistryHive.CurrentUser, RegistryView.Registry64), mKey As RegistryKey = baseKey.CreateSubKey($"Software\{ProductInfo.CompanyName}\{ProductInfo.ProductName}", RegistryKeyPermissionCheck.ReadWriteSubTree)
+            If mKey IsNot Nothing Then
+                mKey.SetValue(valueName, value, RegistryValueKind.String)
+            Else
+                Throw New FileMissingException("不能创建注册表！")
+            End If
+        End Using
     End Sub
 
     Friend Function GetRegistryValue(ByVal valueName As String) As String
         ' Reading goes through CreateSubKey too, so it creates the key when it is absent.
-        Dim mKey As RegistryKey = RegistryKey.OpenBaseKey(RegistryHive.CurrentUser, RegistryView.Registry64).CreateSubKey($"Software\{ProductInfo.CompanyName}\{ProductInfo.ProductName}", RegistryKeyPermissionCheck.ReadWriteSubTree)
-        If mKey IsNot Nothing Then
-            Dim value As Object = mKey.GetValue(valueName, Nothing)
-            ' A missing value yields an empty string, never Nothing.
-            If value Is Nothing Then Return String.Empty
-            Return value.ToString
-        Else
-            Throw New FileMissingException("不能创建注册表！")
-        End If
+        Using baseKey As RegistryKey = RegistryKey.OpenBaseKey(RegistryHive.CurrentUser, RegistryView.Registry64), mKey As RegistryKey = baseKey.CreateSubKey($"Software\{ProductInfo.CompanyName}\{ProductInfo.ProductName}", RegistryKeyPermissionCheck.ReadWriteSubTree)
+            If mKey IsNot Nothing Then
+                Dim value As Object = mKey.GetValue(valueName, Nothing)
+                ' A missing value yields an empty string, never Nothing.
+                If value Is Nothing Then Return String.Empty
+                Return value.ToString
+            Else
+                Throw New FileMissingException("不能创建注册表！")
+            End If
+        End Using
     End Function
 
 

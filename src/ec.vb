@@ -68,7 +68,7 @@ Friend NotInheritable Class SecureByteString
 	End Function
 
 	Public Function Clone() As IByteBuffer Implements IByteBuffer.Clone
-		Return New SecureByteString()
+		Return New SecureByteString() With {.m_data = m_data.Copy()}
 	End Function
 
 	Public Sub ReadByteAt(index As Integer, <Out()> ByRef value As Byte) Implements IByteBuffer.ReadByteAt

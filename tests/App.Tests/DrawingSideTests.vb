@@ -69,6 +69,38 @@ Public Class DrawingSideTests
         Assert.Equal(header, New ConfigStore(copy).Header.GetText())
     End Sub
 
+    Private Shared Function ConfigFile(body As String) As String
+        Dim name As String = Path.Combine(Path.GetTempPath(), "config" & Guid.NewGuid().ToString("N") & ".pc3")
+        Using file As New FileStream(name, FileMode.Create)
+            file.Write(New Byte(59) {}, 0, 60)
+            Using deflater As New DeflaterOutputStream(file)
+                Dim bytes As Byte() = System.Text.Encoding.Default.GetBytes(body)
+                deflater.Write(bytes, 0, bytes.Length)
+            End Using
+        End Using
+        Return name
+    End Function
+
+    <Fact>
+    Public Sub ConfigStoreLoadsTheNamedFileAndKeepsAnEmptyValueAsText()
+        Dim store As New ConfigStore(ConfigFile("meta_version=1" & vbLf))
+        Dim entry As String = String.Join(vbLf, StringTable.ati(1600725366) & "{", "a{", StringTable.ati(1600726484) & "=blank", StringTable.ati(1600725277) & "=", "}", "}", "")
+        store.LoadFromFile(ConfigFile(entry))
+        Assert.Equal("", store.GetValue("blank"))
+    End Sub
+
+    <Fact>
+    Public Sub ReportGroupNamesANewItemAfterTheHighestAfterARemoval()
+        Dim group As New ReportGroup()
+        Dim extras As PropertyNode = group.AddChild(StringTable.ati(1600725883), Nothing)
+        For i As Integer = 1 To 3
+            group.AddItem(New ReportEntry(New PropertyNode()))
+        Next
+        extras.GetChildren().Remove(extras.GetChildren().ElementAt(1))
+        group.AddItem(New ReportEntry(New PropertyNode()))
+        Assert.Equal({"0", "2", "3"}, extras.Select(Function(x) x.GetName()))
+    End Sub
+
     Private Shared Sub Typed(answers As String)
         HostEnvironment.Input = New StringReader(answers)
         HostEnvironment.Output = TextWriter.Null

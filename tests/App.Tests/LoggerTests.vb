@@ -24,6 +24,26 @@ Public Class LoggerTests
         Assert.Throws(Of Exception)(Sub() log.Warn("no such category", 7))
     End Sub
 
+    ''' <summary>Categories are added and entries written at once from the caller and the worker.</summary>
+    <Fact>
+    Public Sub CallerAndWorkerShareCategoriesAndFile()
+        Dim log As New Logger("busy")
+        log.SetLogFilePath(Path.Combine(Path.GetTempPath(), "logtest" & Guid.NewGuid().ToString("N")))
+        For i As Integer = 1 To 2000
+            log.AddCategory("c" & i, i)
+            log.Info("queued", i)
+            If i Mod 10 = 0 Then log.FatalNow("now", i)
+        Next
+        ' A worker that died stops writing queued entries; FatalNow's lines still come.
+        Dim written As String = String.Empty
+        For k As Integer = 1 To 100
+            written = WaitForText(log.GetLogFile())
+            If written.Contains("c2000::INFO") Then Exit For
+            Thread.Sleep(50)
+        Next
+        Assert.Equal(2000, System.Text.RegularExpressions.Regex.Matches(written, "queued").Count)
+    End Sub
+
     <Fact>
     Public Sub EmptinessRulesTreatDBNullAlike()
         Assert.True(ValueChecks.IsEmpty(CObj(DBNull.Value)))

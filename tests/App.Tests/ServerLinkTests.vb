@@ -16,6 +16,27 @@ Public Class ServerLinkTests
         Assert.Equal(New Version(1, 2, 3, 4), reply.Version)
     End Sub
 
+    <Fact>
+    Public Sub HttpResponseIsDecodedByItsLowerCaseUtf8Charset()
+        Dim probe As New TcpListener(IPAddress.Loopback, 0)
+        probe.Start()
+        Dim url As String = "http://localhost:" & CType(probe.LocalEndpoint, IPEndPoint).Port & "/"
+        probe.Stop()
+        Using listener As New HttpListener()
+            listener.Prefixes.Add(url)
+            listener.Start()
+            Dim serve = Task.Run(Sub()
+                                     Dim context = listener.GetContext()
+                                     context.Response.ContentType = "text/plain; charset=utf-8"
+                                     Dim body As Byte() = System.Text.Encoding.UTF8.GetBytes("d" & ChrW(&HE9) & "j" & ChrW(&HE0))
+                                     context.Response.OutputStream.Write(body, 0, body.Length)
+                                     context.Response.Close()
+                                 End Sub)
+            Assert.Equal("d" & ChrW(&HE9) & "j" & ChrW(&HE0), New HttpRequestSender().Execute(New HttpParameter(url)).GetContent())
+            serve.Wait()
+        End Using
+    End Sub
+
     ''' <summary>
     ''' The port comes from the plug-in's configuration file; no server there means not connected,
     ''' and the stand-in server's refusal reaches the caller as its message.
