@@ -3,7 +3,12 @@ Imports System.Threading
 Public Class LoggerTests
     Private Shared Function WaitForText(file As String) As String
         For i As Integer = 1 To 100
-            If IO.File.Exists(file) Then Return IO.File.ReadAllText(file)
+            ' Read without blocking the worker's next append.
+            If IO.File.Exists(file) Then
+                Using reader As New StreamReader(New FileStream(file, FileMode.Open, FileAccess.Read, FileShare.ReadWrite))
+                    Return reader.ReadToEnd()
+                End Using
+            End If
             Thread.Sleep(50)
         Next
         Return String.Empty
