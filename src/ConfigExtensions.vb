@@ -123,9 +123,9 @@ Friend Module ConfigExtensions
                 ' index comes back as the line after the matching '}'. p is set to index - 1
                 ' because Next adds one.
                 Dim subConfigItem As New PropertyNode(ExtractBlock(lines, p, index))
-                ' Only the trailing '{' is removed, so "layout {" gives the name "layout " with
-                ' its space kept.
-                subConfigItem.SetName(line.Trim().TrimEnd("{"c))
+                ' The trailing '{' and any space before it are removed, so "layout {" gives the
+                ' name "layout".
+                subConfigItem.SetName(line.Trim().TrimEnd("{"c).TrimEnd())
                 subConfigItem.SetParent(configItem)
                 subConfigItem.SetContext(configItem.GetContext())
                 Dim subItem As PropertyNode = subConfigItem
