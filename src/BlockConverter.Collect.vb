@@ -32,7 +32,7 @@ Partial Public NotInheritable Class BlockConverter
             Else
                 layerRecord = CType(entities.GetTransaction().GetObject(entity.LayerId, entities.GetDocument().GetOpenMode(), entities.GetDocument().GetOpenErased(), entities.GetDocument().GetOpenLockedLayers()), AcDb.LayerTableRecord)
                 state.SetLayerName(layerRecord.Name)
-                Dim isZeroLayer As Boolean = layerRecord.Name = StringTable.ati(1600720352)
+                Dim isZeroLayer As Boolean = layerRecord.Name = StringTable.GetString(1600720352)
                 If HasCheckDigit() Then
                     state.SetVisibility(If(isZeroLayer, If(layerRecord.IsOff, EntityLayerVisible.ZeroLayerHidden, EntityLayerVisible.ZeroLayer), If(layerRecord.IsOff, EntityLayerVisible.Hidden, EntityLayerVisible.Visibility)))
                 Else
@@ -111,7 +111,7 @@ Partial Public NotInheritable Class BlockConverter
                     rect.SetLayerVisible(state.GetVisibility())
                     AddRectangle(rect)
                 End If
-            ElseIf textLayerMatches AndAlso (entity.GetType() Is GetType(AcDb.MText) OrElse entity.GetType() Is GetType(AcDb.DBText) OrElse entity.GetType() Is GetType(AcDb.AttributeDefinition) OrElse entity.GetType().Name.ToLower() = StringTable.ati(1600718958)) Then
+            ElseIf textLayerMatches AndAlso (entity.GetType() Is GetType(AcDb.MText) OrElse entity.GetType() Is GetType(AcDb.DBText) OrElse entity.GetType() Is GetType(AcDb.AttributeDefinition) OrElse entity.GetType().Name.ToLower() = StringTable.GetString(1600718958)) Then
                 ' Texts: their extents (unreadable or NaN extents skip the text) and their words;
                 ' a text of the hidden type name is exploded into its pieces.
                 Dim rect As RectangleW2d
@@ -120,7 +120,7 @@ Partial Public NotInheritable Class BlockConverter
                     If Double.IsNaN(extents.MaxPoint.X) OrElse Double.IsNaN(extents.MaxPoint.Y) OrElse Double.IsNaN(extents.MinPoint.X) OrElse Double.IsNaN(extents.MinPoint.Y) Then Continue For
                     rect = New RectangleW2d(extents.MinPoint.X, extents.MinPoint.Y, 0.0, extents.MaxPoint.X, extents.MaxPoint.Y)
                 Catch ex As Exception
-                    GeometryMath.LogError(StringTable.ati(1600719050), ex, Me, 5)
+                    GeometryMath.LogError(StringTable.GetString(1600719050), ex, Me, 5)
                     Continue For
                 End Try
                 If Not IsInsideRegions(rect) Then Continue For
@@ -205,7 +205,7 @@ Partial Public NotInheritable Class BlockConverter
     Private Function HasCheckDigit() As Boolean
         Dim tens As Integer = _revisionNumber \ 10
         Dim digitSum As Integer = 1
-        For Each digit As Char In tens.ToString(StringTable.ati(1600722919))
+        For Each digit As Char In tens.ToString(StringTable.GetString(1600722919))
             digitSum += Val(digit)
         Next
         Return tens * 10 + Val(digitSum.ToString().Last()) = _revisionNumber

@@ -22,7 +22,7 @@ Partial Public NotInheritable Class BlockConverter
     Private _scale As Double
     Private _includePattern As Regex
     Private _excludePattern As Regex
-    Private Shared ReadOnly _sharedLayerPattern As Regex = New Regex(StringTable.ati(1600719778))
+    Private Shared ReadOnly _sharedLayerPattern As Regex = New Regex(StringTable.GetString(1600719778))
 
     Public Sub New()
         SetLayerFilter(New EntityGroup())
@@ -142,7 +142,7 @@ Partial Public NotInheritable Class BlockConverter
         Try
             entities = access.WrapBlock(record)
         Catch ex As Exception
-            Throw New Exception(StringTable.ati(1600719797))
+            Throw New Exception(StringTable.GetString(1600719797))
         End Try
         Collect(entities)
     End Sub
@@ -177,10 +177,10 @@ Partial Public NotInheritable Class BlockConverter
         If Not blockRef.BlockTableRecord.IsNull Then
             If Not blockRef.ExtensionDictionary.IsNull Then
                 Dim extensionDict As AcDb.DBDictionary = CType(source.GetDocument().GetObject3(blockRef.ExtensionDictionary), AcDb.DBDictionary)
-                If CBool(CallByName(extensionDict, StringTable.ati(1600718974), CallType.Method, DocumentAccess.BlockKeyPrimary)) Then
+                If CBool(CallByName(extensionDict, StringTable.GetString(1600718974), CallType.Method, DocumentAccess.BlockKeyPrimary)) Then
                     Dim groupDict As AcDb.DBDictionary = CType(source.GetDocument().GetObject3(extensionDict.GetAt(CStr(DocumentAccess.BlockKeyPrimary))), AcDb.DBDictionary)
                     If groupDict IsNot Nothing Then
-                        If CBool(CallByName(groupDict, StringTable.ati(1600718974), CallType.Method, DocumentAccess.BlockKeySecondary)) Then
+                        If CBool(CallByName(groupDict, StringTable.GetString(1600718974), CallType.Method, DocumentAccess.BlockKeySecondary)) Then
                             Dim spatialFilter As AcDb.Filters.SpatialFilter = CType(source.GetDocument().GetObject3(groupDict.GetAt(CStr(DocumentAccess.BlockKeySecondary))), AcDb.Filters.SpatialFilter)
                             If spatialFilter IsNot Nothing Then
                                 Dim definition As AcDb.Filters.SpatialFilterDefinition = spatialFilter.Definition
@@ -247,7 +247,7 @@ Partial Public NotInheritable Class BlockConverter
                 Try
                     entities = session.GetBlock(session.GetOpenMode(), blockRef.BlockTableRecord)
                 Catch ex As Exception
-                    Throw New Exception(StringTable.ati(1600718861))
+                    Throw New Exception(StringTable.GetString(1600718861))
                 End Try
                 Dim isNested As Boolean = True
                 If Not isNested Then
@@ -264,12 +264,12 @@ Partial Public NotInheritable Class BlockConverter
                             If entity IsNot Nothing AndAlso Not entity.LayerId.IsNull Then
                                 Dim layerRecord As AcDb.LayerTableRecord = CType(entities.GetTransaction().GetObject(entity.LayerId, entities.GetDocument().GetOpenMode(), entities.GetDocument().GetOpenErased(), entities.GetDocument().GetOpenLockedLayers()), AcDb.LayerTableRecord)
                                 state.SetLayerName(layerRecord.Name)
-                                If layerRecord.Name = StringTable.ati(1600720352) Then
+                                If layerRecord.Name = StringTable.GetString(1600720352) Then
                                     If layerRecord.IsOff Then
                                         revision = converter.GetRevisionNumber()
                                         tens = revision \ 10
                                         baseValue = tens * 10
-                                        digits = tens.ToString(StringTable.ati(1600722919))
+                                        digits = tens.ToString(StringTable.GetString(1600722919))
                                         digitSum = 1
                                         For Each digit As Char In digits
                                             digitSum += Val(digit)
@@ -284,7 +284,7 @@ Partial Public NotInheritable Class BlockConverter
                                         revision = converter.GetRevisionNumber()
                                         tens = revision \ 10
                                         baseValue = tens * 10
-                                        digits = tens.ToString(StringTable.ati(1600722919))
+                                        digits = tens.ToString(StringTable.GetString(1600722919))
                                         digitSum = 1
                                         For Each digit As Char In digits
                                             digitSum += Val(digit)
@@ -300,7 +300,7 @@ Partial Public NotInheritable Class BlockConverter
                                     revision = converter.GetRevisionNumber()
                                     tens = revision \ 10
                                     baseValue = tens * 10
-                                    digits = tens.ToString(StringTable.ati(1600722919))
+                                    digits = tens.ToString(StringTable.GetString(1600722919))
                                     digitSum = 1
                                     For Each digit As Char In digits
                                         digitSum += Val(digit)
@@ -315,7 +315,7 @@ Partial Public NotInheritable Class BlockConverter
                                     revision = converter.GetRevisionNumber()
                                     tens = revision \ 10
                                     baseValue = tens * 10
-                                    digits = tens.ToString(StringTable.ati(1600722919))
+                                    digits = tens.ToString(StringTable.GetString(1600722919))
                                     digitSum = 1
                                     For Each digit As Char In digits
                                         digitSum += Val(digit)
@@ -331,7 +331,7 @@ Partial Public NotInheritable Class BlockConverter
                                 revision = converter.GetRevisionNumber()
                                 tens = revision \ 10
                                 baseValue = tens * 10
-                                digits = tens.ToString(StringTable.ati(1600722919))
+                                digits = tens.ToString(StringTable.GetString(1600722919))
                                 digitSum = 1
                                 For Each digit As Char In digits
                                     digitSum += Val(digit)
@@ -353,7 +353,7 @@ Partial Public NotInheritable Class BlockConverter
                                         revision = converter.GetRevisionNumber()
                                         tens = revision \ 10
                                         baseValue = tens * 10
-                                        digits = tens.ToString(StringTable.ati(1600722919))
+                                        digits = tens.ToString(StringTable.GetString(1600722919))
                                         digitSum = 1
                                         For Each digit As Char In digits
                                             digitSum += Val(digit)
@@ -381,7 +381,7 @@ Partial Public NotInheritable Class BlockConverter
                                             revision = converter.GetRevisionNumber()
                                             tens = revision \ 10
                                             baseValue = tens * 10
-                                            digits = tens.ToString(StringTable.ati(1600722919))
+                                            digits = tens.ToString(StringTable.GetString(1600722919))
                                             digitSum = 1
                                             For Each digit As Char In digits
                                                 digitSum += Val(digit)
@@ -678,7 +678,7 @@ Partial Public NotInheritable Class BlockConverter
                                                 revision = converter.GetRevisionCode()
                                                 tens = revision \ 10
                                                 baseValue = tens * 10
-                                                digits = tens.ToString(StringTable.ati(1600722919))
+                                                digits = tens.ToString(StringTable.GetString(1600722919))
                                                 digitSum = 1
                                                 For Each digit As Char In digits
                                                     digitSum += Val(digit)
@@ -767,7 +767,7 @@ Partial Public NotInheritable Class BlockConverter
                                             Catch ex As Exception
                                             End Try
                                         End If
-                                    ElseIf entity.GetType().Name.ToLower() = StringTable.ati(1600718958) Then
+                                    ElseIf entity.GetType().Name.ToLower() = StringTable.GetString(1600718958) Then
                                         If converter.GetExcludePattern() Is Nothing OrElse converter.GetExcludePattern().IsMatch(state.GetLayerName()) OrElse _sharedLayerPattern.IsMatch(state.GetLayerName()) AndAlso Not converter._isRoot Then
                                             Dim textRect As RectangleW2d = Nothing
                                             Try
@@ -790,7 +790,7 @@ Partial Public NotInheritable Class BlockConverter
                                                     End If
                                                 End If
                                             Catch ex As Exception
-                                                GeometryMath.LogError(StringTable.ati(1600719050), ex, converter, 5)
+                                                GeometryMath.LogError(StringTable.GetString(1600719050), ex, converter, 5)
                                                 GoTo NextModelEntity
                                             End Try
                                             Dim pieces As New AcDb.DBObjectCollection()
@@ -832,12 +832,12 @@ NextModelEntity:
                         If entity IsNot Nothing AndAlso Not entity.LayerId.IsNull Then
                             Dim layerRecord As AcDb.LayerTableRecord = CType(entities.GetTransaction().GetObject(entity.LayerId, entities.GetDocument().GetOpenMode(), entities.GetDocument().GetOpenErased(), entities.GetDocument().GetOpenLockedLayers()), AcDb.LayerTableRecord)
                             state.SetLayerName(layerRecord.Name)
-                            If layerRecord.Name = StringTable.ati(1600720352) Then
+                            If layerRecord.Name = StringTable.GetString(1600720352) Then
                                 If layerRecord.IsOff Then
                                     revision = converter.GetRevisionNumber()
                                     tens = revision \ 10
                                     baseValue = tens * 10
-                                    digits = tens.ToString(StringTable.ati(1600722919))
+                                    digits = tens.ToString(StringTable.GetString(1600722919))
                                     digitSum = 1
                                     For Each digit As Char In digits
                                         digitSum += Val(digit)
@@ -852,7 +852,7 @@ NextModelEntity:
                                     revision = converter.GetRevisionNumber()
                                     tens = revision \ 10
                                     baseValue = tens * 10
-                                    digits = tens.ToString(StringTable.ati(1600722919))
+                                    digits = tens.ToString(StringTable.GetString(1600722919))
                                     digitSum = 1
                                     For Each digit As Char In digits
                                         digitSum += Val(digit)
@@ -868,7 +868,7 @@ NextModelEntity:
                                 revision = converter.GetRevisionNumber()
                                 tens = revision \ 10
                                 baseValue = tens * 10
-                                digits = tens.ToString(StringTable.ati(1600722919))
+                                digits = tens.ToString(StringTable.GetString(1600722919))
                                 digitSum = 1
                                 For Each digit As Char In digits
                                     digitSum += Val(digit)
@@ -883,7 +883,7 @@ NextModelEntity:
                                 revision = converter.GetRevisionNumber()
                                 tens = revision \ 10
                                 baseValue = tens * 10
-                                digits = tens.ToString(StringTable.ati(1600722919))
+                                digits = tens.ToString(StringTable.GetString(1600722919))
                                 digitSum = 1
                                 For Each digit As Char In digits
                                     digitSum += Val(digit)
@@ -899,7 +899,7 @@ NextModelEntity:
                             revision = converter.GetRevisionNumber()
                             tens = revision \ 10
                             baseValue = tens * 10
-                            digits = tens.ToString(StringTable.ati(1600722919))
+                            digits = tens.ToString(StringTable.GetString(1600722919))
                             digitSum = 1
                             For Each digit As Char In digits
                                 digitSum += Val(digit)
@@ -921,7 +921,7 @@ NextModelEntity:
                                     revision = converter.GetRevisionNumber()
                                     tens = revision \ 10
                                     baseValue = tens * 10
-                                    digits = tens.ToString(StringTable.ati(1600722919))
+                                    digits = tens.ToString(StringTable.GetString(1600722919))
                                     digitSum = 1
                                     For Each digit As Char In digits
                                         digitSum += Val(digit)
@@ -949,7 +949,7 @@ NextModelEntity:
                                         revision = converter.GetRevisionNumber()
                                         tens = revision \ 10
                                         baseValue = tens * 10
-                                        digits = tens.ToString(StringTable.ati(1600722919))
+                                        digits = tens.ToString(StringTable.GetString(1600722919))
                                         digitSum = 1
                                         For Each digit As Char In digits
                                             digitSum += Val(digit)
@@ -1246,7 +1246,7 @@ NextModelEntity:
                                             revision = converter.GetRevisionCode()
                                             tens = revision \ 10
                                             baseValue = tens * 10
-                                            digits = tens.ToString(StringTable.ati(1600722919))
+                                            digits = tens.ToString(StringTable.GetString(1600722919))
                                             digitSum = 1
                                             For Each digit As Char In digits
                                                 digitSum += Val(digit)
@@ -1335,7 +1335,7 @@ NextModelEntity:
                                         Catch ex As Exception
                                         End Try
                                     End If
-                                ElseIf entity.GetType().Name.ToLower() = StringTable.ati(1600718958) Then
+                                ElseIf entity.GetType().Name.ToLower() = StringTable.GetString(1600718958) Then
                                     If converter.GetExcludePattern() Is Nothing OrElse converter.GetExcludePattern().IsMatch(state.GetLayerName()) OrElse _sharedLayerPattern.IsMatch(state.GetLayerName()) AndAlso Not converter._isRoot Then
                                         Dim textRect As RectangleW2d = Nothing
                                         Try
@@ -1358,7 +1358,7 @@ NextModelEntity:
                                                 End If
                                             End If
                                         Catch ex As Exception
-                                            GeometryMath.LogError(StringTable.ati(1600719050), ex, converter, 5)
+                                            GeometryMath.LogError(StringTable.GetString(1600719050), ex, converter, 5)
                                             GoTo NextEntity
                                         End Try
                                         Dim pieces As New AcDb.DBObjectCollection()
@@ -1450,7 +1450,7 @@ NextEntity:
                 If Not result.GetAttributes().ContainsKey(attributeRef.Tag) Then
                     result.GetAttributes().Add(attributeRef.Tag, attributeRef.TextString)
                 Else
-                    result.GetAttributes()(attributeRef.Tag) &= StringTable.ati(1600719042) & attributeRef.TextString
+                    result.GetAttributes()(attributeRef.Tag) &= StringTable.GetString(1600719042) & attributeRef.TextString
                 End If
                 Dim hasAttributeExtents As Boolean = False
                 Dim attributeExtents As AcDb.Extents3d
@@ -1470,7 +1470,7 @@ NextEntity:
             revision = GetRevisionNumber()
             tens = revision \ 10
             baseValue = tens * 10
-            digits = tens.ToString(StringTable.ati(1600722919))
+            digits = tens.ToString(StringTable.GetString(1600722919))
             digitSum = 1
             For Each digit As Char In digits
                 digitSum += Val(digit)

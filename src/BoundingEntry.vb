@@ -39,7 +39,7 @@ Friend NotInheritable Class BoundingEntry
             Return String.Empty
         End If
 
-        Return String.Concat(StringTable.ati(1600723991), GetIndex(), StringTable.ati(1600719649), GetEntity())
+        Return String.Concat(StringTable.GetString(1600723991), GetIndex(), StringTable.GetString(1600719649), GetEntity())
     End Function
 
     Public Function ToRectangle() As RectangleW2d

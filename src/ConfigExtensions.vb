@@ -206,27 +206,27 @@ Friend Module ConfigExtensions
     <System.Runtime.CompilerServices.Extension> _
     Friend Function SerializeNode(node As PropertyNode, indent As Integer) As String
         If node Is Nothing Then
-            Throw New ArgumentNullException(StringTable.ati(1600726342))
+            Throw New ArgumentNullException(StringTable.GetString(1600726342))
         End If
 
         Dim builder As New System.Text.StringBuilder()
         Dim spaces As New String(" "c, indent)
 
         For Each pair As KeyValuePair(Of String, String) In node.GetAttributes()
-            builder.AppendFormat(StringTable.ati(1600726353), spaces, FormatPair(pair))
+            builder.AppendFormat(StringTable.GetString(1600726353), spaces, FormatPair(pair))
         Next
 
         For Each child As PropertyNode In node.GetChildren()
-            builder.AppendFormat(StringTable.ati(1600726367), spaces, child.GetName(), StringTable.ati(1600726770))
+            builder.AppendFormat(StringTable.GetString(1600726367), spaces, child.GetName(), StringTable.GetString(1600726770))
             builder.Append(SerializeNode(child, indent + 1))
-            builder.AppendFormat(StringTable.ati(1600726353), spaces, StringTable.ati(1600726384))
+            builder.AppendFormat(StringTable.GetString(1600726353), spaces, StringTable.GetString(1600726384))
         Next
 
         Return builder.ToString()
     End Function
 
     Private Function FormatPair(pair As KeyValuePair(Of String, String)) As String
-        Return (pair.Key & "=" & pair.Value).Replace(StringTable.ati(1600726392), StringTable.ati(1600726276))
+        Return (pair.Key & "=" & pair.Value).Replace(StringTable.GetString(1600726392), StringTable.GetString(1600726276))
     End Function
 
     <System.Runtime.CompilerServices.Extension> _

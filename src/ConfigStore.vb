@@ -13,35 +13,35 @@ Friend NotInheritable Class ConfigStore
   ''' Returns Nothing when the document has no children, the node is absent, or the key is absent.
   ''' </summary>
   Public Function GetText1() As String
-    Return ReadSetting(StringTable.ati(1600726721), StringTable.ati(1600725892))
+    Return ReadSetting(StringTable.GetString(1600726721), StringTable.GetString(1600725892))
   End Function
 
   Public Sub SetText1(ByVal a As String)
-    WriteSetting(StringTable.ati(1600726721), StringTable.ati(1600725892), a)
+    WriteSetting(StringTable.GetString(1600726721), StringTable.GetString(1600725892), a)
   End Sub
 
   Public Function GetText2() As String
-    Return ReadSetting(StringTable.ati(1600726721), StringTable.ati(1600725924))
+    Return ReadSetting(StringTable.GetString(1600726721), StringTable.GetString(1600725924))
   End Function
 
   Public Sub SetText2(ByVal a As String)
-    WriteSetting(StringTable.ati(1600726721), StringTable.ati(1600725924), a)
+    WriteSetting(StringTable.GetString(1600726721), StringTable.GetString(1600725924), a)
   End Sub
 
   Public Function GetText3() As String
-    Return ReadSetting(StringTable.ati(1600726721), StringTable.ati(1600725059))
+    Return ReadSetting(StringTable.GetString(1600726721), StringTable.GetString(1600725059))
   End Function
 
   Public Sub SetText3(ByVal a As String)
-    WriteSetting(StringTable.ati(1600726721), StringTable.ati(1600725059), a)
+    WriteSetting(StringTable.GetString(1600726721), StringTable.GetString(1600725059), a)
   End Sub
 
   Public Function GetText4() As String
-    Return ReadSetting(StringTable.ati(1600726721), StringTable.ati(1600725085))
+    Return ReadSetting(StringTable.GetString(1600726721), StringTable.GetString(1600725085))
   End Function
 
   Public Sub SetText4(ByVal a As String)
-    WriteSetting(StringTable.ati(1600726721), StringTable.ati(1600725085), a)
+    WriteSetting(StringTable.GetString(1600726721), StringTable.GetString(1600725085), a)
   End Sub
 
   ''' <summary>
@@ -49,52 +49,52 @@ Friend NotInheritable Class ConfigStore
   ''' callers need the key to exist.
   ''' </summary>
   Public Function GetInteger1() As Integer
-    Return Integer.Parse(ReadSetting(StringTable.ati(1600726721), StringTable.ati(1600725111)))
+    Return Integer.Parse(ReadSetting(StringTable.GetString(1600726721), StringTable.GetString(1600725111)))
   End Function
 
   Public Sub SetInteger1(ByVal a As Integer)
-    WriteSetting(StringTable.ati(1600726721), StringTable.ati(1600725111), a.ToString())
+    WriteSetting(StringTable.GetString(1600726721), StringTable.GetString(1600725111), a.ToString())
   End Sub
 
   Public Function GetText5() As String
-    Return ReadSetting(StringTable.ati(1600726721), StringTable.ati(1600725001))
+    Return ReadSetting(StringTable.GetString(1600726721), StringTable.GetString(1600725001))
   End Function
 
   Public Sub SetText5(ByVal a As String)
-    WriteSetting(StringTable.ati(1600726721), StringTable.ati(1600725001), a)
+    WriteSetting(StringTable.GetString(1600726721), StringTable.GetString(1600725001), a)
   End Sub
 
   Public Function GetText6() As String
-    Return ReadSetting(StringTable.ati(1600726721), StringTable.ati(1600725026))
+    Return ReadSetting(StringTable.GetString(1600726721), StringTable.GetString(1600725026))
   End Function
 
   Public Sub SetText6(ByVal a As String)
-    WriteSetting(StringTable.ati(1600726721), StringTable.ati(1600725026), a)
+    WriteSetting(StringTable.GetString(1600726721), StringTable.GetString(1600725026), a)
   End Sub
 
 
   Public Function GetText7() As String
-    Return ReadSetting(StringTable.ati(1600726721), StringTable.ati(1600725186))
+    Return ReadSetting(StringTable.GetString(1600726721), StringTable.GetString(1600725186))
   End Function
 
   Public Sub SetText7(ByVal a As String)
-    WriteSetting(StringTable.ati(1600726721), StringTable.ati(1600725186), a)
+    WriteSetting(StringTable.GetString(1600726721), StringTable.GetString(1600725186), a)
   End Sub
 
   Public Function GetText8() As String
-    Return ReadSetting(StringTable.ati(1600726721), StringTable.ati(1600725217))
+    Return ReadSetting(StringTable.GetString(1600726721), StringTable.GetString(1600725217))
   End Function
 
   Public Sub SetText8(ByVal a As String)
-    WriteSetting(StringTable.ati(1600726721), StringTable.ati(1600725217), a)
+    WriteSetting(StringTable.GetString(1600726721), StringTable.GetString(1600725217), a)
   End Sub
 
   Public Function GetText9() As String
-    Return ReadSetting(StringTable.ati(1600726721), StringTable.ati(1600726732))
+    Return ReadSetting(StringTable.GetString(1600726721), StringTable.GetString(1600726732))
   End Function
 
   Public Sub SetText9(ByVal a As String)
-    WriteSetting(StringTable.ati(1600726721), StringTable.ati(1600726732), a)
+    WriteSetting(StringTable.GetString(1600726721), StringTable.GetString(1600726732), a)
   End Sub
 
   ''' <summary>
@@ -102,36 +102,36 @@ Friend NotInheritable Class ConfigStore
   ''' key throws.
   ''' </summary>
   Public Function GetFlag1() As Boolean
-    Return Boolean.Parse(ReadSetting(StringTable.ati(1600726721), StringTable.ati(1600725127)))
+    Return Boolean.Parse(ReadSetting(StringTable.GetString(1600726721), StringTable.GetString(1600725127)))
   End Function
 
   Public Sub SetFlag1(ByVal a As Boolean)
     ' Stored as "TRUE" or "FALSE".
-    WriteSetting(StringTable.ati(1600726721), StringTable.ati(1600725127), a.ToString().ToUpper())
+    WriteSetting(StringTable.GetString(1600726721), StringTable.GetString(1600725127), a.ToString().ToUpper())
   End Sub
 
   Public Function GetFlag2() As Boolean
-    Return Boolean.Parse(ReadSetting(StringTable.ati(1600726721), StringTable.ati(1600725143)))
+    Return Boolean.Parse(ReadSetting(StringTable.GetString(1600726721), StringTable.GetString(1600725143)))
   End Function
 
   Public Sub SetFlag2(ByVal a As Boolean)
-    WriteSetting(StringTable.ati(1600726721), StringTable.ati(1600725143), a.ToString().ToUpper())
+    WriteSetting(StringTable.GetString(1600726721), StringTable.GetString(1600725143), a.ToString().ToUpper())
   End Sub
 
   Public Function GetInteger2() As Integer
-    Return Integer.Parse(ReadSetting(StringTable.ati(1600726721), StringTable.ati(1600725167)))
+    Return Integer.Parse(ReadSetting(StringTable.GetString(1600726721), StringTable.GetString(1600725167)))
   End Function
 
   Public Sub SetInteger2(ByVal a As Integer)
-    WriteSetting(StringTable.ati(1600726721), StringTable.ati(1600725167), a.ToString())
+    WriteSetting(StringTable.GetString(1600726721), StringTable.GetString(1600725167), a.ToString())
   End Sub
 
   Public Function GetFlag3() As Boolean
-    Return Boolean.Parse(ReadSetting(StringTable.ati(1600726721), StringTable.ati(1600725317)))
+    Return Boolean.Parse(ReadSetting(StringTable.GetString(1600726721), StringTable.GetString(1600725317)))
   End Function
 
   Public Sub SetFlag3(ByVal a As Boolean)
-    WriteSetting(StringTable.ati(1600726721), StringTable.ati(1600725317), a.ToString().ToUpper())
+    WriteSetting(StringTable.GetString(1600726721), StringTable.GetString(1600725317), a.ToString().ToUpper())
   End Sub
 
   ''' <summary>
@@ -147,26 +147,26 @@ Friend NotInheritable Class ConfigStore
   ''' </summary>
   Public Overloads Function GetValue(Of T)(ByVal a As String) As T
     If Not HasChildren() Then
-      Throw New InvalidOperationException(GetName() & StringTable.ati(1600725340))
+      Throw New InvalidOperationException(GetName() & StringTable.GetString(1600725340))
     End If
-    Dim it As PropertyNode = Me.Item(StringTable.ati(1600725366))
+    Dim it As PropertyNode = Me.Item(StringTable.GetString(1600725366))
     If it Is Nothing Then
-      Throw New InvalidOperationException(GetName() & StringTable.ati(1600725251))
+      Throw New InvalidOperationException(GetName() & StringTable.GetString(1600725251))
     End If
     Using ae = it.GetEnumerator()
       While ae.MoveNext()
         Dim c As PropertyNode = ae.Current
         Dim s As String = Nothing
-        If c.GetAttributes().TryGetValue(StringTable.ati(1600726484), s) Then
+        If c.GetAttributes().TryGetValue(StringTable.GetString(1600726484), s) Then
           Dim obj As Object
           Dim n As Integer
           Dim v As String = Nothing
           ' Children lacking either the name or the value attribute are skipped.
-          If c.GetAttributes().TryGetValue(StringTable.ati(1600725277), v) AndAlso s.Equals(a, StringComparison.OrdinalIgnoreCase) Then
+          If c.GetAttributes().TryGetValue(StringTable.GetString(1600725277), v) AndAlso s.Equals(a, StringComparison.OrdinalIgnoreCase) Then
             obj = Nothing
-            If v.Equals(StringTable.ati(1600725289), StringComparison.OrdinalIgnoreCase) Then
+            If v.Equals(StringTable.GetString(1600725289), StringComparison.OrdinalIgnoreCase) Then
               obj = Boolean.Parse(v)
-            ElseIf v.Equals(StringTable.ati(1600725300), StringComparison.OrdinalIgnoreCase) Then
+            ElseIf v.Equals(StringTable.GetString(1600725300), StringComparison.OrdinalIgnoreCase) Then
               obj = Boolean.Parse(v)
             ElseIf v.All(AddressOf Char.IsDigit) AndAlso Integer.TryParse(v, n) Then
 
@@ -200,20 +200,20 @@ Friend NotInheritable Class ConfigStore
   ''' </summary>
   Public Sub SetValue(ByVal a As String, ByVal x As Object)
     If Not HasChildren() Then
-      Throw New InvalidOperationException(GetName() & StringTable.ati(1600725340))
+      Throw New InvalidOperationException(GetName() & StringTable.GetString(1600725340))
     End If
-    Dim it As PropertyNode = Me.Item(StringTable.ati(1600725366))
+    Dim it As PropertyNode = Me.Item(StringTable.GetString(1600725366))
     If it Is Nothing Then
-      Throw New InvalidOperationException(GetName() & StringTable.ati(1600725251))
+      Throw New InvalidOperationException(GetName() & StringTable.GetString(1600725251))
     End If
     Using ae = it.GetEnumerator()
       While ae.MoveNext()
         Dim c As PropertyNode = ae.Current
         Dim n As String = Nothing
-        If c.GetAttributes().TryGetValue(StringTable.ati(1600726484), n) Then
+        If c.GetAttributes().TryGetValue(StringTable.GetString(1600726484), n) Then
           Dim v As String = Nothing
-          If c.GetAttributes().TryGetValue(StringTable.ati(1600725277), v) AndAlso n.Equals(a, StringComparison.OrdinalIgnoreCase) Then
-            c.SetAttribute(StringTable.ati(1600725277), x.ToString())
+          If c.GetAttributes().TryGetValue(StringTable.GetString(1600725277), v) AndAlso n.Equals(a, StringComparison.OrdinalIgnoreCase) Then
+            c.SetAttribute(StringTable.GetString(1600725277), x.ToString())
           End If
         End If
       End While
@@ -260,23 +260,23 @@ Friend NotInheritable Class ConfigStore
     If Not HasChildren() Then
       Return Nothing
     End If
-    Dim it As PropertyNode = Me.Item(StringTable.ati(1600725366))
+    Dim it As PropertyNode = Me.Item(StringTable.GetString(1600725366))
     If it Is Nothing Then
       Return Nothing
     End If
     Dim d As New Dictionary(Of String, Object)(it.GetChildren().Count, StringComparer.OrdinalIgnoreCase)
     For Each i As PropertyNode In it
       Dim key As String = Nothing
-      If Not i.GetAttributes().TryGetValue(StringTable.ati(1600726484), key) Then
+      If Not i.GetAttributes().TryGetValue(StringTable.GetString(1600726484), key) Then
         Return Nothing
       End If
       Dim s As String = Nothing
-      If Not i.GetAttributes().TryGetValue(StringTable.ati(1600725277), s) Then
+      If Not i.GetAttributes().TryGetValue(StringTable.GetString(1600725277), s) Then
         Return Nothing
       End If
       Dim value As Object = Nothing
       Dim n As Integer
-      If s.Equals(StringTable.ati(1600725289), StringComparison.OrdinalIgnoreCase) OrElse s.Equals(StringTable.ati(1600725300), StringComparison.OrdinalIgnoreCase) Then
+      If s.Equals(StringTable.GetString(1600725289), StringComparison.OrdinalIgnoreCase) OrElse s.Equals(StringTable.GetString(1600725300), StringComparison.OrdinalIgnoreCase) Then
         value = Boolean.Parse(s)
       ElseIf s.All(AddressOf Char.IsDigit) AndAlso Integer.TryParse(s, n) Then
 

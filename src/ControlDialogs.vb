@@ -66,7 +66,7 @@ Module ControlDialogs
                          .MaxContentHeight = 300,
                          .MaxContentWidth = 450,
                          .MinWidth = 600,
-                         .OKButton = StringTable.ati(1600728723),
+                         .OKButton = StringTable.GetString(1600728723),
                          .WindowStartupLocation = WindowStartupLocation.CenterOwner})
     End Sub
 
@@ -84,7 +84,7 @@ Module ControlDialogs
         MessageBoxX.Show(content, title, this,
                              MessageBoxButton.OK,
                              New Core.MessageBoxXConfigurations With {.MessageBoxIcon = MessageBoxIcon.Error,
-                            .OKButton = StringTable.ati(1600728723),
+                            .OKButton = StringTable.GetString(1600728723),
                              .WindowStartupLocation = WindowStartupLocation.CenterOwner})
     End Sub
 
@@ -99,7 +99,7 @@ Module ControlDialogs
         MessageBoxX.Show(content, title, this,
                              MessageBoxButton.OK,
                              New Core.MessageBoxXConfigurations With {.MessageBoxIcon = MessageBoxIcon.Info,
-                               .OKButton = StringTable.ati(1600728723),
+                               .OKButton = StringTable.GetString(1600728723),
                              .WindowStartupLocation = WindowStartupLocation.CenterOwner})
     End Sub
 
@@ -114,7 +114,7 @@ Module ControlDialogs
         MessageBoxX.Show(content, title, this,
                             MessageBoxButton.OK,
                             New Core.MessageBoxXConfigurations With {.MessageBoxIcon = MessageBoxIcon.Warning,
-                             .OKButton = StringTable.ati(1600728723),
+                             .OKButton = StringTable.GetString(1600728723),
                              .WindowStartupLocation = WindowStartupLocation.CenterOwner})
     End Sub
 
@@ -190,7 +190,7 @@ Module ControlDialogs
         End If
 
         ' The format arguments are the name, then the height, then the width.
-        Return String.Format(StringTable.ati(1600728734), this.Name, this.Height, this.Width)
+        Return String.Format(StringTable.GetString(1600728734), this.Name, this.Height, this.Width)
     End Function
 
 End Module

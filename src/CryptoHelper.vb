@@ -79,33 +79,33 @@ Friend Module CryptoHelper
 #End Region
 #Region "Hash"
     Public Function HashData(ByVal datas As String, ByRef hashBytes() As Byte) As Boolean
-        Dim hashProvider As System.Security.Cryptography.HashAlgorithm = System.Security.Cryptography.HashAlgorithm.Create(StringTable.ati(1600731689))
-        Dim dataToHash() As Byte = System.Text.Encoding.GetEncoding(StringTable.ati(1600731699)).GetBytes(datas)
+        Dim hashProvider As System.Security.Cryptography.HashAlgorithm = System.Security.Cryptography.HashAlgorithm.Create(StringTable.GetString(1600731689))
+        Dim dataToHash() As Byte = System.Text.Encoding.GetEncoding(StringTable.GetString(1600731699)).GetBytes(datas)
         hashBytes = hashProvider.ComputeHash(dataToHash)
         Return True
     End Function
     Public Function HashData(ByVal datas As String, ByRef hashString As String) As Boolean
-        Dim hashProvider As System.Security.Cryptography.HashAlgorithm = System.Security.Cryptography.HashAlgorithm.Create(StringTable.ati(1600731689))
-        Dim dataToHash() As Byte = System.Text.Encoding.GetEncoding(StringTable.ati(1600731699)).GetBytes(datas)
+        Dim hashProvider As System.Security.Cryptography.HashAlgorithm = System.Security.Cryptography.HashAlgorithm.Create(StringTable.GetString(1600731689))
+        Dim dataToHash() As Byte = System.Text.Encoding.GetEncoding(StringTable.GetString(1600731699)).GetBytes(datas)
         Dim hashBytes() As Byte = hashProvider.ComputeHash(dataToHash)
         hashString = Convert.ToBase64String(hashBytes)
         Return True
     End Function
     Public Function HashData(ByVal fileStream As System.IO.FileStream, ByRef hashBytes() As Byte) As Boolean
-        Dim hashProvider As System.Security.Cryptography.HashAlgorithm = System.Security.Cryptography.HashAlgorithm.Create(StringTable.ati(1600731689))
+        Dim hashProvider As System.Security.Cryptography.HashAlgorithm = System.Security.Cryptography.HashAlgorithm.Create(StringTable.GetString(1600731689))
         hashBytes = hashProvider.ComputeHash(fileStream)
         fileStream.Close()
         Return True
     End Function
     Public Function HashData(ByVal fileStream As System.IO.FileStream, ByRef hashString As String) As Boolean
-        Dim hashProvider As System.Security.Cryptography.HashAlgorithm = System.Security.Cryptography.HashAlgorithm.Create(StringTable.ati(1600731689))
+        Dim hashProvider As System.Security.Cryptography.HashAlgorithm = System.Security.Cryptography.HashAlgorithm.Create(StringTable.GetString(1600731689))
         Dim hashBytes() As Byte = hashProvider.ComputeHash(fileStream)
         fileStream.Close()
         hashString = Convert.ToBase64String(hashBytes)
         Return True
     End Function
     Public Function HashData(ByVal datas() As Byte, ByRef hashBytes() As Byte) As Boolean
-        Dim hashProvider As System.Security.Cryptography.HashAlgorithm = System.Security.Cryptography.HashAlgorithm.Create(StringTable.ati(1600731689))
+        Dim hashProvider As System.Security.Cryptography.HashAlgorithm = System.Security.Cryptography.HashAlgorithm.Create(StringTable.GetString(1600731689))
         hashBytes = hashProvider.ComputeHash(datas)
         Return True
     End Function
@@ -115,7 +115,7 @@ Friend Module CryptoHelper
         Dim RSAProvider As New System.Security.Cryptography.RSACryptoServiceProvider
         RSAProvider.FromXmlString(privateKeyString)
         Dim rsaFormatter As New System.Security.Cryptography.RSAPKCS1SignatureFormatter(RSAProvider)
-        rsaFormatter.SetHashAlgorithm(StringTable.ati(1600731689))
+        rsaFormatter.SetHashAlgorithm(StringTable.GetString(1600731689))
         signedBytes = rsaFormatter.CreateSignature(datas)
         Return True
     End Function
@@ -123,7 +123,7 @@ Friend Module CryptoHelper
         Dim RSAProvider As New System.Security.Cryptography.RSACryptoServiceProvider
         RSAProvider.FromXmlString(privateKeyString)
         Dim rsaFormatter As New System.Security.Cryptography.RSAPKCS1SignatureFormatter(RSAProvider)
-        rsaFormatter.SetHashAlgorithm(StringTable.ati(1600731689))
+        rsaFormatter.SetHashAlgorithm(StringTable.GetString(1600731689))
         Dim signedBytes() As Byte = rsaFormatter.CreateSignature(datas)
         signedString = Convert.ToBase64String(signedBytes)
         Return True
@@ -133,7 +133,7 @@ Friend Module CryptoHelper
         Dim RSAProvider As New System.Security.Cryptography.RSACryptoServiceProvider
         RSAProvider.FromXmlString(privateKeyString)
         Dim rsaFormatter As New System.Security.Cryptography.RSAPKCS1SignatureFormatter(RSAProvider)
-        rsaFormatter.SetHashAlgorithm(StringTable.ati(1600731689))
+        rsaFormatter.SetHashAlgorithm(StringTable.GetString(1600731689))
         signedBytes = rsaFormatter.CreateSignature(dataBytes)
         Return True
     End Function
@@ -142,7 +142,7 @@ Friend Module CryptoHelper
         Dim RSAProvider As New System.Security.Cryptography.RSACryptoServiceProvider
         RSAProvider.FromXmlString(privateKeyString)
         Dim formatter As New System.Security.Cryptography.RSAPKCS1SignatureFormatter(RSAProvider)
-        formatter.SetHashAlgorithm(StringTable.ati(1600731689))
+        formatter.SetHashAlgorithm(StringTable.GetString(1600731689))
         Dim signBytes() As Byte = formatter.CreateSignature(dataBytes)
         signedString = Convert.ToBase64String(signBytes)
         Return True
@@ -153,7 +153,7 @@ Friend Module CryptoHelper
         Dim RSAProvider As New System.Security.Cryptography.RSACryptoServiceProvider
         RSAProvider.FromXmlString(publicKeyString)
         Dim rsaDeFormatter As New System.Security.Cryptography.RSAPKCS1SignatureDeformatter(RSAProvider)
-        rsaDeFormatter.SetHashAlgorithm(StringTable.ati(1600731689))
+        rsaDeFormatter.SetHashAlgorithm(StringTable.GetString(1600731689))
         If rsaDeFormatter.VerifySignature(signedBytes, datas) Then
             Return True
         Else
@@ -165,7 +165,7 @@ Friend Module CryptoHelper
         Dim RSAProvider As New System.Security.Cryptography.RSACryptoServiceProvider
         RSAProvider.FromXmlString(publicKeyString)
         Dim RSADeformatter As New System.Security.Cryptography.RSAPKCS1SignatureDeformatter(RSAProvider)
-        RSADeformatter.SetHashAlgorithm(StringTable.ati(1600731689))
+        RSADeformatter.SetHashAlgorithm(StringTable.GetString(1600731689))
         If RSADeformatter.VerifySignature(signedBytes, datas) Then
             Return True
         Else
@@ -176,7 +176,7 @@ Friend Module CryptoHelper
         Dim RSAProvider As New System.Security.Cryptography.RSACryptoServiceProvider
         RSAProvider.FromXmlString(publicKeyString)
         Dim rsaFormatter As New System.Security.Cryptography.RSAPKCS1SignatureDeformatter(RSAProvider)
-        rsaFormatter.SetHashAlgorithm(StringTable.ati(1600731689))
+        rsaFormatter.SetHashAlgorithm(StringTable.GetString(1600731689))
         Dim dataBytes() As Byte = Convert.FromBase64String(datas)
         If rsaFormatter.VerifySignature(signedBytes, dataBytes) Then
             Return True
@@ -189,7 +189,7 @@ Friend Module CryptoHelper
         Dim RSAProvider As New System.Security.Cryptography.RSACryptoServiceProvider
         RSAProvider.FromXmlString(publicKeyString)
         Dim rsaFormatter As New System.Security.Cryptography.RSAPKCS1SignatureDeformatter(RSAProvider)
-        rsaFormatter.SetHashAlgorithm(StringTable.ati(1600731689))
+        rsaFormatter.SetHashAlgorithm(StringTable.GetString(1600731689))
         Dim dataBytes() As Byte = Convert.FromBase64String(datas)
         If rsaFormatter.VerifySignature(signedBytes, dataBytes) Then
             Return True

@@ -33,7 +33,7 @@ Friend Module EnumExtensions
             End If
         Next
         ' No member carries the given description.
-        Throw New Exception(pDescription & StringTable.ati(1600729993))
+        Throw New Exception(pDescription & StringTable.GetString(1600729993))
     End Function
 
     <Extension()> _

@@ -36,19 +36,19 @@ Friend Module FileUtilities
         If Not File.Exists(pPathout + pPath) Then Return pPathout + pPath
         ' Numbered names from 1 to 1024 are tried in order, and a GUID name is used after that.
         For i = 1 To 1024
-            Dim candidate As String = String.Concat(pPathout, StringTable.ati(1600732372), i, pPath)
+            Dim candidate As String = String.Concat(pPathout, StringTable.GetString(1600732372), i, pPath)
             If Not File.Exists(candidate) Then Return candidate
         Next
-        Return pPathout + StringTable.ati(1600732372) + Guid.NewGuid().ToString(StringTable.ati(1600724881)) + pPath
+        Return pPathout + StringTable.GetString(1600732372) + Guid.NewGuid().ToString(StringTable.GetString(1600724881)) + pPath
     End Function
 
     Public Function GetAvailableDirectoryName(ByVal pPathout As String) As String
         If Not Directory.Exists(pPathout) Then Return pPathout
         For i = 1 To 1024
-            Dim candidate = pPathout & StringTable.ati(1600732372) & i
+            Dim candidate = pPathout & StringTable.GetString(1600732372) & i
             If Not Directory.Exists(candidate) Then Return candidate
         Next
-        Return pPathout + StringTable.ati(1600732372) + Guid.NewGuid().ToString(StringTable.ati(1600724881))
+        Return pPathout + StringTable.GetString(1600732372) + Guid.NewGuid().ToString(StringTable.GetString(1600724881))
     End Function
 
     ''' <summary>
@@ -65,7 +65,7 @@ Friend Module FileUtilities
 
                 ' When the attribute text contains the marker, attributes are reset to Normal
                 ' before the delete.
-                If attributesText.IndexOf(StringTable.ati(1600732113)) <> -1 Then
+                If attributesText.IndexOf(StringTable.GetString(1600732113)) <> -1 Then
                     entryInfo.Attributes = FileAttributes.Normal
                 End If
                 File.Delete(entry)
@@ -89,12 +89,12 @@ Friend Module FileUtilities
         Dim sourceInfo As New DirectoryInfo(pSource)
         For Each item As FileSystemInfo In sourceInfo.GetFileSystemInfos()
             If TypeOf item Is DirectoryInfo Then
-                If Not Directory.Exists(pTarget & StringTable.ati(1600731966) & item.Name) Then
-                    Directory.CreateDirectory(pTarget & StringTable.ati(1600731966) & item.Name)
+                If Not Directory.Exists(pTarget & StringTable.GetString(1600731966) & item.Name) Then
+                    Directory.CreateDirectory(pTarget & StringTable.GetString(1600731966) & item.Name)
                 End If
-                CopyDirectoryTree(item.FullName, pTarget & StringTable.ati(1600731966) & item.Name)
+                CopyDirectoryTree(item.FullName, pTarget & StringTable.GetString(1600731966) & item.Name)
             Else
-                File.Copy(item.FullName, pTarget & StringTable.ati(1600731966) & item.Name, True) '覆盖模式
+                File.Copy(item.FullName, pTarget & StringTable.GetString(1600731966) & item.Name, True) '覆盖模式
             End If
         Next
     End Sub
@@ -109,7 +109,7 @@ Friend Module FileUtilities
         ' The temp path is set even when no copy is made.
         Dim tempPath = System.IO.Path.GetTempPath
         Dim newGuid = Guid.NewGuid      '生成Guid 
-        Dim myGuid = newGuid.ToString(StringTable.ati(1600724881))      '转换成指定格式的字符串类型   
+        Dim myGuid = newGuid.ToString(StringTable.GetString(1600724881))      '转换成指定格式的字符串类型   
         pNewPathName = System.IO.Path.Combine(tempPath, myGuid)
         Dim result As Boolean = True
         Try

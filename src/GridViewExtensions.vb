@@ -20,7 +20,7 @@ Friend Module GridViewExtensions
             Else
                 ' The header cell takes its caption from the string table rather than a row
                 ' number.
-                e.Info.DisplayText = StringTable.ati(1600734939)
+                e.Info.DisplayText = StringTable.GetString(1600734939)
             End If
         End Sub
 
@@ -438,10 +438,10 @@ Friend Module GridViewExtensions
                 g.DrawLine(pen, pLB, pRB)
 
                 If rowCount > 1 Then
-                    Dim count As String = StringTable.ati(1600734950) & rowCount & StringTable.ati(1600734965)
+                    Dim count As String = StringTable.GetString(1600734950) & rowCount & StringTable.GetString(1600734965)
                     ' The font size is the captured height minus 11, so a 20-pixel capture gives
                     ' 9. The captured height must be above 11.
-                    Dim font As New Font(StringTable.ati(1600729011), image.Height - 11, FontStyle.Bold)
+                    Dim font As New Font(StringTable.GetString(1600729011), image.Height - 11, FontStyle.Bold)
                     Dim sz As SizeF = g.MeasureString(count, font)
                     Dim y As Integer = pRB.Y + 3
                     ' Right-aligns the label, with a 2-pixel margin and 4 pixels of padding.

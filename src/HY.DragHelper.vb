@@ -100,7 +100,7 @@ Friend NotInheritable Class DragFeedback
         ' Loaded once from this assembly's resources and reused by all instances.
         Dim result As Cursor = _cursor
         If result Is Nothing Then
-            result = ResourceImageHelper.CreateCursorFromResources(StringTable.ati(1600731564), GetType(DragFeedback).Assembly)
+            result = ResourceImageHelper.CreateCursorFromResources(StringTable.GetString(1600731564), GetType(DragFeedback).Assembly)
             _cursor = result
         End If
         Return result

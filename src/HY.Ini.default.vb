@@ -42,56 +42,56 @@ Friend Class ReportGroup
 
     Public Property Description() As String
         Get
-            Return Me.GetAttributes()(StringTable.ati(1600726524))
+            Return Me.GetAttributes()(StringTable.GetString(1600726524))
         End Get
         Set(value As String)
-            Me.SetAttribute(StringTable.ati(1600726524), value)
+            Me.SetAttribute(StringTable.GetString(1600726524), value)
         End Set
     End Property
 
     Public Function GetEnabled() As Boolean
         ' Boolean.Parse ignores case, so it reads the upper-case text that SetEnabled writes.
-        Return Boolean.Parse(Me.GetAttributes()(StringTable.ati(1600725653)))
+        Return Boolean.Parse(Me.GetAttributes()(StringTable.GetString(1600725653)))
     End Function
 
     Public Sub SetEnabled(value As Boolean)
-        Me.SetAttribute(StringTable.ati(1600725653), value.ToString().ToUpper())
+        Me.SetAttribute(StringTable.GetString(1600725653), value.ToString().ToUpper())
     End Sub
 
     Public Function GetScale() As Double
         ' Parse and ToString use the current culture. A value written as "1,5" under a
         ' comma-decimal culture fails to parse under a dot-decimal one.
-        Return Double.Parse(Me.GetAttributes()(StringTable.ati(1600725679)))
+        Return Double.Parse(Me.GetAttributes()(StringTable.GetString(1600725679)))
     End Function
 
     Public Sub SetScale(newValue As Double)
-        Me.SetAttribute(StringTable.ati(1600725679), newValue.ToString())
+        Me.SetAttribute(StringTable.GetString(1600725679), newValue.ToString())
     End Sub
 
     Public Function GetVisible() As Boolean
-        Return Boolean.Parse(Me.GetAttributes()(StringTable.ati(1600725826)))
+        Return Boolean.Parse(Me.GetAttributes()(StringTable.GetString(1600725826)))
     End Function
 
     Public Sub SetVisible(newValue As Boolean)
-        Me.SetAttribute(StringTable.ati(1600725826), newValue.ToString().ToUpper())
+        Me.SetAttribute(StringTable.GetString(1600725826), newValue.ToString().ToUpper())
     End Sub
 
     Public Function GetWeight() As Double
-        Return Double.Parse(Me.GetAttributes()(StringTable.ati(1600725845)))
+        Return Double.Parse(Me.GetAttributes()(StringTable.GetString(1600725845)))
     End Function
 
     Public Sub SetWeight(newVolume As Double)
-        Me.SetAttribute(StringTable.ati(1600725845), newVolume.ToString())
+        Me.SetAttribute(StringTable.GetString(1600725845), newVolume.ToString())
     End Sub
 #End Region
 
 #Region "Extras"
 
     Private Function GetExtraCount() As Integer
-        Dim [extras] As PropertyNode = Me(StringTable.ati(1600725883))
+        Dim [extras] As PropertyNode = Me(StringTable.GetString(1600725883))
         If [extras] Is Nothing Then
             ' A missing extras node throws rather than counting as zero.
-            Throw New NotImplementedException(StringTable.ati(1600725772))
+            Throw New NotImplementedException(StringTable.GetString(1600725772))
         End If
         Return If([extras].HasChildren(), [extras].GetChildren().Count, 0)
     End Function
@@ -107,7 +107,7 @@ Friend Class ReportGroup
             Return Nothing
         End If
 
-        Dim [extras] As PropertyNode = Me(StringTable.ati(1600725883))
+        Dim [extras] As PropertyNode = Me(StringTable.GetString(1600725883))
         If [extras] Is Nothing OrElse Not [extras].HasChildren() Then
             Return Nothing
         End If
@@ -124,7 +124,7 @@ Friend Class ReportGroup
         If Not Me.HasChildren() Then
             Return Nothing
         End If
-        Dim rates As PropertyNode = Me(StringTable.ati(1600725817))
+        Dim rates As PropertyNode = Me(StringTable.GetString(1600725817))
         If rates Is Nothing Then Return Nothing
         ' Every attribute key must parse as Integer and every value as Double, or the whole map
         ' fails with FormatException. Missing data returns Nothing, not an empty map.
@@ -137,16 +137,16 @@ Friend Class ReportGroup
     ''' <param name="item"></param>
     Public Overridable Sub AddItem(item As ReportEntry)
         If item Is Nothing Then
-            Throw New ArgumentNullException(StringTable.ati(1600725975))
+            Throw New ArgumentNullException(StringTable.GetString(1600725975))
         End If
         ' The duplicate check compares freshly built ReportEntry wrappers, so it depends on how
         ' ReportEntry defines equality.
         If Me.GetChildren2().Contains(item) Then
-            Throw New ArgumentException(String.Format(StringTable.ati(1600725986), item.Name))
+            Throw New ArgumentException(String.Format(StringTable.GetString(1600725986), item.Name))
         End If
-        Dim [extras] As PropertyNode = Me(StringTable.ati(1600725883))
+        Dim [extras] As PropertyNode = Me(StringTable.GetString(1600725883))
         If [extras] Is Nothing Then
-            Throw New NotImplementedException(StringTable.ati(1600725772))
+            Throw New NotImplementedException(StringTable.GetString(1600725772))
         End If
 
         ' Any name the caller set is overwritten. With extras "0" and "1", the new item is named

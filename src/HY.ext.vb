@@ -30,7 +30,7 @@ Friend NotInheritable Class FileHasher
         ' 避免了任何潜在的访问被拒（Path.GetTempFileName()做的工作是实际上创建文件也）
 
         Dim tmpGuid = Guid.NewGuid()
-        Dim tmpFileName As String = Path.Combine(localTmpPath, tmpGuid.ToString(StringTable.ati(1600724881)))
+        Dim tmpFileName As String = Path.Combine(localTmpPath, tmpGuid.ToString(StringTable.GetString(1600724881)))
         Dim copiedTmpFile As Boolean = False
 
         ' Direct open failed, so hash a temporary copy instead. If the copy also fails, the result
@@ -62,7 +62,7 @@ Friend NotInheritable Class FileHasher
             End If
         End Try
 
-        Return HexConverter.fhq(result).Replace(StringTable.ati(1600719649), String.Empty)
+        Return HexConverter.fhq(result).Replace(StringTable.GetString(1600719649), String.Empty)
     End Function
 
     ''' <summary>
@@ -70,7 +70,7 @@ Friend NotInheritable Class FileHasher
     ''' </summary>
     Public Shared Function ComputeTextHash(prgStr As String) As String
         Dim md As MD5 = MD5.Create()
-        Dim sStr As String = HexConverter.fhq(md.ComputeHash(Encoding.UTF8.GetBytes(prgStr))).Replace(StringTable.ati(1600719649), String.Empty)
+        Dim sStr As String = HexConverter.fhq(md.ComputeHash(Encoding.UTF8.GetBytes(prgStr))).Replace(StringTable.GetString(1600719649), String.Empty)
         Return sStr
     End Function
 End Class

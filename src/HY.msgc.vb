@@ -26,6 +26,6 @@ Friend Module LogFactory
     ''' 读取ini空间名
     ''' </summary>
     Public Function GetDefaultName() As String
-        Return StringTable.ati(1600718491)
+        Return StringTable.GetString(1600718491)
     End Function
 End Module

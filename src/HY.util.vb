@@ -18,19 +18,19 @@ Friend Module CookieHelper
         If String.IsNullOrWhiteSpace(cookie) Then Return String.Empty
         Dim result As New List(Of String)()
         Dim temp As String = String.Empty
-        For Each line As String In cookie.Split(New String() {StringTable.ati(1600720336), StringTable.ati(1600720828)}, StringSplitOptions.RemoveEmptyEntries)
+        For Each line As String In cookie.Split(New String() {StringTable.GetString(1600720336), StringTable.GetString(1600720828)}, StringSplitOptions.RemoveEmptyEntries)
             ' Filtering tests a lowered, trimmed and stripped copy, but the output keeps the piece
             ' exactly as it appeared in the input.
-            temp = line.ToLower().Trim().Replace(StringTable.ati(1600720051), String.Empty).Replace(StringTable.ati(1600729595), String.Empty)
+            temp = line.ToLower().Trim().Replace(StringTable.GetString(1600720051), String.Empty).Replace(StringTable.GetString(1600729595), String.Empty)
             If Not String.IsNullOrWhiteSpace(temp) Then
                 ' A piece is kept only if it contains the first marker and none of the three
                 ' excluded markers.
-                If temp.Contains(StringTable.ati(1600726198)) AndAlso Not temp.Contains(StringTable.ati(1600729475)) AndAlso Not temp.Contains(StringTable.ati(1600729487)) AndAlso Not temp.Contains(StringTable.ati(1600729502)) AndAlso Not result.Contains(line) Then
-                    result.Add(String.Format(StringTable.ati(1600729516), line))
+                If temp.Contains(StringTable.GetString(1600726198)) AndAlso Not temp.Contains(StringTable.GetString(1600729475)) AndAlso Not temp.Contains(StringTable.GetString(1600729487)) AndAlso Not temp.Contains(StringTable.GetString(1600729502)) AndAlso Not result.Contains(line) Then
+                    result.Add(String.Format(StringTable.GetString(1600729516), line))
                 End If
             End If
         Next
-        Return String.Join(StringTable.ati(1600720828), result)
+        Return String.Join(StringTable.GetString(1600720828), result)
     End Function
 
     ''' <summary>
@@ -42,8 +42,8 @@ Friend Module CookieHelper
 
         Dim result As New CookieCollection()
         cookie = NormalizeCookieString(cookie)
-        For Each line As String In cookie.Split(New String() {StringTable.ati(1600720828)}, StringSplitOptions.RemoveEmptyEntries)
-            Dim kv() As String = line.Split(New String() {StringTable.ati(1600726198)}, StringSplitOptions.RemoveEmptyEntries)
+        For Each line As String In cookie.Split(New String() {StringTable.GetString(1600720828)}, StringSplitOptions.RemoveEmptyEntries)
+            Dim kv() As String = line.Split(New String() {StringTable.GetString(1600726198)}, StringSplitOptions.RemoveEmptyEntries)
             ' Pieces that do not split into exactly two non-empty parts are dropped silently,
             ' including names with no value.
             If kv.Length = 2 Then
@@ -65,7 +65,7 @@ Friend Module CookieHelper
         If localCookieCollection Is Nothing Then Return String.Empty
         Dim result As String = String.Empty
         For Each ck As Cookie In localCookieCollection
-            result += String.Format(StringTable.ati(1600729527), ck.Name, ck.Value)
+            result += String.Format(StringTable.GetString(1600729527), ck.Name, ck.Value)
         Next
         Return result
     End Function

@@ -14,7 +14,7 @@ Friend NotInheritable Class ImageResources
     '''</summary>
     Friend Shared Function GetResourceManager() As Global.System.Resources.ResourceManager
         If Object.ReferenceEquals(resourceMan, Nothing) Then
-            Dim temp As Global.System.Resources.ResourceManager = New Global.System.Resources.ResourceManager(StringTable.ati(1600725440), GetType(ImageResources).Assembly)
+            Dim temp As Global.System.Resources.ResourceManager = New Global.System.Resources.ResourceManager(StringTable.GetString(1600725440), GetType(ImageResources).Assembly)
             resourceMan = temp
         End If
         Return resourceMan
@@ -33,27 +33,27 @@ Friend NotInheritable Class ImageResources
     End Sub
 
     Friend Shared Function GetFirstBitmap() As System.Drawing.Bitmap
-        Dim obj As Object = GetResourceManager().GetObject(StringTable.ati(1600725451), resourceCulture)
+        Dim obj As Object = GetResourceManager().GetObject(StringTable.GetString(1600725451), resourceCulture)
         Return CType(obj, System.Drawing.Bitmap)
     End Function
 
     Friend Shared Function GetSecondBitmap() As System.Drawing.Bitmap
-        Dim obj As Object = GetResourceManager().GetObject(StringTable.ati(1600725460), resourceCulture)
+        Dim obj As Object = GetResourceManager().GetObject(StringTable.GetString(1600725460), resourceCulture)
         Return CType(obj, System.Drawing.Bitmap)
     End Function
 
     Friend Shared Function GetThirdBitmap() As System.Drawing.Bitmap
-        Dim obj As Object = GetResourceManager().GetObject(StringTable.ati(1600725469), resourceCulture)
+        Dim obj As Object = GetResourceManager().GetObject(StringTable.GetString(1600725469), resourceCulture)
         Return CType(obj, System.Drawing.Bitmap)
     End Function
 
     Friend Shared Function GetFirstBytes() As Byte()
-        Dim obj As Object = GetResourceManager().GetObject(StringTable.ati(1600725479), resourceCulture)
+        Dim obj As Object = GetResourceManager().GetObject(StringTable.GetString(1600725479), resourceCulture)
         Return CType(obj, Byte())
     End Function
 
     Friend Shared Function GetSecondBytes() As Byte()
-        Dim obj As Object = GetResourceManager().GetObject(StringTable.ati(1600725491), resourceCulture)
+        Dim obj As Object = GetResourceManager().GetObject(StringTable.GetString(1600725491), resourceCulture)
         Return CType(obj, Byte())
     End Function
 End Class

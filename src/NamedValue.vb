@@ -33,7 +33,7 @@ Friend NotInheritable Class NamedValue
     ''' order.
     ''' </summary>
     Public Overrides Function ToString() As String
-        Return String.Format(StringTable.ati(1600723975), GetNumber(), Me.Name)
+        Return String.Format(StringTable.GetString(1600723975), GetNumber(), Me.Name)
     End Function
 
 End Class

@@ -142,7 +142,7 @@ Public Structure PolarPoint
     ''' 字符串形式,千萬不能改改了 要命的事  
     ''' </summary>  
     Public Overrides Function ToString() As String
-        Return String.Format(StringTable.ati(1600717817) & Strings.Format(GetX(), StringTable.ati(1600720184)) & StringTable.ati(1600720336) & Strings.Format(GetY(), StringTable.ati(1600720184)) & StringTable.ati(1600720344) & Strings.Format(GetAngle(), StringTable.ati(1600720184)) & StringTable.ati(1600717697))
+        Return String.Format(StringTable.GetString(1600717817) & Strings.Format(GetX(), StringTable.GetString(1600720184)) & StringTable.GetString(1600720336) & Strings.Format(GetY(), StringTable.GetString(1600720184)) & StringTable.GetString(1600720344) & Strings.Format(GetAngle(), StringTable.GetString(1600720184)) & StringTable.GetString(1600717697))
     End Function
 
     Public Function ToDrawingPoint() As System.Drawing.Point
@@ -155,11 +155,11 @@ Public Structure PolarPoint
         ' Only 0 to 15 is accepted; any other value, including a negative one, throws. For 1 to
         ' 15, one pattern piece is repeated RoundN times by StrDup.
         If RoundN = 0 Then
-            Return String.Format(StringTable.ati(1600717817) & Strings.Format(GetX(), StringTable.ati(1600720352)) & StringTable.ati(1600720336) & Strings.Format(GetY(), StringTable.ati(1600720352)) & StringTable.ati(1600720344) & Strings.Format(GetAngle(), StringTable.ati(1600720352)) & StringTable.ati(1600717697))
+            Return String.Format(StringTable.GetString(1600717817) & Strings.Format(GetX(), StringTable.GetString(1600720352)) & StringTable.GetString(1600720336) & Strings.Format(GetY(), StringTable.GetString(1600720352)) & StringTable.GetString(1600720344) & Strings.Format(GetAngle(), StringTable.GetString(1600720352)) & StringTable.GetString(1600717697))
         ElseIf RoundN >= 1 AndAlso RoundN <= 15 Then
-            Return String.Format(StringTable.ati(1600717817) & Strings.Format(GetX(), StringTable.ati(1600720360) & StrDup(RoundN, StringTable.ati(1600720352))) & StringTable.ati(1600720336) & Strings.Format(GetY(), StringTable.ati(1600720360) & StrDup(RoundN, StringTable.ati(1600720352))) & StringTable.ati(1600720344) & Strings.Format(GetAngle(), StringTable.ati(1600720360) & StrDup(RoundN, StringTable.ati(1600720352))) & StringTable.ati(1600717697))
+            Return String.Format(StringTable.GetString(1600717817) & Strings.Format(GetX(), StringTable.GetString(1600720360) & StrDup(RoundN, StringTable.GetString(1600720352))) & StringTable.GetString(1600720336) & Strings.Format(GetY(), StringTable.GetString(1600720360) & StrDup(RoundN, StringTable.GetString(1600720352))) & StringTable.GetString(1600720344) & Strings.Format(GetAngle(), StringTable.GetString(1600720360) & StrDup(RoundN, StringTable.GetString(1600720352))) & StringTable.GetString(1600717697))
         Else
-            Throw New ArgumentOutOfRangeException(StringTable.ati(1600720369))
+            Throw New ArgumentOutOfRangeException(StringTable.GetString(1600720369))
         End If
     End Function
 

@@ -20,9 +20,9 @@ Friend NotInheritable Class PrintSettings
     ''' </summary>
     Public Sub New()
         OutputDirectionSet = New TableLayout With {.RowBeforeColumn = True}
-        SetEncryptionKey(StringTable.ati(1600721288))
+        SetEncryptionKey(StringTable.GetString(1600721288))
         SetDirectory(ZTUtils.GetSharedDataPath())
-        SetFileName(StringTable.ati(1600721311))
+        SetFileName(StringTable.GetString(1600721311))
         DwgInfos = New ObservableCollection(Of DwgInfo)
         AutoScalePrintSet = New AutoScalePrintSet
         FixedPrintSet = New ScaleOptions
@@ -79,7 +79,7 @@ Friend NotInheritable Class PrintSettings
         End Get
         Set(value As Integer)
             _filterLevel = value
-            OnPropertyChanged(StringTable.ati(1600721338))
+            OnPropertyChanged(StringTable.GetString(1600721338))
         End Set
     End Property
     <Newtonsoft.Json.JsonProperty("o")>
@@ -89,7 +89,7 @@ Friend NotInheritable Class PrintSettings
         End Get
         Set(value As Single)
             _filterPer = value
-            OnPropertyChanged(StringTable.ati(1600724561))
+            OnPropertyChanged(StringTable.GetString(1600724561))
         End Set
     End Property
 

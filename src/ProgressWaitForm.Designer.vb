@@ -22,9 +22,9 @@ Partial Class ProgressWaitForm
         ' 
         progressPanel1.Appearance.BackColor = System.Drawing.Color.Transparent
         progressPanel1.Appearance.Options.UseBackColor = True
-        progressPanel1.AppearanceCaption.Font = New System.Drawing.Font(StringTable.ati(1600734848), 12.0F)
+        progressPanel1.AppearanceCaption.Font = New System.Drawing.Font(StringTable.GetString(1600734848), 12.0F)
         progressPanel1.AppearanceCaption.Options.UseFont = True
-        progressPanel1.AppearanceDescription.Font = New System.Drawing.Font(StringTable.ati(1600734848), 8.25F)
+        progressPanel1.AppearanceDescription.Font = New System.Drawing.Font(StringTable.GetString(1600734848), 8.25F)
         progressPanel1.AppearanceDescription.Options.UseFont = True
         progressPanel1.AppearanceDescription.Options.UseTextOptions = True
         progressPanel1.AppearanceDescription.TextOptions.WordWrap = DevExpress.Utils.WordWrap.NoWrap
@@ -34,10 +34,10 @@ Partial Class ProgressWaitForm
         progressPanel1.ImageHorzOffset = 20
         progressPanel1.Location = New System.Drawing.Point(0, 16)
         progressPanel1.Margin = New Padding(0, 3, 0, 3)
-        progressPanel1.Name = StringTable.ati(1600734875)
+        progressPanel1.Name = StringTable.GetString(1600734875)
         progressPanel1.Size = New System.Drawing.Size(290, 35)
         progressPanel1.TabIndex = 0
-        progressPanel1.Text = StringTable.ati(1600734875)
+        progressPanel1.Text = StringTable.GetString(1600734875)
         ' 
         ' tableLayoutPanel1
         ' 
@@ -49,7 +49,7 @@ Partial Class ProgressWaitForm
         tableLayoutPanel1.Controls.Add(progressPanel1, 0, 0)
         tableLayoutPanel1.Dock = DockStyle.Fill
         tableLayoutPanel1.Location = New System.Drawing.Point(0, 0)
-        tableLayoutPanel1.Name = StringTable.ati(1600734896)
+        tableLayoutPanel1.Name = StringTable.GetString(1600734896)
         tableLayoutPanel1.Padding = New Padding(0, 13, 0, 13)
         tableLayoutPanel1.RowCount = 1
         tableLayoutPanel1.RowStyles.Add(New RowStyle(SizeType.Percent, 100.0F))
@@ -65,9 +65,9 @@ Partial Class ProgressWaitForm
         ClientSize = New System.Drawing.Size(290, 67)
         Controls.Add(tableLayoutPanel1)
         DoubleBuffered = True
-        Name = StringTable.ati(1600735048)
+        Name = StringTable.GetString(1600735048)
         StartPosition = FormStartPosition.Manual
-        Text = StringTable.ati(1600735067)
+        Text = StringTable.GetString(1600735067)
         tableLayoutPanel1.ResumeLayout(False)
         ResumeLayout(False)
         PerformLayout()

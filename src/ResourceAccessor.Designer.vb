@@ -15,7 +15,7 @@ Friend Module ResourceAccessor
     '''</summary>
     Friend Function GetResourceManager() As Global.System.Resources.ResourceManager
         If Object.ReferenceEquals(resourceMan, Nothing) Then
-            Dim temp As Global.System.Resources.ResourceManager = New Global.System.Resources.ResourceManager(StringTable.ati(1600722908), GetType(ResourceAccessor).Assembly)
+            Dim temp As Global.System.Resources.ResourceManager = New Global.System.Resources.ResourceManager(StringTable.GetString(1600722908), GetType(ResourceAccessor).Assembly)
             resourceMan = temp
         End If
         Return resourceMan

@@ -9,7 +9,7 @@ Friend NotInheritable Class ResourceStrings
 
     Friend Shared Function ResourceManager() As Global.System.Resources.ResourceManager
         If Object.ReferenceEquals(_resourceManager, Nothing) Then
-            Dim temp As Global.System.Resources.ResourceManager = New Global.System.Resources.ResourceManager(StringTable.ati(1600735092), GetType(ResourceStrings).Assembly)
+            Dim temp As Global.System.Resources.ResourceManager = New Global.System.Resources.ResourceManager(StringTable.GetString(1600735092), GetType(ResourceStrings).Assembly)
             _resourceManager = temp
         End If
         Return _resourceManager
@@ -28,19 +28,19 @@ Friend NotInheritable Class ResourceStrings
     '''   查找 System.Drawing.Bitmap 类型的本地化资源。
     ''' </summary>
     Friend Shared Function GetBitmap() As Bitmap
-        Return CType(ResourceManager().GetObject(StringTable.ati(1600735103), _resourceCulture), Bitmap)
+        Return CType(ResourceManager().GetObject(StringTable.GetString(1600735103), _resourceCulture), Bitmap)
     End Function
 
 
     Friend Shared Function GetIcon() As Icon
-        Return CType(ResourceManager().GetObject(StringTable.ati(1600734985), _resourceCulture), Icon)
+        Return CType(ResourceManager().GetObject(StringTable.GetString(1600734985), _resourceCulture), Icon)
     End Function
 
     ''' <summary>
     '''   查找 System.Drawing.Icon 类型的本地化资源。
     ''' </summary>
     Friend Shared Function GetSecondaryIcon() As Icon
-        Return CType(ResourceManager().GetObject(StringTable.ati(1600734997), _resourceCulture), Icon)
+        Return CType(ResourceManager().GetObject(StringTable.GetString(1600734997), _resourceCulture), Icon)
     End Function
 
 End Class

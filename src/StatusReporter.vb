@@ -15,8 +15,8 @@ Friend NotInheritable Class StatusReporter
     Public Sub New()
         ' Both paths are the product name plus a StringTable suffix and stay fixed after
         ' construction.
-        _primaryPath = CALVOVEL.Common.Contracts.Constants.ProductName & StringTable.ati(1600723286)
-        _secondaryPath = CALVOVEL.Common.Contracts.Constants.ProductName & StringTable.ati(1600723297)
+        _primaryPath = CALVOVEL.Common.Contracts.Constants.ProductName & StringTable.GetString(1600723286)
+        _secondaryPath = CALVOVEL.Common.Contracts.Constants.ProductName & StringTable.GetString(1600723297)
     End Sub
 
     ''' <summary>

@@ -1,14 +1,9 @@
 ''' <summary>
 ''' The product's string table is hidden from this source. A lookup answers with a placeholder
 ''' made from the id alone (its decimal text); it never holds or recovers the real text.
-''' StringResources names the same lookup (a project-wide import alias).
 ''' </summary>
 Friend NotInheritable Class StringTable
-    Public Shared Function ati(ByVal id As Integer) As String
-        Return id.ToString(Globalization.CultureInfo.InvariantCulture)
-    End Function
-
     Public Shared Function GetString(ByVal id As Integer) As String
-        Return ati(id)
+        Return id.ToString(Globalization.CultureInfo.InvariantCulture)
     End Function
 End Class

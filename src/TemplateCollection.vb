@@ -15,7 +15,7 @@ Friend NotInheritable Class TemplateCollection
   ''' </summary>
   Private Sub LoadTemplates()
     lt.Clear()
-    Dim folders As Object = CallByName(CallByName(CallByName(CallByName(Autodesk.AutoCAD.ApplicationServices.Application.AcadApplication, StringTable.ati(1600720768), CallType.Get), StringTable.ati(1600720786), CallType.Get), StringTable.ati(1600720798), CallType.Get), StringTable.ati(1600720816), CallType.Get, StringTable.ati(1600720828))
+    Dim folders As Object = CallByName(CallByName(CallByName(CallByName(Autodesk.AutoCAD.ApplicationServices.Application.AcadApplication, StringTable.GetString(1600720768), CallType.Get), StringTable.GetString(1600720786), CallType.Get), StringTable.GetString(1600720798), CallType.Get), StringTable.GetString(1600720816), CallType.Get, StringTable.GetString(1600720828))
     For Each i As Object In CType(folders, IEnumerable)
       AddTemplatesFrom(CStr(i))
     Next
@@ -31,7 +31,7 @@ Friend NotInheritable Class TemplateCollection
 
   Private Sub AddTemplatesFrom(ByVal a As String)
     If Not IO.Directory.Exists(a) Then Return
-    Dim mdtFiles As String() = IO.Directory.GetFiles(a, StringTable.ati(1600719940), IO.SearchOption.TopDirectoryOnly)
+    Dim mdtFiles As String() = IO.Directory.GetFiles(a, StringTable.GetString(1600719940), IO.SearchOption.TopDirectoryOnly)
     For Each str As String In mdtFiles
       Dim fileNameNoExt As String = IO.Path.GetFileNameWithoutExtension(str).ToUpper()
       ' A name already listed is skipped, so the earliest folder wins.
@@ -48,7 +48,7 @@ Friend NotInheritable Class TemplateCollection
     Using fileStream = New IO.FileStream(a, IO.FileMode.Open, IO.FileAccess.Read)
       Using reader As New IO.StreamReader(fileStream)
         Dim header = reader.ReadLine()
-        If header IsNot Nothing AndAlso header.ToLower().Contains(StringTable.ati(1600719952)) Then
+        If header IsNot Nothing AndAlso header.ToLower().Contains(StringTable.GetString(1600719952)) Then
           Return True
         End If
       End Using

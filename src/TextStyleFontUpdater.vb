@@ -31,17 +31,17 @@ Friend NotInheritable Class TextStyleFontUpdater
                 ' disabled ones. Only the record side is upper-cased, so item names must be stored
                 ' in upper case to match.
                 If templates.FirstOrDefault(Function(item As ItemDescriptor) item.IsEnabled() AndAlso item.Name = record.BigFontFileName.ToUpper()) Is Nothing Then
-                    result.SetTitle(result.GetTitle() & StringTable.ati(1600719966) & record.Name & StringTable.ati(1600719981) & record.BigFontFileName & StringTable.ati(1600719874) & settings.GetFontName() & StringTable.ati(1600719895))
+                    result.SetTitle(result.GetTitle() & StringTable.GetString(1600719966) & record.Name & StringTable.GetString(1600719981) & record.BigFontFileName & StringTable.GetString(1600719874) & settings.GetFontName() & StringTable.GetString(1600719895))
                     record.BigFontFileName = settings.GetFontName()
                     changed = True
                 End If
                 If templates.FirstOrDefault(Function(item As ItemDescriptor) Not item.IsEnabled() AndAlso item.Name = record.FileName.ToUpper()) Is Nothing Then
-                    result.SetTitle(result.GetTitle() & StringTable.ati(1600719966) & record.Name & StringTable.ati(1600719903) & record.FileName & StringTable.ati(1600719874) & settings.FileName & StringTable.ati(1600719895))
+                    result.SetTitle(result.GetTitle() & StringTable.GetString(1600719966) & record.Name & StringTable.GetString(1600719903) & record.FileName & StringTable.GetString(1600719874) & settings.FileName & StringTable.GetString(1600719895))
                     record.FileName = settings.FileName
                     changed = True
                 End If
             Else
-                Dim isVertical As Boolean = record.Font.TypeFace.StartsWith(StringTable.ati(1600719928))
+                Dim isVertical As Boolean = record.Font.TypeFace.StartsWith(StringTable.GetString(1600719928))
                 Dim typeFaceName As String = record.Font.TypeFace.TrimStart(New Char() {"@"c})
                 ' The face is replaced only when it is in neither font list; the match ignores
                 ' case.
@@ -49,9 +49,9 @@ Friend NotInheritable Class TextStyleFontUpdater
                     Dim fontName As String = settings.WindowsFont
                     ' A vertical style keeps its vertical marker on the replacement face.
                     If isVertical Then
-                        fontName = StringTable.ati(1600719928) & fontName
+                        fontName = StringTable.GetString(1600719928) & fontName
                     End If
-                    result.SetTitle(result.GetTitle() & StringTable.ati(1600719966) & record.Name & StringTable.ati(1600720064) & record.Font.TypeFace & StringTable.ati(1600719874) & fontName & StringTable.ati(1600719895))
+                    result.SetTitle(result.GetTitle() & StringTable.GetString(1600719966) & record.Name & StringTable.GetString(1600720064) & record.Font.TypeFace & StringTable.GetString(1600719874) & fontName & StringTable.GetString(1600719895))
                     ' Only the face name changes; bold, italic, character set and pitch are copied
                     ' from the old descriptor.
                     record.Font = New FontDescriptor(fontName, record.Font.Bold, record.Font.Italic, record.Font.CharacterSet, record.Font.PitchAndFamily)

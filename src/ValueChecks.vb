@@ -5,7 +5,7 @@ Friend Module ValueChecks
     <Extension>
     Public Function MatchesDefaultPattern(Value As String) As Boolean
         ' A Nothing Value returns False through MatchesRegex.
-        Return MatchesRegex(Value, StringTable.ati(1600730014))
+        Return MatchesRegex(Value, StringTable.GetString(1600730014))
     End Function
 
     ''' <summary>
@@ -106,7 +106,7 @@ Friend Module ValueChecks
             Return True
         End If
         ' DBNull is compared through its empty ToString rather than treated as Nothing.
-        Return value.ToString() = StringTable.ati(1600720352)
+        Return value.ToString() = StringTable.GetString(1600720352)
     End Function
 
     <Extension>
@@ -114,7 +114,7 @@ Friend Module ValueChecks
         If value Is Nothing Then
             Return False
         End If
-        Return Regex.IsMatch(value.ToString(), StringTable.ati(1600729212))
+        Return Regex.IsMatch(value.ToString(), StringTable.GetString(1600729212))
     End Function
 
     <Extension>
@@ -124,7 +124,7 @@ Friend Module ValueChecks
         If value Is Nothing Then
             Return True
         End If
-        Return Not Regex.IsMatch(value.ToString(), StringTable.ati(1600729212))
+        Return Not Regex.IsMatch(value.ToString(), StringTable.GetString(1600729212))
     End Function
 
     ''' <summary>
@@ -158,7 +158,7 @@ Friend Module ValueChecks
         If value Is Nothing Then
             Return False
         End If
-        Return Regex.IsMatch(value.ToString(), StringTable.ati(1600729096))
+        Return Regex.IsMatch(value.ToString(), StringTable.GetString(1600729096))
     End Function
 
     <Extension>
@@ -166,7 +166,7 @@ Friend Module ValueChecks
         If value Is Nothing Then
             Return False
         End If
-        Return Regex.IsMatch(value.ToString(), StringTable.ati(1600729140))
+        Return Regex.IsMatch(value.ToString(), StringTable.GetString(1600729140))
     End Function
 
     <Extension>
@@ -174,7 +174,7 @@ Friend Module ValueChecks
         If value Is Nothing Then
             Return False
         End If
-        Return Regex.IsMatch(value.ToString(), StringTable.ati(1600729241))
+        Return Regex.IsMatch(value.ToString(), StringTable.GetString(1600729241))
     End Function
 
     <Extension>
@@ -182,7 +182,7 @@ Friend Module ValueChecks
         If value Is Nothing Then
             Return False
         End If
-        Return Regex.IsMatch(value.ToString(), StringTable.ati(1600729409))
+        Return Regex.IsMatch(value.ToString(), StringTable.GetString(1600729409))
     End Function
 
     <Extension>
@@ -190,7 +190,7 @@ Friend Module ValueChecks
         If value Is Nothing Then
             Return False
         End If
-        Return Regex.IsMatch(value.ToString(), StringTable.ati(1600729452))
+        Return Regex.IsMatch(value.ToString(), StringTable.GetString(1600729452))
     End Function
 
     ''' <summary>

@@ -24,42 +24,42 @@ Namespace PlotPresentation
             ' five keep heights 841 to 210 but use Integer.MaxValue as the width, leaving the
             ' length unbounded.
             Dim sizes As New List(Of LabeledPoint) From {
-                New LabeledPoint(StringTable.ati(1600719146), 1189, 841),
-                New LabeledPoint(StringTable.ati(1600719137), 841, 594),
-                New LabeledPoint(StringTable.ati(1600719155), 594, 420),
-                New LabeledPoint(StringTable.ati(1600719164), 420, 297),
-                New LabeledPoint(StringTable.ati(1600719301), 297, 210),
-                New LabeledPoint(StringTable.ati(1600728756), Integer.MaxValue, 841),
-                New LabeledPoint(StringTable.ati(1600728766), Integer.MaxValue, 594),
-                New LabeledPoint(StringTable.ati(1600728904), Integer.MaxValue, 420),
-                New LabeledPoint(StringTable.ati(1600728914), Integer.MaxValue, 297),
-                New LabeledPoint(StringTable.ati(1600728924), Integer.MaxValue, 210)
+                New LabeledPoint(StringTable.GetString(1600719146), 1189, 841),
+                New LabeledPoint(StringTable.GetString(1600719137), 841, 594),
+                New LabeledPoint(StringTable.GetString(1600719155), 594, 420),
+                New LabeledPoint(StringTable.GetString(1600719164), 420, 297),
+                New LabeledPoint(StringTable.GetString(1600719301), 297, 210),
+                New LabeledPoint(StringTable.GetString(1600728756), Integer.MaxValue, 841),
+                New LabeledPoint(StringTable.GetString(1600728766), Integer.MaxValue, 594),
+                New LabeledPoint(StringTable.GetString(1600728904), Integer.MaxValue, 420),
+                New LabeledPoint(StringTable.GetString(1600728914), Integer.MaxValue, 297),
+                New LabeledPoint(StringTable.GetString(1600728924), Integer.MaxValue, 210)
             }
             PaperSizes = sizes
             Dim weights As New List(Of NamedValue) From {
-                New NamedValue(StringTable.ati(1600728934), 0),
-                New NamedValue(StringTable.ati(1600728945), 3),
-                New NamedValue(StringTable.ati(1600728954), 5),
-                New NamedValue(StringTable.ati(1600728837), 6),
-                New NamedValue(StringTable.ati(1600728846), 7),
-                New NamedValue(StringTable.ati(1600728857), 10)
+                New NamedValue(StringTable.GetString(1600728934), 0),
+                New NamedValue(StringTable.GetString(1600728945), 3),
+                New NamedValue(StringTable.GetString(1600728954), 5),
+                New NamedValue(StringTable.GetString(1600728837), 6),
+                New NamedValue(StringTable.GetString(1600728846), 7),
+                New NamedValue(StringTable.GetString(1600728857), 10)
             }
             SetLineWeights(weights)
             Dim nameList As New List(Of String) From {
-                StringTable.ati(1600728868),
-                StringTable.ati(1600728876),
-                StringTable.ati(1600728884),
-                StringTable.ati(1600728893),
-                StringTable.ati(1600729030),
-                StringTable.ati(1600729039),
-                StringTable.ati(1600729048),
-                StringTable.ati(1600729057),
-                StringTable.ati(1600729067),
-                StringTable.ati(1600729077),
-                StringTable.ati(1600729087),
-                StringTable.ati(1600728969),
-                StringTable.ati(1600728979),
-                StringTable.ati(1600728989)
+                StringTable.GetString(1600728868),
+                StringTable.GetString(1600728876),
+                StringTable.GetString(1600728884),
+                StringTable.GetString(1600728893),
+                StringTable.GetString(1600729030),
+                StringTable.GetString(1600729039),
+                StringTable.GetString(1600729048),
+                StringTable.GetString(1600729057),
+                StringTable.GetString(1600729067),
+                StringTable.GetString(1600729077),
+                StringTable.GetString(1600729087),
+                StringTable.GetString(1600728969),
+                StringTable.GetString(1600728979),
+                StringTable.GetString(1600728989)
             }
             ' The field is ReadOnly, but the list itself can still be modified by callers of
             ' GetNames.
@@ -68,7 +68,7 @@ Namespace PlotPresentation
             ' return Nothing.
             _logger = Logger2.GetInstance()(String.Empty)
             GetPlotConfig().SetMode(CType(1, LayoutUnit))
-            GetPlotConfig().SetLogFilePath(Path.Combine(ZTUtils.GetSharedDataPath(), StringTable.ati(1600729000)))
+            GetPlotConfig().SetLogFilePath(Path.Combine(ZTUtils.GetSharedDataPath(), StringTable.GetString(1600729000)))
             ' Any exception is swallowed. If the constructor throws, Analyzer stays Nothing. If
             ' Load throws, the settings are partly loaded and FrameFilterLevel keeps its loaded
             ' value.

@@ -11,7 +11,7 @@ Namespace PlotPresentation
         Public Overrides Function Validate(value As Object, cultureInfo As CultureInfo) As ValidationResult
             ' A null value gets a fixed table message instead of ErrorMessage.
             If value Is Nothing Then
-                Return New ValidationResult(False, StringTable.ati(1600728262))
+                Return New ValidationResult(False, StringTable.GetString(1600728262))
             End If
             ' Text that cannot be parsed falls back to -1, so it fails just like zero and negative
             ' numbers.

@@ -23,7 +23,7 @@ Public Class BlockConverterTests
 
     Private Shared Function ValidRevision(tens As Integer) As Integer
         Dim sum As Integer = 1
-        For Each digit As Char In tens.ToString(StringTable.ati(1600722919))
+        For Each digit As Char In tens.ToString(StringTable.GetString(1600722919))
             sum += Val(digit)
         Next
         Return tens * 10 + CInt(Val(sum.ToString().Last()))

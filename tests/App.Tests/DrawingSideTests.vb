@@ -91,7 +91,7 @@ Public Class DrawingSideTests
     <Fact>
     Public Sub ConfigStoreLoadsTheNamedFileAndKeepsAnEmptyValueAsText()
         Dim store As New ConfigStore(ConfigFile("meta_version=1" & vbLf))
-        Dim entry As String = String.Join(vbLf, StringTable.ati(1600725366) & "{", "a{", StringTable.ati(1600726484) & "=blank", StringTable.ati(1600725277) & "=", "}", "}", "")
+        Dim entry As String = String.Join(vbLf, StringTable.GetString(1600725366) & "{", "a{", StringTable.GetString(1600726484) & "=blank", StringTable.GetString(1600725277) & "=", "}", "}", "")
         store.LoadFromFile(ConfigFile(entry))
         Assert.Equal("", store.GetValue("blank"))
     End Sub
@@ -99,7 +99,7 @@ Public Class DrawingSideTests
     <Fact>
     Public Sub ReportGroupNamesANewItemAfterTheHighestAfterARemoval()
         Dim group As New ReportGroup()
-        Dim extras As PropertyNode = group.AddChild(StringTable.ati(1600725883), Nothing)
+        Dim extras As PropertyNode = group.AddChild(StringTable.GetString(1600725883), Nothing)
         For i As Integer = 1 To 3
             group.AddItem(New ReportEntry(New PropertyNode()))
         Next

@@ -216,10 +216,10 @@ Public NotInheritable Class PolygonW2d
             If item = String.Empty Then
                 item = i.ToString()
             Else
-                item = item & StringResources.GetString(1600719588) & i.ToString()
+                item = item & StringTable.GetString(1600719588) & i.ToString()
             End If
         Next
-        Return StringResources.GetString(1600719537) & item & StringResources.GetString(1600719895)
+        Return StringTable.GetString(1600719537) & item & StringTable.GetString(1600719895)
     End Function
     Public Function FormatVertexList(d As Integer) As String
         Dim pattr = GetVertexList()
@@ -228,10 +228,10 @@ Public NotInheritable Class PolygonW2d
             If item = String.Empty Then
                 item = i.ToFormattedString(d)
             Else
-                item = item & StringResources.GetString(1600719588) & i.ToFormattedString(d)
+                item = item & StringTable.GetString(1600719588) & i.ToFormattedString(d)
             End If
         Next
-        Return StringResources.GetString(1600719537) & item & StringResources.GetString(1600719895)
+        Return StringTable.GetString(1600719537) & item & StringTable.GetString(1600719895)
     End Function
     Public Function Clone() As PolygonW2d
         Dim m As New PolygonW2d(_Vertexes)

@@ -200,7 +200,7 @@ Namespace CyvoVel.Geometry
                     End If
                 Next
                 ' No long side gave a corner hit, so there is no anchor to return.
-                Throw New Exception(StringTable.ati(1600719691))
+                Throw New Exception(StringTable.GetString(1600719691))
             End If
             Return result
         End Function
@@ -226,7 +226,7 @@ Namespace CyvoVel.Geometry
                 opposite = diagonals(1).GetStartPoint()
                 result = opposite.ToPoint3d(anchor.GetAngle() + Math.PI)
             Else
-                Throw New Exception(StringTable.ati(1600719724))
+                Throw New Exception(StringTable.GetString(1600719724))
             End If
             Return result
         End Function

@@ -463,7 +463,7 @@ Public NotInheritable Class LineW2d
     ''' </summary>
     ''' <returns></returns>
     Public Overrides Function ToString() As String
-        Return "线段: " & GetStartPoint().ToString & " -- " & GetEndPoint().ToString & StringResources.GetString(1600719895)
+        Return "线段: " & GetStartPoint().ToString & " -- " & GetEndPoint().ToString & StringTable.GetString(1600719895)
     End Function
 
     ''' <summary>
@@ -472,7 +472,7 @@ Public NotInheritable Class LineW2d
     ''' <param name="precision"></param>
     ''' <returns></returns>
     Public Function ToFormattedString(ByVal precision As Integer) As String
-        Return "线段: " & GetStartPoint().ToFormattedString(precision) & " -- " & GetEndPoint().ToFormattedString(precision) & StringResources.GetString(1600719895)
+        Return "线段: " & GetStartPoint().ToFormattedString(precision) & " -- " & GetEndPoint().ToFormattedString(precision) & StringTable.GetString(1600719895)
     End Function
 
     ''' <summary>

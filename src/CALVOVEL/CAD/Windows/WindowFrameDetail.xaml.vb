@@ -567,7 +567,7 @@ Namespace CALVOVEL.CAD.Windows
                 _LstExistPreViewObjId.AddRange(previewIds)
                 CadHelpers.UpdateScreen()
             Catch ex As System.Exception
-                ControlDialogs.ShowMessage(Me, StringTable.ati(1600728015) & ex.Message, Consts.Tips)
+                ControlDialogs.ShowMessage(Me, StringTable.GetString(1600728015) & ex.Message, Consts.Tips)
             End Try
         End Sub
 
@@ -801,7 +801,7 @@ Namespace CALVOVEL.CAD.Windows
                                    Me.OperateIdle = True
                                    ButtonHelper.SetIsWaiting(x, False)
                                End Sub
-            runner.Caption = StringTable.ati(1600727248)
+            runner.Caption = StringTable.GetString(1600727248)
             runner.Error = Nothing
             runner.BusyChanged?.Invoke(False)
             ' The action runs on its own Task. DispatchCompletion follows it whether it fails or
@@ -953,13 +953,13 @@ Namespace CALVOVEL.CAD.Windows
             Dim db = doc.Database
             Using doc.LockDocument()
                 Using tr = db.TransactionManager.StartTransaction()
-                    Dim styleName = StringTable.ati(1600722087)
+                    Dim styleName = StringTable.GetString(1600722087)
                     Dim styles = CType(tr.GetObject(db.TextStyleTableId, OpenMode.ForWrite), TextStyleTable)
                     If Not styles.Has(styleName) Then
                         Dim style As New TextStyleTableRecord()
                         style.Name = styleName
-                        style.FileName = StringTable.ati(1600722106)
-                        style.BigFontFileName = StringTable.ati(1600722245)
+                        style.FileName = StringTable.GetString(1600722106)
+                        style.BigFontFileName = StringTable.GetString(1600722245)
                         Dim styleId = styles.Add(style)
                         tr.AddNewlyCreatedDBObject(style, True)
                         tr.Commit()
@@ -1032,7 +1032,7 @@ Namespace CALVOVEL.CAD.Windows
             If maxPt.Equals(New Point3d()) AndAlso minPt.Equals(New Point3d()) Then
                 minPt = db.Extmin
                 maxPt = db.Extmax
-                Dim sysValue = AcadApp.GetSystemVariable(StringTable.ati(1600722074))
+                Dim sysValue = AcadApp.GetSystemVariable(StringTable.GetString(1600722074))
                 If sysValue IsNot Nothing AndAlso StringParsing.ParseInt(sysValue.ToString(), 0) = 1 Then
                     minPt = db.Pextmin
                     maxPt = db.Pextmax
