@@ -36,7 +36,7 @@ Friend Module GridViewExtensions
     Public Function GetSelectedRowObjects(Of T)(gridView As GridView) As List(Of T)
         Dim rows = New List(Of T)()
         Dim selectRows = gridView.GetSelectedRows()
-        If ArrayHelper.bvs(selectRows) Then
+        If ValueChecks.HasItems(selectRows) Then
 
             For Each rowHandle In selectRows
                 Dim row As Object = gridView.GetRow(rowHandle)

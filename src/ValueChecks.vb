@@ -96,7 +96,7 @@ Friend Module ValueChecks
     ''' IsNotEmpty for a sequence of any element type: not Nothing and has items.
     ''' </summary>
     <Extension>
-    Public Function Check(Of T)(values As IEnumerable(Of T)) As Boolean
+    Public Function HasItems(Of T)(values As IEnumerable(Of T)) As Boolean
         Return values IsNot Nothing AndAlso IsNotEmpty(values.Cast(Of Object)())
     End Function
 

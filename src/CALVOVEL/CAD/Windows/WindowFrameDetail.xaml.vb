@@ -363,7 +363,7 @@ Namespace CALVOVEL.CAD.Windows
         Private Sub BatchSetFrameScale(scale As Double)
             ' Acts on the selected rows only and stops when the selection fails Check.
             Dim listFrame = _frameGrid.SelectedItems.Cast(Of FrameInfo).ToList()
-            If Not listFrame.Check() Then
+            If Not listFrame.HasItems() Then
                 Return
             End If
             For Each frameInfo As FrameInfo In listFrame
@@ -445,7 +445,7 @@ Namespace CALVOVEL.CAD.Windows
         ''' <param name="scale"></param>
         Private Sub BatchSetFrameScale(scale As LabeledPoint)
             Dim listFrame = _frameGrid.SelectedItems.Cast(Of FrameInfo).ToList()
-            If Not listFrame.Check() Then
+            If Not listFrame.HasItems() Then
                 Return
             End If
             For Each frameInfo As FrameInfo In listFrame
@@ -467,7 +467,7 @@ Namespace CALVOVEL.CAD.Windows
         ''' </summary>
         Private Sub FrameMenu_ReSetChose_OnClick(s As Object, e As RoutedEventArgs)
             Dim listFrame = _frameGrid.SelectedItems.Cast(Of FrameInfo).ToList()
-            If Not listFrame.Check() Then
+            If Not listFrame.HasItems() Then
                 Return
             End If
             For Each frameInfo As FrameInfo In listFrame
@@ -488,7 +488,7 @@ Namespace CALVOVEL.CAD.Windows
                 w = f.FrameBatchSet
                 Dim listFrame = _frameGrid.SelectedItems.Cast(Of FrameInfo).ToList()
 
-                If Not listFrame.Check() Then
+                If Not listFrame.HasItems() Then
                     Return
                 End If
 
@@ -509,7 +509,7 @@ Namespace CALVOVEL.CAD.Windows
 
             Dim listFrame = _frameGrid.SelectedItems.Cast(Of FrameInfo).ToList()
 
-            If Not listFrame.Check() Then
+            If Not listFrame.HasItems() Then
                 Return
             End If
 
@@ -530,7 +530,7 @@ Namespace CALVOVEL.CAD.Windows
 
         Private Sub PreviewFramesMenuItem_OnClick(a As Object, x As RoutedEventArgs)
             Call RemoveOldPreviewObject()
-            If Not DwgInfo.FrameInfos.Check() Then
+            If Not DwgInfo.FrameInfos.HasItems() Then
                 Return
             End If
             Try
@@ -608,7 +608,7 @@ Namespace CALVOVEL.CAD.Windows
 
             Dim lstWillSort = New List(Of FrameInfo)
 
-            If sortPrefixSet.Prefixes.Check() Then
+            If sortPrefixSet.Prefixes.HasItems() Then
 
                 For Each item In sortPrefixSet.Prefixes
 
@@ -756,9 +756,9 @@ Namespace CALVOVEL.CAD.Windows
                                           ' Left labels win over right labels, then the footer
                                           ' text. Several labels are joined with "-", e.g. "A" and
                                           ' "01" give "A-01".
-                                          If fg1.GetLeftLabels().Check() Then
+                                          If fg1.GetLeftLabels().HasItems() Then
                                               f.DrawNo = fg1.GetLeftLabels().Aggregate(Function(a3 As String, b As String) a3 & "-" & b)
-                                          ElseIf fg1.GetRightLabels().Check() Then
+                                          ElseIf fg1.GetRightLabels().HasItems() Then
                                               f.DrawNo = fg1.GetRightLabels().Aggregate(Function(a3 As String, b As String) a3 & "-" & b)
                                           ElseIf ValueChecks.IsNotEmpty(CObj(fg1.GetFooterText())) Then
                                               f.DrawNo = fg1.GetFooterText()
@@ -773,9 +773,9 @@ Namespace CALVOVEL.CAD.Windows
                                           f.DrawTitle = String.Empty
                                           ' Same order for titles: upper labels, then lower
                                           ' labels, then the title text.
-                                          If fg1.GetUpperLabels().Check() Then
+                                          If fg1.GetUpperLabels().HasItems() Then
                                               f.DrawTitle = fg1.GetUpperLabels().Aggregate(Function(a3 As String, b As String) a3 & "-" & b)
-                                          ElseIf fg1.GetLowerLabels().Check() Then
+                                          ElseIf fg1.GetLowerLabels().HasItems() Then
                                               f.DrawTitle = fg1.GetLowerLabels().Aggregate(Function(a3 As String, b As String) a3 & "-" & b)
                                           ElseIf ValueChecks.IsNotEmpty(CObj(fg1.GetTitleText())) Then
                                               f.DrawTitle = fg1.GetTitleText()
