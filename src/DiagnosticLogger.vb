@@ -1,13 +1,13 @@
 Friend NotInheritable Class DiagnosticLogger
     Implements ILogger
 
-    Public Sub Log(ByVal ex As String, ByVal exceptionchild As System.Exception, ByVal exceptionobj As Object, ByVal level As Integer) Implements ILogger.Log
+    Public Sub Log(ByVal message As String, ByVal ex As System.Exception, ByVal context As Object, ByVal level As Integer) Implements ILogger.Log
         Dim msg As New Text.StringBuilder()
         ' The object's type line appears only when an object is passed.
-        If exceptionobj IsNot Nothing Then msg.AppendLine("异常发生在: " + exceptionobj.GetType().ToString())
-        msg.AppendLine("引发的消息是：" & ex)
-        If exceptionchild IsNot Nothing Then
-            msg.AppendLine(Logger.FormatException(exceptionchild))
+        If context IsNot Nothing Then msg.AppendLine("异常发生在: " + context.GetType().ToString())
+        msg.AppendLine("引发的消息是：" & message)
+        If ex IsNot Nothing Then
+            msg.AppendLine(Logger.FormatException(ex))
         End If
         ' Levels 1 and 2 share one route. Any other level, including 0 or 6, builds the message
         ' but sends it nowhere.

@@ -2,25 +2,25 @@
 ''' 外部程序事件参数
 ''' </summary>
 Friend NotInheritable Class CacheItem
-    Private _owner As CacheOwner
+    Private _level As CacheOwner
 
     ''' <summary>
-    ''' Owner, value and priority are stored as given. The timestamp is local DateTime.Now at
+    ''' Level, value and category id are stored as given. The timestamp is local DateTime.Now at
     ''' construction. All fields stay writable afterwards.
     ''' </summary>
-    Public Sub New(newDaid As Object, newOptFrom As CacheOwner, newOptFromCode As Integer)
-        Me.SetOwner(newOptFrom)
-        Me.SetValue(newDaid)
-        Me.SetPriority(newOptFromCode)
+    Public Sub New(value As Object, level As CacheOwner, categoryId As Integer)
+        Me.SetLevel(level)
+        Me.SetValue(value)
+        Me.SetCategoryId(categoryId)
         ' Local time, so compare against DateTime.Now rather than UtcNow.
         Me.SetTimestamp(DateTime.Now)
     End Sub
 
-    Public Sub SetOwner(newValue As CacheOwner)
-        Me._owner = newValue
+    Public Sub SetLevel(newValue As CacheOwner)
+        Me._level = newValue
     End Sub
-    Public Function GetOwner() As CacheOwner
-        Return Me._owner
+    Public Function GetLevel() As CacheOwner
+        Return Me._level
     End Function
     Private _timestamp As DateTime
     Public Sub SetTimestamp(newValue As DateTime)
@@ -36,12 +36,12 @@ Friend NotInheritable Class CacheItem
     Public Function GetValue() As Object
         Return Me._value
     End Function
-    Private _priority As Integer
-    Public Sub SetPriority(newValue As Integer)
-        Me._priority = newValue
+    Private _categoryId As Integer
+    Public Sub SetCategoryId(newValue As Integer)
+        Me._categoryId = newValue
     End Sub
-    Public Function GetPriority() As Integer
-        Return Me._priority
+    Public Function GetCategoryId() As Integer
+        Return Me._categoryId
     End Function
 
 End Class

@@ -20,17 +20,17 @@ Friend Enum LayoutUnit
 End Enum
 
 ''' <summary>
-''' A named log category; fgz sets its id and fha reads it.
+''' A named log category and its id.
 ''' </summary>
 Friend NotInheritable Class LogCategory
     Private _id As Integer
     Public Property Name As String
 
-    Public Sub fgz(ByVal id As Integer)
+    Public Sub SetId(ByVal id As Integer)
         _id = id
     End Sub
 
-    Public Function fha() As Integer
+    Public Function GetId() As Integer
         Return _id
     End Function
 End Class

@@ -26,11 +26,11 @@ Friend NotInheritable Class Logger
     ''' background thread, so it does not keep the process alive, and entries still queued at exit
     ''' can be lost.
     ''' </summary>
-    Public Sub New(ByVal mmid As String)
-        Me._appName = mmid
+    Public Sub New(ByVal appName As String)
+        Me._appName = appName
         _minLevel = CacheOwner.DEBUG
         Dim category As New LogCategory()
-        category.fgz(0)
+        category.SetId(0)
         category.Name = "Default"
         _categories.Add(category)
         Me.SetMode(LayoutUnit.CLEAN)
@@ -44,8 +44,8 @@ Friend NotInheritable Class Logger
         Return _appName
     End Function
 
-    Public Sub SetMode(ByVal val As LayoutUnit)
-        _mode = val
+    Public Sub SetMode(ByVal value As LayoutUnit)
+        _mode = value
     End Sub
 
     Public Function GetMode() As LayoutUnit
@@ -58,103 +58,103 @@ Friend NotInheritable Class Logger
     ''' level.
     ''' </summary>
     Public Function GetLogFile() As String
-        Dim mmid As String = GetAppName()
-        If Not String.IsNullOrEmpty(mmid) Then
-            mmid &= "\"
+        Dim appName As String = GetAppName()
+        If Not String.IsNullOrEmpty(appName) Then
+            appName &= "\"
         End If
-        Return String.Format("{0}\{1:yyyyMMdd}\{2}.txt", GetLogFilePath(), DateTime.Now, mmid)
+        Return String.Format("{0}\{1:yyyyMMdd}\{2}.txt", GetLogFilePath(), DateTime.Now, appName)
     End Function
     Public Function GetLogFilePath() As String
         Return _logFilePath
     End Function
-    Public Sub SetLogFilePath(ByVal val As String)
-        _logFilePath = val
+    Public Sub SetLogFilePath(ByVal value As String)
+        _logFilePath = value
     End Sub
 
 
     ''' <summary>
     ''' Ids and names must both be unique. A clash on either one throws.
     ''' </summary>
-    Public Sub AddCategory(ByVal name As String, ByVal hsqueue As Integer)
+    Public Sub AddCategory(ByVal name As String, ByVal categoryId As Integer)
         SyncLock _categories
-            If _categories.Any(Function(i) i.fha() = hsqueue OrElse i.Name = name) Then
+            If _categories.Any(Function(i) i.GetId() = categoryId OrElse i.Name = name) Then
                 Throw New Exception("Queue Name or Id is existed")
             Else
                 Dim category As New LogCategory() With {.Name = name}
-                category.fgz(hsqueue)
+                category.SetId(categoryId)
                 _categories.Add(category)
             End If
         End SyncLock
     End Sub
 
-    Public Sub Info(ByVal msg As String, ByVal hsqueue As Integer)
-        AddEntry(New CacheItem(msg, CacheOwner.INFO, hsqueue))
+    Public Sub Info(ByVal msg As String, ByVal categoryId As Integer)
+        AddEntry(New CacheItem(msg, CacheOwner.INFO, categoryId))
     End Sub
 
     Public Sub Info(ByVal msg As String, ByVal args() As Object)
         Info(String.Format(msg, args), 0)
     End Sub
 
-    Public Sub Info(ByVal hsqueue As Integer, ByVal msg As String, ByVal args() As Object)
-        Info(String.Format(msg, args), hsqueue)
+    Public Sub Info(ByVal categoryId As Integer, ByVal msg As String, ByVal args() As Object)
+        Info(String.Format(msg, args), categoryId)
     End Sub
-    Public Sub Debug(ByVal msg As String, ByVal hsqueue As Integer)
-        AddEntry(New CacheItem(msg, CacheOwner.DEBUG, hsqueue))
+    Public Sub Debug(ByVal msg As String, ByVal categoryId As Integer)
+        AddEntry(New CacheItem(msg, CacheOwner.DEBUG, categoryId))
     End Sub
 
     Public Sub Debug(ByVal msg As String, ByVal args() As Object)
         Debug(String.Format(msg, args), 0)
     End Sub
 
-    Public Sub Debug(ByVal hsqueue As Integer, ByVal msg As String, ByVal args() As Object)
-        Debug(String.Format(msg, args), hsqueue)
+    Public Sub Debug(ByVal categoryId As Integer, ByVal msg As String, ByVal args() As Object)
+        Debug(String.Format(msg, args), categoryId)
     End Sub
 
-    Public Sub Warn(ByVal msg As String, ByVal hsqueue As Integer)
-        AddEntry(New CacheItem(msg, CacheOwner.WARM, hsqueue))
+    Public Sub Warn(ByVal msg As String, ByVal categoryId As Integer)
+        AddEntry(New CacheItem(msg, CacheOwner.WARM, categoryId))
     End Sub
 
     Public Sub Warn(ByVal msg As String, ByVal args() As Object)
         Warn(String.Format(msg, args), 0)
     End Sub
 
-    Public Sub Warn(ByVal hsqueue As Integer, ByVal msg As String, ByVal args() As Object)
-        Warn(String.Format(msg, args), hsqueue)
+    Public Sub Warn(ByVal categoryId As Integer, ByVal msg As String, ByVal args() As Object)
+        Warn(String.Format(msg, args), categoryId)
     End Sub
 
-    Public Sub [Error](ByVal msg As String, ByVal hsqueue As Integer)
-        AddEntry(New CacheItem(msg, CacheOwner.[ERROR], hsqueue))
+    Public Sub [Error](ByVal msg As String, ByVal categoryId As Integer)
+        AddEntry(New CacheItem(msg, CacheOwner.[ERROR], categoryId))
     End Sub
 
     Public Sub [Error](ByVal msg As String, ByVal args() As Object)
         [Error](String.Format(msg, args), 0)
     End Sub
 
-    Public Sub [Error](ByVal hsqueue As Integer, ByVal msg As String, ByVal args() As Object)
-        [Error](String.Format(msg, args), hsqueue)
+    Public Sub [Error](ByVal categoryId As Integer, ByVal msg As String, ByVal args() As Object)
+        [Error](String.Format(msg, args), categoryId)
     End Sub
-    Public Sub [Error](ByVal ex As Exception, ByVal hsqueue As Integer)
-        AddEntry(New CacheItem(ex, CacheOwner.[ERROR], hsqueue))
+    Public Sub [Error](ByVal ex As Exception, ByVal categoryId As Integer)
+        AddEntry(New CacheItem(ex, CacheOwner.[ERROR], categoryId))
     End Sub
 
-    Public Sub [Error](ByVal msg As String, ByVal ex As Exception, ByVal hsqueue As Integer)
+    Public Sub [Error](ByVal msg As String, ByVal ex As Exception, ByVal categoryId As Integer)
         Dim text As String = msg & vbCrLf & FormatException(ex)
-        AddEntry(New CacheItem(text, CacheOwner.[ERROR], hsqueue))
+        AddEntry(New CacheItem(text, CacheOwner.[ERROR], categoryId))
     End Sub
 
-    Public Sub Fatal(ByVal msg As String, ByVal hsqueue As Integer)
-        AddEntry(New CacheItem(msg, CacheOwner.FATAL, hsqueue))
+    Public Sub Fatal(ByVal msg As String, ByVal categoryId As Integer)
+        AddEntry(New CacheItem(msg, CacheOwner.FATAL, categoryId))
     End Sub
 
     Public Sub Fatal(ByVal msg As String, ByVal args() As Object)
         Fatal(String.Format(msg, args), 0)
     End Sub
 
-    Public Sub Fatal(ByVal hsqueue As Integer, ByVal msg As String, ByVal args() As Object)
-        Fatal(String.Format(msg, args), hsqueue)
+    Public Sub Fatal(ByVal categoryId As Integer, ByVal msg As String, ByVal args() As Object)
+        Fatal(String.Format(msg, args), categoryId)
     End Sub
-    Public Sub Fatal(ByVal ex As Exception, ByVal hsqueue As Integer)
-        AddEntry(New CacheItem(ex, CacheOwner.FATAL, hsqueue))
+    Public Sub Fatal(ByVal ex As Exception, ByVal categoryId As Integer)
+        AddEntry(New CacheItem(ex, CacheOwner.FATAL, categoryId))
     End Sub
 
     ''' <summary>
@@ -162,35 +162,33 @@ Friend NotInheritable Class Logger
     ''' The text can reach the file ahead of entries still queued. An unregistered id throws from
     ''' FormatEntry.
     ''' </summary>
-    Public Sub FatalNow(ByVal ex As Exception, ByVal hsqueue As Integer)
-        Dim lqueue As New CacheItem(ex, CacheOwner.FATAL, hsqueue)
-        Dim jmsg As String = FormatEntry(lqueue)
-        WriteToFile(jmsg)
+    Public Sub FatalNow(ByVal ex As Exception, ByVal categoryId As Integer)
+        Dim entry As New CacheItem(ex, CacheOwner.FATAL, categoryId)
+        WriteToFile(FormatEntry(entry))
     End Sub
 
-    Public Sub FatalNow(ByVal msg As String, ByVal hsqueue As Integer)
-        Dim lqueue As New CacheItem(msg, CacheOwner.FATAL, hsqueue)
-        Dim jmsg As String = FormatEntry(lqueue)
-        WriteToFile(jmsg)
+    Public Sub FatalNow(ByVal msg As String, ByVal categoryId As Integer)
+        Dim entry As New CacheItem(msg, CacheOwner.FATAL, categoryId)
+        WriteToFile(FormatEntry(entry))
     End Sub
 
     Public Sub FatalNow(ByVal msg As String, ByVal args() As Object)
         FatalNow(String.Format(msg, args), 0)
     End Sub
 
-    Public Sub FatalNow(ByVal hsqueue As Integer, ByVal msg As String, ByVal args() As Object)
-        FatalNow(String.Format(msg, args), hsqueue)
+    Public Sub FatalNow(ByVal categoryId As Integer, ByVal msg As String, ByVal args() As Object)
+        FatalNow(String.Format(msg, args), categoryId)
     End Sub
-    Private Sub AddEntry(ByVal lqueue As CacheItem)
+    Private Sub AddEntry(ByVal entry As CacheItem)
         ' The category check comes before the level filter, so an unregistered id throws even for
         ' an entry that would be dropped.
         SyncLock _categories
-            If _categories.All(Function(x) x.fha() <> lqueue.GetPriority()) Then
-                Throw New Exception("Empty logger [" & lqueue.GetPriority().ToString() & "] , initial it first")
+            If _categories.All(Function(x) x.GetId() <> entry.GetCategoryId()) Then
+                Throw New Exception("Empty logger [" & entry.GetCategoryId().ToString() & "] , initial it first")
             End If
         End SyncLock
 
-        If lqueue.GetOwner() < _minLevel Then
+        If entry.GetLevel() < _minLevel Then
             Return
         End If
 
@@ -201,12 +199,12 @@ Friend NotInheritable Class Logger
             _started = True
         End If
 
-        _queue.Enqueue(lqueue)
+        _queue.Enqueue(entry)
         _signal.[Set]()
     End Sub
 
-    Public Sub SetMinLevel(ByVal type As CacheOwner)
-        _minLevel = type
+    Public Sub SetMinLevel(ByVal level As CacheOwner)
+        _minLevel = level
     End Sub
 
     Private Sub ProcessQueue()
@@ -219,14 +217,13 @@ Friend NotInheritable Class Logger
             End If
 
             Dim text As New StringBuilder(255)
-            Dim msg As CacheItem = Nothing
-            Do While _queue.TryDequeue(msg)
-                If msg Is Nothing Then
+            Dim entry As CacheItem = Nothing
+            Do While _queue.TryDequeue(entry)
+                If entry Is Nothing Then
                     Exit Do
                 End If
 
-                Dim jmsg As String = FormatEntry(msg)
-                text.AppendLine(jmsg)
+                text.AppendLine(FormatEntry(entry))
             Loop
             ' One append per batch, not one per entry.
             WriteToFile(text.ToString())
@@ -238,30 +235,30 @@ Friend NotInheritable Class Logger
     ''' a string on the header line after ":" and puts an exception on the lines below. Any other
     ''' mode gives the header only.
     ''' </summary>
-    Private Function FormatEntry(ByVal msg As CacheItem) As String
+    Private Function FormatEntry(ByVal entry As CacheItem) As String
         Dim text As New StringBuilder()
-        Dim queue As LogCategory
+        Dim category As LogCategory
         SyncLock _categories
-            queue = _categories.First(Function(x) x.fha() = msg.GetPriority())
+            category = _categories.First(Function(x) x.GetId() = entry.GetCategoryId())
         End SyncLock
-        text.Append((String.Format("{0}::{1}:{2} ", queue.Name, EnumExtensions.GetDescription(msg.GetOwner()), msg.GetTimestamp())))
+        text.Append((String.Format("{0}::{1}:{2} ", category.Name, EnumExtensions.GetDescription(entry.GetLevel()), entry.GetTimestamp())))
         If GetMode() = LayoutUnit.CLEAN Then
             text.Append(vbCrLf)
-            Dim jmsg As String = TryCast(msg.GetValue(), String)
-            If jmsg IsNot Nothing Then
-                text.Append(jmsg)
+            Dim message As String = TryCast(entry.GetValue(), String)
+            If message IsNot Nothing Then
+                text.Append(message)
             Else
-                Dim msgEx As Exception = TryCast(msg.GetValue(), Exception)
+                Dim msgEx As Exception = TryCast(entry.GetValue(), Exception)
                 If msgEx IsNot Nothing Then
                     text.Append(FormatException(msgEx))
                 End If
             End If
         ElseIf GetMode() = LayoutUnit.FULLLOG Then
-            Dim jmsg As String = TryCast(msg.GetValue(), String)
-            If jmsg IsNot Nothing Then
-                text.Append(":" & jmsg)
+            Dim message As String = TryCast(entry.GetValue(), String)
+            If message IsNot Nothing Then
+                text.Append(":" & message)
             Else
-                Dim msgEx As Exception = TryCast(msg.GetValue(), Exception)
+                Dim msgEx As Exception = TryCast(entry.GetValue(), Exception)
                 If msgEx IsNot Nothing Then
                     text.Append(vbCrLf)
                     text.Append(FormatException(msgEx))
