@@ -58,7 +58,7 @@ Friend Module ConfigExtensions
     ''' byte 60 the node text deflated. The flag's meaning is not known; it changes nothing.
     ''' </summary>
     <System.Runtime.CompilerServices.Extension> _
-    Public Sub evw(configFile As DocumentFile, stream As Stream, flag As Boolean)
+    Public Sub SaveDocument(configFile As DocumentFile, stream As Stream, flag As Boolean)
         If stream Is Nothing Then
             Throw New ArgumentNullException("stream")
         End If
@@ -128,8 +128,7 @@ Friend Module ConfigExtensions
                 subConfigItem.SetName(line.Trim().TrimEnd("{"c).TrimEnd())
                 subConfigItem.SetParent(configItem)
                 subConfigItem.SetContext(configItem.GetContext())
-                Dim subItem As PropertyNode = subConfigItem
-                configItem.GetChildren().Add(subItem)
+                configItem.GetChildren().Add(subConfigItem)
                 p = index - 1
             End If
             ' no need to deal with "}"
@@ -147,23 +146,23 @@ Friend Module ConfigExtensions
     ''' </summary>
     Private Function ExtractBlock(lines As String(), startIndex As Integer, <System.Runtime.InteropServices.Out()> ByRef endIndex As Integer) As String
         Dim line As String
-        Dim cascade As Integer = 1 ' including start item
+        Dim depth As Integer = 1 ' including start item
         Dim builder As New System.Text.StringBuilder()
         endIndex = startIndex + 1
 
-        While (cascade <> 0)
+        While (depth <> 0)
             line = lines(endIndex)
             endIndex += 1
 
             If line.Contains("{"c) Then
                 ' child node
-                cascade += 1
+                depth += 1
             ElseIf line.Contains("}"c) Then
-                cascade -= 1
+                depth -= 1
             End If
 
             ' The block's own closing '}' is not appended.
-            If cascade <> 0 Then
+            If depth <> 0 Then
                 ' save subtext
                 builder.AppendLine(line)
             End If
@@ -231,11 +230,10 @@ Friend Module ConfigExtensions
 
     <System.Runtime.CompilerServices.Extension> _
     Public Function AddChild(parent As PropertyNode, name As String, content As String) As PropertyNode
-        Dim node As New PropertyNode()
-        node.SetName(name)
-        node.SetParent(parent)
-        node.SetContext(parent.GetContext())
-        Dim child As PropertyNode = node
+        Dim child As New PropertyNode()
+        child.SetName(name)
+        child.SetParent(parent)
+        child.SetContext(parent.GetContext())
 
         If Not String.IsNullOrEmpty(content) Then
             Dim block As String = ExtractBlock(content)

@@ -16,32 +16,32 @@ Friend NotInheritable Class ConfigStore
     Return ReadSetting(StringTable.GetString(1600726721), StringTable.GetString(1600725892))
   End Function
 
-  Public Sub SetText1(ByVal a As String)
-    WriteSetting(StringTable.GetString(1600726721), StringTable.GetString(1600725892), a)
+  Public Sub SetText1(ByVal value As String)
+    WriteSetting(StringTable.GetString(1600726721), StringTable.GetString(1600725892), value)
   End Sub
 
   Public Function GetText2() As String
     Return ReadSetting(StringTable.GetString(1600726721), StringTable.GetString(1600725924))
   End Function
 
-  Public Sub SetText2(ByVal a As String)
-    WriteSetting(StringTable.GetString(1600726721), StringTable.GetString(1600725924), a)
+  Public Sub SetText2(ByVal value As String)
+    WriteSetting(StringTable.GetString(1600726721), StringTable.GetString(1600725924), value)
   End Sub
 
   Public Function GetText3() As String
     Return ReadSetting(StringTable.GetString(1600726721), StringTable.GetString(1600725059))
   End Function
 
-  Public Sub SetText3(ByVal a As String)
-    WriteSetting(StringTable.GetString(1600726721), StringTable.GetString(1600725059), a)
+  Public Sub SetText3(ByVal value As String)
+    WriteSetting(StringTable.GetString(1600726721), StringTable.GetString(1600725059), value)
   End Sub
 
   Public Function GetText4() As String
     Return ReadSetting(StringTable.GetString(1600726721), StringTable.GetString(1600725085))
   End Function
 
-  Public Sub SetText4(ByVal a As String)
-    WriteSetting(StringTable.GetString(1600726721), StringTable.GetString(1600725085), a)
+  Public Sub SetText4(ByVal value As String)
+    WriteSetting(StringTable.GetString(1600726721), StringTable.GetString(1600725085), value)
   End Sub
 
   ''' <summary>
@@ -52,24 +52,24 @@ Friend NotInheritable Class ConfigStore
     Return Integer.Parse(ReadSetting(StringTable.GetString(1600726721), StringTable.GetString(1600725111)))
   End Function
 
-  Public Sub SetInteger1(ByVal a As Integer)
-    WriteSetting(StringTable.GetString(1600726721), StringTable.GetString(1600725111), a.ToString())
+  Public Sub SetInteger1(ByVal value As Integer)
+    WriteSetting(StringTable.GetString(1600726721), StringTable.GetString(1600725111), value.ToString())
   End Sub
 
   Public Function GetText5() As String
     Return ReadSetting(StringTable.GetString(1600726721), StringTable.GetString(1600725001))
   End Function
 
-  Public Sub SetText5(ByVal a As String)
-    WriteSetting(StringTable.GetString(1600726721), StringTable.GetString(1600725001), a)
+  Public Sub SetText5(ByVal value As String)
+    WriteSetting(StringTable.GetString(1600726721), StringTable.GetString(1600725001), value)
   End Sub
 
   Public Function GetText6() As String
     Return ReadSetting(StringTable.GetString(1600726721), StringTable.GetString(1600725026))
   End Function
 
-  Public Sub SetText6(ByVal a As String)
-    WriteSetting(StringTable.GetString(1600726721), StringTable.GetString(1600725026), a)
+  Public Sub SetText6(ByVal value As String)
+    WriteSetting(StringTable.GetString(1600726721), StringTable.GetString(1600725026), value)
   End Sub
 
 
@@ -77,24 +77,24 @@ Friend NotInheritable Class ConfigStore
     Return ReadSetting(StringTable.GetString(1600726721), StringTable.GetString(1600725186))
   End Function
 
-  Public Sub SetText7(ByVal a As String)
-    WriteSetting(StringTable.GetString(1600726721), StringTable.GetString(1600725186), a)
+  Public Sub SetText7(ByVal value As String)
+    WriteSetting(StringTable.GetString(1600726721), StringTable.GetString(1600725186), value)
   End Sub
 
   Public Function GetText8() As String
     Return ReadSetting(StringTable.GetString(1600726721), StringTable.GetString(1600725217))
   End Function
 
-  Public Sub SetText8(ByVal a As String)
-    WriteSetting(StringTable.GetString(1600726721), StringTable.GetString(1600725217), a)
+  Public Sub SetText8(ByVal value As String)
+    WriteSetting(StringTable.GetString(1600726721), StringTable.GetString(1600725217), value)
   End Sub
 
   Public Function GetText9() As String
     Return ReadSetting(StringTable.GetString(1600726721), StringTable.GetString(1600726732))
   End Function
 
-  Public Sub SetText9(ByVal a As String)
-    WriteSetting(StringTable.GetString(1600726721), StringTable.GetString(1600726732), a)
+  Public Sub SetText9(ByVal value As String)
+    WriteSetting(StringTable.GetString(1600726721), StringTable.GetString(1600726732), value)
   End Sub
 
   ''' <summary>
@@ -105,64 +105,64 @@ Friend NotInheritable Class ConfigStore
     Return Boolean.Parse(ReadSetting(StringTable.GetString(1600726721), StringTable.GetString(1600725127)))
   End Function
 
-  Public Sub SetFlag1(ByVal a As Boolean)
+  Public Sub SetFlag1(ByVal value As Boolean)
     ' Stored as "TRUE" or "FALSE".
-    WriteSetting(StringTable.GetString(1600726721), StringTable.GetString(1600725127), a.ToString().ToUpper())
+    WriteSetting(StringTable.GetString(1600726721), StringTable.GetString(1600725127), value.ToString().ToUpper())
   End Sub
 
   Public Function GetFlag2() As Boolean
     Return Boolean.Parse(ReadSetting(StringTable.GetString(1600726721), StringTable.GetString(1600725143)))
   End Function
 
-  Public Sub SetFlag2(ByVal a As Boolean)
-    WriteSetting(StringTable.GetString(1600726721), StringTable.GetString(1600725143), a.ToString().ToUpper())
+  Public Sub SetFlag2(ByVal value As Boolean)
+    WriteSetting(StringTable.GetString(1600726721), StringTable.GetString(1600725143), value.ToString().ToUpper())
   End Sub
 
   Public Function GetInteger2() As Integer
     Return Integer.Parse(ReadSetting(StringTable.GetString(1600726721), StringTable.GetString(1600725167)))
   End Function
 
-  Public Sub SetInteger2(ByVal a As Integer)
-    WriteSetting(StringTable.GetString(1600726721), StringTable.GetString(1600725167), a.ToString())
+  Public Sub SetInteger2(ByVal value As Integer)
+    WriteSetting(StringTable.GetString(1600726721), StringTable.GetString(1600725167), value.ToString())
   End Sub
 
   Public Function GetFlag3() As Boolean
     Return Boolean.Parse(ReadSetting(StringTable.GetString(1600726721), StringTable.GetString(1600725317)))
   End Function
 
-  Public Sub SetFlag3(ByVal a As Boolean)
-    WriteSetting(StringTable.GetString(1600726721), StringTable.GetString(1600725317), a.ToString().ToUpper())
+  Public Sub SetFlag3(ByVal value As Boolean)
+    WriteSetting(StringTable.GetString(1600726721), StringTable.GetString(1600725317), value.ToString().ToUpper())
   End Sub
 
   ''' <summary>
   ''' The result type follows the stored text: Boolean, Integer, Double or String.
   ''' </summary>
-  Public Overloads Function GetValue(ByVal a As String) As Object
-    Return GetValue(Of Object)(a)
+  Public Overloads Function GetValue(ByVal name As String) As Object
+    Return GetValue(Of Object)(name)
   End Function
 
   ''' <summary>
   ''' Throws when the document or the entry node is missing. Returns the default of T when no
   ''' child's name matches, case-insensitively. The first match wins.
   ''' </summary>
-  Public Overloads Function GetValue(Of T)(ByVal a As String) As T
+  Public Overloads Function GetValue(Of T)(ByVal name As String) As T
     If Not HasChildren() Then
       Throw New InvalidOperationException(GetName() & StringTable.GetString(1600725340))
     End If
-    Dim it As PropertyNode = Me.Item(StringTable.GetString(1600725366))
-    If it Is Nothing Then
+    Dim entries As PropertyNode = Me.Item(StringTable.GetString(1600725366))
+    If entries Is Nothing Then
       Throw New InvalidOperationException(GetName() & StringTable.GetString(1600725251))
     End If
-    Using ae = it.GetEnumerator()
-      While ae.MoveNext()
-        Dim c As PropertyNode = ae.Current
+    Using enumerator = entries.GetEnumerator()
+      While enumerator.MoveNext()
+        Dim c As PropertyNode = enumerator.Current
         Dim s As String = Nothing
         If c.GetAttributes().TryGetValue(StringTable.GetString(1600726484), s) Then
           Dim obj As Object
           Dim n As Integer
           Dim v As String = Nothing
           ' Children lacking either the name or the value attribute are skipped.
-          If c.GetAttributes().TryGetValue(StringTable.GetString(1600725277), v) AndAlso s.Equals(a, StringComparison.OrdinalIgnoreCase) Then
+          If c.GetAttributes().TryGetValue(StringTable.GetString(1600725277), v) AndAlso s.Equals(name, StringComparison.OrdinalIgnoreCase) Then
             obj = Nothing
             If v.Equals(StringTable.GetString(1600725289), StringComparison.OrdinalIgnoreCase) Then
               obj = Boolean.Parse(v)
@@ -198,22 +198,22 @@ Friend NotInheritable Class ConfigStore
   ''' Rewrites every child whose name matches and never adds a new entry. The value is stored as
   ''' x.ToString(), so True becomes "True" and reads back as Boolean.
   ''' </summary>
-  Public Sub SetValue(ByVal a As String, ByVal x As Object)
+  Public Sub SetValue(ByVal name As String, ByVal value As Object)
     If Not HasChildren() Then
       Throw New InvalidOperationException(GetName() & StringTable.GetString(1600725340))
     End If
-    Dim it As PropertyNode = Me.Item(StringTable.GetString(1600725366))
-    If it Is Nothing Then
+    Dim entries As PropertyNode = Me.Item(StringTable.GetString(1600725366))
+    If entries Is Nothing Then
       Throw New InvalidOperationException(GetName() & StringTable.GetString(1600725251))
     End If
-    Using ae = it.GetEnumerator()
-      While ae.MoveNext()
-        Dim c As PropertyNode = ae.Current
+    Using enumerator = entries.GetEnumerator()
+      While enumerator.MoveNext()
+        Dim c As PropertyNode = enumerator.Current
         Dim n As String = Nothing
         If c.GetAttributes().TryGetValue(StringTable.GetString(1600726484), n) Then
           Dim v As String = Nothing
-          If c.GetAttributes().TryGetValue(StringTable.GetString(1600725277), v) AndAlso n.Equals(a, StringComparison.OrdinalIgnoreCase) Then
-            c.SetAttribute(StringTable.GetString(1600725277), x.ToString())
+          If c.GetAttributes().TryGetValue(StringTable.GetString(1600725277), v) AndAlso n.Equals(name, StringComparison.OrdinalIgnoreCase) Then
+            c.SetAttribute(StringTable.GetString(1600725277), value.ToString())
           End If
         End If
       End While
@@ -223,32 +223,32 @@ Friend NotInheritable Class ConfigStore
   ''' <summary>
   ''' Any missing level yields Nothing rather than an exception.
   ''' </summary>
-  Private Function ReadSetting(ByVal a As String, ByVal b As String) As String
+  Private Function ReadSetting(ByVal nodeName As String, ByVal key As String) As String
     If Not HasChildren() Then
       Return Nothing
     End If
-    Dim i As PropertyNode = Me.Item(a)
-    If i Is Nothing Then
+    Dim node As PropertyNode = Me.Item(nodeName)
+    If node Is Nothing Then
       Return Nothing
     End If
-    If Not i.GetAttributes().ContainsKey(b) Then
+    If Not node.GetAttributes().ContainsKey(key) Then
       Return Nothing
     End If
-    Return i.GetAttributes()(b)
+    Return node.GetAttributes()(key)
   End Function
 
   ''' <summary>
   ''' Silently does nothing when the document or node is missing, so the write is lost.
   ''' </summary>
-  Private Sub WriteSetting(ByVal a As String, ByVal b As String, ByVal s As String)
+  Private Sub WriteSetting(ByVal nodeName As String, ByVal key As String, ByVal value As String)
     If Not HasChildren() Then
       Return
     End If
-    Dim i As PropertyNode = Me.Item(a)
-    If i Is Nothing Then
+    Dim node As PropertyNode = Me.Item(nodeName)
+    If node Is Nothing Then
       Return
     End If
-    i.GetAttributes()(b) = s
+    node.GetAttributes()(key) = value
   End Sub
 
   ''' <summary>
@@ -260,12 +260,12 @@ Friend NotInheritable Class ConfigStore
     If Not HasChildren() Then
       Return Nothing
     End If
-    Dim it As PropertyNode = Me.Item(StringTable.GetString(1600725366))
-    If it Is Nothing Then
+    Dim entries As PropertyNode = Me.Item(StringTable.GetString(1600725366))
+    If entries Is Nothing Then
       Return Nothing
     End If
-    Dim d As New Dictionary(Of String, Object)(it.GetChildren().Count, StringComparer.OrdinalIgnoreCase)
-    For Each i As PropertyNode In it
+    Dim d As New Dictionary(Of String, Object)(entries.GetChildren().Count, StringComparer.OrdinalIgnoreCase)
+    For Each i As PropertyNode In entries
       Dim key As String = Nothing
       If Not i.GetAttributes().TryGetValue(StringTable.GetString(1600726484), key) Then
         Return Nothing

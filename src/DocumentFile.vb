@@ -76,7 +76,7 @@ Friend MustInherit Class DocumentFile
 
 		' FileMode.Create truncates an existing file before writing.
 		Using stream As FileStream = New FileStream(GetFilePath(), FileMode.Create, FileAccess.Write, FileShare.ReadWrite)
-			ConfigExtensions.evw(Me, stream, flag)
+			ConfigExtensions.SaveDocument(Me, stream, flag)
 			stream.Close()
 		End Using
 	End Sub

@@ -18,14 +18,14 @@ Friend Class ReportGroup
     Private Function GetNextIndex() As Integer
         ' Items are numbered 0, 1, 2... The next index is past both the count and the highest
         ' numeric name, so with extras "0" and "2" after a removal the next item is named "3".
-        Return Me.GetChildren2().Aggregate(Me.GetExtraCount(), Function(i, x) Math.Max(i, x.Name.ParseInt(-1) + 1))
+        Return Me.GetExtras().Aggregate(Me.GetExtraCount(), Function(i, x) Math.Max(i, x.Name.ParseInt(-1) + 1))
     End Function
 
     ''' <summary>
     ''' 获取扩展项集合
     ''' </summary>
-    Public Function GetChildren2() As ICollection(Of ReportEntry)
-        Dim children As IEnumerable(Of ReportEntry) = Me.GetChildrenCore()
+    Public Function GetExtras() As ICollection(Of ReportEntry)
+        Dim children As IEnumerable(Of ReportEntry) = Me.GetExtrasCore()
         ' Never returns Nothing. It returns a new list, so adding to it does not change the node.
         If children Is Nothing Then Return New List(Of ReportEntry)()
         Return children.ToList()
@@ -80,8 +80,8 @@ Friend Class ReportGroup
         Return Double.Parse(Me.GetAttributes()(StringTable.GetString(1600725845)))
     End Function
 
-    Public Sub SetWeight(newVolume As Double)
-        Me.SetAttribute(StringTable.GetString(1600725845), newVolume.ToString())
+    Public Sub SetWeight(newValue As Double)
+        Me.SetAttribute(StringTable.GetString(1600725845), newValue.ToString())
     End Sub
 #End Region
 
@@ -100,8 +100,8 @@ Friend Class ReportGroup
     ''' <summary>
     ''' 获取扩展项
     ''' </summary>
-    Protected Overridable Function GetChildrenCore() As IEnumerable(Of ReportEntry)
-        ' Returns Nothing instead of an empty sequence. GetChildren2 turns that into an empty
+    Protected Overridable Function GetExtrasCore() As IEnumerable(Of ReportEntry)
+        ' Returns Nothing instead of an empty sequence. GetExtras turns that into an empty
         ' list.
         If Not Me.HasChildren() Then
             Return Nothing
@@ -141,7 +141,7 @@ Friend Class ReportGroup
         End If
         ' The duplicate check compares freshly built ReportEntry wrappers, so it depends on how
         ' ReportEntry defines equality.
-        If Me.GetChildren2().Contains(item) Then
+        If Me.GetExtras().Contains(item) Then
             Throw New ArgumentException(String.Format(StringTable.GetString(1600725986), item.Name))
         End If
         Dim [extras] As PropertyNode = Me(StringTable.GetString(1600725883))
