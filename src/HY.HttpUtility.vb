@@ -7,27 +7,26 @@ Imports System.Text
 ''' web请求工具
 ''' </summary>
 Friend NotInheritable Class HttpHelper
-    Friend Shared Function DecodeUrl(newString As String, newEncoding As Encoding) As String
+    Friend Shared Function DecodeUrl(text As String, textEncoding As Encoding) As String
         ' Without an encoding, Encoding.Default, the machine's ANSI code page, is used, so results
         ' can differ between machines.
-        If newEncoding Is Nothing Then newEncoding = Encoding.[Default]
-        Return HttpUtility.UrlDecode(newString, newEncoding)
+        If textEncoding Is Nothing Then textEncoding = Encoding.[Default]
+        Return HttpUtility.UrlDecode(text, textEncoding)
     End Function
 
-    Friend Shared Function EncodeUrl(newString As String, newEncoding As Encoding) As String
-        If newEncoding Is Nothing Then newEncoding = Encoding.[Default]
-        Return HttpUtility.UrlEncode(newString, newEncoding)
+    Friend Shared Function EncodeUrl(text As String, textEncoding As Encoding) As String
+        If textEncoding Is Nothing Then textEncoding = Encoding.[Default]
+        Return HttpUtility.UrlEncode(text, textEncoding)
     End Function
 
     ''' <summary>
     ''' Any exception, including one for Nothing input, is swallowed and Nothing returned, so
     ''' callers must check the result.
     ''' </summary>
-    Friend Shared Function ParseQueryString(newString As String) As NameValueCollection
+    Friend Shared Function ParseQueryString(text As String) As NameValueCollection
         Dim result As NameValueCollection = Nothing
         Try
-            Dim parse As NameValueCollection = HttpUtility.ParseQueryString(newString)
-            result = parse
+            result = HttpUtility.ParseQueryString(text)
         Catch
         End Try
         Return result
@@ -39,8 +38,7 @@ Friend NotInheritable Class HttpHelper
     Friend Shared Function GetHostName(url As String) As String
         Try
             ' Relative or malformed URLs throw in the Uri constructor and give an empty string.
-            Dim result As String = (New Uri(url)).Host
-            Return result
+            Return (New Uri(url)).Host
         Catch
             Return String.Empty
         End Try
@@ -53,8 +51,7 @@ Friend NotInheritable Class HttpHelper
         Try
             ' Only the first resolved address is returned. Lookup failure or an empty address list
             ' yields an empty string.
-            Dim result As String = Dns.GetHostByName(GetHostName(url)).AddressList(0).ToString()
-            Return result
+            Return Dns.GetHostByName(GetHostName(url)).AddressList(0).ToString()
         Catch
             Return String.Empty
         End Try

@@ -152,7 +152,7 @@ Friend NotInheritable Class HttpParameter
     ''' <summary>
     ''' Nothing: the response's own charset decides.
     ''' </summary>
-    Public Function GetUnicodeEncodingResponse() As Encoding
+    Public Function GetResponseEncoding() As Encoding
         Return Nothing
     End Function
 

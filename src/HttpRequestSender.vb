@@ -11,8 +11,8 @@ Friend NotInheritable Class HttpRequestSender
 	Private _ipEndPoint As IPEndPoint
 	Private _httpWebRequest As HttpWebRequest
 	Private _httpWebResponse As HttpWebResponse
-	Private _unicodeEncodingResponse As Encoding = Encoding.Default
-	Private _unicodeEncodingParam As Encoding = Encoding.Default
+	Private _responseEncoding As Encoding = Encoding.Default
+	Private _requestEncoding As Encoding = Encoding.Default
 
 	Friend Function Execute(httpParameter As HttpParameter) As HttpResponseInfo
 		Dim response As HttpResponseInfo = New HttpResponseInfo()
@@ -21,24 +21,24 @@ Friend NotInheritable Class HttpRequestSender
 			PrepareRequest(httpParameter)
 		Catch ex As Exception
 			response = New HttpResponseInfo()
-			response.SetUri(String.Empty)
+			response.SetThrottleStatus(String.Empty)
 			response.Header = Nothing
 			response.SetContent(ex.Message)
-			response.SetContentType(StringTable.GetString(1600732926) & ex.Message)
+			response.SetStatusDescription(StringTable.GetString(1600732926) & ex.Message)
 			Return response
 		End Try
 
 		Try
 			_httpWebResponse = CType(_httpWebRequest.GetResponse(), HttpWebResponse)
 			Using webResponse As HttpWebResponse = _httpWebResponse
-				HttpResponse(httpParameter,response)
+				FillResponse(httpParameter,response)
 			End Using
 		Catch exp As WebException
 			' Return the error response
 			If exp.Response IsNot Nothing Then
 				_httpWebResponse = CType(exp.Response, HttpWebResponse)
 				Using webResponse As HttpWebResponse = _httpWebResponse
-					HttpResponse(httpParameter,response)
+					FillResponse(httpParameter,response)
 				End Using
 			Else
 				response.SetContent(exp.Message)
@@ -56,10 +56,10 @@ Friend NotInheritable Class HttpRequestSender
 			PrepareRequest(httpParameter)
 		Catch ex As Exception
 			Dim errorResponse As HttpResponseInfo = New HttpResponseInfo()
-			errorResponse.SetUri(If(_httpWebResponse IsNot Nothing AndAlso _httpWebResponse.Headers("x-throttle-status" ) IsNot Nothing,_httpWebResponse.Headers("x-throttle-status" ),String.Empty))
+			errorResponse.SetThrottleStatus(If(_httpWebResponse IsNot Nothing AndAlso _httpWebResponse.Headers("x-throttle-status" ) IsNot Nothing,_httpWebResponse.Headers("x-throttle-status" ),String.Empty))
 			errorResponse.Header = Nothing
 			errorResponse.SetContent(ex.Message)
-			errorResponse.SetContentType(StringTable.GetString(1600732926) & ex.Message)
+			errorResponse.SetStatusDescription(StringTable.GetString(1600732926) & ex.Message)
 			Return errorResponse
 		End Try
 
@@ -67,10 +67,10 @@ Friend NotInheritable Class HttpRequestSender
 			_httpWebResponse = CType(_httpWebRequest.GetResponse(), HttpWebResponse)
 			Using webResponse As HttpWebResponse = _httpWebResponse
 				Dim result As HttpResponseInfo = New HttpResponseInfo()
-				result.SetUri(If(_httpWebResponse.Headers("x-throttle-status" ) IsNot Nothing,_httpWebResponse.Headers("x-throttle-status" ),String.Empty))
+				result.SetThrottleStatus(If(_httpWebResponse.Headers("x-throttle-status" ) IsNot Nothing,_httpWebResponse.Headers("x-throttle-status" ),String.Empty))
 				result.Header = _httpWebResponse.Headers
 				result.SetStatusCode(_httpWebResponse.StatusCode)
-				result.SetContentType(_httpWebResponse.StatusDescription)
+				result.SetStatusDescription(_httpWebResponse.StatusDescription)
 				Return result
 			End Using
 		Catch exp As WebException
@@ -81,10 +81,10 @@ Friend NotInheritable Class HttpRequestSender
 				_httpWebResponse = CType(exp.Response, HttpWebResponse)
 				Using webResponse As HttpWebResponse = _httpWebResponse
 					Dim result As HttpResponseInfo = New HttpResponseInfo()
-					result.SetUri(If(_httpWebResponse.Headers("x-throttle-status" ) IsNot Nothing,_httpWebResponse.Headers("x-throttle-status" ),String.Empty))
+					result.SetThrottleStatus(If(_httpWebResponse.Headers("x-throttle-status" ) IsNot Nothing,_httpWebResponse.Headers("x-throttle-status" ),String.Empty))
 					result.Header = _httpWebResponse.Headers
 					result.SetStatusCode(_httpWebResponse.StatusCode)
-					result.SetContentType(_httpWebResponse.StatusDescription)
+					result.SetStatusDescription(_httpWebResponse.StatusDescription)
 					Return result
 				End Using
 			End If
@@ -95,18 +95,18 @@ Friend NotInheritable Class HttpRequestSender
 		Return response
 	End Function
 
-	Private Sub HttpResponse(httpParameter As HttpParameter,response As HttpResponseInfo)
+	Private Sub FillResponse(httpParameter As HttpParameter,response As HttpResponseInfo)
 		If _httpWebResponse IsNot Nothing Then
 			response.SetStatusCode(_httpWebResponse.StatusCode)
 			response.SetBaseUri(_httpWebResponse.ResponseUri.ToString())
-			response.SetContentType(_httpWebResponse.StatusDescription)
+			response.SetStatusDescription(_httpWebResponse.StatusDescription)
 			response.Header = _httpWebResponse.Headers
 			If _httpWebResponse.Cookies IsNot Nothing Then response.SetCookies(_httpWebResponse.Cookies)
-			If _httpWebResponse.Headers("x-throttle-status" ) IsNot Nothing Then response.SetUri(_httpWebResponse.Headers("x-throttle-status" ))
-			Dim byteResult As Byte() = Siphon()
+			If _httpWebResponse.Headers("x-throttle-status" ) IsNot Nothing Then response.SetThrottleStatus(_httpWebResponse.Headers("x-throttle-status" ))
+			Dim byteResult As Byte() = ReadResponseBytes()
 			If byteResult IsNot Nothing AndAlso byteResult.Length <> 0 Then
-				Siphon(httpParameter,response,byteResult)
-				response.SetContent(_unicodeEncodingResponse.GetString(byteResult))
+				DetectResponseEncoding(httpParameter,response,byteResult)
+				response.SetContent(_responseEncoding.GetString(byteResult))
 			Else
 				response.SetContent(String.Empty)
 			End If
@@ -120,37 +120,37 @@ Friend NotInheritable Class HttpRequestSender
 	''' <param name="response"></param>
 	''' <param name="rawResponseData"></param>
 	''' <remarks></remarks>
-	Private Sub Siphon(httpParameter As HttpParameter,response As HttpResponseInfo,rawResponseData As Byte())
+	Private Sub DetectResponseEncoding(httpParameter As HttpParameter,response As HttpResponseInfo,rawResponseData As Byte())
 		If httpParameter.GetDecodingType() = HttpDecodingType.ByteArray Then response.SetRawBody(rawResponseData)
-		If _unicodeEncodingResponse IsNot Nothing Then Return
-		Dim TempMatch As Match = Regex.Match(Encoding.Default.GetString(rawResponseData), RegexPatterns.MetaCharset, RegexOptions.IgnoreCase)
+		If _responseEncoding IsNot Nothing Then Return
+		Dim metaMatch As Match = Regex.Match(Encoding.Default.GetString(rawResponseData), RegexPatterns.MetaCharset, RegexOptions.IgnoreCase)
 		Dim metaEncoding As String = String.Empty
-		If TempMatch IsNot Nothing Then
-			If TempMatch.Groups.Count > 0 Then metaEncoding = TempMatch.Groups(1).Value.ToLower().Trim()
+		If metaMatch IsNot Nothing Then
+			If metaMatch.Groups.Count > 0 Then metaEncoding = metaMatch.Groups(1).Value.ToLower().Trim()
 		End If
 
-		Dim HttpWebResponseCharacterSet As String = String.Empty
-		If Not String.IsNullOrWhiteSpace(_httpWebResponse.CharacterSet) Then HttpWebResponseCharacterSet = _httpWebResponse.CharacterSet.Trim().Replace("utf " , "utf-" )
+		Dim responseCharset As String = String.Empty
+		If Not String.IsNullOrWhiteSpace(_httpWebResponse.CharacterSet) Then responseCharset = _httpWebResponse.CharacterSet.Trim().Replace("utf " , "utf-" )
 		If metaEncoding.Length > 2 Then
 			Try
-				_unicodeEncodingResponse = System.Text.Encoding.GetEncoding(metaEncoding.Replace("utf " , "utf-" ).Replace("utf_" , "utf-" ).Replace("unicode" , "Unicodeinternal" ).Trim())
+				_responseEncoding = System.Text.Encoding.GetEncoding(metaEncoding.Replace("utf " , "utf-" ).Replace("utf_" , "utf-" ).Replace("unicode" , "Unicodeinternal" ).Trim())
 			Catch
-				If String.IsNullOrEmpty(HttpWebResponseCharacterSet) Then
-					_unicodeEncodingResponse = Encoding.UTF8
+				If String.IsNullOrEmpty(responseCharset) Then
+					_responseEncoding = Encoding.UTF8
 				Else
-					_unicodeEncodingResponse = System.Text.Encoding.GetEncoding(HttpWebResponseCharacterSet)
+					_responseEncoding = System.Text.Encoding.GetEncoding(responseCharset)
 				End If
 			End Try
 		Else
-			If String.IsNullOrEmpty(HttpWebResponseCharacterSet) Then
-				_unicodeEncodingResponse = Encoding.UTF8
+			If String.IsNullOrEmpty(responseCharset) Then
+				_responseEncoding = Encoding.UTF8
 			Else
-				_unicodeEncodingResponse = System.Text.Encoding.GetEncoding(HttpWebResponseCharacterSet)
+				_responseEncoding = System.Text.Encoding.GetEncoding(responseCharset)
 			End If
 		End If
 	End Sub
 
-	Private Function Siphon() As Byte()
+	Private Function ReadResponseBytes() As Byte()
 		Dim byteResult As Byte() = Nothing
 		Using buffer As MemoryStream = New MemoryStream()
 			'响应流对象
@@ -193,7 +193,7 @@ Friend NotInheritable Class HttpRequestSender
 				Next
 			End If
 		End If
-		SetCurrentWebproxy(httpParameter)
+		SetWebProxy(httpParameter)
 		If httpParameter.GetProtocolVersion()  <> Nothing Then _httpWebRequest.ProtocolVersion  = httpParameter.GetProtocolVersion()
 		_httpWebRequest.ServicePoint .Expect100Continue  = httpParameter.GetExpect100Continue()
 		_httpWebRequest.Method  = httpParameter.GetMethod()
@@ -205,13 +205,13 @@ Friend NotInheritable Class HttpRequestSender
 		_httpWebRequest.Accept  = httpParameter.GetAccept()
 		_httpWebRequest.ContentType  = httpParameter.GetContentType()
 		_httpWebRequest.UserAgent  = httpParameter.GetUserAgent()
-		_unicodeEncodingResponse  = httpParameter.GetUnicodeEncodingResponse()
+		_responseEncoding  = httpParameter.GetResponseEncoding()
 		_httpWebRequest.Credentials  = httpParameter.GetCredentials()
 		PrepareCookie(httpParameter)
 		_httpWebRequest.Referer  = httpParameter.GetReferer()
 		_httpWebRequest.AllowAutoRedirect  = httpParameter.GetAllowAutoRedirect()
 		If httpParameter.GetMaximumAutomaticRedirections()  > 0 Then _httpWebRequest.MaximumAutomaticRedirections  = httpParameter.GetMaximumAutomaticRedirections()
-		CurrentHead(httpParameter)
+		WriteRequestBody(httpParameter)
 		If httpParameter.GetConnectionLimit()  > 0 Then _httpWebRequest.ServicePoint .ConnectionLimit  = httpParameter.GetConnectionLimit()
 	End Sub
 
@@ -260,20 +260,20 @@ Friend NotInheritable Class HttpRequestSender
 	''' </summary>
 	''' <param name="httpParameter"></param>
 	''' <remarks></remarks>
-	Private Sub CurrentHead(httpParameter As HttpParameter)
+	Private Sub WriteRequestBody(httpParameter As HttpParameter)
 		If Not _httpWebRequest.Method.Trim().ToLower().Contains("get" ) Then
 			If httpParameter.GetEncoding() IsNot Nothing Then
-				_unicodeEncodingParam = httpParameter.GetEncoding()
+				_requestEncoding = httpParameter.GetEncoding()
 			End If
 			Dim dataSource As Byte() = Nothing
 			If httpParameter.GetHighHttpDataSource() = HighHttpDataSource.ParameterBytes AndAlso httpParameter.GetParameterBytes() IsNot Nothing AndAlso httpParameter.GetParameterBytes().Length <> 0 Then
 				dataSource = httpParameter.GetParameterBytes()
 			ElseIf httpParameter.GetHighHttpDataSource() = HighHttpDataSource.DataFile AndAlso Not String.IsNullOrWhiteSpace(httpParameter.GetParameters()) Then
-				Dim s As System.IO.StreamReader = New System.IO.StreamReader(httpParameter.GetParameters(), _unicodeEncodingParam)
-				dataSource = _unicodeEncodingParam.GetBytes(s.ReadToEnd())
+				Dim s As System.IO.StreamReader = New System.IO.StreamReader(httpParameter.GetParameters(), _requestEncoding)
+				dataSource = _requestEncoding.GetBytes(s.ReadToEnd())
 				s.Close()
 			ElseIf Not String.IsNullOrWhiteSpace(httpParameter.GetParameters()) Then
-				dataSource = _unicodeEncodingParam.GetBytes(httpParameter.GetParameters())
+				dataSource = _requestEncoding.GetBytes(httpParameter.GetParameters())
 			End If
 			If dataSource IsNot Nothing Then
 				_httpWebRequest.ContentLength = dataSource.Length
@@ -288,19 +288,19 @@ Friend NotInheritable Class HttpRequestSender
 	''' 设置请求代理
 	''' </summary>
 	''' <param name="httpParameter">请求参数</param><remarks>用于捕获和调试</remarks>
-	Private Sub SetCurrentWebproxy(httpParameter As HttpParameter)
+	Private Sub SetWebProxy(httpParameter As HttpParameter)
 		Dim isBrowserProxy As Boolean = False
 		If Not String.IsNullOrWhiteSpace(httpParameter.GetWebProxyString()) Then isBrowserProxy = httpParameter.GetWebProxyString().ToLower().Contains("browser:" )
 		If Not String.IsNullOrWhiteSpace(httpParameter.GetWebProxyString()) AndAlso Not isBrowserProxy Then
 			If httpParameter.GetWebProxyString().Contains(":" ) Then
-				Dim divOpinion As String() = httpParameter.GetWebProxyString().Split(":"c)
-				Dim values As WebProxy = New WebProxy(divOpinion(0).Trim(),Convert.ToInt32(divOpinion(1).Trim()))
-				values.Credentials = New NetworkCredential(httpParameter.GetWebProxyUserName()  ,httpParameter.GetWebProxyPassWord() )
-				_httpWebRequest.Proxy = values
+				Dim hostAndPort As String() = httpParameter.GetWebProxyString().Split(":"c)
+				Dim proxy As WebProxy = New WebProxy(hostAndPort(0).Trim(),Convert.ToInt32(hostAndPort(1).Trim()))
+				proxy.Credentials = New NetworkCredential(httpParameter.GetWebProxyUserName()  ,httpParameter.GetWebProxyPassWord() )
+				_httpWebRequest.Proxy = proxy
 			Else
-				Dim value As WebProxy = New WebProxy(httpParameter.GetWebProxyString(),False)
-				value.Credentials = New NetworkCredential(httpParameter.GetWebProxyUserName()  ,httpParameter.GetWebProxyPassWord() )
-				_httpWebRequest.Proxy = value
+				Dim proxy As WebProxy = New WebProxy(httpParameter.GetWebProxyString(),False)
+				proxy.Credentials = New NetworkCredential(httpParameter.GetWebProxyUserName()  ,httpParameter.GetWebProxyPassWord() )
+				_httpWebRequest.Proxy = proxy
 			End If
 		Else
 			If Not isBrowserProxy Then _httpWebRequest.Proxy = httpParameter.GetWebProxy()

@@ -4,21 +4,21 @@ Imports System.Net
 ''' Holder for response details; each setter stores the value as passed.
 ''' </summary>
 Friend NotInheritable Class HttpResponseInfo
-    Private _uri As String
+    Private _throttleStatus As String
     Private _cookies As CookieCollection
     Private _content As String
     Private _rawBody As Byte()
     Private _header As WebHeaderCollection
-    Private _contentType As String
+    Private _statusDescription As String
     Private _statusCode As HttpStatusCode
     Private _baseUri As String
 
-    Public Function GetUri() As String
-        Return _uri
+    Public Function GetThrottleStatus() As String
+        Return _throttleStatus
     End Function
 
-    Public Sub SetUri(value As String)
-        _uri = value
+    Public Sub SetThrottleStatus(value As String)
+        _throttleStatus = value
     End Sub
 
     Public Function GetCookies() As CookieCollection
@@ -54,12 +54,12 @@ Friend NotInheritable Class HttpResponseInfo
         End Set
     End Property
 
-    Public Function GetContentType() As String
-        Return _contentType
+    Public Function GetStatusDescription() As String
+        Return _statusDescription
     End Function
 
-    Public Sub SetContentType(value As String)
-        _contentType = value
+    Public Sub SetStatusDescription(value As String)
+        _statusDescription = value
     End Sub
 
     Public Function GetStatusCode() As HttpStatusCode
