@@ -11,16 +11,15 @@ Friend NotInheritable Class FileHasher
     ''' Returns the file's MD5 as hex text, or an empty string when the file can neither be opened
     ''' nor copied.
     ''' </summary>
-    Public Shared Function ComputeFileHash(prgFileName As String) As String
-        Dim md5CspFileStream As FileStream
+    Public Shared Function ComputeFileHash(fileName As String) As String
+        Dim stream As FileStream
         Try
             ' FileShare.ReadWrite allows reading while another process still has the file open for
             ' writing.
-            Dim fileStream = New FileStream(prgFileName, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
-            md5CspFileStream = fileStream
+            stream = New FileStream(fileName, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
         Catch
             ' 如果文件不能访问，假定它是空的并继续
-            md5CspFileStream = Nothing
+            stream = Nothing
         End Try
 
 
@@ -35,25 +34,24 @@ Friend NotInheritable Class FileHasher
 
         ' Direct open failed, so hash a temporary copy instead. If the copy also fails, the result
         ' is an empty string.
-        If md5CspFileStream Is Nothing Then
+        If stream Is Nothing Then
             Try
-                File.Copy(prgFileName, tmpFileName, True)
+                File.Copy(fileName, tmpFileName, True)
             Catch ex As Exception
                 Return String.Empty
             End Try
 
             copiedTmpFile = True
-            Dim fileStream = New FileStream(tmpFileName, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
-            md5CspFileStream = fileStream
+            stream = New FileStream(tmpFileName, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
         End If
 
         ' 计算文件的散列值及返回
         Dim md5Provider = New MD5CryptoServiceProvider()
         Dim result As Byte()
         Try
-            result = md5Provider.ComputeHash(md5CspFileStream)
+            result = md5Provider.ComputeHash(stream)
         Finally
-            md5CspFileStream.Close()
+            stream.Close()
 
             ' 删除文件的本地副本，如果我们不再需要它了
             If copiedTmpFile Then
@@ -62,15 +60,14 @@ Friend NotInheritable Class FileHasher
             End If
         End Try
 
-        Return HexConverter.fhq(result).Replace(StringTable.GetString(1600719649), String.Empty)
+        Return HexConverter.ToHex(result).Replace(StringTable.GetString(1600719649), String.Empty)
     End Function
 
     ''' <summary>
     ''' Hashes the UTF-8 bytes of the text. A Nothing argument throws from GetBytes.
     ''' </summary>
-    Public Shared Function ComputeTextHash(prgStr As String) As String
+    Public Shared Function ComputeTextHash(text As String) As String
         Dim md As MD5 = MD5.Create()
-        Dim sStr As String = HexConverter.fhq(md.ComputeHash(Encoding.UTF8.GetBytes(prgStr))).Replace(StringTable.GetString(1600719649), String.Empty)
-        Return sStr
+        Return HexConverter.ToHex(md.ComputeHash(Encoding.UTF8.GetBytes(text))).Replace(StringTable.GetString(1600719649), String.Empty)
     End Function
 End Class

@@ -40,7 +40,7 @@ Friend Module HexConverter
     ''' <summary>
     ''' The bytes as hexadecimal pairs joined by "-".
     ''' </summary>
-    Public Function fhq(ByVal data As Byte()) As String
+    Public Function ToHex(ByVal data As Byte()) As String
         Return BitConverter.ToString(data)
     End Function
 End Module

@@ -23,16 +23,16 @@ Friend NotInheritable Class ValueBox
 		Return GetValue()
 	End Function
 
-	Public Overrides Sub __na807889ddcec6f3924965c63(value As Object)
+	Public Overrides Sub WriteValue(value As Object)
 		SetValue(value)
 	End Sub
 
 	''' <summary>
-	''' Takes the biw state from the source as well as its value, so the two nodes match after the
+	''' Takes the state from the source as well as its value, so the two nodes match after the
 	''' call.
 	''' </summary>
 	Public Overrides Function CopyFrom(source As ValueNode) As ValueNode
-		biw(source.biv())
+		SetState(source.GetState())
 		SetValue(source.ReadValue())
 		Return Me
 	End Function
@@ -42,7 +42,7 @@ Friend NotInheritable Class ValueBox
 		' Only the reference held in m_value is passed on, so a reference-type value ends up
 		' shared by both boxes.
 		copy.SetValue(m_value)
-		copy.biw(biv())
+		copy.SetState(GetState())
 		Return copy
 	End Function
 End Class
@@ -84,7 +84,7 @@ Friend NotInheritable Class SecureByteString
 			ch = ChrW(Marshal.ReadInt16(buffer, index * 2))
 			value = DecodeChar(ch, index)
 		Finally
-			MemoryUtil.bdo(ch)
+			MemoryUtil.Wipe(ch)
 			' Zeroes the unmanaged copy before freeing it, so the decoded text does not stay in
 			' memory.
 			If buffer <> IntPtr.Zero Then Marshal.ZeroFreeGlobalAllocUnicode(buffer)
@@ -121,7 +121,7 @@ Friend NotInheritable Class SecureByteString
 		Return CByte((AscW(ch) - 1) And &HFF)
 	End Function
 
-	Public Sub Clear() Implements IByteBuffer.__n11ec1bbeb8d5521c2645dffd
+	Public Sub Clear() Implements IByteBuffer.Clear
 		m_data.Clear()
 	End Sub
 
@@ -140,15 +140,15 @@ Friend NotInheritable Class FrameReader
 		' Only the 4-byte header is decoded first, to learn the payload length before the whole
 		' frame is read.
 		ReadFully(source, header, 0, header.Length)
-		Dim payloadLength As Integer = FrameCodecBase.awk(awm(header, False), 0)
-		Dim frameLength As Integer = FrameCodecBase.awh(payloadLength)
+		Dim payloadLength As Integer = FrameCodecBase.ReadInt32(Transcode(header, False), 0)
+		Dim frameLength As Integer = FrameCodecBase.GetFrameLength(payloadLength)
 		Dim remaining As Integer = frameLength - 4
 		Dim frame As Byte() = New Byte(frameLength - 1) {}
 		ReadFully(source, frame, 4, remaining)
 		' The raw header goes back into the frame's first 4 bytes because the whole frame, header
 		' included, is decoded together.
 		Buffer.BlockCopy(header, 0, frame, 0, 4)
-		Dim decoded As Byte() = awm(frame, False)
+		Dim decoded As Byte() = Transcode(frame, False)
 		Dim payload As Byte() = New Byte(payloadLength - 1) {}
 		' The payload begins after the 4 header bytes of the decoded frame.
 		Buffer.BlockCopy(decoded, 4, payload, 0, payloadLength)
@@ -161,7 +161,7 @@ Friend NotInheritable Class FrameReader
 		Dim read As Integer
 
 		Do
-			read = source.__n5905ab4320183ee71bcd9252(buffer, offset, remaining)
+			read = source.Read(buffer, offset, remaining)
 			' A read of zero or less ends the loop with no error, so a short stream leaves the
 			' rest of the buffer as zeros.
 			If read <= 0 Then Exit Do
@@ -207,14 +207,14 @@ Friend NotInheritable Class ValueTypeBox
 		Return GetValue()
 	End Function
 
-	Public Overrides Sub __na807889ddcec6f3924965c63(value As Object)
+	Public Overrides Sub WriteValue(value As Object)
 		SetValue(value)
 	End Sub
 
 	Public Overrides Function CopyFrom(source As ValueNode) As ValueNode
-		biw(source.biv())
+		SetState(source.GetState())
 
-		Select Case source.biu()
+		Select Case source.GetTag()
 			Case 11
 				' A source tagged 11 is cast to ValueBox, so that tag must only appear on ValueBox
 				' instances.
@@ -245,7 +245,7 @@ Friend NotInheritable Class ValueTypeBox
 
 	Public Overrides Function Clone() As ValueNode
 		Dim copy As ValueTypeBox = New ValueTypeBox(m_value)
-		copy.biw(biv())
+		copy.SetState(GetState())
 		Return copy
 	End Function
 End Class

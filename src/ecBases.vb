@@ -1,8 +1,8 @@
 Imports System.IO
 
 ''' <summary>
-''' Base of the boxes in ec.vb: a tag naming the kind of box (biu) and a state that CopyFrom and
-''' Clone carry from one box to the other (biv/biw).
+''' Base of the boxes in ec.vb: a tag naming the kind of box (GetTag) and a state that CopyFrom and
+''' Clone carry from one box to the other (GetState/SetState).
 ''' </summary>
 Friend MustInherit Class ValueNode
 	Private ReadOnly m_tag As Integer
@@ -15,20 +15,20 @@ Friend MustInherit Class ValueNode
 		m_tag = tag
 	End Sub
 
-	Public Function biu() As Integer
+	Public Function GetTag() As Integer
 		Return m_tag
 	End Function
 
-	Public Function biv() As Object
+	Public Function GetState() As Object
 		Return m_state
 	End Function
 
-	Public Sub biw(state As Object)
+	Public Sub SetState(state As Object)
 		m_state = state
 	End Sub
 
 	Public MustOverride Function ReadValue() As Object
-	Public MustOverride Sub __na807889ddcec6f3924965c63(value As Object)
+	Public MustOverride Sub WriteValue(value As Object)
 	Public MustOverride Function CopyFrom(source As ValueNode) As ValueNode
 	Public MustOverride Function Clone() As ValueNode
 End Class
@@ -38,30 +38,30 @@ Friend Interface IByteBuffer
 	Function Clone() As IByteBuffer
 	Sub ReadByteAt(index As Integer, ByRef value As Byte)
 	Sub WriteByteAt(index As Integer, ByRef value As Byte)
-	Sub __n11ec1bbeb8d5521c2645dffd()
+	Sub Clear()
 End Interface
 
 Friend NotInheritable Class MemoryUtil
 	''' <summary>Wipes a character that held a secret byte.</summary>
-	Public Shared Sub bdo(ByRef ch As Char)
+	Public Shared Sub Wipe(ByRef ch As Char)
 		ch = ChrW(0)
 	End Sub
 End Class
 
 ''' <summary>
 ''' Frame layout of FrameReader: a 4-byte little-endian payload length, then the payload. The
-''' frame coding itself is not in the source, so awm passes the bytes through unchanged.
+''' frame coding itself is not in the source, so Transcode passes the bytes through unchanged.
 ''' </summary>
 Friend Class FrameCodecBase
-	Public Shared Function awk(data As Byte(), offset As Integer) As Integer
+	Public Shared Function ReadInt32(data As Byte(), offset As Integer) As Integer
 		Return BitConverter.ToInt32(data, offset)
 	End Function
 
-	Public Shared Function awh(payloadLength As Integer) As Integer
+	Public Shared Function GetFrameLength(payloadLength As Integer) As Integer
 		Return payloadLength + 4
 	End Function
 
-	Public Shared Function awm(data As Byte(), encode As Boolean) As Byte()
+	Public Shared Function Transcode(data As Byte(), encode As Boolean) As Byte()
 		Return DirectCast(data.Clone(), Byte())
 	End Function
 End Class
@@ -74,7 +74,7 @@ Friend Class ByteSource
 		m_stream = stream
 	End Sub
 
-	Public Function __n5905ab4320183ee71bcd9252(buffer As Byte(), offset As Integer, count As Integer) As Integer
+	Public Function Read(buffer As Byte(), offset As Integer, count As Integer) As Integer
 		Return m_stream.Read(buffer, offset, count)
 	End Function
 End Class
