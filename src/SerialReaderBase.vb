@@ -22,7 +22,7 @@ Friend MustInherit Class SerialReaderBase : Implements IDisposable
     Private _endMarker As Byte()
 
     '是否包含头，是否保留尾
-    Private _stripStartMarker As Boolean
+    Private _includeStartMarker As Boolean
     Private _keepEndMarker As Boolean
 
     ''' <summary>
@@ -36,11 +36,10 @@ Friend MustInherit Class SerialReaderBase : Implements IDisposable
     ''' 构造函数
     ''' </summary>
     Protected Sub New()
-        ' By default the start marker stays in each frame and the end marker is cut off. With
-        ' StripStartMarker True the start marker is kept; with False it is removed.
+        ' By default the start marker stays in each frame and the end marker is cut off.
         SetStartMarker(New Byte() {})
         SetEndMarker(New Byte() {})
-        SetStripStartMarker(True)
+        SetIncludeStartMarker(True)
         SetKeepEndMarker(False)
     End Sub
 
@@ -80,16 +79,16 @@ Friend MustInherit Class SerialReaderBase : Implements IDisposable
     ''' 设置是否是包含头
     ''' </summary>
     ''' <param name="flag"></param>
-    Public Sub SetStripStartMarker(ByVal flag As Boolean)
-        _stripStartMarker = flag
+    Public Sub SetIncludeStartMarker(ByVal flag As Boolean)
+        _includeStartMarker = flag
     End Sub
 
     ''' <summary>
     ''' 判断是否是包含头
     ''' </summary>
     ''' <returns></returns>
-    Public Function GetStripStartMarker() As Boolean
-        Return Me._stripStartMarker
+    Public Function GetIncludeStartMarker() As Boolean
+        Return Me._includeStartMarker
     End Function
 
     ''' <summary>
@@ -129,7 +128,7 @@ Friend MustInherit Class SerialReaderBase : Implements IDisposable
         }
 
         ' The handler is attached before Open so no early data is missed.
-        AddHandler _port.DataReceived, AddressOf rec
+        AddHandler _port.DataReceived, AddressOf OnDataReceived
 
         If bListen Then
             ' A background thread does not keep the process alive.
@@ -184,20 +183,18 @@ Friend MustInherit Class SerialReaderBase : Implements IDisposable
     Private Sub RepairConnection()
         ' The loop never exits by itself; it ends only through Abort in Dispose or when the
         ' process ends.
-        Const i2 As Integer = 3000
+        Const retryDelay As Integer = 3000
         '监听线程睡3秒
-        Threading.Thread.Sleep(i2)
+        Threading.Thread.Sleep(retryDelay)
         While True
             Try
                 If Not _port.IsOpen Then
                     _port.Open()
                 Else
-                    Const i As Integer = 3000
-                    Threading.Thread.Sleep(i)
+                    Threading.Thread.Sleep(retryDelay)
                 End If
             Catch
-                Const i As Integer = 3000
-                Threading.Thread.Sleep(i)
+                Threading.Thread.Sleep(retryDelay)
             End Try
         End While
     End Sub
@@ -207,23 +204,23 @@ Friend MustInherit Class SerialReaderBase : Implements IDisposable
     ''' </summary>
     ''' <param name="sender"></param>
     ''' <param name="e"></param>
-    Private Sub rec(ByVal sender As Object, ByVal e As IO.Ports.SerialDataReceivedEventArgs)
+    Private Sub OnDataReceived(ByVal sender As Object, ByVal e As IO.Ports.SerialDataReceivedEventArgs)
         ' If the read fails, this event is dropped; bytes already buffered stay.
         Try
-            Dim readyr = New Byte(_port.BytesToRead - 1) {}
-            Dim count As Integer = _port.Read(readyr, 0, readyr.Length)
-            _buffer.AddRange(readyr.Take(count))
+            Dim received = New Byte(_port.BytesToRead - 1) {}
+            Dim count As Integer = _port.Read(received, 0, received.Length)
+            _buffer.AddRange(received.Take(count))
         Catch
             Return
         End Try
 
         ' Keys are inclusive start positions and values are inclusive end positions, both in
         ' _buffer.
-        Dim getIndexs As Dictionary(Of Integer, Integer) = GetGroupIndexs()
+        Dim groupIndexes As Dictionary(Of Integer, Integer) = GetGroupIndexes()
 
-        If getIndexs.Count = 0 Then Return
+        If groupIndexes.Count = 0 Then Return
 
-        GroupData(getIndexs)
+        GroupData(groupIndexes)
 
         ' Signalled only when at least one frame was added.
         _frameReady.Set()
@@ -232,14 +229,14 @@ Friend MustInherit Class SerialReaderBase : Implements IDisposable
     ''' <summary>
     ''' 提取多组数据
     ''' </summary>
-    ''' <param name="indexs"></param>
+    ''' <param name="indexes"></param>
     ''' <remarks></remarks>
-    Private Sub GroupData(ByVal indexs As Dictionary(Of Integer, Integer))
+    Private Sub GroupData(ByVal indexes As Dictionary(Of Integer, Integer))
         ' Example: start {AA}, end {55}, buffer AA 01 02 55 gives the pair 0→3. With the defaults
         ' the frame is AA 01 02.
-        For Each start In indexs.Keys
-            Dim [end] = indexs(start)
-            If Not GetStripStartMarker() Then
+        For Each start In indexes.Keys
+            Dim [end] = indexes(start)
+            If Not GetIncludeStartMarker() Then
                 If GetStartMarker() Is Nothing OrElse GetStartMarker().Length = 0 Then
                 Else
 
@@ -259,7 +256,7 @@ Friend MustInherit Class SerialReaderBase : Implements IDisposable
         Next
         ' Pairs were added in rising order, so the last one has the highest end index. Everything
         ' up to that index is consumed.
-        Dim nextGroupIndex As Integer = indexs.Last().Value
+        Dim nextGroupIndex As Integer = indexes.Last().Value
         If _buffer.Count = nextGroupIndex + 1 Then
             _buffer.Clear()
             Return
@@ -275,8 +272,8 @@ Friend MustInherit Class SerialReaderBase : Implements IDisposable
     ''' </summary>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Private Function GetGroupIndexs() As Dictionary(Of Integer, Integer)
-        Dim findIndex = New Dictionary(Of Integer, Integer)()
+    Private Function GetGroupIndexes() As Dictionary(Of Integer, Integer)
+        Dim groups = New Dictionary(Of Integer, Integer)()
         Dim i = 0
         While i < _buffer.Count
             If CalcHead(i) >= 0 Then
@@ -298,7 +295,7 @@ Friend MustInherit Class SerialReaderBase : Implements IDisposable
                 ' reached the buffer end, so scanning stops and the partial frame waits for more
                 ' bytes.
                 If endIndex > startIndex Then
-                    findIndex(startIndex) = endIndex
+                    groups(startIndex) = endIndex
                     i = endIndex + 1
                 Else
                     i = firstTailIndex + 1
@@ -307,7 +304,7 @@ Friend MustInherit Class SerialReaderBase : Implements IDisposable
                 i += 1
             End If
         End While
-        Return findIndex
+        Return groups
     End Function
 
     ''' <summary>
