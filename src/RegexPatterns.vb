@@ -5,13 +5,13 @@
 ''' </summary>
 Friend Module RegexPatterns
     Public ReadOnly MetaCharset As String = NameOf(MetaCharset)
-    Public ReadOnly fdx As String = NameOf(fdx)
-    Public ReadOnly fdy As String = NameOf(fdy)
-    Public ReadOnly fdz As String = NameOf(fdz)
-    Public ReadOnly fea As String = NameOf(fea)
-    Public ReadOnly feb As String = NameOf(feb)
-    Public ReadOnly fec As String = NameOf(fec)
-    Public ReadOnly fed As String = NameOf(fed)
-    Public ReadOnly fef As String = NameOf(fef)
-    Public ReadOnly feg As String = NameOf(feg)
+    Public ReadOnly LayerEntry As String = NameOf(LayerEntry)
+    Public ReadOnly LayerTag As String = NameOf(LayerTag)
+    Public ReadOnly Markup1 As String = NameOf(Markup1)
+    Public ReadOnly Markup2 As String = NameOf(Markup2)
+    Public ReadOnly Markup3 As String = NameOf(Markup3)
+    Public ReadOnly Markup4 As String = NameOf(Markup4)
+    Public ReadOnly TrailingNoise As String = NameOf(TrailingNoise)
+    Public ReadOnly FieldValue As String = NameOf(FieldValue)
+    Public ReadOnly FirstGroup As String = NameOf(FirstGroup)
 End Module

@@ -6,7 +6,7 @@ Friend NotInheritable Class TextParser
         Dim info As LayerInfo
         Dim entries As List(Of LayerInfo) = Nothing
         Dim tags As List(Of TextPair)
-        Dim pattern As String = RegexPatterns.fdx
+        Dim pattern As String = RegexPatterns.LayerEntry
         If Regex.IsMatch(str, pattern, RegexOptions.IgnoreCase) Then
             entries = New List(Of LayerInfo)
             For Each item As Match In Regex.Matches(str, pattern, RegexOptions.IgnoreCase)
@@ -38,7 +38,7 @@ Friend NotInheritable Class TextParser
     Friend Shared Function ParseTags(str As String) As List(Of TextPair)
         Dim pair As TextPair
         Dim tags As List(Of TextPair) = Nothing
-        Dim pattern As String = RegexPatterns.fdy
+        Dim pattern As String = RegexPatterns.LayerTag
         If Regex.IsMatch(str, pattern, RegexOptions.IgnoreCase) Then
             tags = New List(Of TextPair)
             For Each item As Match In Regex.Matches(str, pattern, RegexOptions.IgnoreCase)
@@ -61,20 +61,20 @@ Friend NotInheritable Class TextParser
     End Function
 
     Friend Shared Function StripMarkup(str As String) As String
-        str = Regex.Replace(str, RegexPatterns.fdz, String.Empty, RegexOptions.IgnoreCase Or RegexOptions.Compiled)
-        str = Regex.Replace(str, RegexPatterns.fea, String.Empty, RegexOptions.IgnoreCase Or RegexOptions.Compiled)
-        str = Regex.Replace(str, RegexPatterns.feb, String.Empty, RegexOptions.IgnoreCase Or RegexOptions.Compiled)
-        str = Regex.Replace(str, RegexPatterns.fec, String.Empty, RegexOptions.IgnoreCase Or RegexOptions.Compiled)
+        str = Regex.Replace(str, RegexPatterns.Markup1, String.Empty, RegexOptions.IgnoreCase Or RegexOptions.Compiled)
+        str = Regex.Replace(str, RegexPatterns.Markup2, String.Empty, RegexOptions.IgnoreCase Or RegexOptions.Compiled)
+        str = Regex.Replace(str, RegexPatterns.Markup3, String.Empty, RegexOptions.IgnoreCase Or RegexOptions.Compiled)
+        str = Regex.Replace(str, RegexPatterns.Markup4, String.Empty, RegexOptions.IgnoreCase Or RegexOptions.Compiled)
 
         Return str
     End Function
 
     Friend Shared Function StripTrailingNoise(str As String) As String
-        Return Regex.Replace(str, RegexPatterns.fed, String.Empty, RegexOptions.IgnoreCase Or RegexOptions.Compiled)
+        Return Regex.Replace(str, RegexPatterns.TrailingNoise, String.Empty, RegexOptions.IgnoreCase Or RegexOptions.Compiled)
     End Function
 
     Friend Shared Function ExtractField(ByVal str As String, startText As String, endText As String) As String
-        Dim mark As String = String.Format("", startText, RegexPatterns.fef, endText)
+        Dim mark As String = String.Format("", startText, RegexPatterns.FieldValue, endText)
         If Regex.IsMatch(str, mark, RegexOptions.IgnoreCase) Then
             Dim ma As Match = Regex.Match(str, mark, RegexOptions.IgnoreCase)
             If ma IsNot Nothing AndAlso ma.Groups.Count > 0 Then
@@ -86,8 +86,8 @@ Friend NotInheritable Class TextParser
     End Function
 
     Friend Shared Function ExtractFirstGroup(text As String) As String
-        If Regex.IsMatch(text, RegexPatterns.feg) Then
-            Return Regex.Match(text, RegexPatterns.feg).Groups(1).Value.Trim()
+        If Regex.IsMatch(text, RegexPatterns.FirstGroup) Then
+            Return Regex.Match(text, RegexPatterns.FirstGroup).Groups(1).Value.Trim()
         End If
         Return String.Empty
     End Function
