@@ -57,17 +57,17 @@ Friend Module CryptoHelper
         Dim MS As System.IO.MemoryStream = New System.IO.MemoryStream(datas)
         Using (MS)
             ' 解密后数据流
-            Dim encryptedStream As New System.IO.MemoryStream
-            Using (encryptedStream)
+            Dim decryptedStream As New System.IO.MemoryStream
+            Using (decryptedStream)
                 Do While (True)
                     Dim length As Integer = MS.Read(buffer, 0, bufferSize)
                     If length <= 0 Then Exit Do
                     Dim tempBuffer(length - 1) As Byte
                     Array.Copy(buffer, 0, tempBuffer, 0, length)
-                    Dim encryptedData() As Byte = rsaProvider.Decrypt(tempBuffer, False)
-                    encryptedStream.Write(encryptedData, 0, encryptedData.Length)
+                    Dim decryptedData() As Byte = rsaProvider.Decrypt(tempBuffer, False)
+                    decryptedStream.Write(decryptedData, 0, decryptedData.Length)
                 Loop
-                Return encryptedStream.ToArray
+                Return decryptedStream.ToArray
             End Using
         End Using
     End Function
@@ -152,9 +152,9 @@ Friend Module CryptoHelper
     Public Function VerifySignature(ByVal publicKeyString As String, ByVal signedBytes() As Byte, ByVal datas() As Byte) As Boolean
         Dim RSAProvider As New System.Security.Cryptography.RSACryptoServiceProvider
         RSAProvider.FromXmlString(publicKeyString)
-        Dim rsaDeFormatter As New System.Security.Cryptography.RSAPKCS1SignatureDeformatter(RSAProvider)
-        rsaDeFormatter.SetHashAlgorithm(StringTable.GetString(1600731689))
-        If rsaDeFormatter.VerifySignature(signedBytes, datas) Then
+        Dim rsaDeformatter As New System.Security.Cryptography.RSAPKCS1SignatureDeformatter(RSAProvider)
+        rsaDeformatter.SetHashAlgorithm(StringTable.GetString(1600731689))
+        If rsaDeformatter.VerifySignature(signedBytes, datas) Then
             Return True
         Else
             Return False
@@ -175,10 +175,10 @@ Friend Module CryptoHelper
     Public Function VerifySignature(ByVal publicKeyString As String, ByVal signedBytes() As Byte, ByVal datas As String) As Boolean
         Dim RSAProvider As New System.Security.Cryptography.RSACryptoServiceProvider
         RSAProvider.FromXmlString(publicKeyString)
-        Dim rsaFormatter As New System.Security.Cryptography.RSAPKCS1SignatureDeformatter(RSAProvider)
-        rsaFormatter.SetHashAlgorithm(StringTable.GetString(1600731689))
+        Dim rsaDeformatter As New System.Security.Cryptography.RSAPKCS1SignatureDeformatter(RSAProvider)
+        rsaDeformatter.SetHashAlgorithm(StringTable.GetString(1600731689))
         Dim dataBytes() As Byte = Convert.FromBase64String(datas)
-        If rsaFormatter.VerifySignature(signedBytes, dataBytes) Then
+        If rsaDeformatter.VerifySignature(signedBytes, dataBytes) Then
             Return True
         Else
             Return False
@@ -188,10 +188,10 @@ Friend Module CryptoHelper
         Dim signedBytes() As Byte = Convert.FromBase64String(signedString)
         Dim RSAProvider As New System.Security.Cryptography.RSACryptoServiceProvider
         RSAProvider.FromXmlString(publicKeyString)
-        Dim rsaFormatter As New System.Security.Cryptography.RSAPKCS1SignatureDeformatter(RSAProvider)
-        rsaFormatter.SetHashAlgorithm(StringTable.GetString(1600731689))
+        Dim rsaDeformatter As New System.Security.Cryptography.RSAPKCS1SignatureDeformatter(RSAProvider)
+        rsaDeformatter.SetHashAlgorithm(StringTable.GetString(1600731689))
         Dim dataBytes() As Byte = Convert.FromBase64String(datas)
-        If rsaFormatter.VerifySignature(signedBytes, dataBytes) Then
+        If rsaDeformatter.VerifySignature(signedBytes, dataBytes) Then
             Return True
         Else
             Return False

@@ -11,8 +11,7 @@ Friend Module EnumExtensions
     '''<remarks></remarks>
     <Extension()> _
     Public Function GetDescription(ByVal pEnum As [Enum]) As String
-        Dim description As String = GetDescriptionText(pEnum)
-        Return description
+        Return GetDescriptionText(pEnum)
     End Function
 
     ''' <summary>  
@@ -38,11 +37,11 @@ Friend Module EnumExtensions
 
     <Extension()> _
     Public Function GetDescriptions(ByVal pEnum As Type) As List(Of String)
-        Dim rtr = New List(Of String)() '返回值
+        Dim descriptions = New List(Of String)() '返回值
         For Each v As Object In [Enum].GetValues(pEnum)
-            rtr.Add(GetDescriptionText(v))
+            descriptions.Add(GetDescriptionText(v))
         Next
-        Return rtr
+        Return descriptions
     End Function
 
     Private Function GetDescriptionText(ByVal pEnum As Object) As String
@@ -64,14 +63,12 @@ Friend Module EnumExtensions
     ''' <returns></returns>  
     <Extension()>
     Public Function GetEnumName(ByVal pEnum As System.[Enum]) As String
-        Dim name As String = [Enum].GetName(pEnum.GetType(), pEnum)
-        Return name
+        Return [Enum].GetName(pEnum.GetType(), pEnum)
     End Function
 
     <Extension()>
     Public Function ParseEnum(Of T)(ByVal pEnum As System.[Enum]) As T
         ' Enum.Parse returns the same enum type as pEnum, so T must be that type.
-        Dim val As T = DirectCast([Enum].Parse(pEnum.GetType, pEnum.ToString), T)
-        Return val
+        Return DirectCast([Enum].Parse(pEnum.GetType, pEnum.ToString), T)
     End Function
 End Module

@@ -24,31 +24,31 @@ Friend Module FileUtilities
     ''' <summary>
     ''' 获取文件命名
     ''' </summary>
-    ''' <param name="pPathout"></param>
-    ''' <param name="pPath"></param>
+    ''' <param name="basePath"></param>
+    ''' <param name="suffix"></param>
     ''' <returns></returns>
-    Public Function GetAvailableFileName(ByVal pPathout As String, ByVal pPath As String) As String
+    Public Function GetAvailableFileName(ByVal basePath As String, ByVal suffix As String) As String
         ' The suffix is compared without regard to case and stripped, so it is never appended
         ' twice.
-        If pPathout.ToLower().EndsWith(pPath.ToLower()) Then
-            pPathout = pPathout.Substring(0, pPathout.Length() - pPath.Length)
+        If basePath.ToLower().EndsWith(suffix.ToLower()) Then
+            basePath = basePath.Substring(0, basePath.Length() - suffix.Length)
         End If
-        If Not File.Exists(pPathout + pPath) Then Return pPathout + pPath
+        If Not File.Exists(basePath + suffix) Then Return basePath + suffix
         ' Numbered names from 1 to 1024 are tried in order, and a GUID name is used after that.
         For i = 1 To 1024
-            Dim candidate As String = String.Concat(pPathout, StringTable.GetString(1600732372), i, pPath)
+            Dim candidate As String = String.Concat(basePath, StringTable.GetString(1600732372), i, suffix)
             If Not File.Exists(candidate) Then Return candidate
         Next
-        Return pPathout + StringTable.GetString(1600732372) + Guid.NewGuid().ToString(StringTable.GetString(1600724881)) + pPath
+        Return basePath + StringTable.GetString(1600732372) + Guid.NewGuid().ToString(StringTable.GetString(1600724881)) + suffix
     End Function
 
-    Public Function GetAvailableDirectoryName(ByVal pPathout As String) As String
-        If Not Directory.Exists(pPathout) Then Return pPathout
+    Public Function GetAvailableDirectoryName(ByVal basePath As String) As String
+        If Not Directory.Exists(basePath) Then Return basePath
         For i = 1 To 1024
-            Dim candidate = pPathout & StringTable.GetString(1600732372) & i
+            Dim candidate = basePath & StringTable.GetString(1600732372) & i
             If Not Directory.Exists(candidate) Then Return candidate
         Next
-        Return pPathout + StringTable.GetString(1600732372) + Guid.NewGuid().ToString(StringTable.GetString(1600724881))
+        Return basePath + StringTable.GetString(1600732372) + Guid.NewGuid().ToString(StringTable.GetString(1600724881))
     End Function
 
     ''' <summary>
@@ -108,9 +108,7 @@ Friend Module FileUtilities
     Public Function TryCopyFile(ByVal sourceFileName As String, <System.Runtime.InteropServices.Out()> ByRef pNewPathName As String) As Boolean
         ' The temp path is set even when no copy is made.
         Dim tempPath = System.IO.Path.GetTempPath
-        Dim newGuid = Guid.NewGuid      '生成Guid 
-        Dim myGuid = newGuid.ToString(StringTable.GetString(1600724881))      '转换成指定格式的字符串类型   
-        pNewPathName = System.IO.Path.Combine(tempPath, myGuid)
+        pNewPathName = System.IO.Path.Combine(tempPath, Guid.NewGuid.ToString(StringTable.GetString(1600724881)))
         Dim result As Boolean = True
         Try
             ' The open asks for read-write access, so a read-only, locked or missing file all
@@ -128,7 +126,7 @@ Friend Module FileUtilities
         Return result
     End Function
 
-    Public Function CanOpenFile(ByVal sourceFileName As String) As Boolean
+    Public Function CannotOpenFile(ByVal sourceFileName As String) As Boolean
         ' True means the file could not be opened for read-write.
         Dim result As Boolean = True
         Try

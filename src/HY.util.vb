@@ -60,11 +60,11 @@ Friend Module CookieHelper
     ''' <summary>
     ''' cookie net.cookiecollection 转成cookie 字符串
     ''' </summary>
-    Friend Function FormatCookies(localCookieCollection As CookieCollection) As String
+    Friend Function FormatCookies(cookies As CookieCollection) As String
         ' Nothing yields an empty string.
-        If localCookieCollection Is Nothing Then Return String.Empty
+        If cookies Is Nothing Then Return String.Empty
         Dim result As String = String.Empty
-        For Each ck As Cookie In localCookieCollection
+        For Each ck As Cookie In cookies
             result += String.Format(StringTable.GetString(1600729527), ck.Name, ck.Value)
         Next
         Return result

@@ -1,12 +1,12 @@
 ''' <summary>
-''' Holds a name, a command path and a flag, all fixed at construction; GetPath and IsEnabled return
+''' Holds a name, a folder path and a flag, all fixed at construction; GetPath and IsEnabled return
 ''' them.
 ''' </summary>
 Friend NotInheritable Class ItemDescriptor
-    Public Sub New(ByVal itemName As String, ByVal command As String, ByVal pickFirst As Boolean)
+    Public Sub New(ByVal itemName As String, ByVal path As String, ByVal enabled As Boolean)
         Me.Name = itemName
-        Me._path = command
-        Me._enabled = pickFirst
+        Me._path = path
+        Me._enabled = enabled
     End Sub
 
     ReadOnly Property Name As String

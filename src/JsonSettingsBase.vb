@@ -51,9 +51,7 @@ Friend MustInherit Class JsonSettingsBase
 	End Function
 
 	Public Function GetFullPath() As String
-		Dim dirs As String = GetDirectory()
-		Dim file As String = GetFileName()
-		Return Path.Combine(dirs,file)
+		Return Path.Combine(GetDirectory(),GetFileName())
 	End Function
 
 	''' <summary>
@@ -64,13 +62,12 @@ Friend MustInherit Class JsonSettingsBase
 		If Not File.Exists(GetFullPath()) Then Return False
 		Dim s As Byte() = File.ReadAllBytes(GetFullPath())
 		Try
-			Dim ss As Byte() = HexConverter.DecompressBytes(s)
-			s = ss
+			s = HexConverter.DecompressBytes(s)
 		Catch
 		End Try
 		If ValueChecks.IsNotEmpty(CObj(GetEncryptionKey())) Then s = Encryptor.DESDecrypt(s, GetEncryptionKey(), GetEncryptionKey())
 		Dim obj As Object = JsonConvert.DeserializeObject(System.Text.Encoding.UTF8.GetString(s), Me.GetType)
-		PropertySet(obj,Me)
+		CopyProperties(obj,Me)
 		Return True
 	End Function
 
@@ -98,39 +95,39 @@ Friend MustInherit Class JsonSettingsBase
 	''' 原对象和目标对象属性名称相同可直接设置赋值
 	''' 原对象属性为目标对象的引用属性，则会将其成员也复制给目标对象的引用属性
 	''' </summary>
-	''' <param name="o"> 原对象 </param>
-	''' <param name="t"> 目标对象 </param>
-	Private Sub PropertySet(o As Object,t As Object)
-		If o Is Nothing OrElse t Is Nothing Then Return
-		Dim tP As Type = o.GetType
-		Dim oT As Type = t.GetType()
+	''' <param name="source"> 原对象 </param>
+	''' <param name="target"> 目标对象 </param>
+	Private Sub CopyProperties(source As Object,target As Object)
+		If source Is Nothing OrElse target Is Nothing Then Return
+		Dim sourceType As Type = source.GetType
+		Dim targetType As Type = target.GetType()
 
 		'两类型不相同不允许复制
-		If tP.FullName <> oT.FullName Then Throw New InvalidCastException("Invalid Cast From Type "& tP.FullName &" To "& oT.FullName)
+		If sourceType.FullName <> targetType.FullName Then Throw New InvalidCastException("Invalid Cast From Type "& sourceType.FullName &" To "& targetType.FullName)
 
-		Dim oTo		As		Object
-		Dim propertySource	As	PropertyInfo() = tP.GetProperties(BindingFlags.Instance Or BindingFlags.[Public])
-		Dim PropertyTarget	As	PropertyInfo() = oT.GetProperties(BindingFlags.Instance Or BindingFlags.[Public])
-		If propertySource.Length = 0 OrElse PropertyTarget.Length = 0 Then Return
-		For Each p In propertySource
+		Dim targetValue		As		Object
+		Dim sourceProperties	As	PropertyInfo() = sourceType.GetProperties(BindingFlags.Instance Or BindingFlags.[Public])
+		Dim targetProperties	As	PropertyInfo() = targetType.GetProperties(BindingFlags.Instance Or BindingFlags.[Public])
+		If sourceProperties.Length = 0 OrElse targetProperties.Length = 0 Then Return
+		For Each p In sourceProperties
 			If p.CanWrite AndAlso p.CanRead Then
 				'忽略标记不序列化的属性
 				If p.GetCustomAttributes(False).Any(Function(ignoreAttr) ignoreAttr.GetType() = IgnoreAttributeType) Then
 					Continue For
 				End If
 
-				Dim v As Object = p.GetValue(o, Nothing)
-				Dim pi As PropertyInfo
+				Dim v As Object = p.GetValue(source, Nothing)
+				Dim targetProperty As PropertyInfo
 				'引用类型（非string）的属性：目标对象的该属性为空时先创建实例
 				If p.PropertyType.IsClass AndAlso p.PropertyType <> GetType(String) Then
-					pi = PropertyTarget.First(Function(x) x.Name = p.Name)
-					oTo = pi.GetValue(t,Nothing)
-					If oTo Is Nothing
-						oTo = Activator .CreateInstance(p.PropertyType)
-						pi.SetValue(t, oTo ,Nothing)
+					targetProperty = targetProperties.First(Function(x) x.Name = p.Name)
+					targetValue = targetProperty.GetValue(target,Nothing)
+					If targetValue Is Nothing
+						targetValue = Activator .CreateInstance(p.PropertyType)
+						targetProperty.SetValue(target, targetValue ,Nothing)
 					End If
 				End If
-				p.SetValue(t, v, Nothing)
+				p.SetValue(target, v, Nothing)
 			End If
 		Next
 	End Sub

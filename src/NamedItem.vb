@@ -34,12 +34,12 @@ Friend NotInheritable Class NamedItem
     ''' </summary>
     Public Overrides Function ToString() As String
         Const Format = "{0}({1}):{2}"
-        Dim InverseChoice As String
+        Dim choice As String
         If Me.IsActive() Then
-            InverseChoice = "sing choice"
+            choice = "sing choice"
         Else
-            InverseChoice = "mult choice"
+            choice = "mult choice"
         End If
-        Return String.Format(Format, InverseChoice, GetCount(), Me.Name)
+        Return String.Format(Format, choice, GetCount(), Me.Name)
     End Function
 End Class

@@ -53,6 +53,6 @@ Friend NotInheritable Class NativeMethods2
 	<DllImport("user32.dll", EntryPoint:="ShowWindow")>
 	Public Shared Function ShowWindow(hWnd As IntPtr, cmdShow As Integer) As Boolean
 	End Function
-	Public Shared KeyOne As UInteger = &H1F0001UI
-	Public Shared KeyTwo As UInteger = &HB7UI
+	Public Shared MutexAllAccess As UInteger = &H1F0001UI
+	Public Shared ErrorAlreadyExists As UInteger = &HB7UI
 End Class

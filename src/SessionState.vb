@@ -1,6 +1,6 @@
 ''' <summary>
-''' The companion server's answer to a session request: the account's settings (Text3 release name,
-''' Text6 portal query value, Text7 help link) and the update notice.
+''' The companion server's answer to a session request: the account's settings (release name,
+''' portal query value, help link) and the update notice.
 ''' </summary>
 Friend NotInheritable Class SessionState
     Public Property Scope As SettingsRecord

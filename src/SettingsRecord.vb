@@ -11,7 +11,7 @@ Friend NotInheritable Class SettingsRecord
     Public Property Text2 As String
 
     <Newtonsoft.Json.JsonProperty(PropertyName:="c")>
-    Public Property Text3 As String
+    Public Property ReleaseName As String
 
     <Newtonsoft.Json.JsonProperty(PropertyName:="d")>
     Public Property Text4 As String
@@ -20,10 +20,10 @@ Friend NotInheritable Class SettingsRecord
     Public Property Text5 As String
 
     <Newtonsoft.Json.JsonProperty(PropertyName:="f")>
-    Public Property Text6 As String
+    Public Property PortalQuery As String
 
     <Newtonsoft.Json.JsonProperty(PropertyName:="g")>
-    Public Property Text7 As String
+    Public Property HelpUrl As String
 
     <Newtonsoft.Json.JsonProperty(PropertyName:="h")>
     Public Property Text8 As String

@@ -27,18 +27,18 @@ Friend NotInheritable Class StatusReporter
     End Sub
 
     ''' <summary>
-    ''' Names the window's paper: its size in millimetres at the plot scale, turned when flag (the
-    ''' frame's rotation) is set. Writing it as a media into the product's paper file goes through
+    ''' Names the window's paper: its size in millimetres at the plot scale, turned when the frame
+    ''' is rotated. Writing it as a media into the product's paper file goes through
     ''' node names of the hidden string table, so no file is touched here.
     ''' </summary>
-    Public Sub ReportExtents(extents As Extents3d, scale As Double, flag As Boolean)
+    Public Sub ReportExtents(extents As Extents3d, scale As Double, rotated As Boolean)
         _minX = extents.MinPoint.X
         _minY = extents.MinPoint.Y
         _maxX = extents.MaxPoint.X
         _maxY = extents.MaxPoint.Y
         Dim width As Double = (_maxX - _minX) * scale
         Dim height As Double = (_maxY - _minY) * scale
-        If flag Then
+        If rotated Then
             Dim turned As Double = width
             width = height
             height = turned

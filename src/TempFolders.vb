@@ -19,16 +19,16 @@ Friend NotInheritable Class TempFolders
     Public Shared Function GetHiddenFolder() As String
         ' The folder sits under the application's startup directory, so that directory must be
         ' writable.
-        Dim d = System.IO.Path.Combine(System.Windows.Forms.Application.StartupPath, "###-303B72AD4D09")
-        If Not Directory.Exists(d) Then
-            FileUtilities.EnsureDirectoryExists(d, True)
+        Dim folder = System.IO.Path.Combine(System.Windows.Forms.Application.StartupPath, "###-303B72AD4D09")
+        If Not Directory.Exists(folder) Then
+            FileUtilities.EnsureDirectoryExists(folder, True)
 
-            Dim info As New IO.DirectoryInfo(d)
+            Dim info As New IO.DirectoryInfo(folder)
             ' The hidden attribute is set only when this call creates the folder. An existing
             ' folder keeps its attributes.
             info.Attributes = info.Attributes Or FileAttributes.Hidden
         End If
-        Return d
+        Return folder
     End Function
 
     ''' <summary>
@@ -36,10 +36,10 @@ Friend NotInheritable Class TempFolders
     ''' </summary>
     ''' <remarks></remarks>
     Public Shared Sub DeleteTempFiles()
-        For Each fl In Directory.GetFiles(GetHiddenFolder())
+        For Each file In Directory.GetFiles(GetHiddenFolder())
             Try
                 ' Files that cannot be deleted are skipped silently. Subfolders are never touched.
-                System.IO.File.Delete(fl)
+                System.IO.File.Delete(file)
             Catch ex As Exception
             End Try
         Next

@@ -3,43 +3,43 @@ Imports System.Runtime.CompilerServices
 
 Friend Module ValueChecks
     <Extension>
-    Public Function MatchesDefaultPattern(Value As String) As Boolean
-        ' A Nothing Value returns False through MatchesRegex.
-        Return MatchesRegex(Value, StringTable.GetString(1600730014))
+    Public Function MatchesDefaultPattern(value As String) As Boolean
+        ' A Nothing value returns False through MatchesRegex.
+        Return MatchesRegex(value, StringTable.GetString(1600730014))
     End Function
 
     ''' <summary>
     ''' 判断是否在该范围内
     ''' </summary>
     ''' <typeparam name="T"></typeparam>
-    ''' <param name="Value"></param>
+    ''' <param name="value"></param>
     ''' <param name="min"></param>
     ''' <param name="max"></param>
     ''' <returns></returns>
     <Extension()>
-    Public Function IsInRange(Of T As IComparable)(Value As T, min As T, max As T) As Boolean
-        ' Both bounds are inclusive. If T is a reference type, a Nothing Value throws here.
-        If Value.CompareTo(min) < 0 Then
+    Public Function IsInRange(Of T As IComparable)(value As T, min As T, max As T) As Boolean
+        ' Both bounds are inclusive. If T is a reference type, a Nothing value throws here.
+        If value.CompareTo(min) < 0 Then
             Return False
         End If
-        Return Value.CompareTo(max) <= 0
+        Return value.CompareTo(max) <= 0
     End Function
 
     <Extension()>
-    Public Function ContainedIn(Of T)(Value As T, array As T()) As Boolean
-        Return array.Contains(Value)
+    Public Function ContainedIn(Of T)(value As T, array As T()) As Boolean
+        Return array.Contains(value)
     End Function
 
     ''' <summary>
     ''' 判断Value里是否包含array里的元素
     ''' </summary>
-    ''' <param name="Value"></param>
+    ''' <param name="value"></param>
     ''' <param name="array"></param>
     ''' <returns></returns>
     <Extension()>
-    Public Function ContainsAny(Value As String, array As String()) As Boolean
-        ' An empty array gives False. An empty string in the array matches every Value.
-        Return array.Any(AddressOf Value.Contains)
+    Public Function ContainsAny(value As String, array As String()) As Boolean
+        ' An empty array gives False. An empty string in the array matches every value.
+        Return array.Any(AddressOf value.Contains)
     End Function
 
     ''' <summary>
@@ -60,14 +60,14 @@ Friend Module ValueChecks
     ''' <param name="value"></param>
     ''' <returns></returns>
     <Extension>
-    Public Function IsEmpty(Value As Guid?) As Boolean
-        If Value Is Nothing OrElse Value = Guid.Empty Then Return True
+    Public Function IsEmpty(value As Guid?) As Boolean
+        If value Is Nothing OrElse value = Guid.Empty Then Return True
         Return False
     End Function
 
     <Extension>
-    Public Function IsEmpty(Value As Guid) As Boolean
-        If Value = Guid.Empty Then Return True
+    Public Function IsEmpty(value As Guid) As Boolean
+        If value = Guid.Empty Then Return True
         Return False
     End Function
 
@@ -223,12 +223,11 @@ Friend Module ValueChecks
     End Function
 
     <Extension()>
-    Public Function IsWithinTolerance(this As Double, min As Double, max As Double) As Boolean
-        ' Passes when max - min <= this <= max + min, so max acts as the centre and min as the
-        ' allowed deviation, with both ends included. Example: this 10.4, max 10, min 0.5 gives
-        ' True.
-        If max + min >= this Then
-            Return (max - min <= this)
+    Public Function IsWithinTolerance(value As Double, tolerance As Double, center As Double) As Boolean
+        ' Passes when center - tolerance <= value <= center + tolerance, with both ends included.
+        ' Example: value 10.4, center 10, tolerance 0.5 gives True.
+        If center + tolerance >= value Then
+            Return (center - tolerance <= value)
         End If
         Return False
     End Function

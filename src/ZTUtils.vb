@@ -14,9 +14,9 @@ Public Module ZTUtils
     ''' </summary>
     Friend Function GetSharedDataPath() As String
         '资源包数据目录
-        Dim someDir As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), ProductInfo.CompanyName, ProductInfo.ProductName)
-        FileUtilities.EnsureDirectoryExists(someDir, True)
-        Return someDir
+        Dim folder As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), ProductInfo.CompanyName, ProductInfo.ProductName)
+        FileUtilities.EnsureDirectoryExists(folder, True)
+        Return folder
     End Function
 
     Friend Sub SetRegistryValue(ByVal valueName As String, ByVal value As String)

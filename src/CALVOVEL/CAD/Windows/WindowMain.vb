@@ -65,8 +65,8 @@ Partial Class WindowMain
         If _session IsNot Nothing Then
             ' Text6 is appended as a query value on the portal page. Without it the plain home
             ' page opens.
-            If _session.Scope IsNot Nothing AndAlso ValueChecks.IsNotEmpty(CObj(_session.Scope.Text6)) Then
-                Process.Start("https://portal.example/#/home?o=" & _session.Scope?.Text6)
+            If _session.Scope IsNot Nothing AndAlso ValueChecks.IsNotEmpty(CObj(_session.Scope.PortalQuery)) Then
+                Process.Start("https://portal.example/#/home?o=" & _session.Scope?.PortalQuery)
                 Return
             End If
         End If
@@ -78,8 +78,8 @@ Partial Class WindowMain
         If _session IsNot Nothing Then
             ' Text7 is opened only when it is an http or https link; otherwise the help page
             ' opens.
-            If _session.Scope IsNot Nothing AndAlso ValueChecks.IsNotEmpty(CObj(_session.Scope.Text7)) AndAlso IsWebUrl(_session.Scope.Text7) Then
-                Process.Start(_session.Scope.Text7)
+            If _session.Scope IsNot Nothing AndAlso ValueChecks.IsNotEmpty(CObj(_session.Scope.HelpUrl)) AndAlso IsWebUrl(_session.Scope.HelpUrl) Then
+                Process.Start(_session.Scope.HelpUrl)
                 Return
             End If
         End If

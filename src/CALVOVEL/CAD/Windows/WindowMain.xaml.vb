@@ -541,10 +541,10 @@ Class WindowMain
                     If scope Is Nothing Then
                         showRelease = False
                     Else
-                        showRelease = scope.Text3 IsNot Nothing AndAlso ValueChecks.IsNotEmpty(CObj(scope.Text3))
+                        showRelease = scope.ReleaseName IsNot Nothing AndAlso ValueChecks.IsNotEmpty(CObj(scope.ReleaseName))
                     End If
                     If showRelease Then
-                        _releaseNameText.Text = _session.Scope.Text3
+                        _releaseNameText.Text = _session.Scope.ReleaseName
                         _aboutTab.Header = "版本信息"
                         _updateBorder.Visibility = Visibility.Visible
                     End If
