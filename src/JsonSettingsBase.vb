@@ -76,8 +76,8 @@ Friend MustInherit Class JsonSettingsBase
 	''' </summary>
 	Public Sub Save()
 		EnsureDirAndFileName()
-		Dim ss As String = JsonConvert.SerializeObject(Me,Formatting.Indented)
-		Dim s As Byte()= System.Text.Encoding.UTF8.GetBytes(ss)
+		Dim json As String = JsonConvert.SerializeObject(Me,Formatting.Indented)
+		Dim s As Byte()= System.Text.Encoding.UTF8.GetBytes(json)
 		If ValueChecks.IsNotEmpty(CObj(GetEncryptionKey())) Then s = Encryptor.DESEncrypt(s, GetEncryptionKey(), GetEncryptionKey())
 		s = HexConverter.CompressBytes(s)
 		File.WriteAllBytes(GetFullPath(), s)

@@ -321,17 +321,17 @@ Friend NotInheritable Class Logger
             text.Append("]"c)
         End If
         text.Append("("c)
-        Dim pp As ParameterInfo() = method.GetParameters()
+        Dim parameters As ParameterInfo() = method.GetParameters()
         Dim j As Integer = 0
-        Do While j < pp.Length
+        Do While j < parameters.Length
             If j > 0 Then
                 text.Append(", ")
             End If
-            Dim tsName As String = "?"
-            If pp(j).ParameterType IsNot Nothing Then
-                tsName = pp(j).ParameterType.Name
+            Dim typeName As String = "?"
+            If parameters(j).ParameterType IsNot Nothing Then
+                typeName = parameters(j).ParameterType.Name
             End If
-            text.Append(tsName & ":" & pp(j).Name)
+            text.Append(typeName & ":" & parameters(j).Name)
             j += 1
         Loop
         text.Append(")"c)
