@@ -22,7 +22,7 @@ Friend Module ConfigExtensions
 
             ' The first 48 bytes are read as header text in the platform default encoding and
             ' handed to PrinterDescriptor.
-            Dim data As Byte() = New Byte(47) {}
+            Dim data As Byte() = New Byte(PrinterDescriptor.HeaderLength - 1) {}
 
             'Jump zip head
             stream.Read(data, 0, data.Length)
@@ -183,9 +183,9 @@ Friend Module ConfigExtensions
 
         ' A value starting with a double quote gets ".string" added to its key, and only the
         ' leading quote is removed.
-        If items(1).StartsWith(Chr(&H22)) Then
+        If items(1).StartsWith(ControlChars.Quote) Then
             items(0) &= ".string" ' contents are string.
-            items(1) = items(1).TrimStart(Chr(&H22))
+            items(1) = items(1).TrimStart(ControlChars.Quote)
         End If
 
         Dim builder As New Text.StringBuilder()
