@@ -39,7 +39,7 @@ End Class
 
 Partial Module ArrayHelper
     ''' <summary>The items joined into one text for a log line.</summary>
-    Public Function bvt(ByVal items As IEnumerable(Of String)) As String
+    Public Function JoinItems(ByVal items As IEnumerable(Of String)) As String
         If items Is Nothing Then Return String.Empty
         Return String.Join(", ", items)
     End Function

@@ -40,14 +40,14 @@ Public NotInheritable Class PrintMedia
     ''' <summary>
     ''' The catalogue of standard sizes.
     ''' </summary>
-    Public Shared Function cnk() As List(Of PrintMedia)
+    Public Shared Function GetStandardSizes() As List(Of PrintMedia)
         Return _catalogue
     End Function
 
     ''' <summary>
     ''' The catalogue size of that name, or Nothing.
     ''' </summary>
-    Public Shared Function cnj(ByVal name As String) As PrintMedia
+    Public Shared Function FindStandardSize(ByVal name As String) As PrintMedia
         Return _catalogue.FirstOrDefault(Function(item) String.Equals(item.Name, name, StringComparison.OrdinalIgnoreCase))
     End Function
 

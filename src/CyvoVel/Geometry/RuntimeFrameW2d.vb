@@ -296,7 +296,7 @@ Namespace CyvoVel.Geometry
         Public Sub AddStyleVariants(scale As Double, ext_rect As RectangleW2d)
             Me.GetBaseRectangle().GetLongShortRatio()
             Dim name As String = String.Empty
-            For Each isc As PrintMedia In PrintMedia.cnk()
+            For Each isc As PrintMedia In PrintMedia.GetStandardSizes()
                 If isc.GetIsDefault() Then
                     Dim side = Math.Min(Me.GetBaseRectangle().Width, Me.GetBaseRectangle().Height)
                     Dim tarSide As Double
@@ -371,12 +371,12 @@ Namespace CyvoVel.Geometry
         End Sub
 
         ''' <summary>
-        ''' Falls back to the stored fallback paper when PrintMedia.cnj gives Nothing for the top
+        ''' Falls back to the stored fallback paper when PrintMedia.FindStandardSize gives Nothing for the top
         ''' tag's name. Returns Nothing when there is no tag, or when neither source gives a paper.
         ''' </summary>
         Public Function ResolvePaper() As PrintMedia
             If Me.GetLargestTag() Is Nothing Then Return Nothing
-            Dim iscell As PrintMedia = PrintMedia.cnj(Me.GetLargestTag().GetTagName())
+            Dim iscell As PrintMedia = PrintMedia.FindStandardSize(Me.GetLargestTag().GetTagName())
             If iscell Is Nothing Then
                 iscell = Me.GetFallbackPaper()
             End If
