@@ -78,7 +78,7 @@ Partial Public NotInheritable Class BlockConverter
                     closed = polyline.Closed
                 Else
                     For Each vertexId As AcDb.ObjectId In CType(entity, AcDb.Polyline2d)
-                        Dim vertex As AcDb.Vertex2d = CType(entities.GetDocument().GetObject3(vertexId), AcDb.Vertex2d)
+                        Dim vertex As AcDb.Vertex2d = CType(entities.GetDocument().GetObject(vertexId), AcDb.Vertex2d)
                         points.Add(New PointW2d(vertex.Position.X, vertex.Position.Y))
                     Next
                 End If

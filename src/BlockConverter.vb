@@ -176,12 +176,12 @@ Partial Public NotInheritable Class BlockConverter
         Dim matched As Boolean
         If Not blockRef.BlockTableRecord.IsNull Then
             If Not blockRef.ExtensionDictionary.IsNull Then
-                Dim extensionDict As AcDb.DBDictionary = CType(source.GetDocument().GetObject3(blockRef.ExtensionDictionary), AcDb.DBDictionary)
+                Dim extensionDict As AcDb.DBDictionary = CType(source.GetDocument().GetObject(blockRef.ExtensionDictionary), AcDb.DBDictionary)
                 If CBool(CallByName(extensionDict, StringTable.GetString(1600718974), CallType.Method, DocumentAccess.BlockKeyPrimary)) Then
-                    Dim groupDict As AcDb.DBDictionary = CType(source.GetDocument().GetObject3(extensionDict.GetAt(CStr(DocumentAccess.BlockKeyPrimary))), AcDb.DBDictionary)
+                    Dim groupDict As AcDb.DBDictionary = CType(source.GetDocument().GetObject(extensionDict.GetAt(CStr(DocumentAccess.BlockKeyPrimary))), AcDb.DBDictionary)
                     If groupDict IsNot Nothing Then
                         If CBool(CallByName(groupDict, StringTable.GetString(1600718974), CallType.Method, DocumentAccess.BlockKeySecondary)) Then
-                            Dim spatialFilter As AcDb.Filters.SpatialFilter = CType(source.GetDocument().GetObject3(groupDict.GetAt(CStr(DocumentAccess.BlockKeySecondary))), AcDb.Filters.SpatialFilter)
+                            Dim spatialFilter As AcDb.Filters.SpatialFilter = CType(source.GetDocument().GetObject(groupDict.GetAt(CStr(DocumentAccess.BlockKeySecondary))), AcDb.Filters.SpatialFilter)
                             If spatialFilter IsNot Nothing Then
                                 Dim definition As AcDb.Filters.SpatialFilterDefinition = spatialFilter.Definition
                                 If definition.Enabled Then
@@ -242,7 +242,7 @@ Partial Public NotInheritable Class BlockConverter
                 converter.SetIncludePattern(GetIncludePattern())
                 converter.SetExcludePattern(GetExcludePattern())
                 converter.SetRevisionNumber(GetRevisionNumber())
-                Dim session As DbSession = source.GetDocument()
+                Dim session As DocumentAccess = source.GetDocument()
                 Dim entities As EntityEnumerator = Nothing
                 Try
                     entities = session.GetBlock(session.GetOpenMode(), blockRef.BlockTableRecord)
@@ -528,7 +528,7 @@ Partial Public NotInheritable Class BlockConverter
                                         If converter.GetIncludePattern() Is Nothing OrElse converter.GetIncludePattern().IsMatch(state.GetLayerName()) OrElse _sharedLayerPattern.IsMatch(state.GetLayerName()) AndAlso Not converter._isRoot Then
                                             Dim vertices As New List(Of PointW2d)()
                                             For Each vertexId As AcDb.ObjectId In polyline2d
-                                                Dim vertex As AcDb.Vertex2d = CType(entities.GetDocument().GetObject3(vertexId), AcDb.Vertex2d)
+                                                Dim vertex As AcDb.Vertex2d = CType(entities.GetDocument().GetObject(vertexId), AcDb.Vertex2d)
                                                 vertices.Add(New PointW2d(vertex.Position.X, vertex.Position.Y))
                                             Next
                                             Dim pointCount As Integer = vertices.Count
@@ -1096,7 +1096,7 @@ NextModelEntity:
                                     If converter.GetIncludePattern() Is Nothing OrElse converter.GetIncludePattern().IsMatch(state.GetLayerName()) OrElse _sharedLayerPattern.IsMatch(state.GetLayerName()) AndAlso Not converter._isRoot Then
                                         Dim vertices As New List(Of PointW2d)()
                                         For Each vertexId As AcDb.ObjectId In polyline2d
-                                            Dim vertex As AcDb.Vertex2d = CType(entities.GetDocument().GetObject3(vertexId), AcDb.Vertex2d)
+                                            Dim vertex As AcDb.Vertex2d = CType(entities.GetDocument().GetObject(vertexId), AcDb.Vertex2d)
                                             vertices.Add(New PointW2d(vertex.Position.X, vertex.Position.Y))
                                         Next
                                         Dim pointCount As Integer = vertices.Count
@@ -1446,7 +1446,7 @@ NextEntity:
             End If
 
             For Each attributeId As AcDb.ObjectId In blockRef.AttributeCollection
-                Dim attributeRef As AcDb.AttributeReference = CType(source.GetDocument().GetObject3(attributeId), AcDb.AttributeReference)
+                Dim attributeRef As AcDb.AttributeReference = CType(source.GetDocument().GetObject(attributeId), AcDb.AttributeReference)
                 If Not result.GetAttributes().ContainsKey(attributeRef.Tag) Then
                     result.GetAttributes().Add(attributeRef.Tag, attributeRef.TextString)
                 Else

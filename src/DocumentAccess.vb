@@ -243,10 +243,10 @@ Public NotInheritable Class DocumentAccess
         Return cadRec
     End Function
 
-    Public Function CreateLayerTable() As SelectionEnumerator
-        Dim table As New SelectionEnumerator(Me)
-        AddDisposable(table)
-        Return table
+    Public Function GetImpliedSelection() As SelectionEnumerator
+        Dim selection As New SelectionEnumerator(Me)
+        AddDisposable(selection)
+        Return selection
     End Function
 
     ''' <summary>
@@ -278,11 +278,11 @@ Public NotInheritable Class DocumentAccess
     ''' <summary>
     ''' The result is not registered for disposal; it lives only as long as the shared transaction.
     ''' </summary>
-    Public Function GetObject3(ByVal id As ObjectId) As Object
+    Public Function GetObject(ByVal id As ObjectId) As Object
         Return GetOrStartTransaction().GetObject(id, GetOpenMode(), GetOpenErased(), GetOpenLockedLayers())
     End Function
 
-    Public Function GetObject2(ByVal id As ObjectId, ByVal mode As OpenMode) As Object
+    Public Function GetObject(ByVal id As ObjectId, ByVal mode As OpenMode) As Object
         Return GetOrStartTransaction().GetObject(id, mode, GetOpenErased(), GetOpenLockedLayers())
     End Function
 #End Region

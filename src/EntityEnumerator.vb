@@ -9,21 +9,21 @@ Public NotInheritable Class EntityEnumerator
     Implements IEnumerable(Of Entity)
 
 
-    Private _session As DbSession
+    Private _session As DocumentAccess
     Private _space As BlockTableRecord
     Private _enumerator As EntityEnumerator2
     ''' <summary>
     ''' 构造函数
     ''' </summary>
     ''' <param name="obj">操作数据库所需的包装类</param>
-    Public Sub New(ByVal obj As DbSession, ByVal space As BlockTableRecord)
+    Public Sub New(ByVal obj As DocumentAccess, ByVal space As BlockTableRecord)
         Me._session = obj
         Me._space = space
         _enumerator = New EntityEnumerator2(Me, _session.GetOpenMode())
 
     End Sub
 
-    Friend Function GetDocument() As DbSession
+    Friend Function GetDocument() As DocumentAccess
         Return _session
     End Function
     ''' <summary>

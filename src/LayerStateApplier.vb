@@ -10,10 +10,10 @@ Friend NotInheritable Class LayerStateApplier
     End Sub
 
     Public Shared Sub ApplyLayerStates(access As DocumentAccess, options As LayerOptions)
-        Dim layers As LayerTable = CType(access.GetObject3(access.GetDatabase().LayerTableId), LayerTable)
+        Dim layers As LayerTable = CType(access.GetObject(access.GetDatabase().LayerTableId), LayerTable)
         For Each layerId As ObjectId In layers
             ' Every layer is opened for write, even when options holds none of the flags.
-            Dim layer As LayerTableRecord = CType(access.GetObject2(layerId, OpenMode.ForWrite), LayerTableRecord)
+            Dim layer As LayerTableRecord = CType(access.GetObject(layerId, OpenMode.ForWrite), LayerTableRecord)
             ' Each change has its own Try, so a property that throws is skipped and the other
             ' changes and later layers still go ahead.
             Try

@@ -9,11 +9,11 @@ Public NotInheritable Class SelectionEnumerator
     Inherits DisposableCollection
     Implements IEnumerator(Of Entity), IEnumerable(Of Entity)
 
-    Private _session As DbSession
+    Private _session As DocumentAccess
     Private _selection As PromptSelectionResult
     Private _entities As EntityEnumerator3
 
-    Public Sub New(session As DbSession)
+    Public Sub New(session As DocumentAccess)
         _session = session
         ' SelectImplied reads the objects already selected when the command starts; it does not
         ' prompt.
@@ -21,7 +21,7 @@ Public NotInheritable Class SelectionEnumerator
         _entities = New EntityEnumerator3(Me)
     End Sub
 
-    Friend Function GetDocument() As DbSession
+    Friend Function GetDocument() As DocumentAccess
         Return _session
     End Function
 

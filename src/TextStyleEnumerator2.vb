@@ -8,17 +8,17 @@ Public NotInheritable Class TextStyleEnumerator2
     Inherits DisposableCollection
     Implements IEnumerator(Of TextStyleTableRecord), IEnumerable(Of TextStyleTableRecord)
 
-    Private _session As DbSession
+    Private _session As DocumentAccess
     Private _textStyleTable As TextStyleTable
     Private _textStyleEnumerator As TextStyleEnumerator
 
-    Public Sub New(session As DbSession, table As TextStyleTable)
+    Public Sub New(session As DocumentAccess, table As TextStyleTable)
         _session = session
         _textStyleTable = table
         _textStyleEnumerator = New TextStyleEnumerator(Me)
     End Sub
 
-    Friend Function GetSession() As DbSession
+    Friend Function GetSession() As DocumentAccess
         Return _session
     End Function
 

@@ -72,7 +72,7 @@ Public Class DrawingSideTests
     <Fact>
     Public Sub SelectionIsEmptyWhenNothingIsPreselected()
         Using access As New DocumentAccess(Core.Application.DocumentManager.Open("no-selection.dwg", False))
-            Assert.True(access.CreateLayerTable().IsSelectionEmpty())
+            Assert.True(access.GetImpliedSelection().IsSelectionEmpty())
         End Using
     End Sub
 
