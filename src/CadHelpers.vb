@@ -35,17 +35,15 @@ Friend NotInheritable Class CadHelpers
     Friend NotInheritable Class StyleSetup
         Public Context As DocumentAccess
         Friend Function ApplyFontStyle() As Boolean
-            Dim setValueRt As TextStyleEnumerator2 = Context.GetTextStyleTable()
-            Dim ze As FontSettings2 = New FontSettings2()
-            With ze
+            Dim textStyles As TextStyleEnumerator2 = Context.GetTextStyleTable()
+            Dim settings As FontSettings2 = New FontSettings2()
+            With settings
                 .WindowsFont = PlotPresentation.AppState.Analyzer.FontSet.WindowsFont
-                .SetFontName(PlotPresentation.AppState.Analyzer.FontSet.BigFont)
+                .SetBigFont(PlotPresentation.AppState.Analyzer.FontSet.BigFont)
                 .FileName = PlotPresentation.AppState.Analyzer.FontSet.SHXFont
             End With
 
-            Dim rt As Boolean = TextStyleFontUpdater.UpdateTextStyleFont(setValueRt, ze).IsEmpty()
-
-            Return rt
+            Return TextStyleFontUpdater.UpdateTextStyleFont(textStyles, settings).IsEmpty()
         End Function
     End Class
 #End Region

@@ -1,10 +1,10 @@
 Friend NotInheritable Class DisplayLabel
     Private _flags As FontSettings2.DisplayParts
-    Private _document As FontSettings2
+    Private _settings As FontSettings2
     Private _title As String = String.Empty
 
     Public Sub New()
-        SetDocument(New FontSettings2())
+        SetSettings(New FontSettings2())
     End Sub
 
     Friend Function GetFlags() As FontSettings2.DisplayParts
@@ -15,12 +15,12 @@ Friend NotInheritable Class DisplayLabel
         _flags = flags
     End Sub
 
-    Friend Function GetDocument() As FontSettings2
-        Return _document
+    Friend Function GetSettings() As FontSettings2
+        Return _settings
     End Function
 
-    Friend Sub SetDocument(document As FontSettings2)
-        _document = document
+    Friend Sub SetSettings(settings As FontSettings2)
+        _settings = settings
     End Sub
 
     Public Function IsEmpty() As Boolean
@@ -30,19 +30,19 @@ Friend NotInheritable Class DisplayLabel
     Public Function BuildDescription() As String
         Dim text As String = String.Empty
         If (GetFlags() And FontSettings2.DisplayParts.FontName) > 0 Then
-            text = text & "" & GetDocument().GetFontName() & ""
+            text = text & "" & GetSettings().GetBigFont() & ""
         End If
         If (GetFlags() And FontSettings2.DisplayParts.FileName) > 0 Then
             If text <> String.Empty Then
                 text &= ""
             End If
-            text = text & "" & GetDocument().FileName & ""
+            text = text & "" & GetSettings().FileName & ""
         End If
         If (GetFlags() And FontSettings2.DisplayParts.WindowsFont) > 0 Then
             If text <> String.Empty Then
                 text &= ""
             End If
-            text = text & "" & GetDocument().WindowsFont & ""
+            text = text & "" & GetSettings().WindowsFont & ""
         End If
         Return text
     End Function

@@ -1,5 +1,5 @@
 Partial Friend NotInheritable Class FontSettings2
-	Private _fontName As String
+	Private _bigFont As String
 	'''<summary>
 	'''文件名称
 	'''</summary>
@@ -12,12 +12,12 @@ Partial Friend NotInheritable Class FontSettings2
 	Public Shared ReadOnly ShapeFontName As String = StringTable.GetString(1600720097)
 	Public Shared ReadOnly BigFontName As String = StringTable.GetString(1600720109)
 
-	Public Function GetFontName() As String
-		Return Me._fontName
+	Public Function GetBigFont() As String
+		Return Me._bigFont
 	End Function
 
-	Public Sub SetFontName(value As String)
-		Me._fontName = value
+	Public Sub SetBigFont(value As String)
+		Me._bigFont = value
 	End Sub
 
 	Public Property FileName As String
@@ -42,7 +42,7 @@ Partial Friend NotInheritable Class FontSettings2
 		Dim templates As TemplateCollection = New TemplateCollection()
 		Dim shapeFonts As FontFamilyList = FontFamilyList.GetOrCreate(ShapeFontName)
 		Dim bigFonts As FontFamilyList = FontFamilyList.GetOrCreate(BigFontName)
-		If templates.FirstOrDefault(Function(item As ItemDescriptor) item.IsEnabled() AndAlso item.Name = GetFontName().ToUpper()) Is Nothing Then
+		If templates.FirstOrDefault(Function(item As ItemDescriptor) item.IsEnabled() AndAlso item.Name = GetBigFont().ToUpper()) Is Nothing Then
 			result = result Or DisplayParts.MissingFont
 		End If
 		If templates.FirstOrDefault(Function(item As ItemDescriptor) Not item.IsEnabled() AndAlso item.Name = FileName.ToUpper()) Is Nothing Then

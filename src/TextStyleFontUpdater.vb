@@ -11,7 +11,7 @@ Friend NotInheritable Class TextStyleFontUpdater
         Dim parts As FontSettings2.DisplayParts = settings.ResolveFontFlags()
         Dim result As New DisplayLabel()
         result.SetFlags(parts)
-        result.SetDocument(settings)
+        result.SetSettings(settings)
         ' Any flag from ResolveFontFlags ends the call before a style is read or changed.
         If parts > 0 Then
             Return result
@@ -31,8 +31,8 @@ Friend NotInheritable Class TextStyleFontUpdater
                 ' disabled ones. Only the record side is upper-cased, so item names must be stored
                 ' in upper case to match.
                 If templates.FirstOrDefault(Function(item As ItemDescriptor) item.IsEnabled() AndAlso item.Name = record.BigFontFileName.ToUpper()) Is Nothing Then
-                    result.SetTitle(result.GetTitle() & StringTable.GetString(1600719966) & record.Name & StringTable.GetString(1600719981) & record.BigFontFileName & StringTable.GetString(1600719874) & settings.GetFontName() & StringTable.GetString(1600719895))
-                    record.BigFontFileName = settings.GetFontName()
+                    result.SetTitle(result.GetTitle() & StringTable.GetString(1600719966) & record.Name & StringTable.GetString(1600719981) & record.BigFontFileName & StringTable.GetString(1600719874) & settings.GetBigFont() & StringTable.GetString(1600719895))
+                    record.BigFontFileName = settings.GetBigFont()
                     changed = True
                 End If
                 If templates.FirstOrDefault(Function(item As ItemDescriptor) Not item.IsEnabled() AndAlso item.Name = record.FileName.ToUpper()) Is Nothing Then
