@@ -15,9 +15,9 @@ Public NotInheritable Class EntityEnumerator
     ''' <summary>
     ''' 构造函数
     ''' </summary>
-    ''' <param name="obj">操作数据库所需的包装类</param>
-    Public Sub New(ByVal obj As DocumentAccess, ByVal space As BlockTableRecord)
-        Me._session = obj
+    ''' <param name="session">操作数据库所需的包装类</param>
+    Public Sub New(ByVal session As DocumentAccess, ByVal space As BlockTableRecord)
+        Me._session = session
         Me._space = space
         _enumerator = New EntityEnumerator2(Me, _session.GetOpenMode())
 
@@ -104,7 +104,7 @@ Public NotInheritable Class EntityEnumerator
         Return Me
     End Function
 
-    Private Function GetEnumerator1() As IEnumerator Implements IEnumerable.GetEnumerator
+    Private Function GetNonGenericEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
         Return Me
     End Function
 

@@ -3,37 +3,37 @@ Imports Autodesk.AutoCAD.DatabaseServices
 Friend NotInheritable Class EntityEnumerator2
 	Implements IEnumerator(Of Entity)
 
-	Private _cache As EntityEnumerator
+	Private _space As EntityEnumerator
 	Private _enumer As BlockTableRecordEnumerator
-	Private _forWriteMode As OpenMode
+	Private _openMode As OpenMode
 	Private _currentEntity As Entity
 	Private disposed As Boolean
 
-	Public Sub New(Cache As EntityEnumerator)
-		_cache = Cache
-		_enumer = Cache.GetBlockRecord().GetEnumerator()
-		_forWriteMode = OpenMode.ForWrite
+	Public Sub New(space As EntityEnumerator)
+		_space = space
+		_enumer = space.GetBlockRecord().GetEnumerator()
+		_openMode = OpenMode.ForWrite
 	End Sub
 
-	Public Sub New(Cache As EntityEnumerator, forWriteMode As OpenMode)
-		_cache = Cache
-		_enumer = Cache.GetBlockRecord().GetEnumerator()
-		_forWriteMode = forWriteMode
+	Public Sub New(space As EntityEnumerator, mode As OpenMode)
+		_space = space
+		_enumer = space.GetBlockRecord().GetEnumerator()
+		_openMode = mode
 	End Sub
 
 	Public Function GetOpenMode() As OpenMode
-		Return Me._forWriteMode
+		Return Me._openMode
 	End Function
 
 	Public Sub SetOpenMode(mode As OpenMode)
-		Me._forWriteMode = mode
+		Me._openMode = mode
 	End Sub
 
 	Public ReadOnly Property Current As Entity Implements IEnumerator(Of Entity).Current
 		Get
 			Dim id As ObjectId = _enumer.Current
 			If Not id.IsNull AndAlso Not id.IsErased Then
-				_currentEntity = DirectCast(_cache.GetTransaction().GetObject(id, GetOpenMode(), _cache.GetDocument().GetOpenErased(), _cache.GetDocument().GetOpenLockedLayers()), Entity)
+				_currentEntity = DirectCast(_space.GetTransaction().GetObject(id, GetOpenMode(), _space.GetDocument().GetOpenErased(), _space.GetDocument().GetOpenLockedLayers()), Entity)
 				Return _currentEntity
 			End If
 			Return Nothing
@@ -54,12 +54,12 @@ Friend NotInheritable Class EntityEnumerator2
 		_enumer.Reset()
 	End Sub
 
-	Protected Sub Dispose2(disposing As Boolean)
+	Protected Sub Dispose(disposing As Boolean)
 		disposed = True
 	End Sub
 
 	Public Sub Dispose() Implements IDisposable.Dispose
-		Dispose2(True)
+		Dispose(True)
 		GC.SuppressFinalize(Me)
 	End Sub
 End Class

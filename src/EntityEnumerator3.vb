@@ -55,7 +55,7 @@ Friend NotInheritable Class EntityEnumerator3
     End Property
 
     Private _entity As Entity
-    Private ReadOnly Property _Current As Object Implements IEnumerator.Current
+    Private ReadOnly Property CurrentObject As Object Implements IEnumerator.Current
         Get
             Return Current
         End Get

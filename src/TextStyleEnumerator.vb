@@ -11,19 +11,19 @@ Friend NotInheritable Class TextStyleEnumerator
     ''' Acad实体所在的文档数据库
     ''' </summary>
     ''' <remarks></remarks>
-    Private db As TextStyleEnumerator2
+    Private styles As TextStyleEnumerator2
     Private symbolEnumerator As SymbolTableEnumerator
 
-    Public Sub New(ByVal ldmyDb As TextStyleEnumerator2)
-        Me.db = ldmyDb
-        symbolEnumerator = CType(ldmyDb.GetTextStyleTable(), SymbolTable).GetEnumerator()
+    Public Sub New(ByVal styles As TextStyleEnumerator2)
+        Me.styles = styles
+        symbolEnumerator = styles.GetTextStyleTable().GetEnumerator()
         ' Without an explicit mode, records are opened ForWrite.
         Me.openModeValue = OpenMode.ForWrite
     End Sub
 
-    Public Sub New(ByVal ldmyDb As TextStyleEnumerator2, ByVal mode As OpenMode)
-        Me.db = ldmyDb
-        symbolEnumerator = CType(ldmyDb.GetTextStyleTable(), SymbolTable).GetEnumerator()
+    Public Sub New(ByVal styles As TextStyleEnumerator2, ByVal mode As OpenMode)
+        Me.styles = styles
+        symbolEnumerator = styles.GetTextStyleTable().GetEnumerator()
         Me.openModeValue = mode
     End Sub
 
@@ -46,7 +46,7 @@ Friend NotInheritable Class TextStyleEnumerator
                 ' Each read of Current calls GetObject again with the open mode in effect at that
                 ' moment, so SetOpenMode affects later reads. The erased and locked-layer flags
                 ' come from the session.
-                currentRecord = DirectCast(db.GetTransaction().GetObject(id, Me.openModeValue, db.GetSession().GetOpenErased(), db.GetSession().GetOpenLockedLayers()), TextStyleTableRecord)
+                currentRecord = DirectCast(styles.GetTransaction().GetObject(id, Me.openModeValue, styles.GetSession().GetOpenErased(), styles.GetSession().GetOpenLockedLayers()), TextStyleTableRecord)
                 Return currentRecord
             Else
                 Return Nothing
@@ -69,14 +69,14 @@ Friend NotInheritable Class TextStyleEnumerator
     End Sub
 
     Private disposed As Boolean
-    Protected Sub Dispose3(ByVal disposing As Boolean)
+    Protected Sub Dispose(ByVal disposing As Boolean)
         ' Releases the table's enumerator. Opened records stay with the transaction that opened them.
         symbolEnumerator.Dispose()
         disposed = True
     End Sub
 
     Public Sub Dispose() Implements System.IDisposable.Dispose
-        Dispose3(True)
+        Dispose(True)
         System.GC.SuppressFinalize(Me)
     End Sub
 End Class
