@@ -27,9 +27,9 @@ Friend NotInheritable Class PlotStyleInstaller
         _styleFiles.Add(StringTable.GetString(1600721425), StringTable.GetString(1600721436))
     End Sub
 
-    Friend Shared Function LookupStyleFile(ByVal a As String) As String
-        If _styleFiles.Keys.Contains(a) Then
-            Return _styleFiles(a)
+    Friend Shared Function LookupStyleFile(ByVal version As String) As String
+        If _styleFiles.Keys.Contains(version) Then
+            Return _styleFiles(version)
         End If
         ' A version with no entry gets this fixed fallback value rather than Nothing.
         Return StringTable.GetString(1600721447)
@@ -40,13 +40,13 @@ Friend NotInheritable Class PlotStyleInstaller
         Try
             ' The key is the running CAD version as Major, a separator, then Minor; for Major 24
             ' and Minor 1 it is "24", the separator, then "1".
-            Dim ver = String.Concat(Autodesk.AutoCAD.ApplicationServices.Core.Application.Version.Major, StringTable.GetString(1600718201), Autodesk.AutoCAD.ApplicationServices.Core.Application.Version.Minor)
-            If _styleFiles.Keys.Contains(ver) Then
+            Dim version = String.Concat(Autodesk.AutoCAD.ApplicationServices.Core.Application.Version.Major, StringTable.GetString(1600718201), Autodesk.AutoCAD.ApplicationServices.Core.Application.Version.Minor)
+            If _styleFiles.Keys.Contains(version) Then
 
-                Dim resver = _styleFiles(ver)
+                Dim styleResource = _styleFiles(version)
                 Dim firstStyle As Byte() = Nothing
                 Dim secondStyle As Byte() = Nothing
-                Select Case resver
+                Select Case styleResource
                     ' Only these resource values load the two style files; any other listed
                     ' version leaves both arrays as Nothing and returns False before any file is
                     ' touched.
@@ -86,7 +86,7 @@ Friend NotInheritable Class PlotStyleInstaller
                     Return True
                 End If
             Else
-                PlotPresentation.AppState.GetPlotConfig().Info(StringTable.GetString(1600721599) & ver, 0)
+                PlotPresentation.AppState.GetPlotConfig().Info(StringTable.GetString(1600721599) & version, 0)
             End If
         Catch ex As Exception
             PlotPresentation.AppState.GetPlotConfig().Error(StringTable.GetString(1600721764), ex, 0)
