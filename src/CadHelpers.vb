@@ -88,10 +88,10 @@ Friend NotInheritable Class CadHelpers
     ''' 选择图元并返回其图层名称或图块名称
     ''' </summary>
     ''' <returns>返回图层名称或图块名称</returns>
-    Friend Shared Function PickEntityName(ByRef isEntityLayer As Boolean, ByRef p As Point3d) As String
-        Dim rt As PromptEntityResult
+    Friend Shared Function PickEntityName(ByRef isEntityLayer As Boolean, ByRef pickedPoint As Point3d) As String
+        Dim result As PromptEntityResult
         isEntityLayer = False
-        p = New Point3d
+        pickedPoint = New Point3d
         Dim layerName As String = String.Empty
         Dim tr As Transaction
         Dim obj As DBObject
@@ -100,14 +100,14 @@ Friend NotInheritable Class CadHelpers
         Using doc.LockDocument
 
 
-            rt = doc.Editor.GetEntity(StringTable.GetString(1600721977))
-            If rt.Status = PromptStatus.OK Then
-                Dim testId As ObjectId = rt.ObjectId
-                p = rt.PickedPoint
+            result = doc.Editor.GetEntity(StringTable.GetString(1600721977))
+            If result.Status = PromptStatus.OK Then
+                Dim entityId As ObjectId = result.ObjectId
+                pickedPoint = result.PickedPoint
 
                 tr = doc.Database.TransactionManager.StartTransaction()
                 Using tr
-                    obj = tr.GetObject(testId, OpenMode.ForRead, False)
+                    obj = tr.GetObject(entityId, OpenMode.ForRead, False)
 
                     '这里要区分图块和直线的不同的区别。
 
@@ -150,8 +150,7 @@ Friend NotInheritable Class CadHelpers
 
             ' The method returns False when the file is already active and when an open document
             ' is activated. It returns True only after a new Open.
-            Dim currentFlag As Boolean = dm.MdiActiveDocument?.[Name] = fileName
-            If currentFlag Then
+            If dm.MdiActiveDocument?.[Name] = fileName Then
                 Return False
             End If
 

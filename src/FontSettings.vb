@@ -20,7 +20,7 @@ Friend NotInheritable Class FontSettings
 
         ' When enabled, all three names are required, and one exception covers any that are
         ' missing.
-        If ValueChecks.IsEmpty(CObj(SHXFont)) OrElse ValueChecks.IsEmpty(CObj(BigFont)) OrElse ValueChecks.IsEmpty(CObj(WindowsFont)) Then
+        If ValueChecks.IsEmpty(SHXFont) OrElse ValueChecks.IsEmpty(BigFont) OrElse ValueChecks.IsEmpty(WindowsFont) Then
             Throw New FileMissingException("SHXFont|BigFont|WindowsFont")
         End If
     End Sub

@@ -43,7 +43,7 @@ Namespace CALVOVEL.CAD.Environment
                                     ' Context is disposed in Finally so it is released even if
                                     ' ApplyFontStyle throws, and before the document lock ends.
                                     If styleSetup.Context IsNot Nothing Then
-                                        DirectCast(styleSetup.Context, IDisposable).Dispose()
+                                        styleSetup.Context.Dispose()
                                     End If
                                 End Try
                             End Using
@@ -84,8 +84,8 @@ Namespace CALVOVEL.CAD.Environment
 
                 Dim stringCollection = New System.Collections.Specialized.StringCollection
                 stringCollection.Add("acad")
-                Dim popMenu2 = New PopMenu("CALVOVEL.CAD.Custom.Menu", stringCollection, "CALVOVEL.CAD.Custom.Menu", customSection.MenuGroup)
-                Dim popMenu2Item = New PopMenuItem(addMenuItem, "CALVOVEL.CAD", popMenu2, -1)
+                Dim popMenu = New PopMenu("CALVOVEL.CAD.Custom.Menu", stringCollection, "CALVOVEL.CAD.Custom.Menu", customSection.MenuGroup)
+                Dim popMenuItem = New PopMenuItem(addMenuItem, "CALVOVEL.CAD", popMenu, -1)
 
                 ' The file must be written before LoadPartialMenu below reads it.
                 customSection.SaveAs(partialFilePath)
