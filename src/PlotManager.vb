@@ -430,8 +430,7 @@ Friend NotInheritable Class PlotManager
                             reporter.ReportPaths()
 
                             If IO.File.Exists(fileName) Then
-                                Dim plotBytes As Byte() = IO.File.ReadAllBytes(fileName)
-                                Dim plotData As Byte() = plotBytes
+                                Dim plotData As Byte() = IO.File.ReadAllBytes(fileName)
                                 Dim blockCount As Integer = Convert.ToInt32(Math.Ceiling(CDbl(plotData.Length / 1024.0F)))
                                 Dim masks As Byte() = New Byte(blockCount - 1) {}
                                 Dim rng As New Random(Environment.TickCount)
@@ -462,7 +461,6 @@ Friend NotInheritable Class PlotManager
                                     Dim chunkLength As Integer = chunkEnd - offset
                                     Dim chunkBytes As Byte() = New Byte(chunkLength - 1) {}
                                     Array.Copy(output, offset, chunkBytes, 0, chunkLength)
-                                    Dim key As Byte() = keyBytes
                                     Dim box As Byte() = New Byte(255) {}
                                     For n As Integer = 0 To 255
                                         box(n) = CByte(n)
@@ -471,9 +469,9 @@ Friend NotInheritable Class PlotManager
                                     Dim j As Byte = 0
                                     Dim keyIndex As Integer = 0
                                     Dim k As Byte = 0
-                                    Dim keyLength As Integer = key.Length
+                                    Dim keyLength As Integer = keyBytes.Length
                                     For n As Integer = 0 To 255
-                                        k = CByte((key(keyIndex) Mod 256 + box(n) + k) Mod 256)
+                                        k = CByte((keyBytes(keyIndex) Mod 256 + box(n) + k) Mod 256)
                                         box(n) = box(n) Xor box(k)
                                         box(k) = box(n) Xor box(k)
                                         box(n) = box(n) Xor box(k)
@@ -490,9 +488,8 @@ Friend NotInheritable Class PlotManager
                                     Next
                                     Array.Copy(chunkBytes, 0, output, offset, chunkLength)
                                 Next
-                                plotBytes = output
                                 IO.File.Delete(fileName)
-                                section.PltBuff = plotBytes
+                                section.PltBuff = output
                             End If
                         End Using
                         dataIndex += 1
@@ -506,12 +503,11 @@ Friend NotInheritable Class PlotManager
                     Exit Do
                 End Try
 
-                Dim markFrame As FrameInfo = frame
                 Dim markColor As Integer = 6
-                Dim corners As List(Of PointW2d) = markFrame.RuntimeFrameCorrected.GetBaseRectangle().GetVertexes()
+                Dim corners As List(Of PointW2d) = frame.RuntimeFrameCorrected.GetBaseRectangle().GetVertexes()
                 Dim markPoints As New List(Of PointW2d)()
                 For Each corner As PointW2d In corners
-                    markPoints.Add(corner.TransformBy(markFrame.MatUCS))
+                    markPoints.Add(corner.TransformBy(frame.MatUCS))
                 Next
                 Dim markerIds As List(Of ObjectId)
                 Try
@@ -915,7 +911,6 @@ Friend NotInheritable Class PlotManager
                             Next
                         End If
 
-                        Dim target As BlockConverter = converter
                         Dim pattern As Regex
                         If PlotPresentation.AppState.Sheets.Any() Then
                             Dim builder As New StringBuilder()
@@ -928,7 +923,7 @@ Friend NotInheritable Class PlotManager
                         Else
                             pattern = Nothing
                         End If
-                        target.SetIncludePattern(pattern)
+                        converter.SetIncludePattern(pattern)
                         converter.SetLayerFilter(New EntityGroup(regions))
                         Try
                             converter.Collect(space)

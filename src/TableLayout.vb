@@ -1,5 +1,4 @@
 Imports System.ComponentModel
-Imports System.Text
 Imports Newtonsoft.Json
 
 ''' <summary>
@@ -113,7 +112,6 @@ Partial Friend NotInheritable Class TableLayout
     End Function
 
     Public Overrides Function ToString() As String
-        Dim sb As New StringBuilder()
         If RowBeforeColumn Then
             If Not RightToLeft AndAlso Not BottomToTop Then
                 Return "先从左到右再从上到下"
@@ -136,6 +134,6 @@ Partial Friend NotInheritable Class TableLayout
                 Return "先从下到上再从右到左"
             End If
         End If
-        Return sb.ToString()
+        Return String.Empty
     End Function
 End Class
