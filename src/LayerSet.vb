@@ -134,12 +134,12 @@ Friend NotInheritable Class LayerSet
                     Dim v = binaryReader.ReadString()
                     newDic.Add(k, v)
                 Next
-                Dim d = New LayerSet(CyvoVel.Geometry.RectangleW2d.Deserialize(rectBytes))
+                Dim result = New LayerSet(CyvoVel.Geometry.RectangleW2d.Deserialize(rectBytes))
                 ' Any Int32 is accepted here, including numbers that match no EntityLayerVisible
                 ' member.
-                d.LayerVisible = CType(binaryReader.ReadInt32(), CyvoVel.Geometry.EntityLayerVisible)
-                d.valueTable = newDic
-                Return d
+                result.LayerVisible = CType(binaryReader.ReadInt32(), CyvoVel.Geometry.EntityLayerVisible)
+                result.valueTable = newDic
+                Return result
             End Using
         End Using
     End Function
