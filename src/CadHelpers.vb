@@ -183,7 +183,7 @@ Friend NotInheritable Class CadHelpers
         Catch ex As Exception
             ' Any failure is logged and reported as False, which callers cannot tell apart from
             ' the already-open results.
-            PlotPresentation.AppState.GetPlotConfig().Error(StringTable.GetString(1600722128) & fileName & StringTable.GetString(1600720336) & ex.Message, 0)
+            PlotPresentation.AppState.GetLogger().Error(StringTable.GetString(1600722128) & fileName & StringTable.GetString(1600720336) & ex.Message, 0)
 
             Return False
         End Try
@@ -220,12 +220,12 @@ Friend NotInheritable Class CadHelpers
                             tr.Commit()
                         End Using
                     Catch ex As Exception
-                        PlotPresentation.AppState.GetPlotConfig().Error(String.Concat(StringTable.GetString(1600722143), id), ex, 0)
+                        PlotPresentation.AppState.GetLogger().Error(String.Concat(StringTable.GetString(1600722143), id), ex, 0)
                     End Try
                 Next
             End Using
         Catch ex As Exception
-            PlotPresentation.AppState.GetPlotConfig().Error(StringTable.GetString(1600722164), ex, 0)
+            PlotPresentation.AppState.GetLogger().Error(StringTable.GetString(1600722164), ex, 0)
         End Try
     End Sub
 
@@ -246,7 +246,7 @@ Friend NotInheritable Class CadHelpers
             ' caught and logged.
             doc.CloseAndDiscard()
         Catch ex As Exception
-            PlotPresentation.AppState.GetPlotConfig().Error(StringTable.GetString(1600722055), ex, 0)
+            PlotPresentation.AppState.GetLogger().Error(StringTable.GetString(1600722055), ex, 0)
         End Try
     End Sub
 

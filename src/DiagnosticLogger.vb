@@ -12,13 +12,13 @@ Friend NotInheritable Class DiagnosticLogger
         ' Levels 1 and 2 share one route. Any other level, including 0 or 6, builds the message
         ' but sends it nowhere.
         If level = 1 OrElse level = 2 Then
-            PlotPresentation.AppState.GetPlotConfig().Info(msg.ToString(), 0)
+            PlotPresentation.AppState.GetLogger().Info(msg.ToString(), 0)
         ElseIf level = 3 Then
-            PlotPresentation.AppState.GetPlotConfig().Debug(msg.ToString(), 0)
+            PlotPresentation.AppState.GetLogger().Debug(msg.ToString(), 0)
         ElseIf level = 4 Then
-            PlotPresentation.AppState.GetPlotConfig().Warn(msg.ToString(), 0)
+            PlotPresentation.AppState.GetLogger().Warn(msg.ToString(), 0)
         ElseIf level = 5 Then
-            PlotPresentation.AppState.GetPlotConfig().Error(msg.ToString(), 0)
+            PlotPresentation.AppState.GetLogger().Error(msg.ToString(), 0)
         End If
     End Sub
 End Class

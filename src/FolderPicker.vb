@@ -56,7 +56,7 @@ Friend NotInheritable Class FolderPicker
     End Function
 
     Private Function ShowVistaDialog(owner As IWin32Window) As DialogResult
-        Dim dialog As NativeMethos.IFileOpenDialog = CType(CObj(New NativeMethos.FileOpenDialog()), NativeMethos.IFileOpenDialog)
+        Dim dialog As NativeMethods.IFileOpenDialog = CType(CObj(New NativeMethods.FileOpenDialog()), NativeMethods.IFileOpenDialog)
 
         If Not String.IsNullOrEmpty(Me.GetPrompt()) Then
             dialog.SetTitle(Me.GetPrompt())
@@ -75,29 +75,29 @@ Friend NotInheritable Class FolderPicker
 
         If Me.GetRootPath() IsNot Nothing Then
             Dim riid = New Guid("43826D1E-E718-42EE-BC55-A1E261C37BFE")
-            Dim defaultItem As NativeMethos.IShellItem = Nothing
+            Dim defaultItem As NativeMethods.IShellItem = Nothing
 
             ' A path the shell cannot parse is ignored, and the dialog opens where it would by
             ' default.
-            If NativeMethos.SHCreateItemFromParsingName(Me.GetRootPath(), IntPtr.Zero, riid, defaultItem) = 0 Then
+            If NativeMethods.SHCreateItemFromParsingName(Me.GetRootPath(), IntPtr.Zero, riid, defaultItem) = 0 Then
                 dialog.SetDefaultFolder(defaultItem)
             End If
         End If
 
         If Me.GetFallbackPath() IsNot Nothing Then
             Dim riid = New Guid("43826D1E-E718-42EE-BC55-A1E261C37BFE")
-            Dim folderItem As NativeMethos.IShellItem = Nothing
+            Dim folderItem As NativeMethods.IShellItem = Nothing
 
             ' SetFolder overrides the last-used folder, while the root path above applies only
             ' when there is none.
-            If NativeMethos.SHCreateItemFromParsingName(Me.GetFallbackPath(), IntPtr.Zero, riid, folderItem) = 0 Then
+            If NativeMethods.SHCreateItemFromParsingName(Me.GetFallbackPath(), IntPtr.Zero, riid, folderItem) = 0 Then
                 dialog.SetFolder(folderItem)
             End If
         End If
 
         ' owner must not be Nothing here, since its handle is read; any failing step below yields
         ' Cancel.
-        Dim resultItem As NativeMethos.IShellItem = Nothing
+        Dim resultItem As NativeMethods.IShellItem = Nothing
 
         ' SIGDN_DESKTOPABSOLUTEPARSING
         If dialog.Show(owner.Handle) = 0 AndAlso

@@ -187,7 +187,7 @@ Friend NotInheritable Class PlotManager
         Catch ex As Exception
             result.SetCancelled(False)
             result.SetError(ex)
-            PlotPresentation.AppState.GetPlotConfig().Error(StringTable.GetString(1600724366), ex, 0)
+            PlotPresentation.AppState.GetLogger().Error(StringTable.GetString(1600724366), ex, 0)
         End Try
         SetCancelRequested(True)
         Finished?.Invoke(Me, result)
@@ -928,7 +928,7 @@ Friend NotInheritable Class PlotManager
                         Try
                             converter.Collect(space)
                         Catch ex As Exception
-                            PlotPresentation.AppState.GetPlotConfig().Error(StringTable.GetString(1600724134), ex, 0)
+                            PlotPresentation.AppState.GetLogger().Error(StringTable.GetString(1600724134), ex, 0)
                             [Error] = New FileMissingException(StringTable.GetString(1600724153))
                             Return
                         End Try

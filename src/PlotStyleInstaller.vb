@@ -70,7 +70,7 @@ Friend NotInheritable Class PlotStyleInstaller
                 Else
                     ' No entry matched, so the whole style list is logged to show what was
                     ' searched.
-                    PlotPresentation.AppState.GetPlotConfig().Info(StringTable.GetString(1600721468) & plotStyles.Count & StringTable.GetString(1600721647) & ArrayHelper.JoinItems(plotStyles), 0)
+                    PlotPresentation.AppState.GetLogger().Info(StringTable.GetString(1600721468) & plotStyles.Count & StringTable.GetString(1600721647) & ArrayHelper.JoinItems(plotStyles), 0)
                     styleRoot = String.Empty
                 End If
 
@@ -86,10 +86,10 @@ Friend NotInheritable Class PlotStyleInstaller
                     Return True
                 End If
             Else
-                PlotPresentation.AppState.GetPlotConfig().Info(StringTable.GetString(1600721599) & version, 0)
+                PlotPresentation.AppState.GetLogger().Info(StringTable.GetString(1600721599) & version, 0)
             End If
         Catch ex As Exception
-            PlotPresentation.AppState.GetPlotConfig().Error(StringTable.GetString(1600721764), ex, 0)
+            PlotPresentation.AppState.GetLogger().Error(StringTable.GetString(1600721764), ex, 0)
         End Try
         Return False
     End Function
@@ -108,7 +108,7 @@ Friend NotInheritable Class PlotStyleInstaller
                 Dim ind = firstPath.ToLower().IndexOf(StringTable.GetString(1600722258))
                 styleRoot = firstPath.Substring(0, ind + 4)
             Else
-                PlotPresentation.AppState.GetPlotConfig().Info(StringTable.GetString(1600721468) & plotStyles.Count & StringTable.GetString(1600721647) & ArrayHelper.JoinItems(plotStyles), 0)
+                PlotPresentation.AppState.GetLogger().Info(StringTable.GetString(1600721468) & plotStyles.Count & StringTable.GetString(1600721647) & ArrayHelper.JoinItems(plotStyles), 0)
                 styleRoot = String.Empty
             End If
             ' With no root found, this still caches the folder names joined as a relative path,
@@ -129,7 +129,7 @@ Friend NotInheritable Class PlotStyleInstaller
                 Dim ind = firstPath.ToLower().IndexOf(StringTable.GetString(1600722258))
                 styleRoot = firstPath.Substring(0, ind + 4)
             Else
-                PlotPresentation.AppState.GetPlotConfig().Info(StringTable.GetString(1600721468) & plotStyles.Count & StringTable.GetString(1600721647) & ArrayHelper.JoinItems(plotStyles), 0)
+                PlotPresentation.AppState.GetLogger().Info(StringTable.GetString(1600721468) & plotStyles.Count & StringTable.GetString(1600721647) & ArrayHelper.JoinItems(plotStyles), 0)
                 styleRoot = String.Empty
             End If
             _styleDirectory = System.IO.Path.Combine(styleRoot, StringTable.GetString(1600721546))

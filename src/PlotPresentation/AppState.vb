@@ -23,7 +23,7 @@ Namespace PlotPresentation
             ' The fixed sizes are ISO A0 to A4 in millimetres, for example 1189 × 841. The last
             ' five keep heights 841 to 210 but use Integer.MaxValue as the width, leaving the
             ' length unbounded.
-            Dim sizes As New List(Of LabeledPoint) From {
+            PaperSizes = New List(Of LabeledPoint) From {
                 New LabeledPoint(StringTable.GetString(1600719146), 1189, 841),
                 New LabeledPoint(StringTable.GetString(1600719137), 841, 594),
                 New LabeledPoint(StringTable.GetString(1600719155), 594, 420),
@@ -35,17 +35,17 @@ Namespace PlotPresentation
                 New LabeledPoint(StringTable.GetString(1600728914), Integer.MaxValue, 297),
                 New LabeledPoint(StringTable.GetString(1600728924), Integer.MaxValue, 210)
             }
-            PaperSizes = sizes
-            Dim weights As New List(Of NamedValue) From {
+            SetLineWeights(New List(Of NamedValue) From {
                 New NamedValue(StringTable.GetString(1600728934), 0),
                 New NamedValue(StringTable.GetString(1600728945), 3),
                 New NamedValue(StringTable.GetString(1600728954), 5),
                 New NamedValue(StringTable.GetString(1600728837), 6),
                 New NamedValue(StringTable.GetString(1600728846), 7),
                 New NamedValue(StringTable.GetString(1600728857), 10)
-            }
-            SetLineWeights(weights)
-            Dim nameList As New List(Of String) From {
+            })
+            ' The field is ReadOnly, but the list itself can still be modified by callers of
+            ' GetNames.
+            _names = New List(Of String) From {
                 StringTable.GetString(1600728868),
                 StringTable.GetString(1600728876),
                 StringTable.GetString(1600728884),
@@ -61,14 +61,11 @@ Namespace PlotPresentation
                 StringTable.GetString(1600728979),
                 StringTable.GetString(1600728989)
             }
-            ' The field is ReadOnly, but the list itself can still be modified by callers of
-            ' GetNames.
-            _names = nameList
-            ' _logger must be assigned before the GetPlotConfig calls below, which would otherwise
+            ' _logger must be assigned before the GetLogger calls below, which would otherwise
             ' return Nothing.
             _logger = Logger2.GetInstance()(String.Empty)
-            GetPlotConfig().SetMode(CType(1, LayoutUnit))
-            GetPlotConfig().SetLogFilePath(Path.Combine(ZTUtils.GetSharedDataPath(), StringTable.GetString(1600729000)))
+            GetLogger().SetMode(LayoutUnit.FULLLOG)
+            GetLogger().SetLogFilePath(Path.Combine(ZTUtils.GetSharedDataPath(), StringTable.GetString(1600729000)))
             ' Any exception is swallowed. If the constructor throws, Analyzer stays Nothing. If
             ' Load throws, the settings are partly loaded and FrameFilterLevel keeps its loaded
             ' value.
@@ -102,7 +99,7 @@ Namespace PlotPresentation
             End Get
         End Property
 
-        Public Shared Function GetPlotConfig() As Logger
+        Public Shared Function GetLogger() As Logger
             Return _logger
         End Function
 

@@ -17,7 +17,7 @@ Namespace PlotPresentation
         ''' takes them.
         ''' </summary>
         Public Function Convert(values As Object(), targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IMultiValueConverter.Convert
-            Dim image As System.Drawing.Bitmap = FrameImageRenderer.fhu(New TableLayout(CBool(values(0)), CBool(values(1)), CBool(values(2)), CBool(values(3))))
+            Dim image As System.Drawing.Bitmap = FrameImageRenderer.Render(New TableLayout(CBool(values(0)), CBool(values(1)), CBool(values(2)), CBool(values(3))))
             Dim hBitmap As IntPtr = image.GetHbitmap()
             image.Dispose()
             ' GetHbitmap hands back a GDI handle that the caller owns. The pixels are copied into

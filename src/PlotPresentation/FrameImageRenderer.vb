@@ -7,7 +7,7 @@ Namespace PlotPresentation
     ''' a line through their centres in visiting order and a dot on the first cell.
     ''' </summary>
     Friend Module FrameImageRenderer
-        Public Function fhu(layout As TableLayout) As Bitmap
+        Public Function Render(layout As TableLayout) As Bitmap
             Const cells As Integer = 3
             Const size As Integer = 12
             Dim centres As New List(Of Point)()

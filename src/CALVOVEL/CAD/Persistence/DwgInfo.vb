@@ -106,7 +106,7 @@ Namespace CALVOVEL.CAD.Persistence
             Catch ex As Exception
                 ' Errors are logged, not rethrown; a failure partway leaves the earlier fields
                 ' already reset.
-                PlotPresentation.AppState.GetPlotConfig().Error(ex, 0)
+                PlotPresentation.AppState.GetLogger().Error(ex, 0)
             End Try
         End Sub
     End Class

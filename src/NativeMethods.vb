@@ -5,7 +5,7 @@ Imports System.Runtime.InteropServices
 ''' interface slots follow the COM vtable order; slots FolderPicker does not call keep their place
 ''' with an empty signature.
 ''' </summary>
-Friend NotInheritable Class NativeMethos
+Friend NotInheritable Class NativeMethods
 
     <DllImport("shell32.dll", CharSet:=CharSet.Unicode, PreserveSig:=True)>
     Public Shared Function SHCreateItemFromParsingName(path As String, bindContext As IntPtr, <MarshalAs(UnmanagedType.LPStruct)> riid As Guid, <MarshalAs(UnmanagedType.Interface)> ByRef item As IShellItem) As Integer
