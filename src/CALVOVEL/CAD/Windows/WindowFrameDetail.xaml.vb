@@ -81,15 +81,15 @@ Namespace CALVOVEL.CAD.Windows
         ''' <summary>
         ''' 页面关闭时 需要重置所有框线
         ''' </summary>
-        Private ReadOnly _LstExistPreViewObjId As New List(Of ObjectId)
+        Private ReadOnly _previewObjectIds As New List(Of ObjectId)
 
         Private Sub CreatePrintMenu()
-            For Each pageName As LabeledPoint In AppState.PaperSizes
-                Dim mItems As New MenuItem
-                mItems.Header = pageName.Name
-                mItems.Tag = pageName
-                AddHandler mItems.Click, AddressOf MenuItems_OnClick
-                Me._layoutMenuItem.Items.Add(mItems)
+            For Each paper As LabeledPoint In AppState.PaperSizes
+                Dim menuItem As New MenuItem
+                menuItem.Header = paper.Name
+                menuItem.Tag = paper
+                AddHandler menuItem.Click, AddressOf MenuItems_OnClick
+                Me._layoutMenuItem.Items.Add(menuItem)
             Next
         End Sub
 
@@ -121,7 +121,7 @@ Namespace CALVOVEL.CAD.Windows
                 Next
                 Call FilterFrameInfo()
                 ' All rows start selected, so the batch menu items act on every frame by default.
-                Call MenuItem_SelectALL_Click1(Nothing, Nothing)
+                Call MenuItem_SelectALL_Click(Nothing, Nothing)
             End If
 
             AddHandler AppState.Analyzer.PropertyChanged, AddressOf PlotSet_OnPropertyChanged
@@ -157,8 +157,8 @@ Namespace CALVOVEL.CAD.Windows
         ''' <summary>
         ''' Only changes to the two print sets re-run the filter.
         ''' </summary>
-        Private Sub PlotSet_OnPropertyChanged(a As Object, x As PropertyChangedEventArgs)
-            If x.PropertyName = NameOf(AppState.Analyzer.AutoScalePrintSet) OrElse x.PropertyName = NameOf(AppState.Analyzer.FixedPrintSet) Then
+        Private Sub PlotSet_OnPropertyChanged(sender As Object, e As PropertyChangedEventArgs)
+            If e.PropertyName = NameOf(AppState.Analyzer.AutoScalePrintSet) OrElse e.PropertyName = NameOf(AppState.Analyzer.FixedPrintSet) Then
                 FilterFrameInfo()
             End If
 
@@ -182,17 +182,16 @@ Namespace CALVOVEL.CAD.Windows
             If frame Is Nothing Then
                 Return
             End If
-            Dim layout As String, openLayout As Boolean
+            Dim openLayout As Boolean
             Dim switcher As CadHelpers.LayoutSwitcher
             Dim act As Action
             Try
                 Call Me.RemoveOldPreviewObject()
 
-                layout = frame.LayoutName
                 openLayout = True
 
                 switcher = New CadHelpers.LayoutSwitcher()
-                switcher.LayoutName = layout
+                switcher.LayoutName = frame.LayoutName
                 ' Switches only when the layout differs and its name is not empty. A modeless
                 ' window must lock the document before changing it.
                 If LayoutManager.Current.CurrentLayout <> switcher.LayoutName AndAlso Not ValueChecks.IsEmpty(CObj(switcher.LayoutName)) Then
@@ -208,7 +207,7 @@ Namespace CALVOVEL.CAD.Windows
                 End If
 
                 Dim objectIds = SetNewPreviewObject(frame)
-                _LstExistPreViewObjId.AddRange(objectIds)
+                _previewObjectIds.AddRange(objectIds)
 
                 Dim frameRect = ToUcsRectangle(frame)
                 Dim extents As New Extents3d(New Point3d(frameRect.GetMinPoint().GetX(), frameRect.GetMinPoint().GetY(), 0.0), New Point3d(frameRect.GetMaxPoint().GetX(), frameRect.GetMaxPoint().GetY(), 0.0))
@@ -243,24 +242,20 @@ Namespace CALVOVEL.CAD.Windows
             End If
         End Sub
 
-        Private Sub MenuItem_SelectALL_Click1(a As Object, x As RoutedEventArgs)
-            Me._frameGrid.SelectAll()
-        End Sub
-
-        Private Sub DataGridFrame_SelectionChanged(a As Object, x As SelectionChangedEventArgs)
-            Dim addedItem = If(x.AddedItems?.Count > 0, x.AddedItems(0), Nothing)
+        Private Sub DataGridFrame_SelectionChanged(sender As Object, e As SelectionChangedEventArgs)
+            Dim addedItem = If(e.AddedItems?.Count > 0, e.AddedItems(0), Nothing)
             ' Added items that do not parse as a positive number are ignored; -1 is the fallback.
-            Dim s As Double = If(addedItem Is Nothing, -1.0, StringParsing.ParseDouble(addedItem.ToString(), -1.0))
-            If s <= 0 Then
+            Dim scale As Double = If(addedItem Is Nothing, -1.0, StringParsing.ParseDouble(addedItem.ToString(), -1.0))
+            If scale <= 0 Then
                 Return
             End If
-            Call BatchSetFrameScale(s)
+            Call BatchSetFrameScale(scale)
         End Sub
 
         ''' <summary>
         ''' 旧图新画
         ''' </summary>
-        Private Sub WindowFrameDetail_BtnOldDwgReDrawnFrameClick(a As Object, x As RoutedEventArgs)
+        Private Sub WindowFrameDetail_BtnOldDwgReDrawnFrameClick(sender As Object, e As RoutedEventArgs)
             For Each item In DwgInfo.FrameInfos
                 ' Every listed frame, selected or not, except those on the layout named by this
                 ' literal, is reset to scale 1 and its paper recalculated.
@@ -271,7 +266,7 @@ Namespace CALVOVEL.CAD.Windows
             Next
         End Sub
 
-        Private Sub WindowFrameDetail_BtnFrameOKClick(a As Object, x As RoutedEventArgs)
+        Private Sub WindowFrameDetail_BtnFrameOKClick(sender As Object, e As RoutedEventArgs)
             If DwgInfo.FrameInfos.Count <= 0 Then
                 ControlDialogs.ShowMessage(Me, Consts.WarningNoPlot, Consts.Tips)
                 Return
@@ -305,10 +300,10 @@ Namespace CALVOVEL.CAD.Windows
         End Sub
 
         Private Sub FilterFrameInfo()
-            Dim rangeAcces = New List(Of FrameInfo)
+            Dim filtered = New List(Of FrameInfo)
             For Each info In _lstAllinfo
                 If info.Reliability >= AppState.Analyzer.FrameFilterLevel Then
-                    rangeAcces.Add(info)
+                    filtered.Add(info)
                 End If
             Next
             Dim percentageCoefficient As Single = AppState.Analyzer.FrameFilterAreaPercentage / 100.0F
@@ -319,25 +314,25 @@ Namespace CALVOVEL.CAD.Windows
                 ' reliability filter. Example: at 30 percent with a largest frame of 840 × 594
                 ' (498960), frames below 149688 are dropped.
                 Dim maxArea As Double = _lstAllinfo.Max(Function(info) info.FrameHeight * info.FrameWidth)
-                rangeAcces = rangeAcces.Where(Function(f) f.FrameHeight * f.FrameWidth >= percentageCoefficient * maxArea).ToList()
+                filtered = filtered.Where(Function(f) f.FrameHeight * f.FrameWidth >= percentageCoefficient * maxArea).ToList()
             End If
             ' Replaces FrameInfos with a list rebuilt from _lstAllinfo. Rows taken out with
             ' "Remove from list" come back, and any header sort is replaced by the original order.
-            DwgInfo.FrameInfos = rangeAcces
+            DwgInfo.FrameInfos = filtered
             RefreshFrames(False)
         End Sub
 
         ''' <summary>
-        ''' IsBind clears ItemsSource first. A plain List raises no change notice after in-place
+        ''' Rebind clears ItemsSource first. A plain List raises no change notice after in-place
         ''' removals, so rebinding the same instance forces the grid to re-read it.
         ''' </summary>
-        Private Sub RefreshFrames(IsBind As Boolean)
+        Private Sub RefreshFrames(rebind As Boolean)
             ''+++++++++++++++++++++++++DataGrid数据更新
             For n As Integer = 1 To DwgInfo.FrameInfos.Count
                 DwgInfo.FrameInfos(n - 1).Index = n
             Next
             RefreshFrameNum()
-            If IsBind Then
+            If rebind Then
                 _frameGrid.ItemsSource = Nothing
             End If
             _frameGrid.ItemsSource = DwgInfo?.FrameInfos
@@ -352,8 +347,8 @@ Namespace CALVOVEL.CAD.Windows
             _currentCountRun.Text = DwgInfo.FrameInfos.Count.ToString()
             ' Frames whose paper cannot be resolved add 0. The "####" format rounds to a whole
             ' number and prints nothing for 0, e.g. 1234.6 gives "1235".
-            Dim numall = DwgInfo.FrameInfos.Sum(Function(frame As FrameInfo) If(frame.RuntimeFrame.ResolvePaper()?.GetResolution(), 0.0))
-            _areaTextBlock.Text = "(累计:" & numall.ToString("####")
+            Dim total = DwgInfo.FrameInfos.Sum(Function(frame As FrameInfo) If(frame.RuntimeFrame.ResolvePaper()?.GetResolution(), 0.0))
+            _areaTextBlock.Text = "(累计:" & total.ToString("####")
         End Sub
 
         ''' <summary>
@@ -361,7 +356,7 @@ Namespace CALVOVEL.CAD.Windows
         ''' </summary>
         ''' <param name="scale"></param>
         Private Sub BatchSetFrameScale(scale As Double)
-            ' Acts on the selected rows only and stops when the selection fails Check.
+            ' Acts on the selected rows only and stops when nothing is selected.
             Dim listFrame = _frameGrid.SelectedItems.Cast(Of FrameInfo).ToList()
             If Not listFrame.HasItems() Then
                 Return
@@ -408,30 +403,30 @@ Namespace CALVOVEL.CAD.Windows
             End If
 
             If frame.ActualScale > 0 Then
-                Dim defaultW = frame.Width
-                Dim defaultH = frame.Height
-                Dim defaultL = 1
+                Dim width = frame.Width
+                Dim height = frame.Height
+                Dim tolerance = 1
 
                 ''默认
                 frame.ShowFrameShowText = String.Empty
 
                 ' Width and height are matched against each paper size in either orientation
                 ' within 1 unit, e.g. 297.4 × 420.6 matches X 420, Y 297.
-                Dim f1 As LabeledPoint = (From item In AppState.PaperSizes
-                                          Where (Math.Abs(item.GetYValue() - defaultW) <= defaultL AndAlso Math.Abs(item.GetXValue() - defaultH) <= defaultL) OrElse
-                                                (Math.Abs(item.GetXValue() - defaultW) <= defaultL AndAlso Math.Abs(item.GetYValue() - defaultH) <= defaultL)
+                Dim paper As LabeledPoint = (From item In AppState.PaperSizes
+                                          Where (Math.Abs(item.GetYValue() - width) <= tolerance AndAlso Math.Abs(item.GetXValue() - height) <= tolerance) OrElse
+                                                (Math.Abs(item.GetXValue() - width) <= tolerance AndAlso Math.Abs(item.GetYValue() - height) <= tolerance)
                                           Select item).FirstOrDefault()
-                frame.ShowFrameShowText = If(f1 Is Nothing, String.Empty, f1.Name)
+                frame.ShowFrameShowText = If(paper Is Nothing, String.Empty, paper.Name)
 
                 If String.IsNullOrEmpty(frame.ShowFrameShowText) Then
 
                     ' Fallback: only the short side is matched, against the Y value of entries
                     ' whose name contains this literal.
-                    Dim area = Math.Min(defaultW, defaultH)
-                    Dim frame2 As LabeledPoint = (From item In AppState.PaperSizes
-                                                  Where Math.Abs(item.GetYValue() - area) <= defaultL AndAlso item.Name.Contains("自定义")
+                    Dim shortSide = Math.Min(width, height)
+                    Dim customPaper As LabeledPoint = (From item In AppState.PaperSizes
+                                                  Where Math.Abs(item.GetYValue() - shortSide) <= tolerance AndAlso item.Name.Contains("自定义")
                                                   Select item).FirstOrDefault()
-                    frame.ShowFrameShowText = If(frame2 Is Nothing, String.Empty, frame2.Name)
+                    frame.ShowFrameShowText = If(customPaper Is Nothing, String.Empty, customPaper.Name)
 
                 End If
 
@@ -442,23 +437,23 @@ Namespace CALVOVEL.CAD.Windows
         ''' <summary>
         ''' 批量设置图框
         ''' </summary>
-        ''' <param name="scale"></param>
-        Private Sub BatchSetFrameScale(scale As LabeledPoint)
+        ''' <param name="paper"></param>
+        Private Sub BatchSetFramePaper(paper As LabeledPoint)
             Dim listFrame = _frameGrid.SelectedItems.Cast(Of FrameInfo).ToList()
             If Not listFrame.HasItems() Then
                 Return
             End If
             For Each frameInfo As FrameInfo In listFrame
                 ' The paper name is set first; the scale is then derived from it.
-                frameInfo.ShowFrameShowText = scale.Name
+                frameInfo.ShowFrameShowText = paper.Name
                 RefreshFrameShowTextByEdit(frameInfo)
             Next
         End Sub
 
         Private Sub RemoveOldPreviewObject()
             ' Call before drawing new previews so old ones do not pile up.
-            CadHelpers.EraseObjects(_LstExistPreViewObjId.ToArray())
-            _LstExistPreViewObjId.Clear()
+            CadHelpers.EraseObjects(_previewObjectIds.ToArray())
+            _previewObjectIds.Clear()
         End Sub
 
         ''' <summary>
@@ -476,16 +471,14 @@ Namespace CALVOVEL.CAD.Windows
             RefreshFrames(True)
         End Sub
 
-        Private Sub DeleteFrameMenuItems_OnClick(a As Object, x As RoutedEventArgs)
+        Private Sub BatchSetFrameMenuItems_OnClick(sender As Object, e As RoutedEventArgs)
 
-            Dim confirm = True
-            Dim f As New WindowFrameBatchSet()
-            f.Owner = Me
-            Dim result = f.ShowDialog()
+            Dim dialog As New WindowFrameBatchSet()
+            dialog.Owner = Me
+            Dim result = dialog.ShowDialog()
             ' A closed or cancelled dialog yields False or Nothing; both skip the update.
-            If result = confirm Then
-                Dim w As FrameBatchSet
-                w = f.FrameBatchSet
+            If result = True Then
+                Dim batchSet As FrameBatchSet = dialog.FrameBatchSet
                 Dim listFrame = _frameGrid.SelectedItems.Cast(Of FrameInfo).ToList()
 
                 If Not listFrame.HasItems() Then
@@ -494,18 +487,18 @@ Namespace CALVOVEL.CAD.Windows
 
                 For Each frameInfo As FrameInfo In listFrame
                     ' SetFrame is checked first, so when both are set only the paper is applied.
-                    If w.SetFrame Then
-                        frameInfo.ShowFrameShowText = w.ShowFrameText
+                    If batchSet.SetFrame Then
+                        frameInfo.ShowFrameShowText = batchSet.ShowFrameText
                         RefreshFrameShowTextByEdit(frameInfo)
-                    ElseIf w.SetScale Then
-                        frameInfo.ActualScale = w.PrintScale
+                    ElseIf batchSet.SetScale Then
+                        frameInfo.ActualScale = batchSet.PrintScale
                         CalculatePaper(frameInfo)
                     End If
                 Next
             End If
         End Sub
 
-        Private Sub DeleteFrameMenuItems_OnClick1(a As Object, x As RoutedEventArgs)
+        Private Sub DeleteFrameMenuItems_OnClick(sender As Object, e As RoutedEventArgs)
 
             Dim listFrame = _frameGrid.SelectedItems.Cast(Of FrameInfo).ToList()
 
@@ -528,7 +521,7 @@ Namespace CALVOVEL.CAD.Windows
             RefreshFrames(True)
         End Sub
 
-        Private Sub PreviewFramesMenuItem_OnClick(a As Object, x As RoutedEventArgs)
+        Private Sub PreviewFramesMenuItem_OnClick(sender As Object, e As RoutedEventArgs)
             Call RemoveOldPreviewObject()
             If Not DwgInfo.FrameInfos.HasItems() Then
                 Return
@@ -564,7 +557,7 @@ Namespace CALVOVEL.CAD.Windows
                 For Each frame As FrameInfo In layoutFrames
                     previewIds.AddRange(SetNewPreviewObject(frame))
                 Next
-                _LstExistPreViewObjId.AddRange(previewIds)
+                _previewObjectIds.AddRange(previewIds)
                 CadHelpers.UpdateScreen()
             Catch ex As System.Exception
                 ControlDialogs.ShowMessage(Me, StringTable.GetString(1600728015) & ex.Message, Consts.Tips)
@@ -575,25 +568,25 @@ Namespace CALVOVEL.CAD.Windows
         ''' The header text is compared with Consts.DrawingTitle and Consts.DrawingNum. The XAML
         ''' headers must equal those constants, or a click does nothing.
         ''' </summary>
-        Private Sub MenuItemSort_OnClick(a As Object, x As RoutedEventArgs)
-            Dim vd = TryCast(a, DataGridColumnHeader)
-            If vd IsNot Nothing Then
-                If vd.Content.ToString() = Consts.DrawingTitle Then
-                    Dim wd = New WindowDrawTextSortPrefix()
-                    wd.Owner = Me
-                    wd.Title = Consts.DrawingTitle & Consts.SortInPrefix
-                    Dim ret = wd.ShowDialog()
+        Private Sub MenuItemSort_OnClick(sender As Object, e As RoutedEventArgs)
+            Dim header = TryCast(sender, DataGridColumnHeader)
+            If header IsNot Nothing Then
+                If header.Content.ToString() = Consts.DrawingTitle Then
+                    Dim dialog = New WindowDrawTextSortPrefix()
+                    dialog.Owner = Me
+                    dialog.Title = Consts.DrawingTitle & Consts.SortInPrefix
+                    Dim ret = dialog.ShowDialog()
                     If ret = True Then
-                        Call SetSortFrame(DwgInfoType.DrawTitle, wd.SortPrefixSet)
+                        Call SetSortFrame(DwgInfoType.DrawTitle, dialog.SortPrefixSet)
                     End If
 
-                ElseIf vd.Content.ToString() = Consts.DrawingNum Then
-                    Dim wd = New WindowDrawTextSortPrefix()
-                    wd.Owner = Me
-                    wd.Title = Consts.DrawingNum & Consts.SortInPrefix
-                    Dim ret = wd.ShowDialog()
+                ElseIf header.Content.ToString() = Consts.DrawingNum Then
+                    Dim dialog = New WindowDrawTextSortPrefix()
+                    dialog.Owner = Me
+                    dialog.Title = Consts.DrawingNum & Consts.SortInPrefix
+                    Dim ret = dialog.ShowDialog()
                     If ret = True Then
-                        Call SetSortFrame(DwgInfoType.DrawNo, wd.SortPrefixSet)
+                        Call SetSortFrame(DwgInfoType.DrawNo, dialog.SortPrefixSet)
                     End If
                 End If
             End If
@@ -604,54 +597,54 @@ Namespace CALVOVEL.CAD.Windows
         ''' the comparer. A frame matched by several prefixes stays in its first group, and frames
         ''' matching none follow, sorted. Without prefixes the whole list is sorted.
         ''' </summary>
-        Private Sub SetSortFrame(Sta As DwgInfoType, sortPrefixSet As SortPrefixSet)
+        Private Sub SetSortFrame(infoType As DwgInfoType, sortPrefixSet As SortPrefixSet)
 
-            Dim lstWillSort = New List(Of FrameInfo)
+            Dim sorted = New List(Of FrameInfo)
 
             If sortPrefixSet.Prefixes.HasItems() Then
 
                 For Each item In sortPrefixSet.Prefixes
 
-                    Dim listPfx = New List(Of FrameInfo)
-                    If Sta = DwgInfoType.DrawNo Then
+                    Dim matched = New List(Of FrameInfo)
+                    If infoType = DwgInfoType.DrawNo Then
                         ' Fuzzy matching uses Contains; otherwise the text must start with the
                         ' prefix.
-                        listPfx = (From f As FrameInfo In DwgInfo.FrameInfos
+                        matched = (From f As FrameInfo In DwgInfo.FrameInfos
                                    Where (If(sortPrefixSet.MatchFuzzy, f.DrawNo.Contains(item), f.DrawNo.StartsWith(item)))).ToList()
 
-                    ElseIf Sta = DwgInfoType.DrawTitle Then
-                        listPfx = (From f As FrameInfo In DwgInfo.FrameInfos
+                    ElseIf infoType = DwgInfoType.DrawTitle Then
+                        matched = (From f As FrameInfo In DwgInfo.FrameInfos
                                    Where (If(sortPrefixSet.MatchFuzzy, f.DrawTitle.Contains(item), f.DrawTitle.StartsWith(item)))).ToList()
                     End If
-                    listPfx.Sort(New DrawingNumberComparer(Of FrameInfo)(Sta))
-                    listPfx.ForEach(Sub(pfx)
+                    matched.Sort(New DrawingNumberComparer(Of FrameInfo)(infoType))
+                    matched.ForEach(Sub(pfx)
                                         ' The check is by reference, so two frames with equal text
                                         ' are both kept.
-                                        If lstWillSort.All(Function(w) w IsNot pfx) Then
-                                            lstWillSort.Add(pfx)
+                                        If sorted.All(Function(w) w IsNot pfx) Then
+                                            sorted.Add(pfx)
                                         End If
                                     End Sub)
 
                 Next
 
-                Dim lstNoRely = New List(Of FrameInfo)
+                Dim unmatched = New List(Of FrameInfo)
                 For Each frame In DwgInfo.FrameInfos
-                    If Not lstWillSort.Any(Function(f) f Is frame) Then
-                        lstNoRely.Add(frame)
+                    If Not sorted.Any(Function(f) f Is frame) Then
+                        unmatched.Add(frame)
                     End If
                 Next
-                lstNoRely.Sort(New DrawingNumberComparer(Of FrameInfo)(Sta))
-                lstWillSort.AddRange(lstNoRely)
+                unmatched.Sort(New DrawingNumberComparer(Of FrameInfo)(infoType))
+                sorted.AddRange(unmatched)
             Else
-                lstWillSort.AddRange(DwgInfo.FrameInfos)
-                lstWillSort.Sort(New DrawingNumberComparer(Of FrameInfo)(Sta))
+                sorted.AddRange(DwgInfo.FrameInfos)
+                sorted.Sort(New DrawingNumberComparer(Of FrameInfo)(infoType))
             End If
-            DwgInfo.FrameInfos = lstWillSort
+            DwgInfo.FrameInfos = sorted
             RefreshFrames(True)
 
         End Sub
 
-        Private Sub DeleteMenuItems_OnClick(a As Object, x As RoutedEventArgs)
+        Private Sub DeleteMenuItems_OnClick(sender As Object, e As RoutedEventArgs)
             Dim result = ControlDialogs.AskYesNo(Me, Consts.ConfirmDeleteAllMyAnnos, Consts.Tips, Consts.OK, Consts.Cancel)
             If result = MessageBoxResult.Yes Then
                 ConfirmPlot = False
@@ -660,15 +653,15 @@ Namespace CALVOVEL.CAD.Windows
             End If
         End Sub
 
-        Private Sub MenuItem_SelectALL_Click(a As Object, x As RoutedEventArgs)
+        Private Sub MenuItem_SelectALL_Click(sender As Object, e As RoutedEventArgs)
             Me._frameGrid.SelectAll()
         End Sub
 
-        Private Sub BtnDrawTitleRect_OnClick(a As Object, x As RoutedEventArgs)
-            BtnDrawTitleRect_Click(DwgInfoType.DrawTitle, CType(a, Button))
+        Private Sub BtnDrawTitleRect_OnClick(sender As Object, e As RoutedEventArgs)
+            BtnDrawTitleRect_Click(DwgInfoType.DrawTitle, CType(sender, Button))
         End Sub
 
-        Private Sub BtnDrawTitleRect_Click(Sta As DwgInfoType, x As Button)
+        Private Sub BtnDrawTitleRect_Click(infoType As DwgInfoType, pickButton As Button)
             ' Prevents a second pick while one is still analysing.
             If Not Me.OperateIdle Then
                 Return
@@ -678,32 +671,32 @@ Namespace CALVOVEL.CAD.Windows
             ' rebuild the full list from the filtered one and subscribe a second time.
             RemoveHandler Me.IsVisibleChanged, AddressOf WindowFrameDetail_IsVisibleChanged
             Me.Hide()
-            Dim rt = CadHelpers.PickRectangle()
+            Dim picked = CadHelpers.PickRectangle()
             Me.Show()
             AddHandler Me.IsVisibleChanged, AddressOf WindowFrameDetail_IsVisibleChanged
-            If rt = Nothing Then
+            If picked = Nothing Then
                 Return
             End If
-            Dim pShortbig As Point3d = rt.MinPoint
-            Dim pLeftTop As Point3d = rt.MaxPoint
-            Dim f0 As FrameInfo = Nothing
+            Dim pickedMin As Point3d = picked.MinPoint
+            Dim pickedMax As Point3d = picked.MaxPoint
+            Dim matchedFrame As FrameInfo = Nothing
             ' The frame is the first in list order whose base rectangle contains the picked min
             ' corner. The max corner is not tested.
             For Each frame As FrameInfo In DwgInfo.FrameInfos
-                Dim temp As RectangleW2d = frame.RuntimeFrameCorrected.GetBaseRectangle()
-                If temp.GetMinPoint().GetX() <= pShortbig.X AndAlso temp.GetMaxPoint().GetX() >= pShortbig.X AndAlso temp.GetMinPoint().GetY() <= pShortbig.Y AndAlso temp.GetMaxPoint().GetY() >= pShortbig.Y Then
-                    f0 = frame
+                Dim baseRect As RectangleW2d = frame.RuntimeFrameCorrected.GetBaseRectangle()
+                If baseRect.GetMinPoint().GetX() <= pickedMin.X AndAlso baseRect.GetMaxPoint().GetX() >= pickedMin.X AndAlso baseRect.GetMinPoint().GetY() <= pickedMin.Y AndAlso baseRect.GetMaxPoint().GetY() >= pickedMin.Y Then
+                    matchedFrame = frame
                     Exit For
                 End If
             Next
 
-            If f0 Is Nothing Then
+            If matchedFrame Is Nothing Then
                 ControlDialogs.ShowMessage(Me, Consts.NoBelongFrameByRect, Consts.OperationError)
                 Return
             End If
             ' Without a positive scale the pick cannot be converted into paper units, so it stops
             ' here.
-            If f0.ActualScale <= 0 Then
+            If matchedFrame.ActualScale <= 0 Then
                 ControlDialogs.ShowMessage(Me, Consts.NoValidScale, Consts.OperationError)
                 Return
             End If
@@ -712,10 +705,10 @@ Namespace CALVOVEL.CAD.Windows
             ' from its bottom-right corner (max X, min Y) and divided by its scale. For example,
             ' with that corner at (1000, 0), scale 2 and a picked corner at (900, 20), the point
             ' becomes (-50, 10).
-            Dim ucsOriginTarget = New PointW2d(f0.RuntimeFrameCorrected.GetBaseRectangle().GetMaxPoint().GetX(), f0.RuntimeFrameCorrected.GetBaseRectangle().GetMinPoint().GetY())
-            Dim rt_Old2Newwd As New RectangleW2d(
-                New PointW2d((pShortbig.X - ucsOriginTarget.GetX()) / f0.ActualScale, (pShortbig.Y - ucsOriginTarget.GetY()) / f0.ActualScale), 0.0,
-                New PointW2d((pLeftTop.X - ucsOriginTarget.GetX()) / f0.ActualScale, (pLeftTop.Y - ucsOriginTarget.GetY()) / f0.ActualScale))
+            Dim ucsOriginTarget = New PointW2d(matchedFrame.RuntimeFrameCorrected.GetBaseRectangle().GetMaxPoint().GetX(), matchedFrame.RuntimeFrameCorrected.GetBaseRectangle().GetMinPoint().GetY())
+            Dim localRect As New RectangleW2d(
+                New PointW2d((pickedMin.X - ucsOriginTarget.GetX()) / matchedFrame.ActualScale, (pickedMin.Y - ucsOriginTarget.GetY()) / matchedFrame.ActualScale), 0.0,
+                New PointW2d((pickedMax.X - ucsOriginTarget.GetX()) / matchedFrame.ActualScale, (pickedMax.Y - ucsOriginTarget.GetY()) / matchedFrame.ActualScale))
 
             ' Every frame with a positive scale gets style variants at 1 / scale before the
             ' background analysis starts.
@@ -728,22 +721,22 @@ Namespace CALVOVEL.CAD.Windows
             ' OperateIdle stays False until Completed runs, which blocks closing and a second
             ' pick.
             Me.OperateIdle = False
-            ButtonHelper.SetIsWaiting(x, True)
+            ButtonHelper.SetIsWaiting(pickButton, True)
 
             ' The work reads a copy, as the rows may be deleted, filtered or sorted meanwhile.
             Dim frames = DwgInfo.FrameInfos.ToList()
             Dim runner As New ControlDialogs.AsyncActionRunner()
             runner.Work = Sub()
                               '1.迭代全部FrameInfo中的绘图
-                              Dim aaa = New DrawNoTitleReAnalyzeInfo() With {.DwgInfoType = Sta, .Rect = New RectD(rt_Old2Newwd.GetMinX(), rt_Old2Newwd.GetMinY(), rt_Old2Newwd.Width, rt_Old2Newwd.Height)}
+                              Dim request = New DrawNoTitleReAnalyzeInfo() With {.DwgInfoType = infoType, .Rect = New RectD(localRect.GetMinX(), localRect.GetMinY(), localRect.Width, localRect.Height)}
                               ' Only the shape data of the matched frame's layout is sent, though
                               ' results are written back to any frame by RuntimeFrameIndex.
-                              aaa.ShapeCollectorBuff = DwgInfo.FrameAnalyzeRuntimeInfos.First(Function(info) info.LayoutName = f0.LayoutName).ShapeCollector.Serialize()
-                              Dim converter = BlockConverter.Deserialize(AppState.Settings.Send(Of DrawNoTitleReAnalyzeInfo)(aaa, MessageKind.ReanalyzeDrawText, 30000).ShapeCollectorBuff)
+                              request.ShapeCollectorBuff = DwgInfo.FrameAnalyzeRuntimeInfos.First(Function(info) info.LayoutName = matchedFrame.LayoutName).ShapeCollector.Serialize()
+                              Dim converter = BlockConverter.Deserialize(AppState.Settings.Send(Of DrawNoTitleReAnalyzeInfo)(request, MessageKind.ReanalyzeDrawText, 30000).ShapeCollectorBuff)
 
-                              For Each cgList As IndexedPayload In converter.GetLayerFilter().GetShapeItems()
-                                  For Each idx In cgList.GetIndices()
-                                      Dim fg1 = converter.GetGeometryBlock().GetRuntimeFrames()(idx)
+                              For Each payload As IndexedPayload In converter.GetLayerFilter().GetShapeItems()
+                                  For Each idx In payload.GetIndices()
+                                      Dim runtimeFrame = converter.GetGeometryBlock().GetRuntimeFrames()(idx)
                                       ' Results whose index matches no frame in the copied list
                                       ' are skipped.
                                       Dim f = frames.FirstOrDefault(Function(fin) fin.RuntimeFrameIndex = idx)
@@ -751,17 +744,17 @@ Namespace CALVOVEL.CAD.Windows
                                           Continue For
                                       End If
 
-                                      If Sta = DwgInfoType.DrawNo Then
+                                      If infoType = DwgInfoType.DrawNo Then
                                           f.DrawNo = String.Empty
                                           ' Left labels win over right labels, then the footer
                                           ' text. Several labels are joined with "-", e.g. "A" and
                                           ' "01" give "A-01".
-                                          If fg1.GetLeftLabels().HasItems() Then
-                                              f.DrawNo = fg1.GetLeftLabels().Aggregate(Function(a3 As String, b As String) a3 & "-" & b)
-                                          ElseIf fg1.GetRightLabels().HasItems() Then
-                                              f.DrawNo = fg1.GetRightLabels().Aggregate(Function(a3 As String, b As String) a3 & "-" & b)
-                                          ElseIf ValueChecks.IsNotEmpty(CObj(fg1.GetFooterText())) Then
-                                              f.DrawNo = fg1.GetFooterText()
+                                          If runtimeFrame.GetLeftLabels().HasItems() Then
+                                              f.DrawNo = runtimeFrame.GetLeftLabels().Aggregate(Function(joined As String, label As String) joined & "-" & label)
+                                          ElseIf runtimeFrame.GetRightLabels().HasItems() Then
+                                              f.DrawNo = runtimeFrame.GetRightLabels().Aggregate(Function(joined As String, label As String) joined & "-" & label)
+                                          ElseIf ValueChecks.IsNotEmpty(CObj(runtimeFrame.GetFooterText())) Then
+                                              f.DrawNo = runtimeFrame.GetFooterText()
                                           End If
 
                                           ' Values over 30 characters are discarded as empty.
@@ -769,16 +762,16 @@ Namespace CALVOVEL.CAD.Windows
                                               f.DrawNo = String.Empty
                                           End If
 
-                                      ElseIf Sta = DwgInfoType.DrawTitle Then
+                                      ElseIf infoType = DwgInfoType.DrawTitle Then
                                           f.DrawTitle = String.Empty
                                           ' Same order for titles: upper labels, then lower
                                           ' labels, then the title text.
-                                          If fg1.GetUpperLabels().HasItems() Then
-                                              f.DrawTitle = fg1.GetUpperLabels().Aggregate(Function(a3 As String, b As String) a3 & "-" & b)
-                                          ElseIf fg1.GetLowerLabels().HasItems() Then
-                                              f.DrawTitle = fg1.GetLowerLabels().Aggregate(Function(a3 As String, b As String) a3 & "-" & b)
-                                          ElseIf ValueChecks.IsNotEmpty(CObj(fg1.GetTitleText())) Then
-                                              f.DrawTitle = fg1.GetTitleText()
+                                          If runtimeFrame.GetUpperLabels().HasItems() Then
+                                              f.DrawTitle = runtimeFrame.GetUpperLabels().Aggregate(Function(joined As String, label As String) joined & "-" & label)
+                                          ElseIf runtimeFrame.GetLowerLabels().HasItems() Then
+                                              f.DrawTitle = runtimeFrame.GetLowerLabels().Aggregate(Function(joined As String, label As String) joined & "-" & label)
+                                          ElseIf ValueChecks.IsNotEmpty(CObj(runtimeFrame.GetTitleText())) Then
+                                              f.DrawTitle = runtimeFrame.GetTitleText()
                                           End If
 
                                           If f.DrawTitle.Length > 30 Then
@@ -799,7 +792,7 @@ Namespace CALVOVEL.CAD.Windows
                                  End Sub
             runner.Completed = Sub(completed)
                                    Me.OperateIdle = True
-                                   ButtonHelper.SetIsWaiting(x, False)
+                                   ButtonHelper.SetIsWaiting(pickButton, False)
                                End Sub
             runner.Caption = StringTable.GetString(1600727248)
             runner.Error = Nothing
@@ -812,13 +805,13 @@ Namespace CALVOVEL.CAD.Windows
 
         End Sub
 
-        Private Sub BtnDrawNoRect_OnClick(a As Object, x As RoutedEventArgs)
-            BtnDrawTitleRect_Click(DwgInfoType.DrawNo, CType(a, Button))
+        Private Sub BtnDrawNoRect_OnClick(sender As Object, e As RoutedEventArgs)
+            BtnDrawTitleRect_Click(DwgInfoType.DrawNo, CType(sender, Button))
 
         End Sub
 
-        Private Sub MenuItems_OnClick(a As Object, x As RoutedEventArgs)
-            Dim item = TryCast(a, MenuItem)
+        Private Sub MenuItems_OnClick(sender As Object, e As RoutedEventArgs)
+            Dim item = TryCast(sender, MenuItem)
             If item Is Nothing Then
                 Return
             End If
@@ -827,7 +820,7 @@ Namespace CALVOVEL.CAD.Windows
             If paper Is Nothing Then
                 Return
             End If
-            BatchSetFrameScale(paper)
+            BatchSetFramePaper(paper)
         End Sub
 
         ''' <summary>
