@@ -6,7 +6,7 @@ Namespace CALVOVEL.CAD.Windows
 Partial Class WindowMain
     Private Sub Initdata()
         ' The folder text is shown only when a custom output folder is saved.
-        _useDefaultFolderCheck.IsChecked = New Boolean?(AppState.Analyzer.SaveSet.IsLastSaveDir)
+        _useDefaultFolderCheck.IsChecked = AppState.Analyzer.SaveSet.IsLastSaveDir
         If Not AppState.Analyzer.SaveSet.IsLastSaveDir Then
             _outputFolderText.Text = AppState.Analyzer.SaveSet.LastSaveDir
         End If
@@ -33,19 +33,19 @@ Partial Class WindowMain
     End Sub
 
     Private Sub LoadFontNames()
-        Dim font As New TemplateCollection()
+        Dim fonts As New TemplateCollection()
         ' Enabled entries fill the big-font list and the rest fill the SHX list.
-        Dim handle As List(Of String) = font.Where(Function(x) Not x.IsEnabled()).Select(Function(x) x.Name).ToList()
-        Dim bingfont As List(Of String) = font.Where(Function(x) x.IsEnabled()).Select(Function(x) x.Name).ToList()
+        Dim shxFonts As List(Of String) = fonts.Where(Function(x) Not x.IsEnabled()).Select(Function(x) x.Name).ToList()
+        Dim bigFonts As List(Of String) = fonts.Where(Function(x) x.IsEnabled()).Select(Function(x) x.Name).ToList()
         Dispatcher.Invoke(New Action(
             Sub()
-                FillComboBox(_bigFontCombo, bingfont)
-                FillComboBox(_shxFontCombo, handle)
+                FillComboBox(_bigFontCombo, bigFonts)
+                FillComboBox(_shxFontCombo, shxFonts)
                 ' IndexOf gives -1 for a saved font that is not found, which leaves nothing
                 ' selected. A match raises ChoosedFonts, which writes the same value back and
                 ' commits.
-                _bigFontCombo.SelectedIndex = bingfont.IndexOf(AppState.Analyzer.FontSet.BigFont)
-                _shxFontCombo.SelectedIndex = handle.IndexOf(AppState.Analyzer.FontSet.SHXFont)
+                _bigFontCombo.SelectedIndex = bigFonts.IndexOf(AppState.Analyzer.FontSet.BigFont)
+                _shxFontCombo.SelectedIndex = shxFonts.IndexOf(AppState.Analyzer.FontSet.SHXFont)
             End Sub))
     End Sub
 
@@ -54,16 +54,16 @@ Partial Class WindowMain
     ''' </summary>
     Friend Shared Sub FillComboBox(cbx As ComboBox, list As List(Of String))
         Dim item As String
-        Dim lci As List(Of ComboBoxItem) = New List(Of ComboBoxItem)
+        Dim items As List(Of ComboBoxItem) = New List(Of ComboBoxItem)
         For Each item In list
-            lci.Add(New ComboBoxItem With {.Content = item})
+            items.Add(New ComboBoxItem With {.Content = item})
         Next
-        cbx.ItemsSource = lci
+        cbx.ItemsSource = items
     End Sub
 
     Private Sub OpenCustomsite(sender As Object, e As RoutedEventArgs)
         If _session IsNot Nothing Then
-            ' Text6 is appended as a query value on the portal page. Without it the plain home
+            ' The portal query is appended to the portal page address. Without it the plain home
             ' page opens.
             If _session.Scope IsNot Nothing AndAlso ValueChecks.IsNotEmpty(CObj(_session.Scope.PortalQuery)) Then
                 Process.Start("https://portal.example/#/home?o=" & _session.Scope?.PortalQuery)
@@ -76,7 +76,7 @@ Partial Class WindowMain
 
     Private Sub OpenHelpdocument(sender As Object, e As RoutedEventArgs)
         If _session IsNot Nothing Then
-            ' Text7 is opened only when it is an http or https link; otherwise the help page
+            ' The help link opens only when it is an http or https link; otherwise the help page
             ' opens.
             If _session.Scope IsNot Nothing AndAlso ValueChecks.IsNotEmpty(CObj(_session.Scope.HelpUrl)) AndAlso IsWebUrl(_session.Scope.HelpUrl) Then
                 Process.Start(_session.Scope.HelpUrl)

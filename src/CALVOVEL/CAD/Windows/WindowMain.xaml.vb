@@ -25,16 +25,16 @@ Class WindowMain
     ''' Dispatcher.Invoke, so controls are touched on the window's thread whichever thread raises
     ''' them.
     ''' </summary>
-    ReadOnly operater As New PlotManager()
+    ReadOnly _plotManager As New PlotManager()
     Sub New()
         InitializeComponent()
         InittitlebuttonsEvent()
-        Inittabcontrol()
+        LoadPlotStyles()
         Initdata()
         BindComboBoxData()
-        operater.Finished = AddressOf NotifyFilingResult
+        _plotManager.Finished = AddressOf NotifyFilingResult
 
-        operater.ProgressChanged = Sub(sender, x)
+        _plotManager.ProgressChanged = Sub(sender, x)
                                                  Dispatcher.Invoke(New Action(Sub()
                                                                                   ' Index is zero-based into the grid rows. An
                                                                                   ' out-of-range index only skips scrolling; the
@@ -56,7 +56,7 @@ Class WindowMain
                                                                               End Sub))
                                              End Sub
 
-        operater.DataReceived = AddressOf OperaterProcess
+        _plotManager.DataReceived = AddressOf ReceiveSession
 
         ' Frames and plot ranges are picked in the active drawing, so switching drawings discards
         ' both lists.
@@ -96,7 +96,7 @@ Class WindowMain
     ''' FindIndex gives -1 when it is absent, which leaves nothing selected. Any failure leaves the
     ''' combo unchanged.
     ''' </summary>
-    Private Sub Inittabcontrol()
+    Private Sub LoadPlotStyles()
         Try
             Dim Items As New List(Of ComboBoxItem)()
             Dim styles = PlotConfigManager.ColorDependentPlotStyles
@@ -175,14 +175,13 @@ Class WindowMain
     ''' whichever collection its type belongs to.
     ''' </summary>
     Private Sub Clearblockitem(sender As Object, e As RoutedEventArgs)
-        Dim oBtn1 As Button = TryCast(sender, Button)
-        Dim oBtn2 As Button = TryCast(sender, Button)
-        If oBtn1 IsNot Nothing Then
-            Dim entry = TryCast(oBtn2.Tag, BoundingEntry)
+        Dim button As Button = TryCast(sender, Button)
+        If button IsNot Nothing Then
+            Dim entry = TryCast(button.Tag, BoundingEntry)
             If entry IsNot Nothing Then
                 AppState.Documents.Remove(entry)
             End If
-            Dim sheet = TryCast(oBtn2.Tag, NamedItem)
+            Dim sheet = TryCast(button.Tag, NamedItem)
             If sheet IsNot Nothing Then
                 AppState.Sheets.Remove(sheet)
             End If
@@ -195,12 +194,10 @@ Class WindowMain
     ''' holding ComboBoxItem objects.
     ''' </summary>
     Private Sub BlockFilter(sender As Object, e As Panuon.UI.Silver.Core.SearchTextChangedEventArgs)
-        Dim textToSearch As String
-        Dim cbbs = CType(sender, ComboBox)
+        Dim combo = CType(sender, ComboBox)
         Dim searchText = e.Text.ToLower()
-        textToSearch = searchText
-        For Each item As ComboBoxItem In cbbs.Items
-            If Extension.IsNullOrEmpty(textToSearch) OrElse item.Content.ToString().ToLower().Contains(textToSearch) Then
+        For Each item As ComboBoxItem In combo.Items
+            If Extension.IsNullOrEmpty(searchText) OrElse item.Content.ToString().ToLower().Contains(searchText) Then
                 item.Visibility = Visibility.Visible
             Else
                 item.Visibility = Visibility.Collapsed
@@ -227,10 +224,10 @@ Class WindowMain
         Try
             ' Plotter.exe is looked up in the host application's startup folder. The UI blocks
             ' until it exits, and the list is then reloaded so new style tables appear.
-            Dim vbPath = System.IO.Path.Combine(System.Windows.Forms.Application.StartupPath, "Plotter.exe")
-            If File.Exists(vbPath) Then
-                Process.Start(vbPath).WaitForExit()
-                Inittabcontrol()
+            Dim plotterPath = System.IO.Path.Combine(System.Windows.Forms.Application.StartupPath, "Plotter.exe")
+            If File.Exists(plotterPath) Then
+                Process.Start(plotterPath).WaitForExit()
+                LoadPlotStyles()
             Else
                 ControlDialogs.ShowMessage(Me, "未找到任何打印样式文件，请检查按钮右侧路径是否正常", "错误")
             End If
@@ -261,18 +258,18 @@ Class WindowMain
     End Sub
 
     Private Sub ChoosedFonts(sender As Object, e As SelectionChangedEventArgs)
-        Dim COMcmd As ComboBox = CType(sender, ComboBox)
+        Dim combo As ComboBox = CType(sender, ComboBox)
         If e.AddedItems?.Count > 0 Then
             Dim value = (TryCast(e.AddedItems(0), ComboBoxItem))?.Content.ToString()
             If ValueChecks.IsNotEmpty(CObj(value)) Then
                 ' Each combo stores its own pick.
-                If COMcmd Is _windowsFontCombo Then
+                If combo Is _windowsFontCombo Then
                     AppState.Analyzer.FontSet.WindowsFont = value
                 Else
-                    If COMcmd Is _shxFontCombo Then
+                    If combo Is _shxFontCombo Then
                         AppState.Analyzer.FontSet.SHXFont = value
                     Else
-                        If COMcmd Is _bigFontCombo Then
+                        If combo Is _bigFontCombo Then
                             AppState.Analyzer.FontSet.BigFont = value
                         End If
                     End If
@@ -330,7 +327,7 @@ Class WindowMain
     ''' gives indices 4 and 5.
     ''' </summary>
     Private Sub DragFile(filelist As String())
-        Dim sufdata As List(Of String) = New List(Of String)
+        Dim files As List(Of String) = New List(Of String)
         For Each item In filelist
             Dim info As New System.IO.FileInfo(item)
             If (info.Attributes And System.IO.FileAttributes.Directory) = System.IO.FileAttributes.Directory Then
@@ -341,20 +338,20 @@ Class WindowMain
                     ' extension is checked again. Because the folder search pattern is *.dwg, .dwt
                     ' files get in only when given directly.
                     If fileExt = ".dwg" OrElse fileExt = ".dwt" Then
-                        sufdata.Add(filepath)
+                        files.Add(filepath)
                     End If
                 Next
             Else
 
                 If item.ToLower().EndsWith(".dwg") OrElse item.ToLower().EndsWith(".dwt") Then
-                    sufdata.Add(item)
+                    files.Add(item)
                 End If
             End If
 
         Next
         ' Ordinal sort by full path, so files are added in folder order.
-        sufdata = sufdata.OrderBy(Function(p) p).ToList()
-        For Each filename As String In sufdata
+        files = files.OrderBy(Function(p) p).ToList()
+        For Each filename As String In files
             If Not AppState.Analyzer.DwgInfos.Any(Function(x) x.FilePath = filename) Then
                 Dim newInfo As New DwgInfo() With {.FileName = System.IO.Path.GetFileName(filename), .FilePath = filename, .Status = "待打印", .Index = AppState.Analyzer.DwgInfos.Count + 1}
                 AppState.Analyzer.DwgInfos.Add(newInfo)
@@ -364,13 +361,13 @@ Class WindowMain
     End Sub
 
     Private Sub btnpickfolder_Click(sender As Object, e As RoutedEventArgs)
-        Dim folderPath = New System.Windows.Forms.FolderBrowserDialog() With {
+        Dim dialog = New System.Windows.Forms.FolderBrowserDialog() With {
                                 .Description = "选择选择CAD图形文件夹",
                                 .SelectedPath = AppState.Analyzer.LastSelectedDir
         }
-        If folderPath.ShowDialog() = System.Windows.Forms.DialogResult.OK Then
-            DragFile({folderPath.SelectedPath})
-            AppState.Analyzer.LastSelectedDir = folderPath.SelectedPath
+        If dialog.ShowDialog() = System.Windows.Forms.DialogResult.OK Then
+            DragFile({dialog.SelectedPath})
+            AppState.Analyzer.LastSelectedDir = dialog.SelectedPath
             AppState.Analyzer.Save()
         End If
     End Sub
@@ -423,20 +420,20 @@ Class WindowMain
     End Sub
 
     Private Sub ChoisePF(sender As Object, e As RoutedEventArgs)
-        Dim path As New System.Windows.Forms.FolderBrowserDialog() With {
+        Dim dialog As New System.Windows.Forms.FolderBrowserDialog() With {
                                 .Description = "选择选择CAD图形文件夹",
                                 .SelectedPath = System.Environment.GetFolderPath(System.Environment.SpecialFolder.Desktop)
         }
         ' Cancelling the dialog reverts to saving beside the source drawing and clears the stored
         ' folder.
-        If path.ShowDialog() = System.Windows.Forms.DialogResult.OK Then
-            Dim filePath As String = path.SelectedPath
-            _useDefaultFolderCheck.IsChecked = New Boolean?(False)
+        If dialog.ShowDialog() = System.Windows.Forms.DialogResult.OK Then
+            Dim filePath As String = dialog.SelectedPath
+            _useDefaultFolderCheck.IsChecked = False
             _outputFolderText.Text = filePath
             AppState.Analyzer.SaveSet.IsLastSaveDir = False
             AppState.Analyzer.SaveSet.LastSaveDir = filePath
         Else
-            _useDefaultFolderCheck.IsChecked = New Boolean?(True)
+            _useDefaultFolderCheck.IsChecked = True
             AppState.Analyzer.SaveSet.IsLastSaveDir = True
             AppState.Analyzer.SaveSet.LastSaveDir = String.Empty
         End If
@@ -446,8 +443,8 @@ Class WindowMain
     Private Sub Cbxlocalpath_Click(sender As Object, e As RoutedEventArgs)
         ' A null IsChecked compares to Nothing and counts as False. Unchecking leaves the folder
         ' text unchanged.
-        AppState.Analyzer.SaveSet.IsLastSaveDir = If(_useDefaultFolderCheck.IsChecked = CBool(True), True, False)
-        If _useDefaultFolderCheck.IsChecked = CBool(True) Then
+        AppState.Analyzer.SaveSet.IsLastSaveDir = If(_useDefaultFolderCheck.IsChecked = True, True, False)
+        If _useDefaultFolderCheck.IsChecked = True Then
             _outputFolderText.Text = String.Empty
         End If
     End Sub
@@ -456,8 +453,8 @@ Class WindowMain
         Dim DwgInfos As ObservableCollection(Of DwgInfo) = AppState.Analyzer.DwgInfos
         ' Each check throws FileMissingException, which is shown as a notice and stops the start.
         Try
-            Dim pcs As New StatusReporter()
-            pcs.Prepare()
+            Dim reporter As New StatusReporter()
+            reporter.Prepare()
             If Extension.IsNullOrEmpty(AppState.Analyzer.PlotStyle) Then
                 Throw New FileMissingException("未选择任何打印样式表，请正确选择打印样式后重试")
             End If
@@ -492,7 +489,7 @@ Class WindowMain
         Try
             ' A null IsChecked is treated as False.
             AppState.SetLoading(If(_continuousCheck.IsChecked, False))
-            operater.SendDwgInfos(DwgInfos.ToList())
+            _plotManager.SendDwgInfos(DwgInfos.ToList())
             WaitDialog.ShowOrUpdate("通知", "开始打印")
             WaitDialog.SetConfirmClose(True)
         Catch ex As Exception
@@ -530,14 +527,14 @@ Class WindowMain
     ''' <summary>
     ''' 接收会话信息并显示版本提示
     ''' </summary>
-    Private Sub OperaterProcess(sender As Object, e As ContextEventArgs)
+    Private Sub ReceiveSession(sender As Object, e As ContextEventArgs)
         Dispatcher.Invoke(DispatcherPriority.Normal, New Action(
             Sub()
                 If e.GetContext() IsNot Nothing Then
                     _session = e.GetContext()
                     Dim scope As SettingsRecord = _session.Scope
                     Dim showRelease As Boolean
-                    ' Text3, when present and not empty, is shown as the release name.
+                    ' The release name is shown when present and not empty.
                     If scope Is Nothing Then
                         showRelease = False
                     Else
