@@ -132,13 +132,12 @@ Module ControlDialogs
 
         ' The owner passed is Nothing, so `this` is ignored and the box centers on the screen, not
         ' on the control.
-        Dim icon = MessageBoxX.Show(content, title, Nothing,
+        Return MessageBoxX.Show(content, title, Nothing,
                             MessageBoxButton.YesNo,
                             New Core.MessageBoxXConfigurations With {.MessageBoxIcon = MessageBoxIcon.Success,
                                                                      .YesButton = yesMsg,
                                                                      .NoButton = noMsg,
                                                                     .WindowStartupLocation = WindowStartupLocation.CenterScreen})
-        Return icon
     End Function
 
 

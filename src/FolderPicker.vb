@@ -56,7 +56,7 @@ Friend NotInheritable Class FolderPicker
     End Function
 
     Private Function ShowVistaDialog(owner As IWin32Window) As DialogResult
-        Dim dialog As NativeMethods.IFileOpenDialog = CType(CObj(New NativeMethods.FileOpenDialog()), NativeMethods.IFileOpenDialog)
+        Dim dialog As NativeMethods.IFileOpenDialog = CType(New NativeMethods.FileOpenDialog(), NativeMethods.IFileOpenDialog)
 
         If Not String.IsNullOrEmpty(Me.GetPrompt()) Then
             dialog.SetTitle(Me.GetPrompt())

@@ -30,7 +30,7 @@ Friend NotInheritable Class FontFamilyList
         LoadFonts(pLanguage)
     End Sub
 
-    Private Sub LoadFonts(ByVal pLanguage As String)
+    Private Sub LoadFonts(ByVal pLanguage As Int32)
         _items.Clear()
         Dim installedFonts As New InstalledFontCollection
         With Me

@@ -15,8 +15,7 @@ Friend NotInheritable Class ProgressWaitForm
     End Sub
     Public Overrides Sub ProcessCommand(ByVal cmd As System.Enum, ByVal arg As Object)
         MyBase.ProcessCommand(cmd, arg)
-        Dim fcmd As ProgressCommand = CType(cmd, ProgressCommand)
-        Select Case fcmd
+        Select Case CType(cmd, ProgressCommand)
             Case ProgressCommand.UpdateCaption
                 SetCaption(TryCast(arg, String))
             Case ProgressCommand.UpdateDescription

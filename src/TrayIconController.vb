@@ -1,9 +1,9 @@
 Friend NotInheritable Class TrayIconController
     Private _form As Form
-    Private _FormWindowState As FormWindowState
+    Private _restoreState As FormWindowState
     Private _trayIcon As Icon
-    Private _trayIconText As String
-    Private _trayIconContextMenuStripFormStatus As Boolean
+    Private _balloonTitle As String
+    Private _minimizeToTray As Boolean
     ''' <summary>
     ''' 任务栏图标
     ''' </summary>
@@ -55,28 +55,28 @@ Friend NotInheritable Class TrayIconController
     End Function
 
     Public Sub SetBalloonTitle(text As String)
-        _trayIconText = text
+        _balloonTitle = text
     End Sub
 
     Public Function GetBalloonTitle() As String
-        Return _trayIconText
+        Return _balloonTitle
     End Function
 
     Public Sub SetMinimizeToTray(value As Boolean)
-        _trayIconContextMenuStripFormStatus = value
+        _minimizeToTray = value
     End Sub
 
     Public Function GetMinimizeToTray() As Boolean
-        Return _trayIconContextMenuStripFormStatus
+        Return _minimizeToTray
     End Function
 
     Public Sub Attach(targetForm As Form, trayIcon As Icon)
         _form = targetForm
 
-        AddHandler _form.Deactivate, AddressOf Me.TrayIcon_Close_Deactivate
+        AddHandler _form.Deactivate, AddressOf Me.Form_Deactivate
 
         AddHandler _form.Resize, Sub(sender, e)
-                                     If _form.WindowState <> FormWindowState.Minimized Then _FormWindowState = _form.WindowState
+                                     If _form.WindowState <> FormWindowState.Minimized Then _restoreState = _form.WindowState
                                  End Sub
         AddHandler _form.FormClosing, AddressOf Me.TrayIconForm_FormClosing
 
@@ -95,7 +95,7 @@ Friend NotInheritable Class TrayIconController
 
     Public Sub RestoreWindow()
         If _form.WindowState = FormWindowState.Minimized Then
-            _form.WindowState = _FormWindowState
+            _form.WindowState = _restoreState
         End If
         NativeMethods2.ShowWindow(_form.Handle, 5)
         _form.TopMost = True
@@ -132,8 +132,8 @@ Friend NotInheritable Class TrayIconController
         _trayIconControl.Visible = False
     End Sub
 
-    Private Sub TrayIcon_Close_Deactivate(sender As Object, e As EventArgs)
-        If _form.WindowState <> FormWindowState.Minimized Then _FormWindowState = _form.WindowState
+    Private Sub Form_Deactivate(sender As Object, e As EventArgs)
+        If _form.WindowState <> FormWindowState.Minimized Then _restoreState = _form.WindowState
     End Sub
 
     ''' <summary>

@@ -10,11 +10,11 @@ NotInheritable Class WaitDialog
     ''' <summary>  
     ''' 等待窗體  
     ''' </summary>  
-    Private Shared ReadOnly WindowWaits As New WindowWait()
+    Private Shared ReadOnly WaitWindow As New WindowWait()
 
 
     Public Shared Sub SetConfirmClose(ByVal value As Boolean)
-        WindowWaits.ConfirmClose = value
+        WaitWindow.ConfirmClose = value
     End Sub
 
     ''' <summary>  
@@ -23,12 +23,12 @@ NotInheritable Class WaitDialog
     Friend Shared Sub ShowOrUpdate(ByVal caption As String, ByVal description As String)
         ' Empty or Nothing arguments keep the current text, so a caller can update only one of the
         ' two.
-        If Not String.IsNullOrEmpty(caption) Then WindowWaits.Caption = caption
-        If Not String.IsNullOrEmpty(description) Then WindowWaits.Description = description
+        If Not String.IsNullOrEmpty(caption) Then WaitWindow.Caption = caption
+        If Not String.IsNullOrEmpty(description) Then WaitWindow.Description = description
         ' The window is positioned and shown only when hidden; later calls just change the text.
         If Not IsVisible() Then
-            WindowWaits.MoveToRightBottom()
-            Autodesk.AutoCAD.ApplicationServices.Core.Application.ShowModelessWindow(WindowWaits)
+            WaitWindow.MoveToRightBottom()
+            Autodesk.AutoCAD.ApplicationServices.Core.Application.ShowModelessWindow(WaitWindow)
         End If
     End Sub
 
@@ -36,7 +36,7 @@ NotInheritable Class WaitDialog
     ''' 是否已存在一個等待窗體  
     ''' </summary>  
     Friend Shared Function IsVisible() As Boolean
-        Return WindowWaits.Visibility = Visibility.Visible
+        Return WaitWindow.Visibility = Visibility.Visible
     End Function
 
     ''' <summary>  
@@ -45,17 +45,17 @@ NotInheritable Class WaitDialog
     Friend Shared Sub Hide()
         ' Collapsing instead of closing keeps the shared window reusable, because a closed WPF
         ' window cannot be shown again.
-        If WindowWaits.Visibility = Visibility.Visible Then WindowWaits.Visibility = Visibility.Collapsed
+        If WaitWindow.Visibility = Visibility.Visible Then WaitWindow.Visibility = Visibility.Collapsed
     End Sub
 
     ''' <summary>
     ''' Unlike ShowOrUpdate, these setters apply empty values too.
     ''' </summary>
     Friend Shared Sub SetCaption(ByVal caption As String)
-        WindowWaits.Caption = caption
+        WaitWindow.Caption = caption
     End Sub
 
     Friend Shared Sub SetDescription(ByVal description As String)
-        WindowWaits.Description = description
+        WaitWindow.Description = description
     End Sub
 End Class

@@ -11,16 +11,14 @@ Public Class MyCustomDataColumn
     Inherits DataGridTemplateColumn
 
     Protected Overrides Function PrepareCellForEdit(editingElement As FrameworkElement, editingEventArgs As RoutedEventArgs) As Object
-        Dim obj As FrameworkElement = TryCast(editingElement, FrameworkElement)
-        'if column is open in edit state the cursor to go to txttbx instead of default focus
-        Dim txttbx As TextBox = FindVisualChild(Of TextBox)(TryCast(obj, ContentPresenter))
-        Dim parentControl As TextBox = TryCast(txttbx, TextBox)
-        If Not parentControl Is Nothing Then
-            parentControl.Focus()
+        'if column is open in edit state the cursor to go to textBox instead of default focus
+        Dim textBox As TextBox = FindVisualChild(Of TextBox)(TryCast(editingElement, ContentPresenter))
+        If Not textBox Is Nothing Then
+            textBox.Focus()
         End If
 
-        If Not txttbx Is Nothing Then
-            txttbx.SelectAll()
+        If Not textBox Is Nothing Then
+            textBox.SelectAll()
         End If
 
         ' The base implementation is not called.

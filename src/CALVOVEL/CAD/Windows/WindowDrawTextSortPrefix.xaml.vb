@@ -21,7 +21,7 @@ Public Class WindowDrawTextSortPrefix
 
     Private Sub btnOK_Click(sender As Object, e As RoutedEventArgs)
         ' The check box is labelled "Exact match", so MatchFuzzy is its inverse.
-        SortPrefixSet.MatchFuzzy = Not _matchFuzzyCheckBox.IsChecked.GetValueOrDefault()
+        SortPrefixSet.MatchFuzzy = Not _exactMatchCheckBox.IsChecked.GetValueOrDefault()
         ' One prefix per line. Semicolons are removed and empty lines dropped.
         SortPrefixSet.Prefixes = _prefixTextBox.Text.Replace(";", String.Empty).Split({ControlChars.Cr, ControlChars.Lf}, StringSplitOptions.RemoveEmptyEntries).ToList()
 

@@ -16,20 +16,20 @@ Namespace CALVOVEL.CAD.Windows
         Public Shared ReadOnly CaptionProperty As DependencyProperty = DependencyProperty.Register("Caption", GetType(String), GetType(WindowWait), New PropertyMetadata(Nothing))
         Public Shared ReadOnly DescriptionProperty As DependencyProperty = DependencyProperty.Register("Description", GetType(String), GetType(WindowWait), New PropertyMetadata(Nothing))
 
-        Private _stopDown As Boolean
-        Private Declare Function SetWindowLongPtr Lib "user32.dll" (ByVal p0 As [IntPtr], ByVal p1 As Integer, ByVal p2 As [IntPtr]) As IntPtr
-        Private _OwnerSize As System.Windows.Size
+        Private _cancelConfirmed As Boolean
+        Private Declare Function SetWindowLongPtr Lib "user32.dll" (ByVal hWnd As [IntPtr], ByVal index As Integer, ByVal newValue As [IntPtr]) As IntPtr
+        Private _renderedSize As System.Windows.Size
 
-        Private _canceling As Boolean
+        Private _confirmClose As Boolean
         ''' <summary>
         ''' 关闭命令需要确认
         ''' </summary>
         Public Property ConfirmClose As Boolean
             Get
-                Return _canceling
+                Return _confirmClose
             End Get
             Set(value As Boolean)
-                _canceling = value
+                _confirmClose = value
             End Set
         End Property
 
@@ -48,22 +48,22 @@ Namespace CALVOVEL.CAD.Windows
             End Get
             Set(value As String)
                 SetValue(DescriptionProperty, value)
-                ' A new description clears _stopDown, so close requests are ignored again until
+                ' A new description clears _cancelConfirmed, so close requests are ignored again until
                 ' another cancel is confirmed.
-                Me._stopDown = False
+                Me._cancelConfirmed = False
             End Set
         End Property
 
         Public Sub MoveToRightBottom()
             Me.WindowStartupLocation = WindowStartupLocation.Manual
-            ' Until ContentRendered sets _OwnerSize it is 0x0, so an earlier call puts this
+            ' Until ContentRendered sets _renderedSize it is 0x0, so an earlier call puts this
             ' window's top-left corner 30 and 70 units in from the host's corner.
             Dim location = Autodesk.AutoCAD.ApplicationServices.Core.Application.MainWindow.DeviceIndependentLocation
             Dim size = Autodesk.AutoCAD.ApplicationServices.Core.Application.MainWindow.DeviceIndependentSize
             ' The values are in device-independent units. With the host at 0,0 and sized
             ' 1920x1040, and this window at 300x120, Left is 1590 and Top is 850.
-            Me.Left = location.X + size.Width - _OwnerSize.Width - 30
-            Me.Top = location.Y + size.Height - _OwnerSize.Height - 70
+            Me.Left = location.X + size.Width - _renderedSize.Width - 30
+            Me.Top = location.Y + size.Height - _renderedSize.Height - 70
         End Sub
         Private Sub WindowWait_Closing(sender As Object, e As System.ComponentModel.CancelEventArgs)
             ' Closing is always cancelled, so this window is at most hidden and never closed.
@@ -72,15 +72,15 @@ Namespace CALVOVEL.CAD.Windows
             If Me.ConfirmClose Then
                 Dim msgboxResult As MessageBoxResult = MessageBoxX.Show($"{ProductInfo.Name}正在运算中，关闭会导致保存或打印命令结果丢失，是否要取消本次操作？", ProductInfo.Name, Nothing, MessageBoxButton.YesNo, New Panuon.UI.Silver.Core.MessageBoxXConfigurations() With {.MessageBoxIcon = MessageBoxIcon.Question, .YesButton = "取消操作", .NoButton = "不取消", .WindowStartupLocation = WindowStartupLocation.CenterScreen})
                 ' Yes cancels the running batch (StartPlot sets the cancel flag that the plot loops
-                ' test), clears ConfirmClose and sets _stopDown. The window hides on the next close
+                ' test), clears ConfirmClose and sets _cancelConfirmed. The window hides on the next close
                 ' request, not this one.
                 If msgboxResult = MessageBoxResult.Yes Then
                     PlotManager.GetInstance().StartPlot()
                     Me.ConfirmClose = False
-                    Me._stopDown = True
+                    Me._cancelConfirmed = True
                 End If
             Else
-                If Me._stopDown Then
+                If Me._cancelConfirmed Then
                     Me.Visibility = Visibility.Collapsed
                 End If
             End If
@@ -92,7 +92,7 @@ Namespace CALVOVEL.CAD.Windows
             SetWindowLongPtr(New WindowInteropHelper(Me).Handle, -8, Autodesk.AutoCAD.ApplicationServices.Core.Application.MainWindow.Handle)
             ' RenderSize is known only after the first render, so positioning waits for this
             ' event.
-            _OwnerSize = Me.RenderSize
+            _renderedSize = Me.RenderSize
             MoveToRightBottom()
         End Sub
 
