@@ -138,7 +138,7 @@ Friend Module GridViewExtensions
         Dim PressHit As GridHitInfo = Nothing
         Dim CurrentHit As GridHitInfo = Nothing
         Dim PreviousHit As GridHitInfo = Nothing
-        Dim DropBelow As Boolean = False
+        Dim DropAbove As Boolean = False
         ' Without AllowDrop the grid never receives DragOver or DragDrop.
         Grid.AllowDrop = True
 
@@ -182,10 +182,10 @@ Friend Module GridViewExtensions
                 Return
             End If
 
-            ' DropBelow is True when dragging upward, and the handle steps back one so the
+            ' DropAbove is True when dragging upward, and the handle steps back one so the
             ' insert-after rule lands above the target. For example, in A B C D E, dragging E up
             ' onto C anchors on B, giving A B E C D.
-            If DropBelow Then
+            If DropAbove Then
                 rowHandle -= 1
 
             End If
@@ -198,9 +198,9 @@ Friend Module GridViewExtensions
                 TargetIndex = ReOrderDataSource(rowHandle, selectedRows.ToList(), TryCast(Grid.DataSource, List(Of T)))
 
             Else
-                ' The handler gets the already shifted handle, the selected handles and DropBelow,
+                ' The handler gets the already shifted handle, the selected handles and DropAbove,
                 ' and returns the new index of the first moved row or a negative value.
-                TargetIndex = MoveHandler.Invoke(rowHandle, selectedRows, DropBelow)
+                TargetIndex = MoveHandler.Invoke(rowHandle, selectedRows, DropAbove)
             End If
 
             If TargetIndex >= 0 Then
@@ -314,19 +314,19 @@ Friend Module GridViewExtensions
                             ' Lines are drawn straight onto the window, so any repaint erases
                             ' them.
                             Dim g As Graphics = Graphics.FromHwnd(Grid.Handle)
-                            Dim redPen As New Pen(Brushes.Black, 2.0F)
+                            Dim markPen As New Pen(Brushes.Black, 2.0F)
                             ' Moving upward marks the top edge of the hovered row; moving downward
                             ' marks its bottom edge.
                             If CurrentHit.RowHandle < PressHit.RowHandle Then
                                 ' draw up
-                                g.DrawLine(redPen, New Point(indicatorOffset, CurrentBounds.Location.Y), New Point(Grid.Width - indicatorOffset, CurrentBounds.Location.Y))
-                                DropBelow = True
+                                g.DrawLine(markPen, New Point(indicatorOffset, CurrentBounds.Location.Y), New Point(Grid.Width - indicatorOffset, CurrentBounds.Location.Y))
+                                DropAbove = True
                             ElseIf CurrentHit.RowHandle > PressHit.RowHandle Then
                                 ' draw down
-                                g.DrawLine(redPen, New Point(indicatorOffset, CurrentBounds.Location.Y + CurrentBounds.Height), New Point(Grid.Width - indicatorOffset, CurrentBounds.Location.Y + CurrentBounds.Height))
-                                DropBelow = False
+                                g.DrawLine(markPen, New Point(indicatorOffset, CurrentBounds.Location.Y + CurrentBounds.Height), New Point(Grid.Width - indicatorOffset, CurrentBounds.Location.Y + CurrentBounds.Height))
+                                DropAbove = False
                             End If
-                            redPen.Dispose()
+                            markPen.Dispose()
                             g.Dispose()
 
                             Grid.Refresh()
@@ -337,20 +337,20 @@ Friend Module GridViewExtensions
                 End If
 
                 Dim gDefault As Graphics = Graphics.FromHwnd(Grid.Handle)
-                Dim redPeng As New Pen(Brushes.Black, 2.0F)
+                Dim linePen As New Pen(Brushes.Black, 2.0F)
                 If CurrentHit IsNot Nothing AndAlso PressHit IsNot Nothing Then
                     If CurrentHit.RowHandle < PressHit.RowHandle Then
                         ' draw up
-                        gDefault.DrawLine(redPeng, New Point(indicatorOffset, CurrentBounds.Location.Y), New Point(Grid.Width - indicatorOffset, CurrentBounds.Location.Y))
-                        ' DropBelow only changes when the hovered row changes; if it disagrees
+                        gDefault.DrawLine(linePen, New Point(indicatorOffset, CurrentBounds.Location.Y), New Point(Grid.Width - indicatorOffset, CurrentBounds.Location.Y))
+                        ' DropAbove only changes when the hovered row changes; if it disagrees
                         ' with the current direction the grid is repainted.
-                        If Not DropBelow Then
+                        If Not DropAbove Then
                             Grid.Refresh()
                         End If
                     ElseIf CurrentHit.RowHandle > PressHit.RowHandle Then
                         ' draw down
-                        gDefault.DrawLine(redPeng, New Point(indicatorOffset, CurrentBounds.Location.Y + CurrentBounds.Height), New Point(Grid.Width - indicatorOffset, CurrentBounds.Location.Y + CurrentBounds.Height))
-                        If DropBelow Then
+                        gDefault.DrawLine(linePen, New Point(indicatorOffset, CurrentBounds.Location.Y + CurrentBounds.Height), New Point(Grid.Width - indicatorOffset, CurrentBounds.Location.Y + CurrentBounds.Height))
+                        If DropAbove Then
                             Grid.Refresh()
                         End If
                     Else
@@ -358,7 +358,7 @@ Friend Module GridViewExtensions
                         Grid.Refresh()
                     End If
                 End If
-                redPeng.Dispose()
+                linePen.Dispose()
                 gDefault.Dispose()
             Else
                 Grid.Refresh()
@@ -458,10 +458,9 @@ Friend Module GridViewExtensions
         Return bmp
     End Function
 
-    Private Function CaptureControl(control As Control, bmp As Bitmap, width As Integer, height As Integer, clientWidth As Integer, clientHeight As Integer) As Bitmap
+    Private Function CaptureControl(control As Control, bmp As Bitmap, sourceX As Integer, sourceY As Integer, clientWidth As Integer, clientHeight As Integer) As Bitmap
 
-        ' Zero means the whole control. Here width and height are the source offset inside the
-        ' control, not sizes.
+        ' Zero means the whole control.
         clientWidth = If(clientWidth = 0, control.Width, clientWidth)
         clientHeight = If(clientHeight = 0, control.Height, clientHeight)
         'Get the complete area
@@ -488,8 +487,7 @@ Friend Module GridViewExtensions
         End If
 
         ' copy from offset x,y from screen to control's 0,0 coordinate
-        Dim pt As New Point(width, height)
-        NativeMethods2.BitBlt(memDC, 0, 0, clientWidth, clientHeight, hdc, pt.X, pt.Y, 12583114UI)
+        NativeMethods2.BitBlt(memDC, 0, 0, clientWidth, clientHeight, hdc, sourceX, sourceY, 12583114UI)
 
         'Clear
         NativeMethods2.SelectObject(memDC, hObject)
@@ -501,14 +499,14 @@ Friend Module GridViewExtensions
         NativeMethods2.ReleaseDC(control.Handle, hdc)
         DevExpress.Utils.Drawing.Helpers.NativeMethods.DeleteDC(memDC)
         ' The bitmap is read before its handle is deleted.
-        Dim tmp As Bitmap = Image.FromHbitmap(hBitmap)
+        Dim captured As Bitmap = Image.FromHbitmap(hBitmap)
 
         NativeMethods2.DeleteObject(hBitmap)
 
         If imgHbitmap <> IntPtr.Zero Then
             NativeMethods2.DeleteObject(imgHbitmap)
         End If
-        Return tmp
+        Return captured
     End Function
 
     Private Function ReOrderDataSource(Of T As Class)(rowIndex As Integer, selectedRows As List(Of Integer), Items As List(Of T)) As Integer
@@ -517,14 +515,14 @@ Friend Module GridViewExtensions
         Do While selectedRows.Contains(rowIndex)
             rowIndex -= 1
         Loop
-        Dim _rowIndex As Integer = rowIndex
+        Dim anchorIndex As Integer = rowIndex
         ' Minus one comes from stepping back from handle 0, or past moving rows up to it. The first
         ' row then stands in as the anchor, and the rows go to the top.
         If rowIndex = -1 Then
-            _rowIndex = 0
+            anchorIndex = 0
         End If
         ' The anchor is taken by position before removal, because removal shifts positions.
-        Dim Anchor As T = Items(_rowIndex)
+        Dim Anchor As T = Items(anchorIndex)
         Dim MovingItems = selectedRows.Select(Function(i) Items(i)).ToList()
 
         '先删除
@@ -548,9 +546,7 @@ Friend Module GridViewExtensions
 
         ' Returns the new index of the first moved item, which the caller uses to re-select the
         ' moved rows.
-        Dim result As Integer = Items.FindIndex(Function(o) o Is MovingItems(0))
-
-        Return result
+        Return Items.FindIndex(Function(o) o Is MovingItems(0))
     End Function
 
 #End Region
