@@ -460,7 +460,7 @@ Namespace CALVOVEL.CAD.Windows
         ''' Removes rows from FrameInfos only. They stay in _lstAllinfo, count as removed, and
         ''' return on the next filter.
         ''' </summary>
-        Private Sub FrameMenu_ReSetChose_OnClick(s As Object, e As RoutedEventArgs)
+        Private Sub FrameMenu_RemoveFromList_OnClick(s As Object, e As RoutedEventArgs)
             Dim listFrame = _frameGrid.SelectedItems.Cast(Of FrameInfo).ToList()
             If Not listFrame.HasItems() Then
                 Return

@@ -285,7 +285,7 @@ Class WindowMain
 #End Region
 
 #Region "预览窗体栏"
-    Private Sub AddDetailToplot(sender As Object, e As MouseButtonEventArgs)
+    Private Sub SwitchToRowDrawing(sender As Object, e As MouseButtonEventArgs)
         ' Switches AutoCAD to the row's drawing, then resets that row.
         Dim plotinfo As DwgInfo = TryCast(_dwgGrid.CurrentItem, DwgInfo)
         If plotinfo IsNot Nothing Then
@@ -389,7 +389,7 @@ Class WindowMain
         AppState.Analyzer.Save()
     End Sub
 
-    Private Sub Clipplotregin(sender As Object, e As RoutedEventArgs)
+    Private Sub PickPlotRange(sender As Object, e As RoutedEventArgs)
         Me.WindowState = WindowState.Minimized
         Dim isok As Boolean
         Dim pt As Autodesk.AutoCAD.Geometry.Point3d
@@ -415,11 +415,11 @@ Class WindowMain
         End If
     End Sub
 
-    Private Sub Clearflg(sender As Object, e As RoutedEventArgs)
+    Private Sub ClearPlotRanges(sender As Object, e As RoutedEventArgs)
         AppState.Sheets.Clear()
     End Sub
 
-    Private Sub ChoisePF(sender As Object, e As RoutedEventArgs)
+    Private Sub ChooseOutputFolder(sender As Object, e As RoutedEventArgs)
         Dim dialog As New System.Windows.Forms.FolderBrowserDialog() With {
                                 .Description = "选择选择CAD图形文件夹",
                                 .SelectedPath = System.Environment.GetFolderPath(System.Environment.SpecialFolder.Desktop)
