@@ -166,7 +166,7 @@ Partial Public NotInheritable Class BlockConverter
         tracker.SetSampleCount(1, 100)
         Dim displayTransform As Transform2D = GetRemoteTransform(entities)
         _baseTransform = displayTransform
-        _scale = displayTransform.Scale.efg()
+        _scale = displayTransform.Scale.GetX()
         Dim stepSize As Integer = tracker.GetSampleCount(1) \ 6
         For Each lineItem As LineW2d In _geometryBlock.GetLines()
             lineItem.TransformBy(displayTransform)
@@ -193,7 +193,7 @@ Partial Public NotInheritable Class BlockConverter
         Next
         InvokeRemoteUpdate(entities)
         tracker.SetHitCount(1, tracker.GetSampleCount(1))
-        tracker.SetSampleCount(2, GetSourceData().dum() + _geometryBlock.GetEntityCount())
+        tracker.SetSampleCount(2, GetSourceData().GetBlockEntityCount() + _geometryBlock.GetEntityCount())
         tracker.RecordLatency(1)
         tracker.Refresh(True)
     End Sub

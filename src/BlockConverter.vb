@@ -198,7 +198,7 @@ Partial Public NotInheritable Class BlockConverter
             Catch ex As Exception
                 Do
                     blockName = GeometryMath.RandomString(16)
-                Loop While GetSourceData().duk().ContainsBlock(blockName)
+                Loop While GetSourceData().GetBlockStore().ContainsBlock(blockName)
             End Try
 
             Dim hasExtents As Boolean = False
@@ -237,7 +237,7 @@ Partial Public NotInheritable Class BlockConverter
                 result.SetBlockId(baseTransform.PreMultiply(correction))
             End If
 
-            If Not GetSourceData().duk().ContainsBlock(blockName) Then
+            If Not GetSourceData().GetBlockStore().ContainsBlock(blockName) Then
                 Dim converter As New BlockConverter(GetSourceData())
                 converter.SetIncludePattern(GetIncludePattern())
                 converter.SetExcludePattern(GetExcludePattern())
@@ -1404,7 +1404,7 @@ NextEntity:
                     converter.GetProgressTracker().SetSampleCount(1, 100)
                     Dim userCoordinates As AcGe.Matrix3d = entities.GetDocument().GetEditor().CurrentUserCoordinateSystem
                     Dim displayTransform As Transform2D = converter.GetRemoteTransform(entities)
-                    converter._scale = displayTransform.Scale.efg()
+                    converter._scale = displayTransform.Scale.GetX()
                     Dim tracker As WeightedSeries
                     For Each lineItem As LineW2d In converter.GetGeometryBlock().GetLines()
                         lineItem.TransformBy(displayTransform)
@@ -1436,13 +1436,13 @@ NextEntity:
                     Next
                     converter.InvokeRemoteUpdate(entities)
                     converter.GetProgressTracker().SetHitCount(1, converter.GetProgressTracker().GetSampleCount(1))
-                    converter.GetProgressTracker().SetSampleCount(2, converter.GetSourceData().dum() + converter.GetGeometryBlock().GetEntityCount())
+                    converter.GetProgressTracker().SetSampleCount(2, converter.GetSourceData().GetBlockEntityCount() + converter.GetGeometryBlock().GetEntityCount())
                     converter.GetProgressTracker().RecordLatency(1)
                     converter.GetProgressTracker().Refresh(True)
                 End If
                 Dim geometry As BlockW2d = converter._geometryBlock
                 geometry.Name = blockName
-                GetSourceData().duk().AddBlock(blockName, geometry)
+                GetSourceData().GetBlockStore().AddBlock(blockName, geometry)
             End If
 
             For Each attributeId As AcDb.ObjectId In blockRef.AttributeCollection
@@ -1565,7 +1565,7 @@ NextEntity:
                 Dim converter As New BlockConverter()
                 converter._isRoot = isRoot
                 converter._geometryBlock = BlockW2d.Deserialize(blockBytes)
-                converter._sourceData = DrawingData.duo(dataBytes)
+                converter._sourceData = DrawingData.Deserialize(dataBytes)
                 converter._layerFilter = EntityGroup.Deserialize(filterBytes)
                 converter._progressTracker = WeightedSeries.Deserialize(trackerBytes)
                 converter._baseTransform = baseTransform

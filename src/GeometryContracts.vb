@@ -71,7 +71,7 @@ Friend MustInherit Class GeometryBackend
 End Class
 
 ''' <summary>
-''' A scale along X (efg) and along Y (efh).
+''' A scale along X (GetX) and along Y (GetY).
 ''' </summary>
 Public NotInheritable Class ScaleValue
     Private ReadOnly _x As Double
@@ -82,11 +82,11 @@ Public NotInheritable Class ScaleValue
         _y = sy
     End Sub
 
-    Public Function efg() As Double
+    Public Function GetX() As Double
         Return _x
     End Function
 
-    Public Function efh() As Double
+    Public Function GetY() As Double
         Return _y
     End Function
 End Class

@@ -195,7 +195,7 @@ Friend NotInheritable Class GeometryMath
     ''' </summary>
     ''' <param name="line"></param>
     ''' <returns>返回弧度值</returns>
-    Public Shared Function ArcSine(ByVal line As NumericLine) As Double
+    Public Shared Function ArcSine(ByVal line As CurveFunction) As Double
         If GetBackend() Is Nothing Then
             Dim setValueRt = line.GetSlope()
 
@@ -258,7 +258,7 @@ Friend NotInheritable Class GeometryMath
     ''' <param name="line2">第二个向量</param>
     ''' <returns>返回夹角弧度值</returns>
     ''' <remarks>返回的夹角为任意夹角</remarks>
-    Public Shared Function ArcTangent(ByVal line1 As NumericLine, ByVal line2 As NumericLine) As Double
+    Public Shared Function ArcTangent(ByVal line1 As CurveFunction, ByVal line2 As CurveFunction) As Double
         If GetBackend() Is Nothing Then
 
             Dim test = line1.GetSlope()

@@ -25,7 +25,7 @@ Friend NotInheritable Class NativeGeometry
         Return RetVal(0)
     End Function
 
-    Public Overrides Function Angle(ByVal line As NumericLine) As Double
+    Public Overrides Function Angle(ByVal line As CurveFunction) As Double
         ' A line without a slope is taken as vertical and returns π/2 without calling native code.
         If line.GetSlope().HasValue Then
             Dim slope As Double() = {line.GetSlope().Value}
@@ -45,8 +45,8 @@ Friend NotInheritable Class NativeGeometry
         Return RetVal(0)
     End Function
 
-    Public Overrides Function AngleBetweenLines(ByVal firstLine As NumericLine,
-                                      ByVal secondLine As NumericLine) As Double
+    Public Overrides Function AngleBetweenLines(ByVal firstLine As CurveFunction,
+                                      ByVal secondLine As CurveFunction) As Double
         Dim firstAngle As Double() = {Angle(firstLine)}
         Dim secondAngle As Double() = {Angle(secondLine)}
         Dim RetVal As Double() = {0.0}

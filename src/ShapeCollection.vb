@@ -62,19 +62,19 @@ End Class
 
 ''' <summary>
 ''' What a shape collection shares with the collections of the blocks it enters: the shapes of
-''' each block definition, read once (duk).
+''' each block definition, read once (GetBlockStore).
 ''' </summary>
 Public NotInheritable Class DrawingData
     Private _blocks As New BlockStore()
 
-    Public Function duk() As BlockStore
+    Public Function GetBlockStore() As BlockStore
         Return _blocks
     End Function
 
     ''' <summary>
     ''' The shapes held by all the blocks read so far.
     ''' </summary>
-    Public Function dum() As Integer
+    Public Function GetBlockEntityCount() As Integer
         Return _blocks.GetBlocks().Values.Sum(Function(block) block.GetEntityCount())
     End Function
 
@@ -85,7 +85,7 @@ Public NotInheritable Class DrawingData
         Return _blocks.Serialize()
     End Function
 
-    Public Shared Function duo(ByVal data As Byte()) As DrawingData
+    Public Shared Function Deserialize(ByVal data As Byte()) As DrawingData
         Return New DrawingData With {._blocks = BlockStore.Deserialize(data)}
     End Function
 End Class

@@ -48,9 +48,9 @@ Public Structure Transform2D
 
         Dim cosC = Math.Cos(angle)
         Dim sinC = Math.Sin(angle)
-        ' The first column is scaled by efg and the second by efh; moveX and moveY fill the
+        ' The first column is scaled by GetX and the second by GetY; moveX and moveY fill the
         ' translation column.
-        Me._matrix = {cosC * scaling.efg(), -sinC * scaling.efh(), moveX, sinC * scaling.efg(), cosC * scaling.efh(), moveY, 0, 0, 1}
+        Me._matrix = {cosC * scaling.GetX(), -sinC * scaling.GetY(), moveX, sinC * scaling.GetX(), cosC * scaling.GetY(), moveY, 0, 0, 1}
     End Sub
 
     Public Sub New(angle As Double)
@@ -63,8 +63,8 @@ Public Structure Transform2D
         Dim sinB = Math.Sin(angle)
 
         Me._matrix = {
-        cosB * Scale.efg(), -sinB * Scale.efh(), 0,
-        sinB * Scale.efg(), cosB * Scale.efh(), 0,
+        cosB * Scale.GetX(), -sinB * Scale.GetY(), 0,
+        sinB * Scale.GetX(), cosB * Scale.GetY(), 0,
         0, 0, 1
         }
     End Sub
@@ -172,14 +172,14 @@ Public Structure Transform2D
             Using writer As New BinaryWriter(ms, Text.Encoding.Default)
 
                 ' The order is the file layout that FromBytes reads back: 9 matrix doubles, the
-                ' angle, efg, then efh.
+                ' angle, then the scale's X and Y.
                 For Each item In Me._matrix
-                    writer.Write(CDbl(item))
+                    writer.Write(item)
                 Next
 
                 writer.Write(_angle)
-                writer.Write(_scale.efg)
-                writer.Write(_scale.efh)
+                writer.Write(_scale.GetX())
+                writer.Write(_scale.GetY())
 
                 Return ms.ToArray
             End Using

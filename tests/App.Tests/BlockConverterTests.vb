@@ -109,7 +109,7 @@ Public Class BlockConverterTests
         Assert.True(after.GetLines()(2) = before.GetLines()(2))
         Assert.True(Assert.Single(after.GetRectangles()) = before.GetRectangles()(0))
         Assert.Equal("A-01", Assert.Single(after.GetBlockReferences()).GetAttributes()("NO"))
-        Assert.Equal(2, copy.GetSourceData().duk().GetBlock("title").GetLines().Count)
+        Assert.Equal(2, copy.GetSourceData().GetBlockStore().GetBlock("title").GetLines().Count)
         Assert.Equal(converter.GetRevisionNumber(), copy.GetRevisionNumber())
         Assert.Equal(0.5, copy.GetViewMatrix().GetRotation(), 9)
         Assert.True(copy.GetLayerFilter().IsBlank())

@@ -74,12 +74,12 @@ Partial Public NotInheritable Class AttributeW2d
         RaiseEvent Changed(Me)
     End Sub
 
-    Public Sub ApplyTransform(matrix As Matrix2d) Implements ILinearEntity.ApplyTransform
+    Public Sub ApplyTransform(matrix As Transform2D) Implements ILinearEntity.ApplyTransform
         GetRectangle().Translate(matrix)
         OnChanged()
     End Sub
 
-    Public Sub ApplyInverseTransform(matrix As Matrix2d) Implements ILinearEntity.ApplyInverseTransform
+    Public Sub ApplyInverseTransform(matrix As Transform2D) Implements ILinearEntity.ApplyInverseTransform
         GetRectangle().Transform(matrix)
         OnChanged()
     End Sub
@@ -88,7 +88,7 @@ Partial Public NotInheritable Class AttributeW2d
     ''' The copy gets the tag, value and layer visibility, and the tag and value are written
     ''' straight into its fields.
     ''' </summary>
-    Public Function CloneTransformed(matrix As Matrix2d) As AttributeW2d
+    Public Function CloneTransformed(matrix As Transform2D) As AttributeW2d
         Dim p1 = GetRectangle().TranslateCopy(matrix)
 
         Dim copy = New AttributeW2d(p1)
@@ -98,7 +98,7 @@ Partial Public NotInheritable Class AttributeW2d
         Return copy
     End Function
 
-    Public Function CloneTransformedInverse(matrix As Matrix2d) As AttributeW2d
+    Public Function CloneTransformedInverse(matrix As Transform2D) As AttributeW2d
         Return CloneTransformed(matrix.Clone())
     End Function
 

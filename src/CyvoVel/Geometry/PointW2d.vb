@@ -51,26 +51,26 @@ Public Structure PointW2d
     ''' Affine map with rows (M11 M12 M13) and (M21 M22 M23), where M13 and M23 are the translation.
     ''' With M11 = M22 = 1 and M13 = 5, (1, 2) becomes (6, 2).
     ''' </summary>
-    Public Function TransformBy(ByVal tf As Matrix2d) As PointW2d
+    Public Function TransformBy(ByVal tf As Transform2D) As PointW2d
         Dim nx = tf.GetM11() * GetX() + tf.GetM12() * GetY() + tf.GetM13()
         Dim ny = tf.GetM21() * GetX() + tf.GetM22() * GetY() + tf.GetM23()
         Return New PointW2d(nx, ny)
     End Function
 
-    Public Function TransformByInverse(ByVal t As Matrix2d) As PointW2d
+    Public Function TransformByInverse(ByVal t As Transform2D) As PointW2d
         Return TransformBy(t.Clone())
     End Function
 
     '转实体对象
-    Public Function ToPoint3d(ByVal z As Double) As Point3d2
-        Return New Point3d2(GetX(), GetY(), z)
+    Public Function ToPoint3d(ByVal z As Double) As PolarPoint
+        Return New PolarPoint(GetX(), GetY(), z)
     End Function
 
-    Public Function OffsetPolar3d(ByVal dist As Double, ByVal angle As Double) As Point3d2
+    Public Function OffsetPolar3d(ByVal dist As Double, ByVal angle As Double) As PolarPoint
         '计算一个半径为dist的偏移点
         Dim ri As Double = GetX() + (dist * Math.Cos(angle))
         Dim rj As Double = GetY() + (dist * Math.Sin(angle))
-        Return New Point3d2(ri, rj, angle)
+        Return New PolarPoint(ri, rj, angle)
     End Function
 
     ''' <summary>

@@ -119,7 +119,7 @@ Public NotInheritable Class PolygonW2d
                 Tolerance.IsDiagonalAligned(i(0).GetAngle - i(1).GetAngle) Then
                 Dim sp As Geometry.PointW2d = _Vertexes(0)
                 Dim op As Geometry.PointW2d = _Vertexes(0)
-                Dim data As New Point3d2(sp.GetX, sp.GetY, i(0).GetAngle)
+                Dim data As New PolarPoint(sp.GetX, sp.GetY, i(0).GetAngle)
                 Return New RectangleW2d(data, _Vertexes(2))
             End If
         End If
@@ -157,7 +157,7 @@ Public NotInheritable Class PolygonW2d
         Next
         Return System.Math.Abs(tool)
     End Function
-    Public Sub ApplyTransform(p As Matrix2d) Implements ILinearEntity.ApplyTransform
+    Public Sub ApplyTransform(p As Transform2D) Implements ILinearEntity.ApplyTransform
         Dim n As New List(Of PointW2d)
         For Each i In _Vertexes
             n.Add(i.TransformBy(p))
@@ -169,7 +169,7 @@ Public NotInheritable Class PolygonW2d
     ''' Applies the inverse of p to every vertex, mapping the points into the coordinate system that
     ''' p describes.
     ''' </summary>
-    Public Sub ApplyCoordinateTransform(p As Matrix2d) Implements ILinearEntity.ApplyInverseTransform
+    Public Sub ApplyCoordinateTransform(p As Transform2D) Implements ILinearEntity.ApplyInverseTransform
         Dim n As New List(Of PointW2d)
         For Each i In _Vertexes
             n.Add(i.TransformByInverse(p))
@@ -180,7 +180,7 @@ Public NotInheritable Class PolygonW2d
     ''' <summary>
     ''' Builds a new polygon and leaves this one unchanged; no change event is raised.
     ''' </summary>
-    Public Function GetTransformedCopy(p As Matrix2d) As PolygonW2d
+    Public Function GetTransformedCopy(p As Transform2D) As PolygonW2d
         Dim n As New List(Of PointW2d)
         For Each i In _Vertexes
             n.Add(i.TransformBy(p))
@@ -189,7 +189,7 @@ Public NotInheritable Class PolygonW2d
         pline.LayerVisible = LayerVisible
         Return pline
     End Function
-    Public Function GetAlternateTransformedCopy(p As Matrix2d) As PolygonW2d
+    Public Function GetAlternateTransformedCopy(p As Transform2D) As PolygonW2d
         Dim n As New List(Of PointW2d)
         For Each i In _Vertexes
             n.Add(i.TransformByInverse(p))

@@ -165,7 +165,7 @@ Public NotInheritable Class LineW2d
         Return Tolerance.IsDiagonalAligned(otherAngle - GetAngle() + Math.PI / 2)
     End Function
 
-    Public Function IsParallelToVector(ByVal v As Point3d2) As Boolean
+    Public Function IsParallelToVector(ByVal v As PolarPoint) As Boolean
         Return Tolerance.IsDiagonalAligned(v.GetAngle() - GetAngle() + Math.PI / 2)
     End Function
 
@@ -176,7 +176,7 @@ Public NotInheritable Class LineW2d
     End Function
 
     '是否是垂直的
-    Public Function IsPerpendicularToVector(ByVal v As Point3d2) As Boolean
+    Public Function IsPerpendicularToVector(ByVal v As PolarPoint) As Boolean
         Return Tolerance.IsDiagonalAligned(v.GetAngle() - GetAngle())
     End Function
 
@@ -350,14 +350,14 @@ Public NotInheritable Class LineW2d
     ''' <summary>
     ''' Changes this line in place and raises Changed. GetTransformed returns a new line instead.
     ''' </summary>
-    Public Sub TransformBy(ByVal tf As Matrix2d) Implements ILinearEntity.ApplyTransform
+    Public Sub TransformBy(ByVal tf As Transform2D) Implements ILinearEntity.ApplyTransform
         StartPoint = StartPoint.TransformBy(tf)
         EndPoint = EndPoint.TransformBy(tf)
 
         OnChanged()
     End Sub
 
-    Public Sub TransformByInverse(ByVal t As Matrix2d) Implements ILinearEntity.ApplyInverseTransform
+    Public Sub TransformByInverse(ByVal t As Transform2D) Implements ILinearEntity.ApplyInverseTransform
         StartPoint = StartPoint.TransformByInverse(t)
         EndPoint = EndPoint.TransformByInverse(t)
 
@@ -365,7 +365,7 @@ Public NotInheritable Class LineW2d
     End Sub
 
 
-    Public Function GetTransformed(ByVal t As Matrix2d) As LineW2d
+    Public Function GetTransformed(ByVal t As Transform2D) As LineW2d
         Dim p1 = StartPoint.TransformBy(t)
         Dim p2 = EndPoint.TransformBy(t)
         Dim lw = New LineW2d(p1, p2)
@@ -375,7 +375,7 @@ Public NotInheritable Class LineW2d
     End Function
 
 
-    Public Function GetTransformedInverse(ByVal t As Matrix2d) As LineW2d
+    Public Function GetTransformedInverse(ByVal t As Transform2D) As LineW2d
         Dim p1 = StartPoint.TransformByInverse(t)
         Dim p2 = EndPoint.TransformByInverse(t)
         Dim lw = New LineW2d(p1, p2)
