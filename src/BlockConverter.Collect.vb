@@ -173,7 +173,7 @@ Partial Public NotInheritable Class BlockConverter
         Next
         tracker.SetHitCount(1, tracker.GetHitCount(1) + stepSize)
         For Each rectItem As RectangleW2d In _geometryBlock.GetRectangles()
-            rectItem.Translate(displayTransform)
+            rectItem.TransformBy(displayTransform)
         Next
         tracker.SetHitCount(1, tracker.GetHitCount(1) + stepSize)
         For Each frame As RuntimeFrameW2d In _geometryBlock.GetRuntimeFrames()

@@ -1412,7 +1412,7 @@ NextEntity:
                     tracker = converter.GetProgressTracker()
                     tracker.SetHitCount(1, tracker.GetHitCount(1) + converter.GetProgressTracker().GetSampleCount(1) \ 6)
                     For Each rectItem As RectangleW2d In converter.GetGeometryBlock().GetRectangles()
-                        rectItem.Translate(displayTransform)
+                        rectItem.TransformBy(displayTransform)
                     Next
                     tracker = converter.GetProgressTracker()
                     tracker.SetHitCount(1, tracker.GetHitCount(1) + converter.GetProgressTracker().GetSampleCount(1) \ 6)

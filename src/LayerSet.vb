@@ -69,17 +69,17 @@ Friend NotInheritable Class LayerSet
 #End Region
 
     Public Sub ApplyTransform(ByVal transform As Transform2D)
-        Me.Bounds.Translate(transform)
+        Me.Bounds.TransformBy(transform)
         Me.OnChanged()
     End Sub
 
     Public Sub RevertTransform(ByVal transform As Transform2D)
-        Me.Bounds.Transform(transform)
+        Me.Bounds.TransformByInverse(transform)
         Me.OnChanged()
     End Sub
 
     Public Function Clone(ByVal transform As Transform2D) As LayerSet
-        Dim rect = Me.Bounds.TranslateCopy(transform)
+        Dim rect = Me.Bounds.GetTransformed(transform)
 
         ' A fresh table keeps later edits to the copy apart from this one. Add cannot fail here
         ' because the source keys are already unique.
@@ -95,7 +95,7 @@ Friend NotInheritable Class LayerSet
     End Function
 
     Public Function CloneTransformed(ByVal transform As Transform2D) As LayerSet
-        Return Me.Clone(transform.Clone())
+        Return Me.Clone(transform.Inverse())
     End Function
 
     ''' <summary>

@@ -134,8 +134,8 @@ Public Structure PolarPoint
         Return New PolarPoint(matrix.GetM11() * GetX() + matrix.GetM12() * GetY() + matrix.GetM13(), matrix.GetM21() * GetX() + matrix.GetM22() * GetY() + matrix.GetM23(), (GetAngle() + matrix.GetRotation()) Mod (2 * Math.PI))
     End Function
 
-    Public Function TransformByCurrent(ByVal matrix As Transform2D) As PolarPoint
-        Return Transform(matrix.Clone())
+    Public Function TransformByInverse(ByVal matrix As Transform2D) As PolarPoint
+        Return Transform(matrix.Inverse())
     End Function
 
     ''' <summary>  

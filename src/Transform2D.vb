@@ -250,12 +250,11 @@ Public Structure Transform2D
     End Function
 
     ''' <summary>
-    ''' The result comes from GeometryMath.InvertMatrix(_matrix), not from copying this value, and
-    ''' its angle and scale are re-derived.
+    ''' The inverse comes from GeometryMath.InvertMatrix(_matrix), and its angle and scale are
+    ''' re-derived.
     ''' </summary>
-    Public Function Clone() As Transform2D
-        Dim inverse = GeometryMath.InvertMatrix(_matrix)
-        Return New Transform2D(inverse)
+    Public Function Inverse() As Transform2D
+        Return New Transform2D(GeometryMath.InvertMatrix(_matrix))
     End Function
 
 End Structure

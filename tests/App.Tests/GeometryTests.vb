@@ -103,7 +103,7 @@ Public Class GeometryTests
                 Assert.Equal(SpatialRelation.Intersection, flat.GetLocation(New LineW2d(-1, 1, 2, 1)))
                 Assert.Equal(SpatialRelation.IsInclusion, flat.GetLocation(New LineW2d(1, 1, 2, 2)))
 
-                flat.Translate(New Transform2D(0, New ScaleValue(1, 1), 10, 20))
+                flat.TransformBy(New Transform2D(0, New ScaleValue(1, 1), 10, 20))
                 Assert.Equal(10, flat.GetMinPoint().GetX(), 9)
                 Assert.Equal(23, flat.GetMaxPoint().GetY(), 9)
                 Dim copy = RectangleW2d.Deserialize(turned.Serialize())

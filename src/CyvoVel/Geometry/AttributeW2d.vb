@@ -75,12 +75,12 @@ Partial Public NotInheritable Class AttributeW2d
     End Sub
 
     Public Sub ApplyTransform(matrix As Transform2D) Implements ILinearEntity.ApplyTransform
-        GetRectangle().Translate(matrix)
+        GetRectangle().TransformBy(matrix)
         OnChanged()
     End Sub
 
     Public Sub ApplyInverseTransform(matrix As Transform2D) Implements ILinearEntity.ApplyInverseTransform
-        GetRectangle().Transform(matrix)
+        GetRectangle().TransformByInverse(matrix)
         OnChanged()
     End Sub
 
@@ -89,7 +89,7 @@ Partial Public NotInheritable Class AttributeW2d
     ''' straight into its fields.
     ''' </summary>
     Public Function CloneTransformed(matrix As Transform2D) As AttributeW2d
-        Dim p1 = GetRectangle().TranslateCopy(matrix)
+        Dim p1 = GetRectangle().GetTransformed(matrix)
 
         Dim copy = New AttributeW2d(p1)
         copy.SetLayerVisible(GetLayerVisible())
@@ -99,7 +99,7 @@ Partial Public NotInheritable Class AttributeW2d
     End Function
 
     Public Function CloneTransformedInverse(matrix As Transform2D) As AttributeW2d
-        Return CloneTransformed(matrix.Clone())
+        Return CloneTransformed(matrix.Inverse())
     End Function
 
     ''' <summary>

@@ -51,22 +51,22 @@ Public NotInheritable Class BTextW2d
         RaiseEvent Changed(Me)
     End Sub
     Public Sub TransformBy(ByVal matrix As Transform2D)
-        Me.Bounds.Translate(matrix)
+        Me.Bounds.TransformBy(matrix)
         Me.OnChanged()
     End Sub
     Public Sub InverseTransformBy(ByVal matrix As Transform2D)
-        Me.Bounds.Transform(matrix)
+        Me.Bounds.TransformByInverse(matrix)
         Me.OnChanged()
     End Sub
     Public Function CloneTransformed(matrix As Transform2D) As BTextW2d
-        Dim ms = Me.Bounds.TranslateCopy(matrix)
+        Dim ms = Me.Bounds.GetTransformed(matrix)
         Dim tob = New BTextW2d(Me.GetText, ms)
         ' The constructor does not set Visibility, so the copy would otherwise get the default.
         tob.Visibility = Me.Visibility
         Return tob
     End Function
-    Public Function CloneTransformedBy(ByVal matrix As Transform2D) As BTextW2d
-        Return Me.CloneTransformed(matrix.Clone())
+    Public Function CloneTransformedInverse(ByVal matrix As Transform2D) As BTextW2d
+        Return Me.CloneTransformed(matrix.Inverse())
     End Function
 #Region "序列化/化反序列化"
     Public Function Serialize() As Byte() Implements ICopyable.Serialize
@@ -207,18 +207,18 @@ Public NotInheritable Class BlockReferenceW2d
 #Region "矩阵操作函数"
     Public Sub TransformBy(ByVal matrix As Transform2D)
         If _hasBounds Then
-            Me.Bounds.Translate(matrix)
+            Me.Bounds.TransformBy(matrix)
         End If
         _blockId = Me.GetBlockId().PreMultiply(matrix)
         Call Me.OnChanged()
     End Sub
-    Public Sub TransformByHandle(matrix As Transform2D)
-        Call Me.TransformBy(matrix.Clone)
+    Public Sub InverseTransformBy(matrix As Transform2D)
+        Call Me.TransformBy(matrix.Inverse())
     End Sub
     Public Function CloneTransformed(matrix As Transform2D) As BlockReferenceW2d
         Dim rect As RectangleW2d = Nothing
         If _hasBounds Then
-            rect = Me.Bounds.TranslateCopy(matrix)
+            rect = Me.Bounds.GetTransformed(matrix)
         End If
         Dim blockref = Me.GetBlockId()
         Dim block2_rcs = blockref.PreMultiply(matrix)
@@ -228,8 +228,8 @@ Public NotInheritable Class BlockReferenceW2d
         tb.Visibility = Me.Visibility
         Return tb
     End Function
-    Public Function CloneTransformedBy(matrix As Transform2D) As BlockReferenceW2d
-        Return Me.CloneTransformed(matrix.Clone)
+    Public Function CloneTransformedInverse(matrix As Transform2D) As BlockReferenceW2d
+        Return Me.CloneTransformed(matrix.Inverse())
     End Function
 #End Region
 #Region "序列化/反序列化"

@@ -58,7 +58,7 @@ Public Structure PointW2d
     End Function
 
     Public Function TransformByInverse(ByVal t As Transform2D) As PointW2d
-        Return TransformBy(t.Clone())
+        Return TransformBy(t.Inverse())
     End Function
 
     '转实体对象

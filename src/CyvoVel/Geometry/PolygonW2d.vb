@@ -189,7 +189,7 @@ Public NotInheritable Class PolygonW2d
         pline.LayerVisible = LayerVisible
         Return pline
     End Function
-    Public Function GetAlternateTransformedCopy(p As Transform2D) As PolygonW2d
+    Public Function GetInverseTransformedCopy(p As Transform2D) As PolygonW2d
         Dim n As New List(Of PointW2d)
         For Each i In _Vertexes
             n.Add(i.TransformByInverse(p))

@@ -851,7 +851,7 @@ Public NotInheritable Class RectangleW2d
     ''' 转换为应用点
     ''' </summary>
     ''' <param name="ma"></param>
-    Public Sub Translate(ma As Transform2D)
+    Public Sub TransformBy(ma As Transform2D)
         _StartPoint = _StartPoint.Transform(ma)
         _EndPoint = _EndPoint.TransformBy(ma)
         NotifyChanged()
@@ -864,16 +864,16 @@ Public NotInheritable Class RectangleW2d
     ''' 转换为逆应用点
     ''' </summary>
     ''' <param name="ma"></param>
-    Public Sub Transform(ma As Transform2D)
-        _StartPoint = _StartPoint.TransformByCurrent(ma)
+    Public Sub TransformByInverse(ma As Transform2D)
+        _StartPoint = _StartPoint.TransformByInverse(ma)
         _EndPoint = _EndPoint.TransformByInverse(ma)
         NotifyChanged()
-        ' As in Translate, the caches are invalidated first so that ApplyAngle works from the
+        ' As in TransformBy, the caches are invalidated first so that ApplyAngle works from the
         ' diagonal angle of the new corners.
         ApplyAngle()
     End Sub
 
-    Public Function TranslateCopy(ma As Transform2D) As RectangleW2d
+    Public Function GetTransformed(ma As Transform2D) As RectangleW2d
         ' The copy goes through the constructor, so it gets fresh caches and its own ApplyAngle.
         ' The layer is set separately because the constructor leaves it at its default.
         Dim re As New RectangleW2d(Me._StartPoint.Transform(ma), Me._EndPoint.TransformBy(ma))
@@ -885,8 +885,8 @@ Public NotInheritable Class RectangleW2d
     ''' </summary>
     ''' <param name="ma"></param>
     ''' <returns></returns>
-    Public Function TransformCopy(ma As Transform2D) As RectangleW2d
-        Dim re As New RectangleW2d(Me._StartPoint.TransformByCurrent(ma), Me._EndPoint.TransformByInverse(ma))
+    Public Function GetTransformedInverse(ma As Transform2D) As RectangleW2d
+        Dim re As New RectangleW2d(Me._StartPoint.TransformByInverse(ma), Me._EndPoint.TransformByInverse(ma))
         re.SetLayerVisible(GetLayerVisible())
         Return re
     End Function
@@ -937,7 +937,7 @@ Public NotInheritable Class RectangleW2d
         Return "起点：" & GetStartPoint.Format(digit) & ",终点：" & GetEndPoint.ToFormattedString(digit)
     End Function
     Public Function Duplicate() As RectangleW2d
-        ' Unlike TranslateCopy, this does not carry the layer over.
+        ' Unlike GetTransformed, this does not carry the layer over.
         Return New RectangleW2d(GetStartPoint, GetEndPoint)
     End Function
 #End Region

@@ -486,8 +486,8 @@ Namespace CyvoVel.Geometry
         ''' True, and secondary texts are skipped when Nothing.
         ''' </summary>
         Public Sub TransformEntities(tr As Transform2D)
-            Me.GetBaseRectangle().Translate(tr)
-            If Me.HasClipRectangle() Then Me.GetClipRectangle().Translate(tr)
+            Me.GetBaseRectangle().TransformBy(tr)
+            If Me.HasClipRectangle() Then Me.GetClipRectangle().TransformBy(tr)
             For Each BText As BTextW2d In Me.GetTexts()
                 BText.TransformBy(tr)
             Next
@@ -501,10 +501,10 @@ Namespace CyvoVel.Geometry
             Next
         End Sub
         ''' <summary>
-        ''' Passes a clone, so the entities never receive the caller's transform object.
+        ''' Moves the entities by the inverse of tr.
         ''' </summary>
-        Public Sub TransformWithPlacement(tr As Transform2D)
-            TransformEntities(tr.Clone())
+        Public Sub TransformEntitiesInverse(tr As Transform2D)
+            TransformEntities(tr.Inverse())
         End Sub
 
         ''' <summary>
@@ -512,7 +512,7 @@ Namespace CyvoVel.Geometry
         ''' label lists, so AddStyleVariants on the copy leaves this frame's tags alone.
         ''' </summary>
         Public Function CloneTransformed(tr As Transform2D) As RuntimeFrameW2d
-            Dim rect5a = Me.GetBaseRectangle().TranslateCopy(tr)
+            Dim rect5a = Me.GetBaseRectangle().GetTransformed(tr)
             Dim temptextnote As New List(Of BTextW2d)
             For Each tn In Me.GetTexts()
                 temptextnote.Add(tn.CloneTransformed(tr))
@@ -531,7 +531,7 @@ Namespace CyvoVel.Geometry
                 tempattnote.Add(tn.CloneTransformed(tr))
             Next
             If Me.HasClipRectangle() Then
-                Dim ext5a = Me.GetClipRectangle().TranslateCopy(tr)
+                Dim ext5a = Me.GetClipRectangle().GetTransformed(tr)
                 Dim Rfw = New RuntimeFrameW2d(rect5a, ext5a)
                 Rfw.SetLayerVisibility(Me.GetLayerVisibility())
                 Rfw.SetFrameTags(Me.GetFrameTags().ToList)
@@ -563,8 +563,8 @@ Namespace CyvoVel.Geometry
                 Return Rfw
             End If
         End Function
-        Public Function CloneWithPlacement(tr As Transform2D) As RuntimeFrameW2d
-            Return CloneTransformed(tr.Clone())
+        Public Function CloneTransformedInverse(tr As Transform2D) As RuntimeFrameW2d
+            Return CloneTransformed(tr.Inverse())
         End Function
 
 #Region "IConvertToByteArrayAndFromByteArray"
