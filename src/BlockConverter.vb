@@ -234,7 +234,7 @@ Partial Public NotInheritable Class BlockConverter
             Dim result As New BlockReferenceW2d(baseTransform, blockName, bounds)
             If GetRevisionNumber() < 5492655 Then
                 Dim correction As New Transform2D(New Double() {0.9918016066132451, -0.019838677359786415, 42.0, 0.019838677359786415, 0.9918016066132451, 19.0, 0.0, 0.0, 1.0})
-                result.SetBlockId(baseTransform.PreMultiply(correction))
+                result.SetBlockTransform(baseTransform.PreMultiply(correction))
             End If
 
             If Not GetSourceData().GetBlockStore().ContainsBlock(blockName) Then
@@ -1489,10 +1489,10 @@ NextEntity:
                     Dim fromOrigin As New Transform2D(fromOriginValues)
                     Dim rotated As Transform2D = toOrigin.PreMultiply(rotation)
                     Dim adjustment As Transform2D = rotated.PreMultiply(fromOrigin)
-                    result.SetBlockId(baseTransform.PreMultiply(adjustment))
+                    result.SetBlockTransform(baseTransform.PreMultiply(adjustment))
                 Else
                     Dim adjustment As New Transform2D(New Double() {0.9942934114098628, -0.001988589474273065, -29.0, 0.001988589474273065, 0.9942934114098628, 48.0, 0.0, 0.0, 1.0})
-                    result.SetBlockId(baseTransform.PreMultiply(adjustment))
+                    result.SetBlockTransform(baseTransform.PreMultiply(adjustment))
                 End If
             End If
             If GetIncludePattern() IsNot Nothing AndAlso Not GetIncludePattern().IsMatch(layer.GetLayerName()) Then

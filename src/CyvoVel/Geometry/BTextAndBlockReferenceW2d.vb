@@ -59,11 +59,11 @@ Public NotInheritable Class BTextW2d
         Me.OnChanged()
     End Sub
     Public Function CloneTransformed(matrix As Transform2D) As BTextW2d
-        Dim ms = Me.Bounds.GetTransformed(matrix)
-        Dim tob = New BTextW2d(Me.GetText, ms)
+        Dim rect = Me.Bounds.GetTransformed(matrix)
+        Dim copy = New BTextW2d(Me.GetText, rect)
         ' The constructor does not set Visibility, so the copy would otherwise get the default.
-        tob.Visibility = Me.Visibility
-        Return tob
+        copy.Visibility = Me.Visibility
+        Return copy
     End Function
     Public Function CloneTransformedInverse(ByVal matrix As Transform2D) As BTextW2d
         Return Me.CloneTransformed(matrix.Inverse())
@@ -91,9 +91,9 @@ Public NotInheritable Class BTextW2d
     Public Shared Function Deserialize(data As Byte()) As BTextW2d
         Using MemoryStream As New IO.MemoryStream(data)
             Using binaryReader As New IO.BinaryReader(MemoryStream, Text.Encoding.Default)
-                Dim aa = binaryReader.ReadBytes(RectangleW2d.SerializedSize())
-                Dim bb = binaryReader.ReadString()
-                Dim bt = New BTextW2d(bb, RectangleW2d.Deserialize(aa))
+                Dim boundsBytes = binaryReader.ReadBytes(RectangleW2d.SerializedSize())
+                Dim text = binaryReader.ReadString()
+                Dim bt = New BTextW2d(text, RectangleW2d.Deserialize(boundsBytes))
                 ' Visibility is set after construction, so no Changed event is raised during
                 ' restore.
                 bt.Visibility = binaryReader.ReadInt32()
@@ -112,14 +112,13 @@ Public NotInheritable Class BlockReferenceW2d
     Inherits Entity2
     Implements ITransformable, ICopyable
     ''' <summary>
-    ''' This is a Transform2D despite its name; TransformBy and CloneTransformed pre-multiply it by
-    ''' the matrix.
+    ''' TransformBy and CloneTransformed pre-multiply it by the matrix.
     ''' </summary>
-    Private _blockId As Transform2D
+    Private _blockTransform As Transform2D
     Private _blockName As String
     Private _hasBounds As Boolean
-    Sub New(ByVal blockId As Transform2D, ByVal blockName As String, rect As RectangleW2d)
-        _blockId = blockId
+    Sub New(ByVal blockTransform As Transform2D, ByVal blockName As String, rect As RectangleW2d)
+        _blockTransform = blockTransform
         ' The name is stored lower-cased, so ResolveBlock looks up blocks without regard to case.
         ' A Nothing name throws here.
         _blockName = blockName.ToLower
@@ -128,11 +127,11 @@ Public NotInheritable Class BlockReferenceW2d
         Me.Body = rect
         _hasBounds = Me.Body IsNot Nothing
     End Sub
-    Public Function GetBlockId() As Transform2D
-        Return _blockId
+    Public Function GetBlockTransform() As Transform2D
+        Return _blockTransform
     End Function
-    Public Sub SetBlockId(blockId As Transform2D)
-        _blockId = blockId
+    Public Sub SetBlockTransform(blockTransform As Transform2D)
+        _blockTransform = blockTransform
     End Sub
     Public Overloads Function GetBlockName() As String
         Return _blockName
@@ -209,7 +208,7 @@ Public NotInheritable Class BlockReferenceW2d
         If _hasBounds Then
             Me.Bounds.TransformBy(matrix)
         End If
-        _blockId = Me.GetBlockId().PreMultiply(matrix)
+        _blockTransform = Me.GetBlockTransform().PreMultiply(matrix)
         Call Me.OnChanged()
     End Sub
     Public Sub InverseTransformBy(matrix As Transform2D)
@@ -220,13 +219,13 @@ Public NotInheritable Class BlockReferenceW2d
         If _hasBounds Then
             rect = Me.Bounds.GetTransformed(matrix)
         End If
-        Dim blockref = Me.GetBlockId()
-        Dim block2_rcs = blockref.PreMultiply(matrix)
+        Dim transform = Me.GetBlockTransform()
+        Dim moved = transform.PreMultiply(matrix)
         ' The clone gets only Visibility carried over; its attributes start empty and both flags
         ' are False.
-        Dim tb As New BlockReferenceW2d(block2_rcs, Me.GetBlockName, rect)
-        tb.Visibility = Me.Visibility
-        Return tb
+        Dim copy As New BlockReferenceW2d(moved, Me.GetBlockName, rect)
+        copy.Visibility = Me.Visibility
+        Return copy
     End Function
     Public Function CloneTransformedInverse(matrix As Transform2D) As BlockReferenceW2d
         Return Me.CloneTransformed(matrix.Inverse())
@@ -237,7 +236,7 @@ Public NotInheritable Class BlockReferenceW2d
         Using MemoryStream As New IO.MemoryStream()
             Using binaryWriter As New IO.BinaryWriter(MemoryStream, Text.Encoding.Default)
                 With binaryWriter
-                    .Write(_blockId.ToBytes())
+                    .Write(_blockTransform.ToBytes())
                     .Write(_blockName)
                     ' The flag comes first so Deserialize knows whether rectangle bytes follow.
                     .Write(_hasBounds)
@@ -265,30 +264,30 @@ Public NotInheritable Class BlockReferenceW2d
             Using binaryReader As New IO.BinaryReader(MemoryStream, Text.Encoding.Default)
                 ' Transform2D.ToBytes must produce exactly GetSize() bytes, or every later field
                 ' is misread.
-                Dim c0 = binaryReader.ReadBytes(Transform2D.GetSize())
-                Dim c1 = binaryReader.ReadString()
-                Dim c2 = binaryReader.ReadBoolean
-                Dim _c2 As RectangleW2d = Nothing
-                If c2 Then
-                    _c2 = RectangleW2d.Deserialize((binaryReader.ReadBytes(RectangleW2d.SerializedSize())))
+                Dim transformBytes = binaryReader.ReadBytes(Transform2D.GetSize())
+                Dim blockName = binaryReader.ReadString()
+                Dim hasBounds = binaryReader.ReadBoolean
+                Dim bounds As RectangleW2d = Nothing
+                If hasBounds Then
+                    bounds = RectangleW2d.Deserialize((binaryReader.ReadBytes(RectangleW2d.SerializedSize())))
                 End If
-                Dim _c4 As New Dictionary(Of String, String)
+                Dim attributes As New Dictionary(Of String, String)
                 ' The bound is read once; a count of zero gives 0 To -1 and the loop does not run.
                 For pi As Integer = 0 To binaryReader.ReadInt32() - 1
                     Dim paramKey = binaryReader.ReadString()
                     Dim paramValue = binaryReader.ReadString()
-                    _c4.Add(paramKey, paramValue)
+                    attributes.Add(paramKey, paramValue)
                 Next
-                Dim c5 = binaryReader.ReadInt32()
-                Dim c6 = binaryReader.ReadBoolean
-                Dim c7 = binaryReader.ReadBoolean
-                Dim blockref = New BlockReferenceW2d(Transform2D.FromBytes(c0), c1, _c2)
-                blockref.Visibility = c5
-                blockref.SetFlagged(c6)
-                blockref.SetSuppressed(c7)
+                Dim visibility = binaryReader.ReadInt32()
+                Dim flagged = binaryReader.ReadBoolean
+                Dim suppressed = binaryReader.ReadBoolean
+                Dim blockref = New BlockReferenceW2d(Transform2D.FromBytes(transformBytes), blockName, bounds)
+                blockref.Visibility = visibility
+                blockref.SetFlagged(flagged)
+                blockref.SetSuppressed(suppressed)
                 ' There is no setter for the attributes, so the field is assigned directly without
                 ' raising Changed.
-                blockref._attributes = _c4
+                blockref._attributes = attributes
                 Return blockref
             End Using
         End Using
