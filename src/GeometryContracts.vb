@@ -47,19 +47,19 @@ End Interface
 ''' NativeGeometry is the only kind; nothing registers one, since its native library is not here.
 ''' </summary>
 Friend MustInherit Class MathBackend
-    Public MustOverride Function Distance(ByVal startPoint As CyvoVel.Geometry.PointW2d, ByVal endPoint As CyvoVel.Geometry.PointW2d) As Double
+    Public MustOverride Function Direction(ByVal startPoint As CyvoVel.Geometry.PointW2d, ByVal endPoint As CyvoVel.Geometry.PointW2d) As Double
     Public MustOverride Function Angle(ByVal line As CurveFunction) As Double
     Public MustOverride Function AngleBetweenLines(ByVal firstLine As CyvoVel.Geometry.LineW2d, ByVal secondLine As CyvoVel.Geometry.LineW2d) As Double
     Public MustOverride Function AngleBetweenLines(ByVal firstLine As CurveFunction, ByVal secondLine As CurveFunction) As Double
-    Public MustOverride Function Apply(ByVal radX As Double) As Double
-    Public MustOverride Function Apply(ByVal radX As Double, ByVal radY As Double) As Double
+    Public MustOverride Function NormalizeAngle(ByVal radX As Double) As Double
+    Public MustOverride Function NormalizeAngle(ByVal radX As Double, ByVal radY As Double) As Double
     Public MustOverride Function IntersectLines(ByVal line1 As CyvoVel.Geometry.LineW2d, ByVal line2 As CyvoVel.Geometry.LineW2d, ByVal tolerance As Double) As PolarPoint
-    Public MustOverride Function Scale(ByVal value As Double, ByVal count As Integer) As Double
-    Public MustOverride Function IsBelowLimit(ByVal radX As Double, ByVal radY As Double) As Boolean
-    Public MustOverride Function IsAboveLimit(ByVal radX As Double, ByVal radY As Double) As Boolean
-    Public MustOverride Function IsNearZero(ByVal radX As Double, ByVal radY As Double) As Boolean
-    Public MustOverride Function TransformBounds(ByVal adbValues As Double()) As Double()
-    Public MustOverride Function Measure(ByVal param1 As Double) As Double
+    Public MustOverride Function ShiftBits(ByVal value As Double, ByVal count As Integer) As Double
+    Public MustOverride Function IsQuadrantAligned(ByVal radX As Double, ByVal radY As Double) As Boolean
+    Public MustOverride Function IsDiagonalAligned(ByVal radX As Double, ByVal radY As Double) As Boolean
+    Public MustOverride Function IsOffsetAligned(ByVal radX As Double, ByVal radY As Double) As Boolean
+    Public MustOverride Function InvertMatrix(ByVal matrix As Double()) As Double()
+    Public MustOverride Function ArcSine(ByVal value As Double) As Double
 End Class
 
 ''' <summary>

@@ -128,7 +128,7 @@ Friend NotInheritable Class GeometryMath
             ' d, hence Math.Abs. For example, d = -π/2 gives 0, so the result is True.
             Return Math.Abs(d Mod Math.PI / 2) < Tolerance
         Else
-            Return GetBackend().IsBelowLimit(d, Tolerance)
+            Return GetBackend().IsQuadrantAligned(d, Tolerance)
         End If
     End Function
 
@@ -142,7 +142,7 @@ Friend NotInheritable Class GeometryMath
             ' IEEERemainder folds into [-π/2, π/2] whatever the sign of d; d = -π/2 gives 0.
             Return Math.Abs(Math.IEEERemainder(d + Math.PI / 2, Math.PI)) < Tolerance
         Else
-            Return GetBackend().IsAboveLimit(d, Tolerance)
+            Return GetBackend().IsDiagonalAligned(d, Tolerance)
         End If
     End Function
 
@@ -156,7 +156,7 @@ Friend NotInheritable Class GeometryMath
             ' IEEERemainder folds into [-π/4, π/4] whatever the sign of d; 0, π/2 and -π give 0.
             Return Math.Abs(Math.IEEERemainder(d, Math.PI / 2)) < Tolerance
         Else
-            Return GetBackend().IsNearZero(d, Tolerance)
+            Return GetBackend().IsOffsetAligned(d, Tolerance)
         End If
     End Function
 
@@ -170,7 +170,7 @@ Friend NotInheritable Class GeometryMath
         If GetBackend() Is Nothing Then
             Return Math.Asin(d Mod Math.PI)
         Else
-            Return GetBackend().Measure(d)
+            Return GetBackend().ArcSine(d)
         End If
 
     End Function
@@ -186,7 +186,7 @@ Friend NotInheritable Class GeometryMath
             ' The direction from point1 to point2 against +X, in (-π, π].
             Return Math.Atan2(point2.GetY() - point1.GetY(), point2.GetX() - point1.GetX())
         Else
-            Return GetBackend().Distance(point1, point2)
+            Return GetBackend().Direction(point1, point2)
         End If
     End Function
 
@@ -288,7 +288,7 @@ Friend NotInheritable Class GeometryMath
             ' in (0, π). For example, d = π/3 gives 5π/6 and d = -π/3 gives π/6.
             Return d Mod Math.PI / 2 + Math.PI / 2
         Else
-            Return GetBackend().Apply(d)
+            Return GetBackend().NormalizeAngle(d)
         End If
     End Function
 
@@ -298,7 +298,7 @@ Friend NotInheritable Class GeometryMath
             ' d = π with d1 = 0.6 gives 0.
             Return d1 + Math.IEEERemainder(d - d1, Math.PI)
         Else
-            Return GetBackend().Apply(d, d1)
+            Return GetBackend().NormalizeAngle(d, d1)
         End If
     End Function
 
@@ -334,7 +334,7 @@ Friend NotInheritable Class GeometryMath
                 Return CLng(d) << Math.Abs(v)
             End If
         Else
-            Return GetBackend().Scale(d, v)
+            Return GetBackend().ShiftBits(d, v)
         End If
     End Function
 
@@ -355,7 +355,7 @@ Friend NotInheritable Class GeometryMath
                     (value(5) * value(6) - value(3) * value(8)) / m_Det, (value(0) * value(8) - value(2) * value(6)) / m_Det, (value(2) * value(3) - value(0) * value(5)) / m_Det,
                     (value(3) * value(7) - value(4) * value(6)) / m_Det, (value(1) * value(6) - value(0) * value(7)) / m_Det, (value(0) * value(4) - value(1) * value(3)) / m_Det}
         Else
-            Return GetBackend().TransformBounds(matrix)
+            Return GetBackend().InvertMatrix(matrix)
         End If
     End Function
 

@@ -16,7 +16,7 @@ Friend NotInheritable Class NativeGeometry
         Me.callback = callback
     End Sub
 
-    Public Overrides Function Distance(ByVal startPoint As CyvoVel.Geometry.PointW2d, ByVal endPoint As CyvoVel.Geometry.PointW2d) As Double
+    Public Overrides Function Direction(ByVal startPoint As CyvoVel.Geometry.PointW2d, ByVal endPoint As CyvoVel.Geometry.PointW2d) As Double
         Dim dx As Double() = {endPoint.GetX() - startPoint.GetX()}
         Dim dy As Double() = {endPoint.GetY() - startPoint.GetY()}
         Dim RetVal As Double() = {0.0}
@@ -54,14 +54,14 @@ Friend NotInheritable Class NativeGeometry
         Return RetVal(0)
     End Function
 
-    Public Overrides Function Apply(ByVal radX As Double) As Double
+    Public Overrides Function NormalizeAngle(ByVal radX As Double) As Double
         Dim RetVal As Double() = {0.0}
         Dim valueX As Double() = {radX}
         InvokeNative(4, RetVal, valueX)
         Return RetVal(0)
     End Function
 
-    Public Overrides Function Apply(ByVal radX As Double, ByVal radY As Double) As Double
+    Public Overrides Function NormalizeAngle(ByVal radX As Double, ByVal radY As Double) As Double
         Dim RetVal As Double() = {0.0}
         Dim valueX As Double() = {radX}
         Dim valueY As Double() = {radY}
@@ -105,7 +105,7 @@ Friend NotInheritable Class NativeGeometry
         Return New PolarPoint(output.StartPoint.X, output.StartPoint.Y, output.Angle)
     End Function
 
-    Public Overrides Function Scale(ByVal value As Double, ByVal count As Integer) As Double
+    Public Overrides Function ShiftBits(ByVal value As Double, ByVal count As Integer) As Double
         Dim RetVal As Double() = {0.0}
         Dim valueBuffer As Double() = {value}
         Dim countBuffer As Integer() = {count}
@@ -113,37 +113,37 @@ Friend NotInheritable Class NativeGeometry
         Return RetVal(0)
     End Function
 
-    Public Overrides Function IsBelowLimit(ByVal radX As Double, ByVal radY As Double) As Boolean
+    Public Overrides Function IsQuadrantAligned(ByVal radX As Double, ByVal radY As Double) As Boolean
         Return InvokeComparison(8, radX, radY)
     End Function
 
-    Public Overrides Function IsAboveLimit(ByVal radX As Double, ByVal radY As Double) As Boolean
+    Public Overrides Function IsDiagonalAligned(ByVal radX As Double, ByVal radY As Double) As Boolean
         Return InvokeComparison(9, radX, radY)
     End Function
 
-    Public Overrides Function IsNearZero(ByVal radX As Double, ByVal radY As Double) As Boolean
+    Public Overrides Function IsOffsetAligned(ByVal radX As Double, ByVal radY As Double) As Boolean
         Return InvokeComparison(10, radX, radY)
     End Function
 
     ''' <summary>
-    ''' adbValues needs at least nine entries. All nine go in and out, filling every pointer slot,
+    ''' matrix needs at least nine entries. All nine go in and out, filling every pointer slot,
     ''' and come back in the same order.
     ''' </summary>
-    Public Overrides Function TransformBounds(ByVal adbValues As Double()) As Double()
-        Dim lowerLeft_x As Double() = {adbValues(0)}
-        Dim lowerLeft_y As Double() = {adbValues(1)}
-        Dim UpperRight_x As Double() = {adbValues(2)}
-        Dim UpperRight_y As Double() = {adbValues(3)}
-        Dim lowerRight_x As Double() = {adbValues(4)}
-        Dim lowerRight_y As Double() = {adbValues(5)}
-        Dim UpperLeft_x As Double() = {adbValues(6)}
-        Dim UpperLeft_y As Double() = {adbValues(7)}
-        Dim i As Double() = {adbValues(8)}
+    Public Overrides Function InvertMatrix(ByVal matrix As Double()) As Double()
+        Dim m11 As Double() = {matrix(0)}
+        Dim m12 As Double() = {matrix(1)}
+        Dim m13 As Double() = {matrix(2)}
+        Dim m21 As Double() = {matrix(3)}
+        Dim m22 As Double() = {matrix(4)}
+        Dim m23 As Double() = {matrix(5)}
+        Dim m31 As Double() = {matrix(6)}
+        Dim m32 As Double() = {matrix(7)}
+        Dim m33 As Double() = {matrix(8)}
 
-        InvokeNative(11, lowerLeft_x, lowerLeft_y, UpperRight_x, UpperRight_y, lowerRight_x,
-                     lowerRight_y, UpperLeft_x, UpperLeft_y, i)
-        Return New Double() {lowerLeft_x(0), lowerLeft_y(0), UpperRight_x(0), UpperRight_y(0), lowerRight_x(0),
-                             lowerRight_y(0), UpperLeft_x(0), UpperLeft_y(0), i(0)}
+        InvokeNative(11, m11, m12, m13, m21, m22,
+                     m23, m31, m32, m33)
+        Return New Double() {m11(0), m12(0), m13(0), m21(0), m22(0),
+                             m23(0), m31(0), m32(0), m33(0)}
     End Function
 
     Private Function InvokeComparison(ByVal index As Integer, ByVal radX As Double, ByVal radY As Double) As Boolean
@@ -155,9 +155,9 @@ Friend NotInheritable Class NativeGeometry
         Return RetVal(0) <> 0
     End Function
 
-    Public Overrides Function Measure(ByVal param1 As Double) As Double
+    Public Overrides Function ArcSine(ByVal value As Double) As Double
         Dim RetVal As Double() = {0.0}
-        Dim valueBuffer As Double() = {param1}
+        Dim valueBuffer As Double() = {value}
         InvokeNative(12, RetVal, valueBuffer)
         Return RetVal(0)
     End Function
