@@ -8,7 +8,7 @@ Friend NotInheritable Class ColorConverter
     ''' <param name="intRed">红色 0-255</param>
     ''' <param name="intGreen">绿色 0-255</param>
     ''' <param name="intBlue">蓝色 0-255</param>
-    Public Shared Function ToHsv(ByVal intRed As Integer, ByVal intGreen As Integer, ByVal intBlue As Integer) As HsvColor3
+    Public Shared Function ToHsv(ByVal intRed As Integer, ByVal intGreen As Integer, ByVal intBlue As Integer) As HsvColor
         ' Channels are expected in 0-255; dividing by 255.0 forces floating division and maps each
         ' to 0-1.
         Dim r As Double = intRed / 255.0
@@ -39,13 +39,13 @@ Friend NotInheritable Class ColorConverter
         ' Black (max = 0) gets saturation 0 instead of dividing by zero. Example: (255,0,0)
         ' returns (0, 1, 1).
         Dim s As Double = If((max = 0), 0.0, (1.0 - (min / max)))
-        Return New HsvColor3(h, s, max)
+        Return New HsvColor(h, s, max)
     End Function
 
     ''' <summary>
     ''' 从Color()对象转换
     ''' </summary>
-    Public Shared Function ToHsv(ByVal clr As System.Drawing.Color) As HsvColor3
+    Public Shared Function ToHsv(ByVal clr As System.Drawing.Color) As HsvColor
         ' Color channels are bytes, so this overload always meets the 0-255 range of the integer
         ' overload.
         Return ToHsv(clr.R, clr.G, clr.B)
@@ -54,8 +54,8 @@ Friend NotInheritable Class ColorConverter
     ''' <summary>
     ''' RGB转HSL
     ''' </summary>
-    Public Shared Function ToHsl(ByVal intRed As Integer, ByVal intGreen As Integer, ByVal intBlue As Integer) As HsvColor
-        ' Hue is computed as in ToHsv; the returned HsvColor carries hue, saturation and
+    Public Shared Function ToHsl(ByVal intRed As Integer, ByVal intGreen As Integer, ByVal intBlue As Integer) As HslColor
+        ' Hue is computed as in ToHsv; the returned HslColor carries hue, saturation and
         ' lightness, in that order.
         Dim max, min, g, b As Double
         Dim h As Double = 0
@@ -91,10 +91,10 @@ Friend NotInheritable Class ColorConverter
         ElseIf (l > 0.5) Then
             s = (max - min) / (2 - (max + min))
         End If
-        Return New HsvColor(h, s, l)
+        Return New HslColor(h, s, l)
     End Function
 
-    Public Shared Function ToHsl(ByVal clr As System.Drawing.Color) As HsvColor
+    Public Shared Function ToHsl(ByVal clr As System.Drawing.Color) As HslColor
         Return ToHsl(clr.R, clr.G, clr.B)
     End Function
 
@@ -145,14 +145,14 @@ Friend NotInheritable Class ColorConverter
         Dim b As Double = intBlue / 255.0
         ' Each channel is linearised piecewise: small values are divided by 12.92, the rest go
         ' through a power curve.
-        Dim EnhancedRed As Double = If(r > 0.04045, Math.Pow((r + 0.055) / 1.055, 2.4), r / 12.92)
-        Dim EnhancedGreen As Double = If(g > 0.04045, Math.Pow((g + 0.055) / 1.055, 2.4), g / 12.92)
-        Dim EnhancedBlue As Double = If(b > 0.04045, Math.Pow((b + 0.055) / 1.055, 2.4), b / 12.92)
+        Dim linearRed As Double = If(r > 0.04045, Math.Pow((r + 0.055) / 1.055, 2.4), r / 12.92)
+        Dim linearGreen As Double = If(g > 0.04045, Math.Pow((g + 0.055) / 1.055, 2.4), g / 12.92)
+        Dim linearBlue As Double = If(b > 0.04045, Math.Pow((b + 0.055) / 1.055, 2.4), b / 12.92)
 
         ' The rows give X, Y, Z. White yields Y = 0.2126+0.7152+0.0722 = 1.0.
-        Dim x As Double = (EnhancedRed * 0.4124) + (EnhancedGreen * 0.3576) + (EnhancedBlue * 0.1805)
-        Dim y As Double = (EnhancedRed * 0.2126) + (EnhancedGreen * 0.7152) + (EnhancedBlue * 0.0722)
-        Dim z As Double = (EnhancedRed * 0.0193) + (EnhancedGreen * 0.1192) + (EnhancedBlue * 0.9505)
+        Dim x As Double = (linearRed * 0.4124) + (linearGreen * 0.3576) + (linearBlue * 0.1805)
+        Dim y As Double = (linearRed * 0.2126) + (linearGreen * 0.7152) + (linearBlue * 0.0722)
+        Dim z As Double = (linearRed * 0.0193) + (linearGreen * 0.1192) + (linearBlue * 0.9505)
         Return New XyzColor(x, y, z)
     End Function
 
@@ -215,7 +215,7 @@ Friend NotInheritable Class ColorConverter
         Return New RgbColor(CInt(Fix(r * 255)), CInt(Fix(g * 255)), CInt(Fix(b * 255)))
     End Function
 
-    Public Shared Function HsvToHsl(ByVal intHue As Double, ByVal intSaturation As Double, ByVal intBrightness As Double) As HsvColor
+    Public Shared Function HsvToHsl(ByVal intHue As Double, ByVal intSaturation As Double, ByVal intBrightness As Double) As HslColor
         ' These conversions go through integer RGB, so results carry its truncation, and a round
         ' trip may differ by a step.
         Dim tmp As RgbColor = HsvToRgb(intHue, intSaturation, intBrightness)
@@ -248,39 +248,39 @@ Friend NotInheritable Class ColorConverter
         Dim b As Double = If(intBrightness < 0.5, intBrightness * (1 + intSaturation), intBrightness + intSaturation - intBrightness * intSaturation)
         Dim a As Double = 2 * intBrightness - b
         Dim nHue As Double = intHue / 360
-        Dim tmpHex(2) As Double
+        Dim channels(2) As Double
 
         ' Red, green and blue sample the hue shifted by +1/3, 0 and -1/3 of a turn; the loop wraps
         ' each into 0-1.
-        tmpHex(0) = nHue + 0.3333333333333333
-        tmpHex(1) = nHue
-        tmpHex(2) = nHue - 0.3333333333333333
+        channels(0) = nHue + 0.3333333333333333
+        channels(1) = nHue
+        channels(2) = nHue - 0.3333333333333333
 
         For i As Integer = 0 To 2
-            If tmpHex(i) < 0 Then
-                tmpHex(i) = tmpHex(i) + 1
+            If channels(i) < 0 Then
+                channels(i) = channels(i) + 1
             End If
-            If tmpHex(i) > 1 Then
-                tmpHex(i) = tmpHex(i) - 1
+            If channels(i) > 1 Then
+                channels(i) = channels(i) - 1
             End If
             ' The value rises from a to b below 1/6, holds b until 1/2, falls until 2/3, then
             ' stays at a. Example: (0, 1, 0.5) gives b = 1, a = 0, and red 1/3 → 255, green 0 → 0,
             ' blue 2/3 → 0.
-            If tmpHex(i) * 6 < 1 Then
-                tmpHex(i) = a + (b - a) * 6 * tmpHex(i)
-            ElseIf tmpHex(i) * 2 < 1 Then
-                tmpHex(i) = b
-            ElseIf tmpHex(i) * 3 < 2 Then
-                tmpHex(i) = a + (b - a) * (2 / 3 - tmpHex(i)) * 6
+            If channels(i) * 6 < 1 Then
+                channels(i) = a + (b - a) * 6 * channels(i)
+            ElseIf channels(i) * 2 < 1 Then
+                channels(i) = b
+            ElseIf channels(i) * 3 < 2 Then
+                channels(i) = a + (b - a) * (2 / 3 - channels(i)) * 6
             Else
-                tmpHex(i) = a
+                channels(i) = a
             End If
         Next
 
-        Return New RgbColor(CInt(Fix(tmpHex(0) * 255)), CInt(Fix(tmpHex(1) * 255)), CInt(Fix(tmpHex(2) * 255)))
+        Return New RgbColor(CInt(Fix(channels(0) * 255)), CInt(Fix(channels(1) * 255)), CInt(Fix(channels(2) * 255)))
     End Function
 
-    Public Shared Function HslToHsv(ByVal intHue As Double, ByVal intSaturation As Double, ByVal intBrightness As Double) As HsvColor3
+    Public Shared Function HslToHsv(ByVal intHue As Double, ByVal intSaturation As Double, ByVal intBrightness As Double) As HsvColor
         Dim tmp As RgbColor = HslToRgb(intHue, intSaturation, intBrightness)
         Return ToHsv(tmp.GetRed(), tmp.GetGreen(), tmp.GetBlue())
     End Function
@@ -311,12 +311,12 @@ Friend NotInheritable Class ColorConverter
         Return New RgbColor(intRed, intGreen, intBlue)
     End Function
 
-    Public Shared Function CmykToHsl(ByVal intCyan As Double, ByVal intMagenta As Double, ByVal intYellow As Double, ByVal intKey As Double) As HsvColor
+    Public Shared Function CmykToHsl(ByVal intCyan As Double, ByVal intMagenta As Double, ByVal intYellow As Double, ByVal intKey As Double) As HslColor
         Dim tmp As RgbColor = CmykToRgb(intCyan, intMagenta, intYellow, intKey)
         Return ToHsl(tmp.GetRed(), tmp.GetGreen(), tmp.GetBlue())
     End Function
 
-    Public Shared Function CmykToHsv(ByVal intCyan As Double, ByVal intMagenta As Double, ByVal intYellow As Double, ByVal intKey As Double) As HsvColor3
+    Public Shared Function CmykToHsv(ByVal intCyan As Double, ByVal intMagenta As Double, ByVal intYellow As Double, ByVal intKey As Double) As HsvColor
         Dim tmp As RgbColor = CmykToRgb(intCyan, intMagenta, intYellow, intKey)
         Return ToHsv(tmp.GetRed(), tmp.GetGreen(), tmp.GetBlue())
     End Function
@@ -340,12 +340,12 @@ Friend NotInheritable Class ColorConverter
         Return rgb
     End Function
 
-    Public Shared Function YuvToHsl(ByVal intY As Double, ByVal intU As Double, ByVal intV As Double) As HsvColor
+    Public Shared Function YuvToHsl(ByVal intY As Double, ByVal intU As Double, ByVal intV As Double) As HslColor
         Dim tmp As RgbColor = YuvToRgb(intY, intU, intV)
         Return ToHsl(tmp.GetRed(), tmp.GetGreen(), tmp.GetBlue())
     End Function
 
-    Public Shared Function YuvToHsv(ByVal intY As Double, ByVal intU As Double, ByVal intV As Double) As HsvColor3
+    Public Shared Function YuvToHsv(ByVal intY As Double, ByVal intU As Double, ByVal intV As Double) As HsvColor
         Dim tmp As RgbColor = YuvToRgb(intY, intU, intV)
         Return ToHsv(tmp.GetRed(), tmp.GetGreen(), tmp.GetBlue())
     End Function
@@ -387,7 +387,7 @@ Friend NotInheritable Class ColorConverter
     ''' This is the CIE Lab f(t). The cube root applies above the threshold, and the linear part
     ''' below it meets the cube root there (about 0.2069), so small ratios stay finite.
     ''' </summary>
-    Private Shared Function EnhancedLAB_PIVOT_XYZ(ByVal v As Double) As Double
+    Private Shared Function LabPivot(ByVal v As Double) As Double
         If v > 0.008856 Then
             Return Math.Pow(v, (1.0 / 3.0))
         Else
@@ -399,25 +399,25 @@ Friend NotInheritable Class ColorConverter
         Dim lab As Vector3d = Vector3d.Zero
         ' Reference white components must be non-zero. L goes in X, a in Y and b in Z; reference
         ' white itself gives (100, 0, 0).
-        lab.SetX((116.0 * EnhancedLAB_PIVOT_XYZ(y / XyzColor.ReferenceWhite.GetY())) - 16.0)
-        lab.SetY(500.0 * (EnhancedLAB_PIVOT_XYZ(x / XyzColor.ReferenceWhite.GetX()) - EnhancedLAB_PIVOT_XYZ(y / XyzColor.ReferenceWhite.GetY())))
-        lab.SetZ(200.0 * (EnhancedLAB_PIVOT_XYZ(y / XyzColor.ReferenceWhite.GetY()) - EnhancedLAB_PIVOT_XYZ(z / XyzColor.ReferenceWhite.GetZ())))
+        lab.SetX((116.0 * LabPivot(y / XyzColor.ReferenceWhite.GetY())) - 16.0)
+        lab.SetY(500.0 * (LabPivot(x / XyzColor.ReferenceWhite.GetX()) - LabPivot(y / XyzColor.ReferenceWhite.GetY())))
+        lab.SetZ(200.0 * (LabPivot(y / XyzColor.ReferenceWhite.GetY()) - LabPivot(z / XyzColor.ReferenceWhite.GetZ())))
         Return lab
     End Function
 
     Public Shared Function LabToXyz(ByVal l As Double, ByVal a As Double, ByVal b As Double) As XyzColor
-        ' delta is 6/29. The else branches invert the linear part of EnhancedLAB_PIVOT_XYZ.
+        ' delta is 6/29. The else branches invert the linear part of LabPivot.
         Dim delta As Double = 0.20689655172413793
-        ' Y holds f(y) here; the Y result is o. L = 100 with a = b = 0 returns reference white.
-        Dim Y As Double = (l + 16.0) / 116.0
-        Dim J As Double = Y + (a / 500.0)
-        Dim K As Double = Y - (b / 200.0)
+        ' L = 100 with a = b = 0 returns reference white.
+        Dim fy As Double = (l + 16.0) / 116.0
+        Dim fx As Double = fy + (a / 500.0)
+        Dim fz As Double = fy - (b / 200.0)
 
-        Dim x As Double = If((J > delta), XyzColor.ReferenceWhite.GetX() * (J * J * J), (J - 4 / 29) * 3 * (delta * delta) * XyzColor.ReferenceWhite.GetX())
-        Dim o As Double = If((Y > delta), XyzColor.ReferenceWhite.GetY() * (Y * Y * Y), (Y - 4 / 29) * 3 * (delta * delta) * XyzColor.ReferenceWhite.GetY())
-        Dim z As Double = If((K > delta), XyzColor.ReferenceWhite.GetZ() * (K * K * K), (K - 4 / 29) * 3 * (delta * delta) * XyzColor.ReferenceWhite.GetZ())
+        Dim x As Double = If((fx > delta), XyzColor.ReferenceWhite.GetX() * (fx * fx * fx), (fx - 4 / 29) * 3 * (delta * delta) * XyzColor.ReferenceWhite.GetX())
+        Dim y As Double = If((fy > delta), XyzColor.ReferenceWhite.GetY() * (fy * fy * fy), (fy - 4 / 29) * 3 * (delta * delta) * XyzColor.ReferenceWhite.GetY())
+        Dim z As Double = If((fz > delta), XyzColor.ReferenceWhite.GetZ() * (fz * fz * fz), (fz - 4 / 29) * 3 * (delta * delta) * XyzColor.ReferenceWhite.GetZ())
 
-        Return New XyzColor(x, o, z)
+        Return New XyzColor(x, y, z)
     End Function
 
 #End Region
@@ -431,7 +431,7 @@ Friend NotInheritable Class ColorConverter
 #End Region
 
 #Region " RGB转化成HSV"
-    Public Shared Function RgbToHsvInt(ByVal rgb As RgbColor) As HsvColor2
+    Public Shared Function RgbToHsvInt(ByVal rgb As RgbColor) As IntegerHsvColor
         Dim nMax, g, b, H As Single
         ' This works in Single precision. H comes out in whole degrees 0-359, and S and V are
         ' scaled to 0-255.
@@ -464,7 +464,7 @@ Friend NotInheritable Class ColorConverter
         Dim V As Single = nMax
 
         ' Fix truncates. Example: (255,128,0) gives (30, 255, 255).
-        Return New HsvColor2(CInt(Fix(H)), CInt(Fix(S * 255.0F)), CInt(Fix(V * 255.0F)))
+        Return New IntegerHsvColor(CInt(Fix(H)), CInt(Fix(S * 255.0F)), CInt(Fix(V * 255.0F)))
     End Function
 
 #End Region

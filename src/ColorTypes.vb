@@ -45,7 +45,7 @@ End Class
 ''' Hue (degrees) and saturation (0-1) of ColorConverter.ToHsl; its lightness is not kept, as
 ''' nothing reads it.
 ''' </summary>
-Friend NotInheritable Class HsvColor
+Friend NotInheritable Class HslColor
     Private ReadOnly _hue As Double
     Private ReadOnly _saturation As Double
 

@@ -1,4 +1,4 @@
-Partial Friend NotInheritable Class HsvColor3
+Partial Friend NotInheritable Class HsvColor
     ''' <summary>
     ''' Black: hue, saturation and brightness all 0 (the value of Default).
     ''' </summary>

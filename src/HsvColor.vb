@@ -1,4 +1,4 @@
-Partial Friend NotInheritable Class HsvColor3
+Partial Friend NotInheritable Class HsvColor
 
     Private _hue As Double
     Private _saturation As Double
@@ -8,7 +8,7 @@ Partial Friend NotInheritable Class HsvColor3
     ''' This is one shared instance, and the setters mutate it, so any change is seen by every user
     ''' of Default.
     ''' </summary>
-    Public Shared ReadOnly [Default] As New HsvColor3()
+    Public Shared ReadOnly [Default] As New HsvColor()
 
     ''' <summary>
     ''' Hue is clamped to 0–360 inclusive, so 360 stays 360 rather than wrapping. The other two are
@@ -49,11 +49,11 @@ Partial Friend NotInheritable Class HsvColor3
     ''' Both operands are dereferenced, so Nothing on either side throws. Components are compared
     ''' with exact floating-point equality.
     ''' </summary>
-    Public Shared Operator =(ByVal a As HsvColor3, ByVal b As HsvColor3) As Boolean
+    Public Shared Operator =(ByVal a As HsvColor, ByVal b As HsvColor) As Boolean
         Return a.GetHue() = b.GetHue() AndAlso a.GetSaturation() = b.GetSaturation() AndAlso a.GetBrightness() = b.GetBrightness()
     End Operator
 
-    Public Shared Operator <>(ByVal a As HsvColor3, ByVal b As HsvColor3) As Boolean
+    Public Shared Operator <>(ByVal a As HsvColor, ByVal b As HsvColor) As Boolean
         Return Not (a = b)
     End Operator
 
@@ -64,7 +64,7 @@ Partial Friend NotInheritable Class HsvColor3
         If o Is Nothing OrElse Me.GetType() <> o.GetType() Then
             Return False
         End If
-        Return Me = DirectCast(o, HsvColor3)
+        Return Me = DirectCast(o, HsvColor)
     End Function
 
     ''' <summary>

@@ -1,4 +1,4 @@
-Friend NotInheritable Class HsvColor2
+Friend NotInheritable Class IntegerHsvColor
     ''' <summary>
     ''' 色相
     ''' </summary>
