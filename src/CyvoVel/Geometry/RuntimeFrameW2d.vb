@@ -5,8 +5,8 @@ Namespace CyvoVel.Geometry
         Implements ILayerVisible, ITransformable, ICopyable
 
         Private WithEvents _rect As RectangleW2d
-        Private _is_ext_rect As Boolean
-        Private WithEvents _ext_rect As RectangleW2d
+        Private _hasClipRect As Boolean
+        Private WithEvents _clipRect As RectangleW2d
         Private _frameTags As List(Of FrameTag)
         Private _fallbackPaper As PrintMedia
         Private _texts As List(Of BTextW2d)
@@ -35,13 +35,13 @@ Namespace CyvoVel.Geometry
             Me.SetRightLabels(New List(Of String))
             Me.SetFooterText(String.Empty)
             Me._rect = rect.Duplicate()
-            Me._is_ext_rect = False
+            Me._hasClipRect = False
         End Sub
         ''' <summary>
-        ''' ext_rect must not be Nothing here, because it is duplicated. Use UpdateClipRectangle to
+        ''' clipRect must not be Nothing here, because it is duplicated. Use UpdateClipRectangle to
         ''' clear it.
         ''' </summary>
-        Public Sub New(rect As RectangleW2d, ext_rect As RectangleW2d)
+        Public Sub New(rect As RectangleW2d, clipRect As RectangleW2d)
             Me.SetFrameTags(New List(Of FrameTag))
             Me._texts = New List(Of BTextW2d)
             Me._attributes = New List(Of AttributeW2d)
@@ -52,8 +52,8 @@ Namespace CyvoVel.Geometry
             Me.SetRightLabels(New List(Of String))
             Me.SetFooterText(String.Empty)
             Me._rect = rect.Duplicate()
-            Me._ext_rect = ext_rect.Duplicate()
-            Me._is_ext_rect = True
+            Me._clipRect = clipRect.Duplicate()
+            Me._hasClipRect = True
         End Sub
 
         Public Function GetBaseRectangle() As RectangleW2d
@@ -66,27 +66,27 @@ Namespace CyvoVel.Geometry
             Me._rect = value
         End Sub
 
-#Region "is_ext_rect"
+#Region "hasClipRect"
         Public Function HasClipRectangle() As Boolean
-            Return Me._is_ext_rect
+            Return Me._hasClipRect
         End Function
 #End Region
 
-#Region "ext_rect"
+#Region "clipRect"
         Public Function GetClipRectangle() As RectangleW2d
-            Return Me._ext_rect
+            Return Me._clipRect
         End Function
         ''' <summary>
         ''' The flag follows the value: Nothing clears it, and anything else sets it. The rectangle
         ''' is stored as given.
         ''' </summary>
         Public Sub UpdateClipRectangle(value As RectangleW2d)
-            Me._ext_rect = value
-            If _ext_rect Is Nothing Then
-                Me._is_ext_rect = False
+            Me._clipRect = value
+            If _clipRect Is Nothing Then
+                Me._hasClipRect = False
                 Return
             End If
-            Me._is_ext_rect = True
+            Me._hasClipRect = True
         End Sub
 #End Region
 
@@ -240,10 +240,10 @@ Namespace CyvoVel.Geometry
             If Me.GetLargestTag() Is Nothing Then
                 Return -1
             Else
-                ' If the tag name is not found and no fallback paper is set, iscell is Nothing and
+                ' If the tag name is not found and no fallback paper is set, paper is Nothing and
                 ' the next line throws.
-                Dim iscell As PrintMedia = Me.ResolvePaper()
-                Return Math.Sqrt((iscell.Width * iscell.Height) / Me.GetBaseRectangle().GetArea())
+                Dim paper As PrintMedia = Me.ResolvePaper()
+                Return Math.Sqrt((paper.Width * paper.Height) / Me.GetBaseRectangle().GetArea())
             End If
         End Function
 
@@ -273,58 +273,58 @@ Namespace CyvoVel.Geometry
                     Return 1.0
                 End If
             Else
-                Dim iscell As PrintMedia = Me.ResolvePaper()
-                Return Math.Sqrt((iscell.Width * iscell.Height) / Me.GetBaseRectangle().GetArea())
+                Dim paper As PrintMedia = Me.ResolvePaper()
+                Return Math.Sqrt((paper.Width * paper.Height) / Me.GetBaseRectangle().GetArea())
             End If
         End Function
 
         ''' <summary>
         ''' This is a 1% overrun, above which the paper name gets the -B suffix.
         ''' </summary>
-        Const extent_threhold As Double = 0.01
+        Const ExtentThreshold As Double = 0.01
         ''' <summary>
         ''' This is the allowed gap, in drawing units, between the scaled short side and a paper
         ''' height.
         ''' </summary>
-        Const width_threhold As Double = 20.0
+        Const WidthThreshold As Double = 20.0
         ''' <summary>
         ''' Finds a default paper whose height matches the scaled short side. It stores a paper
         ''' sized to the scaled long side as the fallback, plus a priority-20 tag naming it. Each
         ''' match overwrites the previous one, so the last matching paper wins. With no match, tags
         ''' and fallback stay unchanged.
         ''' </summary>
-        Public Sub AddStyleVariants(scale As Double, ext_rect As RectangleW2d)
+        Public Sub AddStyleVariants(scale As Double, clipRect As RectangleW2d)
             Me.GetBaseRectangle().GetLongShortRatio()
             Dim name As String = String.Empty
-            For Each isc As PrintMedia In PrintMedia.GetStandardSizes()
-                If isc.GetIsDefault() Then
+            For Each paperSize As PrintMedia In PrintMedia.GetStandardSizes()
+                If paperSize.GetIsDefault() Then
                     Dim side = Math.Min(Me.GetBaseRectangle().Width, Me.GetBaseRectangle().Height)
-                    Dim tarSide As Double
-                    Dim injustscale As Double
-                    If ext_rect Is Nothing Then
-                        injustscale = 1
-                        tarSide = side * scale
+                    Dim targetSide As Double
+                    Dim clipRatio As Double
+                    If clipRect Is Nothing Then
+                        clipRatio = 1
+                        targetSide = side * scale
                     Else
-                        ' With a clip rectangle, its short side sets the target, and injustscale
+                        ' With a clip rectangle, its short side sets the target, and clipRatio
                         ' carries the clip-to-base ratio onto the long side. Example: a clip short
                         ' side of 150 over a base of 300 gives 0.5.
-                        Dim nowSide = Math.Min(ext_rect.Width, ext_rect.Height)
-                        injustscale = nowSide / side
-                        tarSide = nowSide * scale
+                        Dim clipSide = Math.Min(clipRect.Width, clipRect.Height)
+                        clipRatio = clipSide / side
+                        targetSide = clipSide * scale
                     End If
-                    If Math.Abs(tarSide - isc.Height) < width_threhold Then
-                        Dim x As Double = Math.Max(Me.GetBaseRectangle().Width, Me.GetBaseRectangle().Height) * scale * injustscale
+                    If Math.Abs(targetSide - paperSize.Height) < WidthThreshold Then
+                        Dim x As Double = Math.Max(Me.GetBaseRectangle().Width, Me.GetBaseRectangle().Height) * scale * clipRatio
                         ' ext is how far the scaled long side runs past the paper width. Example:
                         ' x = 525 on a 420-wide paper gives 0.25. The resolution grows by the same
                         ' x / width ratio.
-                        Dim ext As Double = x / isc.Width - 1.0
-                        Dim incy As Double = isc.GetResolution() * x / isc.Width
-                        name = isc.Name
+                        Dim ext As Double = x / paperSize.Width - 1.0
+                        Dim resolution As Double = paperSize.GetResolution() * x / paperSize.Width
+                        name = paperSize.Name
                         ' Only overruns above 1% get the -B suffix, formatted with P2 in the
                         ' current culture, e.g. 25.00%. Shorter or near-equal lengths keep the
                         ' plain name but still store width x.
-                        If ext > extent_threhold Then name = name + "-B" + String.Format("{0:P2}", ext)
-                        Me.SetFallbackPaper(New PrintMedia(name, x, isc.Height, isc.GetMargins().ToArray(), incy, False, True))
+                        If ext > ExtentThreshold Then name = name + "-B" + String.Format("{0:P2}", ext)
+                        Me.SetFallbackPaper(New PrintMedia(name, x, paperSize.Height, paperSize.GetMargins().ToArray(), resolution, False, True))
                     End If
                 End If
             Next
@@ -334,9 +334,9 @@ Namespace CyvoVel.Geometry
                 For index = Me.GetFrameTags().Count - 1 To 0 Step -1
                     If Me.GetFrameTags()(index).GetTagPriority() = 20 Then Me.GetFrameTags().RemoveAt(index)
                 Next
-                Dim modfr = New FrameTag(name)
-                modfr.SetTagPriority(20)
-                Me.GetFrameTags().Add(modfr)
+                Dim tag = New FrameTag(name)
+                tag.SetTagPriority(20)
+                Me.GetFrameTags().Add(tag)
             End If
         End Sub
 
@@ -352,15 +352,15 @@ Namespace CyvoVel.Geometry
         ''' Tags at 0 or below are never returned. Nothing means no such tag.
         ''' </summary>
         Public Function GetLargestTag() As FrameTag
-            Dim modf As FrameTag = Nothing
-            Dim configtype As Integer = 0
+            Dim largest As FrameTag = Nothing
+            Dim highestPriority As Integer = 0
             For Each item As FrameTag In Me.GetFrameTags()
-                If item.GetTagPriority() > configtype Then
-                    configtype = item.GetTagPriority()
-                    modf = item
+                If item.GetTagPriority() > highestPriority Then
+                    highestPriority = item.GetTagPriority()
+                    largest = item
                 End If
             Next
-            Return modf
+            Return largest
         End Function
 
         Public Function GetFallbackPaper() As PrintMedia
@@ -376,11 +376,11 @@ Namespace CyvoVel.Geometry
         ''' </summary>
         Public Function ResolvePaper() As PrintMedia
             If Me.GetLargestTag() Is Nothing Then Return Nothing
-            Dim iscell As PrintMedia = PrintMedia.FindStandardSize(Me.GetLargestTag().GetTagName())
-            If iscell Is Nothing Then
-                iscell = Me.GetFallbackPaper()
+            Dim paper As PrintMedia = PrintMedia.FindStandardSize(Me.GetLargestTag().GetTagName())
+            If paper Is Nothing Then
+                paper = Me.GetFallbackPaper()
             End If
-            Return iscell
+            Return paper
         End Function
 
         Public Function GetTexts() As List(Of BTextW2d)
@@ -512,33 +512,33 @@ Namespace CyvoVel.Geometry
         ''' label lists, so AddStyleVariants on the copy leaves this frame's tags alone.
         ''' </summary>
         Public Function CloneTransformed(tr As Transform2D) As RuntimeFrameW2d
-            Dim rect5a = Me.GetBaseRectangle().GetTransformed(tr)
-            Dim temptextnote As New List(Of BTextW2d)
+            Dim rect = Me.GetBaseRectangle().GetTransformed(tr)
+            Dim texts As New List(Of BTextW2d)
             For Each tn In Me.GetTexts()
-                temptextnote.Add(tn.CloneTransformed(tr))
+                texts.Add(tn.CloneTransformed(tr))
             Next
-            Dim temptextnotepresent As List(Of BTextW2d)
+            Dim secondaryTexts As List(Of BTextW2d)
             If Me.GetSecondaryTexts() IsNot Nothing Then
-                temptextnotepresent = New List(Of BTextW2d)
+                secondaryTexts = New List(Of BTextW2d)
                 For Each tn In Me.GetSecondaryTexts()
-                    temptextnotepresent.Add(tn.CloneTransformed(tr))
+                    secondaryTexts.Add(tn.CloneTransformed(tr))
                 Next
             Else
-                temptextnotepresent = Nothing
+                secondaryTexts = Nothing
             End If
-            Dim tempattnote As New List(Of AttributeW2d)
+            Dim attributes As New List(Of AttributeW2d)
             For Each tn In Me.GetAttributes()
-                tempattnote.Add(tn.CloneTransformed(tr))
+                attributes.Add(tn.CloneTransformed(tr))
             Next
             If Me.HasClipRectangle() Then
-                Dim ext5a = Me.GetClipRectangle().GetTransformed(tr)
-                Dim Rfw = New RuntimeFrameW2d(rect5a, ext5a)
+                Dim clipRect = Me.GetClipRectangle().GetTransformed(tr)
+                Dim Rfw = New RuntimeFrameW2d(rect, clipRect)
                 Rfw.SetLayerVisibility(Me.GetLayerVisibility())
                 Rfw.SetFrameTags(Me.GetFrameTags().ToList)
                 Rfw.SetFallbackPaper(Me.GetFallbackPaper())
-                Rfw.SetTexts(temptextnote)
-                Rfw.SetAttributes(tempattnote)
-                Rfw.SetSecondaryTexts(temptextnotepresent)
+                Rfw.SetTexts(texts)
+                Rfw.SetAttributes(attributes)
+                Rfw.SetSecondaryTexts(secondaryTexts)
                 Rfw.SetUpperLabels(Me.GetUpperLabels().ToList)
                 Rfw.SetLowerLabels(Me.GetLowerLabels().ToList)
                 Rfw.SetTitleText(Me.GetTitleText())
@@ -547,13 +547,13 @@ Namespace CyvoVel.Geometry
                 Rfw.SetFooterText(Me.GetFooterText())
                 Return Rfw
             Else
-                Dim Rfw = New RuntimeFrameW2d(rect5a)
+                Dim Rfw = New RuntimeFrameW2d(rect)
                 Rfw.SetLayerVisibility(Me.GetLayerVisibility())
                 Rfw.SetFrameTags(Me.GetFrameTags().ToList)
                 Rfw.SetFallbackPaper(Me.GetFallbackPaper())
-                Rfw.SetTexts(temptextnote)
-                Rfw.SetAttributes(tempattnote)
-                Rfw.SetSecondaryTexts(temptextnotepresent)
+                Rfw.SetTexts(texts)
+                Rfw.SetAttributes(attributes)
+                Rfw.SetSecondaryTexts(secondaryTexts)
                 Rfw.SetUpperLabels(Me.GetUpperLabels().ToList)
                 Rfw.SetLowerLabels(Me.GetLowerLabels().ToList)
                 Rfw.SetTitleText(Me.GetTitleText())
@@ -582,18 +582,18 @@ Namespace CyvoVel.Geometry
                     ' RectangleW2d.SerializedSize() bytes, so this output, and the clip
                     ' rectangle's, must have that length.
                     writer.Write(Me._rect.Serialize())
-                    writer.Write(Me._is_ext_rect)
-                    If Me._is_ext_rect Then
-                        writer.Write(Me._ext_rect.Serialize())
+                    writer.Write(Me._hasClipRect)
+                    If Me._hasClipRect Then
+                        writer.Write(Me._clipRect.Serialize())
                     End If
                     writer.Write(Me.GetFrameTags().Count)
                     For Each di As FrameTag In Me.GetFrameTags()
                         writer.Write(di.GetTagName())
                         writer.Write(di.GetTagPriority())
                     Next
-                    Dim hasiscell As Boolean = If(Me.GetFallbackPaper() Is Nothing, False, True)
-                    writer.Write(hasiscell)
-                    If hasiscell Then
+                    Dim hasPaper As Boolean = If(Me.GetFallbackPaper() Is Nothing, False, True)
+                    writer.Write(hasPaper)
+                    If hasPaper Then
                         Dim bytes As Byte() = Me.GetFallbackPaper().Serialize()
                         writer.Write(bytes.Length)
                         writer.Write(bytes)
@@ -646,93 +646,93 @@ Namespace CyvoVel.Geometry
         Public Shared Function Deserialize(bytes As Byte()) As RuntimeFrameW2d
             Using ms As New IO.MemoryStream(bytes)
                 Using reader As BinaryReader = New BinaryReader(ms, Encoding.Default)
-                    Dim bytes_rect As Byte() = reader.ReadBytes(RectangleW2d.SerializedSize())
-                    Dim is_ext_rect As Boolean = reader.ReadBoolean()
+                    Dim rectBytes As Byte() = reader.ReadBytes(RectangleW2d.SerializedSize())
+                    Dim hasClipRect As Boolean = reader.ReadBoolean()
 
-                    Dim bytes_ext_rect As Byte() = New Byte() {}
-                    If is_ext_rect Then
-                        bytes_ext_rect = reader.ReadBytes(RectangleW2d.SerializedSize())
+                    Dim clipRectBytes As Byte() = New Byte() {}
+                    If hasClipRect Then
+                        clipRectBytes = reader.ReadBytes(RectangleW2d.SerializedSize())
                     End If
                     Dim count As Integer = reader.ReadInt32
                     Dim frameTags As New List(Of FrameTag)
                     For index = 1 To count
-                        Dim str As String = reader.ReadString()
-                        Dim itype As Int32 = reader.ReadInt32
-                        Dim modfi = New FrameTag(str)
-                        modfi.SetTagPriority(itype)
-                        frameTags.Add(modfi)
+                        Dim tagName As String = reader.ReadString()
+                        Dim priority As Int32 = reader.ReadInt32
+                        Dim tag = New FrameTag(tagName)
+                        tag.SetTagPriority(priority)
+                        frameTags.Add(tag)
                     Next
-                    Dim hasiscell As Boolean = reader.ReadBoolean
-                    Dim iscell As PrintMedia = Nothing
-                    If hasiscell Then
+                    Dim hasPaper As Boolean = reader.ReadBoolean
+                    Dim paper As PrintMedia = Nothing
+                    If hasPaper Then
                         Dim length As Integer = reader.ReadInt32()
-                        iscell = PrintMedia.Deserialize(reader.ReadBytes(length))
+                        paper = PrintMedia.Deserialize(reader.ReadBytes(length))
                     End If
-                    Dim count2 As Integer = reader.ReadInt32
-                    Dim textlinenote As New List(Of BTextW2d)
-                    For index = 1 To count2
+                    Dim textCount As Integer = reader.ReadInt32
+                    Dim texts As New List(Of BTextW2d)
+                    For index = 1 To textCount
                         Dim length As Integer = reader.ReadInt32()
-                        Dim bytes_t As Byte() = reader.ReadBytes(length)
-                        textlinenote.Add(BTextW2d.Deserialize(bytes_t))
+                        Dim itemBytes As Byte() = reader.ReadBytes(length)
+                        texts.Add(BTextW2d.Deserialize(itemBytes))
                     Next
-                    Dim count3 As Integer = reader.ReadInt32
-                    Dim attnote As New List(Of AttributeW2d)
-                    For index = 1 To count3
+                    Dim attributeCount As Integer = reader.ReadInt32
+                    Dim attributes As New List(Of AttributeW2d)
+                    For index = 1 To attributeCount
                         Dim length As Integer = reader.ReadInt32()
-                        Dim bytes_t As Byte() = reader.ReadBytes(length)
-                        attnote.Add(AttributeW2d.Deserialize(bytes_t))
+                        Dim itemBytes As Byte() = reader.ReadBytes(length)
+                        attributes.Add(AttributeW2d.Deserialize(itemBytes))
                     Next
                     Dim filter As Integer = reader.ReadInt32()
-                    Dim count4 As Integer = reader.ReadInt32
-                    Dim atf As New List(Of String)
-                    For index = 1 To count4
-                        atf.Add(reader.ReadString())
+                    Dim upperCount As Integer = reader.ReadInt32
+                    Dim upperLabels As New List(Of String)
+                    For index = 1 To upperCount
+                        upperLabels.Add(reader.ReadString())
                     Next
-                    Dim count5 As Integer = reader.ReadInt32
-                    Dim aid As New List(Of String)
-                    For index = 1 To count5
-                        aid.Add(reader.ReadString())
+                    Dim lowerCount As Integer = reader.ReadInt32
+                    Dim lowerLabels As New List(Of String)
+                    For index = 1 To lowerCount
+                        lowerLabels.Add(reader.ReadString())
                     Next
-                    Dim aidb1 = reader.ReadString()
-                    Dim count6 As Integer = reader.ReadInt32
-                    Dim atf2 As New List(Of String)
-                    For index = 1 To count6
-                        atf2.Add(reader.ReadString())
+                    Dim titleText = reader.ReadString()
+                    Dim leftCount As Integer = reader.ReadInt32
+                    Dim leftLabels As New List(Of String)
+                    For index = 1 To leftCount
+                        leftLabels.Add(reader.ReadString())
                     Next
-                    Dim count7 As Integer = reader.ReadInt32
-                    Dim aid2 As New List(Of String)
-                    For index = 1 To count7
-                        aid2.Add(reader.ReadString())
+                    Dim rightCount As Integer = reader.ReadInt32
+                    Dim rightLabels As New List(Of String)
+                    For index = 1 To rightCount
+                        rightLabels.Add(reader.ReadString())
                     Next
-                    Dim aidb2 = reader.ReadString()
+                    Dim footerText = reader.ReadString()
 
-                    If is_ext_rect Then
-                        Dim rfw = New RuntimeFrameW2d(RectangleW2d.Deserialize(bytes_rect), RectangleW2d.Deserialize(bytes_ext_rect))
+                    If hasClipRect Then
+                        Dim rfw = New RuntimeFrameW2d(RectangleW2d.Deserialize(rectBytes), RectangleW2d.Deserialize(clipRectBytes))
                         rfw.SetLayerVisibility(filter)
                         rfw.SetFrameTags(frameTags)
-                        rfw.SetFallbackPaper(iscell)
-                        rfw.SetTexts(textlinenote)
-                        rfw.SetAttributes(attnote)
-                        rfw.SetUpperLabels(atf)
-                        rfw.SetLowerLabels(aid)
-                        rfw.SetTitleText(aidb1)
-                        rfw.SetLeftLabels(atf2)
-                        rfw.SetRightLabels(aid2)
-                        rfw.SetFooterText(aidb2)
+                        rfw.SetFallbackPaper(paper)
+                        rfw.SetTexts(texts)
+                        rfw.SetAttributes(attributes)
+                        rfw.SetUpperLabels(upperLabels)
+                        rfw.SetLowerLabels(lowerLabels)
+                        rfw.SetTitleText(titleText)
+                        rfw.SetLeftLabels(leftLabels)
+                        rfw.SetRightLabels(rightLabels)
+                        rfw.SetFooterText(footerText)
                         Return rfw
                     Else
-                        Dim rfw = New RuntimeFrameW2d(RectangleW2d.Deserialize(bytes_rect))
+                        Dim rfw = New RuntimeFrameW2d(RectangleW2d.Deserialize(rectBytes))
                         rfw.SetLayerVisibility(filter)
                         rfw.SetFrameTags(frameTags)
-                        rfw.SetFallbackPaper(iscell)
-                        rfw.SetTexts(textlinenote)
-                        rfw.SetAttributes(attnote)
-                        rfw.SetUpperLabels(atf)
-                        rfw.SetLowerLabels(aid)
-                        rfw.SetTitleText(aidb1)
-                        rfw.SetLeftLabels(atf2)
-                        rfw.SetRightLabels(aid2)
-                        rfw.SetFooterText(aidb2)
+                        rfw.SetFallbackPaper(paper)
+                        rfw.SetTexts(texts)
+                        rfw.SetAttributes(attributes)
+                        rfw.SetUpperLabels(upperLabels)
+                        rfw.SetLowerLabels(lowerLabels)
+                        rfw.SetTitleText(titleText)
+                        rfw.SetLeftLabels(leftLabels)
+                        rfw.SetRightLabels(rightLabels)
+                        rfw.SetFooterText(footerText)
                         Return rfw
                     End If
                 End Using
@@ -762,14 +762,14 @@ Namespace CyvoVel.Geometry
                 Using reader As BinaryReader = New BinaryReader(ms, Encoding.Default)
                     Dim count As Integer = reader.ReadInt32
 
-                    Dim store_objs As New List(Of RuntimeFrameW2d)
+                    Dim frames As New List(Of RuntimeFrameW2d)
                     For index = 0 To count - 1
                         Dim length As Integer = reader.ReadInt32()
-                        Dim bytes_store As Byte() = reader.ReadBytes(length)
-                        Dim str As RuntimeFrameW2d = RuntimeFrameW2d.Deserialize(bytes_store)
-                        store_objs.Add(str)
+                        Dim frameBytes As Byte() = reader.ReadBytes(length)
+                        Dim frame As RuntimeFrameW2d = RuntimeFrameW2d.Deserialize(frameBytes)
+                        frames.Add(frame)
                     Next
-                    Return store_objs
+                    Return frames
                 End Using
             End Using
         End Function
