@@ -54,16 +54,16 @@ Public Structure PolarPoint
     ''' <summary>
     ''' The arguments go, in order, to X, Y and angle.
     ''' </summary>
-    Public Sub SetCoordinates(ByVal la As Double, ByVal lo As Double, ByVal hat As Double)
+    Public Sub SetCoordinates(ByVal x As Double, ByVal y As Double, ByVal angle As Double)
 
-        _mX = la
-        _mY = lo
-        _mAngle = hat
+        _mX = x
+        _mY = y
+        _mAngle = angle
 
     End Sub
 
-    Public Sub SetAngle(ByVal hat As Double)
-        _mAngle = hat
+    Public Sub SetAngle(ByVal angle As Double)
+        _mAngle = angle
     End Sub
 
     Public Shared Operator =(ByVal a As PolarPoint, ByVal b As PolarPoint) As Boolean
@@ -111,8 +111,8 @@ Public Structure PolarPoint
     ''' angle.
     ''' </summary>
     Public Function Advance(ByVal value As Double, ByVal ang As Double) As PolarPoint
-        Dim jd = GetAngle() + ang
-        Return New PolarPoint(GetX() + Math.Cos(jd) * value, GetY() + Math.Sin(jd) * value, jd)
+        Dim heading = GetAngle() + ang
+        Return New PolarPoint(GetX() + Math.Cos(heading) * value, GetY() + Math.Sin(heading) * value, heading)
     End Function
 
     ''' <summary>
@@ -123,8 +123,8 @@ Public Structure PolarPoint
     End Function
 
     Public Function ToPoint(ByVal value As Double, ByVal ang As Double) As PointW2d
-        Dim jd = GetAngle() + ang
-        Return New PointW2d(GetX() + Math.Cos(jd) * value, GetY() + Math.Sin(jd) * value)
+        Dim heading = GetAngle() + ang
+        Return New PointW2d(GetX() + Math.Cos(heading) * value, GetY() + Math.Sin(heading) * value)
     End Function
 
     Public Function Transform(ByVal matrix As Transform2D) As PolarPoint

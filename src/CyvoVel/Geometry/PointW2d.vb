@@ -68,9 +68,9 @@ Public Structure PointW2d
 
     Public Function OffsetPolar3d(ByVal dist As Double, ByVal angle As Double) As PolarPoint
         '计算一个半径为dist的偏移点
-        Dim ri As Double = GetX() + (dist * Math.Cos(angle))
-        Dim rj As Double = GetY() + (dist * Math.Sin(angle))
-        Return New PolarPoint(ri, rj, angle)
+        Dim x As Double = GetX() + (dist * Math.Cos(angle))
+        Dim y As Double = GetY() + (dist * Math.Sin(angle))
+        Return New PolarPoint(x, y, angle)
     End Function
 
     ''' <summary>
@@ -78,9 +78,9 @@ Public Structure PointW2d
     ''' (1, 3).
     ''' </summary>
     Public Function OffsetPolar(ByVal dist As Double, ByVal angle As Double) As PointW2d
-        Dim ri As Double = GetX() + (dist * Math.Cos(angle))
-        Dim rj As Double = GetY() + (dist * Math.Sin(angle))
-        Return New PointW2d(ri, rj)
+        Dim x As Double = GetX() + (dist * Math.Cos(angle))
+        Dim y As Double = GetY() + (dist * Math.Sin(angle))
+        Return New PointW2d(x, y)
     End Function
 
     Public Overrides Function ToString() As String

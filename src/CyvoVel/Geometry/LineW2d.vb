@@ -227,20 +227,20 @@ Public NotInheritable Class LineW2d
             Return Nothing
         End If
 
-        Dim vv = s1.IntersectWith(s2)
+        Dim crossing = s1.IntersectWith(s2)
 
-        If vv Is Nothing Then
+        If crossing Is Nothing Then
 
             Return Nothing
         End If
-        Dim v1 = vv.Value()
+        Dim point = crossing.Value()
 
         ' A point on a non-vertical line lies within the segment exactly when its X is within the
         ' segment's X range, so Y needs no check.
-        If (v1.GetX() <= GetMaxX() AndAlso v1.GetX() >= GetMinX()) AndAlso _
-            (v1.GetX() <= line.GetMaxX() AndAlso v1.GetX() >= line.GetMinX()) Then
+        If (point.GetX() <= GetMaxX() AndAlso point.GetX() >= GetMinX()) AndAlso _
+            (point.GetX() <= line.GetMaxX() AndAlso point.GetX() >= line.GetMinX()) Then
 
-            Return vv
+            Return crossing
         End If
 
 
@@ -404,13 +404,13 @@ Public NotInheritable Class LineW2d
     End Function
 
     Protected Curve As CurveFunction
-    Private m_isXlineDirty As Boolean = True
+    Private m_bCurveDirty As Boolean = True
 
     Public Function GetCurve() As CurveFunction
-        If (m_isXlineDirty) Then
+        If (m_bCurveDirty) Then
             ' The curve is built from the current endpoints and rebuilt after OnChanged.
             Curve = CurveFunction.FromTwoPoints(Me)
-            m_isXlineDirty = False
+            m_bCurveDirty = False
         End If
         Return Curve
     End Function
@@ -520,7 +520,7 @@ Public NotInheritable Class LineW2d
     Protected Sub OnChanged()
         ' All flags are reset before the event, so handlers that read values get fresh ones.
         m_bAngleDirty = True
-        m_isXlineDirty = True
+        m_bCurveDirty = True
         m_bLengthDirty = True
         m_bExtentDirty = True
 
