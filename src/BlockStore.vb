@@ -36,16 +36,16 @@ Public NotInheritable Class BlockStore
     End Function
     Function Serialize() As Byte()
         Using m As New System.IO.MemoryStream
-            Using binr As IO.BinaryWriter = New IO.BinaryWriter(m, Text.Encoding.Default)
+            Using writer As IO.BinaryWriter = New IO.BinaryWriter(m, Text.Encoding.Default)
 
                 ' Layout is count, then per entry a length-prefixed name, the block's byte length,
                 ' then its bytes. Deserialize reads the same order and encoding.
-                binr.Write(blocks.Count)
+                writer.Write(blocks.Count)
                 For Each entry In blocks
-                    Dim bts = entry.Value.Serialize()
-                    binr.Write(entry.Key)
-                    binr.Write(bts.Length)
-                    binr.Write(bts)
+                    Dim bytes = entry.Value.Serialize()
+                    writer.Write(entry.Key)
+                    writer.Write(bytes.Length)
+                    writer.Write(bytes)
                 Next
 
                 Return m.ToArray
@@ -57,18 +57,18 @@ Public NotInheritable Class BlockStore
 
     Shared Function Deserialize(data As Byte()) As BlockStore
         Using m As New System.IO.MemoryStream(data)
-            Using binr As IO.BinaryReader = New IO.BinaryReader(m, Text.Encoding.Default)
-                Dim cnt As Integer = binr.ReadInt32()
-                Dim br As New Dictionary(Of String, CyvoVel.Geometry.BlockW2d)
-                For i As Integer = 0 To cnt - 1
-                    Dim name As String = binr.ReadString
-                    Dim l As Integer = binr.ReadInt32
-                    Dim ble As Byte() = binr.ReadBytes(l)
+            Using reader As IO.BinaryReader = New IO.BinaryReader(m, Text.Encoding.Default)
+                Dim count As Integer = reader.ReadInt32()
+                Dim loaded As New Dictionary(Of String, CyvoVel.Geometry.BlockW2d)
+                For i As Integer = 0 To count - 1
+                    Dim name As String = reader.ReadString
+                    Dim length As Integer = reader.ReadInt32
+                    Dim blockBytes As Byte() = reader.ReadBytes(length)
                     ' A repeated name in the data throws here.
-                    br.Add(name, CyvoVel.Geometry.BlockW2d.Deserialize(ble))
+                    loaded.Add(name, CyvoVel.Geometry.BlockW2d.Deserialize(blockBytes))
                 Next
 
-                Return New BlockStore With {.blocks = br}
+                Return New BlockStore With {.blocks = loaded}
             End Using
         End Using
     End Function

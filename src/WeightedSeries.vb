@@ -178,26 +178,26 @@ Public NotInheritable Class WeightedSeries : Inherits Entity2
     ''' and the CompareExchange, so concurrent adds are not lost.
     ''' </summary>
     Public Sub AddChangedHandler(ByVal value As ValueChangedHandler)
-        Dim handler2 As ValueChangedHandler = Me._changed
-        Dim handler3 As ValueChangedHandler
+        Dim current As ValueChangedHandler = Me._changed
+        Dim expected As ValueChangedHandler
         Do
-            handler3 = handler2
-            Dim handler4 As ValueChangedHandler = DirectCast([Delegate].Combine(handler3, value), ValueChangedHandler)
-            handler2 = Interlocked.CompareExchange(Of ValueChangedHandler)(Me._changed, handler4, handler3)
-        Loop While (handler2 IsNot handler3)
+            expected = current
+            Dim updated As ValueChangedHandler = DirectCast([Delegate].Combine(expected, value), ValueChangedHandler)
+            current = Interlocked.CompareExchange(Of ValueChangedHandler)(Me._changed, updated, expected)
+        Loop While (current IsNot expected)
     End Sub
 
     ''' <summary>
     ''' Same retry loop as AddChangedHandler, for removal.
     ''' </summary>
     Public Sub RemoveChangedHandler(ByVal value As ValueChangedHandler)
-        Dim handler2 As ValueChangedHandler = Me._changed
-        Dim handler3 As ValueChangedHandler
+        Dim current As ValueChangedHandler = Me._changed
+        Dim expected As ValueChangedHandler
         Do
-            handler3 = handler2
-            Dim handler4 As ValueChangedHandler = DirectCast([Delegate].Remove(handler3, value), ValueChangedHandler)
-            handler2 = Interlocked.CompareExchange(Of ValueChangedHandler)(Me._changed, handler4, handler3)
-        Loop While (handler2 IsNot handler3)
+            expected = current
+            Dim updated As ValueChangedHandler = DirectCast([Delegate].Remove(expected, value), ValueChangedHandler)
+            current = Interlocked.CompareExchange(Of ValueChangedHandler)(Me._changed, updated, expected)
+        Loop While (current IsNot expected)
     End Sub
 
     Protected Sub RaiseChanged(ByVal e As ScalarValue)

@@ -231,12 +231,12 @@ Public NotInheritable Class BlockW2d
 	End Function
 
 
-	Public Shared Function Deserialize(ByVal bufff As Byte()) As BlockW2d
-		Using bufferReader As New IO.MemoryStream(bufff)
-			Using reader As New System.IO.BinaryReader(bufferReader, System.Text.Encoding.Default)
+	Public Shared Function Deserialize(ByVal data As Byte()) As BlockW2d
+		Using stream As New IO.MemoryStream(data)
+			Using reader As New System.IO.BinaryReader(stream, System.Text.Encoding.Default)
 
 				' The writer and reader must use the same encoding for the length-prefixed name.
-				Dim c As String = reader.ReadString
+				Dim name As String = reader.ReadString
 				Dim count As Integer = reader.ReadInt32()
 
 				Dim _Lines As New List(Of LineW2d)
@@ -258,51 +258,47 @@ Public NotInheritable Class BlockW2d
 				Next
 
 
-				Dim c3 As Integer = reader.ReadInt32()
+				count = reader.ReadInt32()
 				Dim _BlockReferences As New List(Of BlockReferenceW2d)
 
-				For i = 0 To c3 - 1
-					Dim c31 As Integer = reader.ReadInt32()
-					Dim B4 As Byte() = reader.ReadBytes(c31)
-					_BlockReferences.Add(BlockReferenceW2d.Deserialize(B4))
+				For i = 0 To count - 1
+					Dim bytes As Byte() = reader.ReadBytes(reader.ReadInt32())
+					_BlockReferences.Add(BlockReferenceW2d.Deserialize(bytes))
 				Next
 
-				Dim c4 As Integer = reader.ReadInt32()
+				count = reader.ReadInt32()
 				Dim _BTexts As New List(Of BTextW2d)
 
-				For i = 0 To c4 - 1
-					Dim c41 As Integer = reader.ReadInt32()
-					Dim B4 As Byte() = reader.ReadBytes(c41)
-					_BTexts.Add(BTextW2d.Deserialize(B4))
+				For i = 0 To count - 1
+					Dim bytes As Byte() = reader.ReadBytes(reader.ReadInt32())
+					_BTexts.Add(BTextW2d.Deserialize(bytes))
 				Next
 
 
-				Dim c5 As Integer = reader.ReadInt32()
+				count = reader.ReadInt32()
 				Dim _Attributes As New List(Of AttributeW2d)
 
-				For i = 0 To c5 - 1
-					Dim c51 As Integer = reader.ReadInt32()
-					Dim b5 As Byte() = reader.ReadBytes(c51)
-					_Attributes.Add(AttributeW2d.Deserialize(b5))
+				For i = 0 To count - 1
+					Dim bytes As Byte() = reader.ReadBytes(reader.ReadInt32())
+					_Attributes.Add(AttributeW2d.Deserialize(bytes))
 				Next
 
-				Dim c6 As Integer = reader.ReadInt32()
+				count = reader.ReadInt32()
 				Dim _RuntimeFrames As New List(Of RuntimeFrameW2d)
 
-				For i = 0 To c6 - 1
-					Dim c61 As Integer = reader.ReadInt32()
-					Dim b6 As Byte() = reader.ReadBytes(c61)
-					_RuntimeFrames.Add(RuntimeFrameW2d.Deserialize(b6))
+				For i = 0 To count - 1
+					Dim bytes As Byte() = reader.ReadBytes(reader.ReadInt32())
+					_RuntimeFrames.Add(RuntimeFrameW2d.Deserialize(bytes))
 				Next
 
-				Dim ofs As Double = reader.ReadDouble
+				Dim limitMinLength As Double = reader.ReadDouble
 
 				' The sample list starts empty, so the next 20 UpdateLimitMinLength calls are all
 				' taken and can lower the threshold. Both analysis flags start as False.
-				Return New BlockW2d With {._Name = c, ._Lines = _Lines,
+				Return New BlockW2d With {._Name = name, ._Lines = _Lines,
 				._Rectangles = _Rectangles, ._BlockReferences = _BlockReferences,
 				._BTexts = _BTexts, ._Attributes = _Attributes,
-				._RuntimeFrames = _RuntimeFrames, ._LimitMinLength = ofs}
+				._RuntimeFrames = _RuntimeFrames, ._LimitMinLength = limitMinLength}
 			End Using
 		End Using
 	End Function
