@@ -197,10 +197,10 @@ Friend NotInheritable Class GeometryMath
     ''' <returns>返回弧度值</returns>
     Public Shared Function ArcSine(ByVal line As CurveFunction) As Double
         If GetBackend() Is Nothing Then
-            Dim setValueRt = line.GetSlope()
+            Dim slope = line.GetSlope()
 
             ' A line whose slope has no value returns 0 without calling Asin.
-            If Not setValueRt.HasValue Then
+            If Not slope.HasValue Then
                 Return 0.0
             Else
                 Return Math.Asin(1.0 / (line.GetValueAt(0) - line.GetValueAt(1)))
@@ -233,12 +233,12 @@ Friend NotInheritable Class GeometryMath
 
             ' line2's slope is read only when line1 has one. The check below therefore fails if
             ' either line lacks a slope.
-            Dim test = line1.GetCurve().GetSlope()
-            If test.HasValue Then
-                test = line2.GetCurve().GetSlope()
+            Dim slope = line1.GetCurve().GetSlope()
+            If slope.HasValue Then
+                slope = line2.GetCurve().GetSlope()
             End If
 
-            If Not test.HasValue Then
+            If Not slope.HasValue Then
                 ' Asin(1) - Asin(1) is 0, so this returns Atan(0/1) = 0.
                 Return Math.Atan(Math.Sin(Math.Asin(1) - Math.Asin(1)) / Math.Cos(Math.Asin(1) - Math.Asin(1)))
             End If
@@ -261,12 +261,12 @@ Friend NotInheritable Class GeometryMath
     Public Shared Function ArcTangent(ByVal line1 As CurveFunction, ByVal line2 As CurveFunction) As Double
         If GetBackend() Is Nothing Then
 
-            Dim test = line1.GetSlope()
-            If test.HasValue Then
-                test = line2.GetSlope()
+            Dim slope = line1.GetSlope()
+            If slope.HasValue Then
+                slope = line2.GetSlope()
             End If
 
-            If Not test.HasValue Then
+            If Not slope.HasValue Then
                 ' Asin(1) - Asin(1) is 0, so this returns 0.
                 Return Math.Atan(Math.Sin(Math.Asin(1) - Math.Asin(1)) / Math.Cos(Math.Asin(1) - Math.Asin(1)))
             End If
@@ -348,12 +348,11 @@ Friend NotInheritable Class GeometryMath
             ' The adjugate over the determinant. At least nine values are required; fewer raise
             ' IndexOutOfRangeException. A zero determinant produces Infinity or NaN entries
             ' instead of an exception.
-            Dim value() As Double = matrix
-            Dim m_Det As Double = value(0) * (value(4) * value(8) - value(5) * value(7)) - value(1) * (value(3) * value(8) - value(5) * value(6)) + value(2) * (value(3) * value(7) - value(4) * value(6))
+            Dim determinant As Double = matrix(0) * (matrix(4) * matrix(8) - matrix(5) * matrix(7)) - matrix(1) * (matrix(3) * matrix(8) - matrix(5) * matrix(6)) + matrix(2) * (matrix(3) * matrix(7) - matrix(4) * matrix(6))
 
-            Return {(value(4) * value(8) - value(5) * value(7)) / m_Det, (value(2) * value(7) - value(1) * value(8)) / m_Det, (value(1) * value(5) - value(2) * value(4)) / m_Det,
-                    (value(5) * value(6) - value(3) * value(8)) / m_Det, (value(0) * value(8) - value(2) * value(6)) / m_Det, (value(2) * value(3) - value(0) * value(5)) / m_Det,
-                    (value(3) * value(7) - value(4) * value(6)) / m_Det, (value(1) * value(6) - value(0) * value(7)) / m_Det, (value(0) * value(4) - value(1) * value(3)) / m_Det}
+            Return {(matrix(4) * matrix(8) - matrix(5) * matrix(7)) / determinant, (matrix(2) * matrix(7) - matrix(1) * matrix(8)) / determinant, (matrix(1) * matrix(5) - matrix(2) * matrix(4)) / determinant,
+                    (matrix(5) * matrix(6) - matrix(3) * matrix(8)) / determinant, (matrix(0) * matrix(8) - matrix(2) * matrix(6)) / determinant, (matrix(2) * matrix(3) - matrix(0) * matrix(5)) / determinant,
+                    (matrix(3) * matrix(7) - matrix(4) * matrix(6)) / determinant, (matrix(1) * matrix(6) - matrix(0) * matrix(7)) / determinant, (matrix(0) * matrix(4) - matrix(1) * matrix(3)) / determinant}
         Else
             Return GetBackend().InvertMatrix(matrix)
         End If

@@ -89,9 +89,9 @@ Partial Public NotInheritable Class AttributeW2d
     ''' straight into its fields.
     ''' </summary>
     Public Function CloneTransformed(matrix As Transform2D) As AttributeW2d
-        Dim p1 = GetRectangle().GetTransformed(matrix)
+        Dim rect = GetRectangle().GetTransformed(matrix)
 
-        Dim copy = New AttributeW2d(p1)
+        Dim copy = New AttributeW2d(rect)
         copy.SetLayerVisible(GetLayerVisible())
         copy._tag = GetTag()
         copy._value = GetValue()
@@ -109,36 +109,34 @@ Partial Public NotInheritable Class AttributeW2d
     ''' </summary>
     Public Function Serialize() As Byte() Implements ICopyable.Serialize
         Using ms = New MemoryStream
-            Using m = New BinaryWriter(ms, Encoding.Default)
-                m.Write(_rectangle.Serialize())
-                m.Write(GetTag())
-                m.Write(GetValue())
-                m.Write(CInt(GetLayerVisible()))
+            Using writer = New BinaryWriter(ms, Encoding.Default)
+                writer.Write(_rectangle.Serialize())
+                writer.Write(GetTag())
+                writer.Write(GetValue())
+                writer.Write(CInt(GetLayerVisible()))
 
-                Dim s = ms.ToArray
-
-                Return s
+                Return ms.ToArray
             End Using
         End Using
     End Function
 
-    Public Shared Function Deserialize(bf As Byte()) As AttributeW2d
-        Using ms = New MemoryStream(bf)
-            Using m = New BinaryReader(ms, Encoding.Default)
+    Public Shared Function Deserialize(data As Byte()) As AttributeW2d
+        Using ms = New MemoryStream(data)
+            Using reader = New BinaryReader(ms, Encoding.Default)
                 ' This works only because the rectangle block has no length prefix and exactly
                 ' SerializedSize bytes. If that size changes, every field after it is read from
                 ' the wrong offset.
-                Dim bf1 = m.ReadBytes(RectangleW2d.SerializedSize())
-                Dim t = m.ReadString
-                Dim v = m.ReadString
+                Dim rectBytes = reader.ReadBytes(RectangleW2d.SerializedSize())
+                Dim tag = reader.ReadString
+                Dim value = reader.ReadString
 
-                Dim p1 = New AttributeW2d(RectangleW2d.Deserialize(bf1))
+                Dim attribute = New AttributeW2d(RectangleW2d.Deserialize(rectBytes))
                 ' The layer visibility comes after the two strings, matching the write order.
-                p1.SetLayerVisible(CType(m.ReadInt32, EntityLayerVisible))
-                p1._tag = t
-                p1._value = v
+                attribute.SetLayerVisible(CType(reader.ReadInt32, EntityLayerVisible))
+                attribute._tag = tag
+                attribute._value = value
 
-                Return p1
+                Return attribute
             End Using
         End Using
     End Function

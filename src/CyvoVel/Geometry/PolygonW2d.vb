@@ -96,13 +96,13 @@ Public NotInheritable Class PolygonW2d
     ''' 是否为矩形
     ''' </summary>
     Public Function IsRectangle() As Boolean
-        Dim i As List(Of LineW2d) = GetEdges()
+        Dim edges As List(Of LineW2d) = GetEdges()
         ' Only exactly four edges are tested, counted after cleaning, so a closed five-point ring
         ' of a rectangle still qualifies.
-        If i.Count = 4 Then
-            If Tolerance.IsQuadrantAligned(i(0).GetAngle - i(2).GetAngle) AndAlso
-                Tolerance.IsQuadrantAligned(i(1).GetAngle - i(3).GetAngle) AndAlso
-                Tolerance.IsDiagonalAligned(i(0).GetAngle - i(1).GetAngle) Then
+        If edges.Count = 4 Then
+            If Tolerance.IsQuadrantAligned(edges(0).GetAngle - edges(2).GetAngle) AndAlso
+                Tolerance.IsQuadrantAligned(edges(1).GetAngle - edges(3).GetAngle) AndAlso
+                Tolerance.IsDiagonalAligned(edges(0).GetAngle - edges(1).GetAngle) Then
                 Return True
             End If
         End If
@@ -112,15 +112,14 @@ Public NotInheritable Class PolygonW2d
     ''' 获取多边形的最小框矩(只有符合矩框条件才返回)
     ''' </summary>
     Public Function GetBoundingRectangle() As Geometry.RectangleW2d
-        Dim i As List(Of LineW2d) = GetEdges()
-        If i.Count = 4 Then
-            If Tolerance.IsQuadrantAligned(i(0).GetAngle - i(2).GetAngle) AndAlso
-                Tolerance.IsQuadrantAligned(i(1).GetAngle - i(3).GetAngle) AndAlso
-                Tolerance.IsDiagonalAligned(i(0).GetAngle - i(1).GetAngle) Then
+        Dim edges As List(Of LineW2d) = GetEdges()
+        If edges.Count = 4 Then
+            If Tolerance.IsQuadrantAligned(edges(0).GetAngle - edges(2).GetAngle) AndAlso
+                Tolerance.IsQuadrantAligned(edges(1).GetAngle - edges(3).GetAngle) AndAlso
+                Tolerance.IsDiagonalAligned(edges(0).GetAngle - edges(1).GetAngle) Then
                 Dim sp As Geometry.PointW2d = _Vertexes(0)
-                Dim op As Geometry.PointW2d = _Vertexes(0)
-                Dim data As New PolarPoint(sp.GetX, sp.GetY, i(0).GetAngle)
-                Return New RectangleW2d(data, _Vertexes(2))
+                Dim start As New PolarPoint(sp.GetX, sp.GetY, edges(0).GetAngle)
+                Return New RectangleW2d(start, _Vertexes(2))
             End If
         End If
         Return Nothing
@@ -147,15 +146,15 @@ Public NotInheritable Class PolygonW2d
     Private Function ComputeArea() As Double
         Dim arrL As New List(Of LineW2d)
         arrL.Add(New LineW2d(GetVertex(0), GetVertex(1)))
-        Dim tool As Double = 0
+        Dim sum As Double = 0
         For i As Integer = 1 To GetVertexList().Count - 2
             Dim p0 As LineW2d = arrL(i - 1)
             Dim p1 As New LineW2d(GetVertex(0), GetVertex(i + 1))
             arrL.Add(p1)
-            Dim seta As Double = System.Math.Sin(Tolerance.ArcTangent(p0, p1)) * p1.GetLength * p0.GetLength / 2
-            tool += seta
+            Dim triangleArea As Double = System.Math.Sin(Tolerance.ArcTangent(p0, p1)) * p1.GetLength * p0.GetLength / 2
+            sum += triangleArea
         Next
-        Return System.Math.Abs(tool)
+        Return System.Math.Abs(sum)
     End Function
     Public Sub ApplyTransform(p As Transform2D) Implements ILinearEntity.ApplyTransform
         Dim n As New List(Of PointW2d)
@@ -265,9 +264,9 @@ Public NotInheritable Class PolygonW2d
                     Dim pt = r.ReadBytes(PointW2d.GetSerializedSize())
                     points.Add(PointW2d.Deserialize(pt))
                 Next
-                Dim tool As New PolygonW2d(points)
-                tool.LayerVisible = CType(r.ReadInt32(), EntityLayerVisible)
-                Return tool
+                Dim polygon As New PolygonW2d(points)
+                polygon.LayerVisible = CType(r.ReadInt32(), EntityLayerVisible)
+                Return polygon
             End Using
         End Using
     End Function

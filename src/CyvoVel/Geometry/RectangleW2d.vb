@@ -433,10 +433,10 @@ Public NotInheritable Class RectangleW2d
         If _NeedRefreshMinPoint Then
             ' Min and Max are taken because the stored corners need not be ordered. For a rotated
             ' rectangle these are bounds of the two stored corners only, not of all four vertices.
-            Dim str = Math.Min(Me.GetMinX, Me.GetMaxX)
-            Dim stry = Math.Min(Me.GetMinY, Me.GetMaxY)
+            Dim minX = Math.Min(Me.GetMinX, Me.GetMaxX)
+            Dim minY = Math.Min(Me.GetMinY, Me.GetMaxY)
 
-            _MinPoint = New PointW2d(str, stry)
+            _MinPoint = New PointW2d(minX, minY)
             _NeedRefreshMinPoint = False
         End If
         Return _MinPoint
@@ -782,7 +782,7 @@ Public NotInheritable Class RectangleW2d
                 m = New RectangleW2d(min1, max1)
             End If
 
-            Dim intinsect As Integer = 0
+            Dim insideCount As Integer = 0
 
             ' Vertices of rect are brought into Me's frame before testing. All four inside means
             ' containment; some inside means overlap.
@@ -791,13 +791,13 @@ Public NotInheritable Class RectangleW2d
                     ll = ll.TransformBy(ma)
                 End If
                 If (m.GetLocation(ll) And SpatialRelation.IsInclusion) = SpatialRelation.IsInclusion Then
-                    intinsect += 1 '包含
+                    insideCount += 1 '包含
                 End If
             Next
 
-            If intinsect = 4 Then
+            If insideCount = 4 Then
                 result = SpatialRelation.IsInclusion '全部被包含   
-            ElseIf intinsect > 0 Then
+            ElseIf insideCount > 0 Then
                 result = SpatialRelation.Intersection '部分被包含，也是相交
             Else
                 Dim alines = rect.ComputeLines
