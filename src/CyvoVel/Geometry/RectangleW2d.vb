@@ -684,9 +684,8 @@ Public NotInheritable Class RectangleW2d
 #Region "点位置于矩形关系"
     ''' <summary>
     ''' 点包含判断
-    ''' PointPositionIsRectangleResult=Inclusion  包含
-    ''' Equaling 相等
-    ''' OutOf  超出
+    ''' IsInclusion  包含
+    ''' IsOutOf  超出
     ''' </summary>
     ''' <param name="p"></param>
     ''' <returns></returns>
@@ -714,9 +713,9 @@ Public NotInheritable Class RectangleW2d
 
     ''' <summary>
     ''' 线段位置关系：在线内，跨线，线外
-    ''' LineSegmentPositionIsRectangleResult:= InlineSegment 线段被包含
-    ''' Spanning 跨越矩形
-    ''' OutOf 在矩形外部
+    ''' IsInclusion 线段被包含
+    ''' Intersection 跨越矩形
+    ''' IsOutOf 在矩形外部
     ''' </summary>
     ''' <param name="line"></param>
     ''' <returns></returns>
@@ -739,14 +738,11 @@ Public NotInheritable Class RectangleW2d
 
     ''' <summary>
     ''' 某矩形与Me的关系：跨越，包含,相交,分离
-    ''' InclusionIsRectangleResult = 1  '
-    '''  '包含，需分3种情况:相等，被包含，相交，分离
-    '''  ''' Equaling = 4 '1+2 包含且相等
-    '''  ''' Inclusion = 1 '包含：全部
-    '''  ''' Inlineation = 2 '被包含：部分
-    ''' Intersection = 2 '相交：只有一个点重复
-    ''' Separated = 0 '分离，无任何关系
-    ''' Spanning = 4   '跨越：完全超出p1，或者完全超出p2（没有交点），如p1与p2都是无穷大，就只有跨越和分离了
+    ''' IsInclusion = 1 '包含：全部
+    ''' Equaling = 4 '与 IsInclusion 一起：相等
+    ''' Intersection = 2 '相交
+    ''' IsOutOf = 0 '分离，无任何关系
+    ''' IsSpanning = 8   '跨越：完全超出p1，或者完全超出p2（没有交点），如p1与p2都是无穷大，就只有跨越和分离了
     ''' </summary>
     ''' <param name="rect"></param>
     ''' <returns></returns>

@@ -567,7 +567,7 @@ Namespace CyvoVel.Geometry
             Return CloneTransformed(tr.Inverse())
         End Function
 
-#Region "IConvertToByteArrayAndFromByteArray"
+#Region "Serialize"
         ''' <summary>
         ''' The byte order must match Deserialize exactly: rectangle, clip flag, clip rectangle,
         ''' tags, fallback paper, texts, attributes, layer visibility, upper and lower labels,
